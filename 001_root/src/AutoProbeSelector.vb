@@ -1,5 +1,5 @@
 Imports Newtonsoft.Json
-Imports Fiscals.Accent.PF550
+Imports root.Fiscals.Accent.PF550
 
 ''' <summary>
 ''' Members missing from the JSON keep their defaults, so integers such as Number and MaxLines read

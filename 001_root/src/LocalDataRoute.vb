@@ -4,6 +4,7 @@ Imports Newtonsoft.Json
 Public Module LocalDataRoute
     Public Property LocalOperationExecutor As Func(Of Data_In, Data_Out)
     Public Property LocalDirectWritePolicy As Func(Of String, String, String)
+    Public Property LocalDataPolicy As Func(Of Data_In, String)
 
     ''' <summary>
     ''' No policy, or a blank or Nothing reason, lets the write through. Any other text is thrown as

@@ -1,0 +1,5 @@
+''' <summary>
+''' The company's article groups.
+''' </summary>
+Public Class ArticlesGroups
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' The currencies the company works with.
+''' </summary>
+Public Class Currencies
+End Class

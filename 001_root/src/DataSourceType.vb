@@ -1,0 +1,6 @@
+''' <summary>
+''' Where the company's data comes from.
+''' </summary>
+Public Enum DataSourceType
+    Server = 0
+End Enum

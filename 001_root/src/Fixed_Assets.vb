@@ -1,0 +1,5 @@
+''' <summary>
+''' The company's fixed assets.
+''' </summary>
+Public Class Fixed_Assets
+End Class

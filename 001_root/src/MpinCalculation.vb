@@ -1,0 +1,5 @@
+''' <summary>
+''' The company's MPIN calculation (the monthly payroll contributions return).
+''' </summary>
+Public Class MpinCalculation
+End Class

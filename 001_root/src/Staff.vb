@@ -1,0 +1,5 @@
+''' <summary>
+''' The company's staff.
+''' </summary>
+Public Class Staff
+End Class

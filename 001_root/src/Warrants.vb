@@ -1,0 +1,5 @@
+''' <summary>
+''' The company's warrants (accounting entries).
+''' </summary>
+Public Class Warrants
+End Class

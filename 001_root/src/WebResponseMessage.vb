@@ -1,0 +1,5 @@
+''' <summary>
+''' The JSON answer of the book-transfer endpoint.
+''' </summary>
+Public Class WebResponseMessage
+End Class
