@@ -58,8 +58,8 @@ namespace BrileTra
                 string logPath = global::System.IO.Path.Combine(folder, "startup-error.log");
 
                 string entry =
-                    $"{global::System.DateTimeOffset.Now:O} | {stage}{global::System.Environment.NewLine}" +
-                    $"{exception}{global::System.Environment.NewLine}{global::System.Environment.NewLine}";
+                    $"{(global::System.DateTimeOffset.Now):O} | {stage}{(global::System.Environment.NewLine)}" +
+                    $"{exception}{(global::System.Environment.NewLine)}{(global::System.Environment.NewLine)}";
 
                 global::System.IO.File.AppendAllText(logPath, entry);
             }

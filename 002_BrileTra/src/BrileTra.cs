@@ -15,4 +15,3 @@ global using Microsoft.UI.Xaml.Automation;
 // Aliases to resolve ambiguity between Windows.Foundation and Microsoft.UI.Xaml
 global using WinGrid = Microsoft.UI.Xaml.Controls.Grid;
 global using WinColor = Microsoft.UI.Colors;
-global using WinBrushes = Microsoft.UI.Xaml.Media.Brushes;

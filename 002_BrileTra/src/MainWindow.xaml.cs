@@ -220,7 +220,17 @@ namespace BrileTra
 
         private void CenterWindow()
         {
-            var displayArea = DisplayArea.GetFromWindowId(this.AppWindow.Id, DisplayAreaFallback.Primary);
+            DisplayArea? displayArea;
+            try
+            {
+                displayArea = DisplayArea.GetFromWindowId(this.AppWindow.Id, DisplayAreaFallback.Primary);
+            }
+            catch (NotImplementedException)
+            {
+                // Uno's hosts have no display areas; the window stays where the system put it.
+                return;
+            }
+
             if (displayArea is null)
             {
                 return;

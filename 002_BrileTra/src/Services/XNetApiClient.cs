@@ -97,7 +97,7 @@ public sealed class XNetApiClient : IDisposable
 
     public Task<root.Data_Out> SendRootAsync(
         root.Data_In request,
-        CancellationToken cancellationToken)
+        CancellationToken cancellationToken = default)
     {
         // Values given on the request win; a blank username or an empty password falls back to the
         // ones cached by the last successful login.
@@ -275,8 +275,10 @@ public sealed class XNetApiClient : IDisposable
             knownEndpoint = Volatile.Read(ref _activeEndpoint);
             if (knownEndpoint is not null) return knownEndpoint;
             // The primary is always probed first, so after a reset a recovered primary is chosen
-            // again ahead of the fallback.
-            foreach (var candidate in new[] { Endpoint, FallbackEndpoint })
+            // again ahead of the fallback. XNET_API_ENDPOINT, when set, replaces both (as in the
+            // VB client), so a run can point the app at a command server on this machine.
+            var configured = Environment.GetEnvironmentVariable("XNET_API_ENDPOINT");
+            foreach (var candidate in string.IsNullOrWhiteSpace(configured) ? new[] { Endpoint, FallbackEndpoint } : new[] { configured.Trim() })
             {
                 var healthUri = new Uri(new Uri(candidate), "/health");
                 using var timeout = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken);
