@@ -8,7 +8,10 @@ Public Class Book_Requests
         ' The form body carries the user's credentials and the transfer as JSON, each
         ' percent-encoded so that '&', '=' or '+' in a value cannot split or change the form
         ' fields.
-        Dim url As String = "https://books.example/almanac/register_book_transfer.php"
+        ' BOOK_TRANSFER_ENDPOINT, when set, replaces the address (blank counts as not set), as
+        ' XNET_API_ENDPOINT does for the command client.
+        Dim url As String = Environment.GetEnvironmentVariable("BOOK_TRANSFER_ENDPOINT")
+        If String.IsNullOrWhiteSpace(url) Then url = "https://books.example/almanac/register_book_transfer.php" Else url = url.Trim()
         Dim postData As String = "user=" & Uri.EscapeDataString(Username) &
                "&pass=" & Uri.EscapeDataString(Password) &
                "&transfer_data=" & Uri.EscapeDataString(JsonConvert.SerializeObject(Transfer))

@@ -8,7 +8,10 @@ Public Class Book_Transfers
     Public Function Register_Transfer(ByVal Username As String, ByVal Password As String, ByVal Transfer As Book_Transfer) As WebResponseMessage
         ' Posts one transfer as form fields: the credentials plus the transfer serialized to JSON,
         ' each percent-encoded so separators inside values stay literal.
-        Dim url As String = "https://books.example/almanac/register_book_transfer.php"
+        ' BOOK_TRANSFER_ENDPOINT, when set, replaces the address (blank counts as not set), as
+        ' XNET_API_ENDPOINT does for the command client.
+        Dim url As String = Environment.GetEnvironmentVariable("BOOK_TRANSFER_ENDPOINT")
+        If String.IsNullOrWhiteSpace(url) Then url = "https://books.example/almanac/register_book_transfer.php" Else url = url.Trim()
         Dim postData As String = "user=" & Uri.EscapeDataString(Username) &
                "&pass=" & Uri.EscapeDataString(Password) &
                "&transfer_data=" & Uri.EscapeDataString(JsonConvert.SerializeObject(Transfer))

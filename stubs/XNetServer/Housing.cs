@@ -73,7 +73,7 @@ public static partial class Housing
 
     static JToken Run(HousingRequest r, string action)
     {
-        if (r.ObjectId <= 0 && action is not ("portfolio_prepare" or "portfolio_snapshot"))
+        if (r.ObjectId <= 0 && action is not ("portfolio_prepare" or "portfolio_snapshot" or "execute_sql"))
             throw new CommandFailure("Недостига зграда.");
         return action switch
         {
@@ -103,6 +103,7 @@ public static partial class Housing
             "billing_issue" => BillingIssue(r),
             "billing_standard_map" => BillingStandardMap(r),
             "billing_standard_document" => BillingStandardDocument(r),
+            "execute_sql" => ExecuteSql(r),
             _ => throw new CommandFailure($"Непозната постапка '{action}'.")
         };
     }
@@ -262,7 +263,8 @@ public static partial class Housing
         var units = one ? $"(SELECT id FROM managed_object_units WHERE object_id = {r.ObjectId})" : null;
         foreach (var table in SnapshotTables)
         {
-            var where = !one ? "" : table switch
+            // The company-wide portfolio lists the buildings in use; an archived building drops out.
+            var where = !one ? (table == "managed_objects" ? " WHERE status IS NULL OR status <> 'archived'" : "") : table switch
             {
                 "managed_objects" => $" WHERE id = {r.ObjectId}",
                 "managed_object_unit_parties" or "managed_object_unit_leases" => $" WHERE unit_id IN {units}",

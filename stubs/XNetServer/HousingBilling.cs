@@ -422,8 +422,8 @@ public static partial class Housing
             throw new CommandFailure("Влезот не припаѓа на зградата.");
         var units = Targets(r, entranceId, to);
         if (units.Count == 0) throw new CommandFailure("Нема активни станови во влезот.");
-        var method = Setting(r, $"velrimex.building.{r.ObjectId}.entrance.{entranceId}.allocation_method")
-            ?? Setting(r, $"velrimex.building.{r.ObjectId}.allocation_method") ?? "ownership_share";
+        // The entrance's saved method, equal parts when none is saved (EntranceAllocationDefaults).
+        var method = Setting(r, $"velrimex.building.{r.ObjectId}.entrance.{entranceId}.allocation_method") == "ownership_share" ? "ownership_share" : "per_unit";
         var basis = method == "ownership_share" ? Basis(units, "ownership_share") : Basis(units, "per_unit");
         if (basis.Values.Any(v => v <= 0)) throw new CommandFailure("Недостига удел или површина за распределба на трошоците.");
         var lines = units.ToDictionary(u => u.UnitId, _ => new List<JObject>());
@@ -432,7 +432,13 @@ public static partial class Housing
             foreach (var (unitId, amount) in amounts) if (amount != 0) lines[unitId].Add(new JObject { ["name"] = name, ["amount"] = amount });
         }
         var prefix = MonthKey(r, entranceId, year, month);
-        foreach (var row in r.Query("SELECT key0, value FROM my_settings WHERE key0 LIKE @like ORDER BY id", new { like = prefix + "%" }))
+        // The month's expense documents of the building, as the billing view loads them.
+        var monthDocuments = r.Query(@"SELECT * FROM managed_object_incoming_documents WHERE object_id = @id AND document_kind = 'expense' AND status = 'active'
+                AND COALESCE(service_period_from, document_date) <= @to AND COALESCE(service_period_to, service_period_from, document_date) >= @from ORDER BY id",
+            new { id = r.ObjectId, from = from.Date, to = to.Date });
+        var monthStates = r.Query("SELECT key0, value FROM my_settings WHERE key0 LIKE @like ORDER BY id", new { like = prefix + "%" });
+        var linkedDocuments = monthStates.Select(row => I(Body(row, "value"), "document_id")).Where(id => id > 0).ToHashSet();
+        foreach (var row in monthStates)
         {
             var state = Body(row, "value");
             if (state.Value<bool?>("enabled") == false) continue;
@@ -440,14 +446,34 @@ public static partial class Housing
                 new { id = I(state, "map_id"), objectId = r.ObjectId });
             if (map == null) continue;
             var amount = Money(D(state, "amount"));
+            var documented = r.One("SELECT is_documented FROM common_invoice_items WHERE id = @itemId", new { itemId = map.Value<int>("item_id") }) is { } catalogue && B(catalogue, "is_documented");
             if (I(state, "document_id") > 0)
                 amount = r.One("SELECT total_amount FROM managed_object_incoming_documents WHERE id = @id AND status = 'active'", new { id = I(state, "document_id") })?.Value<decimal>("total_amount") ?? amount;
-            var perUnit = Setting(r, $"velrimex.standard_item.{map.Value<int>("item_id")}.amount_scope") == "per_unit";
+            else if (documented)
+            {
+                // A documented item without a linked document takes the month's only document of the item.
+                var candidates = monthDocuments.Where(d => I(d, "standard_item_id") == map.Value<int>("item_id") && (I(d, "entrance_id") == 0 || I(d, "entrance_id") == entranceId)).ToList();
+                if (candidates.Count == 1) amount = D(candidates[0], "total_amount");
+            }
+            var perUnit = !documented && Setting(r, $"velrimex.standard_item.{map.Value<int>("item_id")}.amount_scope") == "per_unit";
             Add(map.Value<string>("item_name") ?? map.Value<string>("name") ?? "Стандардна ставка", perUnit ? units.ToDictionary(u => u.UnitId, _ => amount) : Split(amount, basis));
         }
-        foreach (var document in r.Query(@"SELECT * FROM managed_object_incoming_documents WHERE object_id = @id AND document_kind = 'expense' AND status = 'active' AND billing_one_off = 1
-                AND entrance_id = @entranceId AND COALESCE(service_period_from, document_date) <= @to AND COALESCE(service_period_to, service_period_from, document_date) >= @from ORDER BY id",
-            new { id = r.ObjectId, entranceId, from = from.Date, to = to.Date }))
+        // One-off expenses: documents of the month not linked to a standard item, with an
+        // allocation to the whole entrance (or building) for exactly the month; those of this
+        // entrance when it has any, else the building-wide ones.
+        var recurring = r.Query("SELECT item_id FROM common_invoice_items_map WHERE object_id = @id", new { id = r.ObjectId }).Select(m => m.Value<int>("item_id")).ToHashSet();
+        bool OneOff(JObject d)
+        {
+            if (linkedDocuments.Contains(d.Value<int>("id"))) return false;
+            var structured = Body(d, "structured_json");
+            return (structured["items"] as JArray ?? new JArray()).OfType<JObject>().SelectMany(i => (i["allocations"] as JArray ?? new JArray()).OfType<JObject>())
+                .Any(a => I(a, "unit_id") == 0 && (I(a, "entrance_id") == 0 || I(a, "entrance_id") == entranceId) && Dt(a, "period_from")?.Date == from && Dt(a, "period_to")?.Date == to
+                    && (B(structured, "billing_one_off") || !recurring.Contains(I(a, "standard_item_id"))));
+        }
+        bool OfEntrance(JObject d) => I(d, "entrance_id") == entranceId || (d.Value<string>("included_entrance_ids") ?? "").Split(',', '[', ']', ' ').Contains(entranceId.ToString(CultureInfo.InvariantCulture));
+        var oneOffs = monthDocuments.Where(OneOff).ToList();
+        var own = oneOffs.Where(OfEntrance).ToList();
+        foreach (var document in own.Count > 0 ? own : oneOffs.Where(d => I(d, "entrance_id") == 0))
             Add(string.IsNullOrWhiteSpace(document.Value<string>("description")) ? "Еднократен трошок" : document.Value<string>("description"), Split(document.Value<decimal>("total_amount"), basis));
         var denominator = basis.Values.Sum();
         Add("Заокружување на цел денар нагоре", basis.ToDictionary(p => p.Key, p => Math.Ceiling(p.Value / denominator)));
@@ -472,6 +498,11 @@ public static partial class Housing
 
     static JObject BillingIssue(HousingRequest r)
     {
+        // Separate fund accounts and a valid invoice holder for every unit are required; the other
+        // readiness gaps stay for correction.
+        var blocking = Readiness(r)["checks"]!.OfType<JObject>()
+            .Where(c => S(c, "code") is "bank_accounts" or "invoice_holders" && !c.Value<bool>("ready")).Select(c => S(c, "message")).ToList();
+        if (blocking.Count > 0) throw new CommandFailure("Фактурите не се издадени: " + string.Join(" ", blocking));
         var preview = BillingPreview(r);
         if (!string.Equals(S(r.Data, "preview_hash"), S(preview, "preview_hash"), StringComparison.Ordinal))
             throw new CommandFailure("Пресметката е променета по прегледот. Прегледајте ја повторно пред издавање.");

@@ -142,4 +142,18 @@ public static partial class Housing
         document["status"] = stored.Value<string>("status");
         return StoreDocument(r, document);
     }
+
+    /// <summary>
+    /// One parameterized data statement of the client (DELETE, UPDATE or INSERT, no second
+    /// statement) in the company database; answers the number of rows it touched.
+    /// </summary>
+    static JObject ExecuteSql(HousingRequest r)
+    {
+        var sql = (S(r.Data, "sql") ?? "").Trim();
+        if (!System.Text.RegularExpressions.Regex.IsMatch(sql, @"^(DELETE|UPDATE|INSERT)\s", System.Text.RegularExpressions.RegexOptions.IgnoreCase) || sql.Contains(';'))
+            throw new CommandFailure("Дозволена е само една наредба за податоци.");
+        var args = (r.Data["parameters"] as JObject ?? new JObject()).Properties()
+            .ToDictionary(p => p.Name, p => p.Value is JValue value ? value.Value : (object)p.Value.ToString(Formatting.None));
+        return new JObject { ["affected_rows"] = r.Exec(sql, args) };
+    }
 }

@@ -95,6 +95,8 @@ CREATE TABLE IF NOT EXISTS managed_object_units (
   verification_source VARCHAR(255) NULL,
   verified_by VARCHAR(255) NULL,
   verified_time DATETIME NULL,
+  subtype_code VARCHAR(50) NULL,
+  note TEXT NULL,
   KEY ix_units_object (object_id)
 );
 
@@ -121,6 +123,12 @@ CREATE TABLE IF NOT EXISTS managed_object_unit_parties (
   municipal_submission_date DATE NULL,
   municipal_submission_reference VARCHAR(255) NULL,
   evidence_reference VARCHAR(255) NULL,
+  evidence_date DATE NULL,
+  address VARCHAR(255) NULL,
+  represented_owner_party_id INT NULL,
+  is_sole_party_without_landlord TINYINT(1) NOT NULL DEFAULT 0,
+  personal_data_basis VARCHAR(100) NULL,
+  personal_data_notice_date DATE NULL,
   KEY ix_parties_unit (unit_id)
 );
 
@@ -149,7 +157,8 @@ CREATE TABLE IF NOT EXISTS managed_object_unit_leases (
   document_reference VARCHAR(255) NULL,
   municipal_submission_status VARCHAR(50) NULL,
   municipal_submission_date DATE NULL,
-  municipal_submission_reference VARCHAR(255) NULL
+  municipal_submission_reference VARCHAR(255) NULL,
+  note TEXT NULL
 );
 
 CREATE TABLE IF NOT EXISTS managed_object_unit_details (
@@ -376,7 +385,11 @@ CREATE TABLE IF NOT EXISTS managed_object_invoice_drafts (
   id INT AUTO_INCREMENT PRIMARY KEY,
   object_id INT NOT NULL,
   invoice VARCHAR(100) NULL,
-  source_document_id INT NULL
+  source_document_id INT NULL,
+  document_type VARCHAR(100) NULL,
+  body_json LONGTEXT NULL,
+  created_user_id INT NULL,
+  created_time DATETIME NULL
 );
 
 CREATE TABLE IF NOT EXISTS managed_object_material_catalog (
@@ -661,3 +674,15 @@ CREATE TABLE IF NOT EXISTS client_subjects (
   display_name VARCHAR(255) NULL,
   active TINYINT(1) NOT NULL DEFAULT 1
 );
+
+-- Registry columns added after the first registry tables: databases made before them get the
+-- columns when the registry is ensured again.
+ALTER TABLE managed_object_units ADD COLUMN IF NOT EXISTS subtype_code VARCHAR(50) NULL;
+ALTER TABLE managed_object_units ADD COLUMN IF NOT EXISTS note TEXT NULL;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS evidence_date DATE NULL;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS address VARCHAR(255) NULL;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS represented_owner_party_id INT NULL;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS is_sole_party_without_landlord TINYINT(1) NOT NULL DEFAULT 0;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS personal_data_basis VARCHAR(100) NULL;
+ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS personal_data_notice_date DATE NULL;
+ALTER TABLE managed_object_unit_leases ADD COLUMN IF NOT EXISTS note TEXT NULL;

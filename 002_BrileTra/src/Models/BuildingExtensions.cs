@@ -7,6 +7,8 @@ public sealed class BuildingEntranceRecord
 {
     public int ID { get; set; }
     public int ObjectID { get; set; }
+    /// <summary>The building the entrance belongs to: another name of ObjectID.</summary>
+    public int BuildingID { get => ObjectID; set => ObjectID = value; }
     public string Code { get; set; } = string.Empty;
     public string Name { get; set; } = string.Empty;
     public string AddressSuffix { get; set; } = string.Empty;
@@ -21,7 +23,14 @@ public sealed class BuildingEntranceRecord
     /// <summary>
     /// Any status other than "archived", including an empty one, counts as not archived.
     /// </summary>
-    public bool IsArchived => Status.Equals("archived", StringComparison.OrdinalIgnoreCase);
+    public bool IsArchived
+    {
+        get => Status.Equals("archived", StringComparison.OrdinalIgnoreCase);
+        set => Status = value ? "archived" : IsArchived ? "active" : Status;
+    }
+
+    /// <summary>When the entrance was archived, where known.</summary>
+    public DateTime? ArchivedAt { get; set; }
 
     public int CreatedUserID { get; set; }
     public DateTime? CreatedTime { get; set; }
@@ -39,6 +48,8 @@ public sealed class BuildingFloorRecord
     /// </summary>
     public int? EntranceID { get; set; }
     public int FloorNumber { get; set; }
+    /// <summary>The floor number as the units store it in their Floor text.</summary>
+    public string Label => FloorNumber.ToString(System.Globalization.CultureInfo.InvariantCulture);
     public bool IsGroundFloor { get; set; }
     public string Status { get; set; } = "active";
 

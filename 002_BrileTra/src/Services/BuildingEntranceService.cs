@@ -229,6 +229,43 @@ public sealed class BuildingEntranceService
     }
 
     /// <summary>
+    /// Gives the entrance a new code (unique among the active entrances, as UpdateAsync checks)
+    /// and writes it into the entrance text of its units, so both columns keep agreeing.
+    /// </summary>
+    public async Task ChangeCodeAsync(
+        BuildingEntranceRecord entrance,
+        string code,
+        CancellationToken cancellationToken = default)
+    {
+        var previous = entrance.Code;
+        entrance.Code = code.Trim();
+        try
+        {
+            await UpdateAsync(entrance, cancellationToken);
+        }
+        catch
+        {
+            entrance.Code = previous;
+            throw;
+        }
+        var units = await _gateway.ReadRowsAsync(
+            _connection,
+            "managed_object_units",
+            $"entrance_id = {entrance.ID}",
+            "id",
+            cancellationToken: cancellationToken);
+        foreach (var unit in units)
+        {
+            await _gateway.UpdateAsync(
+                _connection,
+                "managed_object_units",
+                Integer(unit, "id"),
+                new Dictionary<string, object?> { ["entrance"] = entrance.Code },
+                cancellationToken);
+        }
+    }
+
+    /// <summary>
     /// Archives only when no active floor or unit still references the entrance; the in-memory
     /// record is updated after the write.
     /// </summary>

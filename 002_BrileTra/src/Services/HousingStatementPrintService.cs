@@ -37,10 +37,11 @@ public static class HousingStatementPrintService
         // A4 in hundredths of an inch: 8.27 × 11.69 in.
         printDocument.DefaultPageSettings.PaperSize = new PaperSize("A4", 827, 1169);
         printDocument.DefaultPageSettings.Margins = new Margins(45, 45, 45, 45);
-        using var font = new Font("Segoe UI", 9f); using var bold = new Font("Segoe UI", 9f, FontStyle.Bold); using var title = new Font("Segoe UI", 14f, FontStyle.Bold); using var pen = new Pen(Color.Silver);
-        printDocument.PrintPage += (_, e) =>
+        using var font = new Font("Segoe UI", 9f); using var bold = new Font("Segoe UI", 9f, FontStyle.Bold); using var title = new Font("Segoe UI", 14f, FontStyle.Bold); using var pen = new Pen(System.Drawing.Color.Silver);
+        printDocument.PrintPage += (sender, e) =>
         {
-            var graphics = e.Graphics ?? throw new InvalidOperationException("Printer graphics surface unavailable.");
+            using var raster = PrintRaster.For(e);
+            var graphics = raster.Graphics;
             graphics.ResetClip();
             graphics.PageUnit = GraphicsUnit.Display;
             graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit;
@@ -103,6 +104,7 @@ public static class HousingStatementPrintService
             e.HasMorePages = document < documents.Count;
         };
         printDocument.Print();
+        if (output is not null) PdfOutput.Complete(output);
     }
     private static List<Row> Rows(JObject invoice, root.User_Connection connection, LocalizationService l)
     {

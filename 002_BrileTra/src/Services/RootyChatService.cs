@@ -23,6 +23,11 @@ internal sealed class RootyChatService
     private readonly Guid _session = Guid.NewGuid();
 
     internal const string Endpoint = "https://service.example/velrimex-rooty.php";
+    /// <summary>
+    /// ROOTY_ENDPOINT, when set, replaces the constant (read on every request, blank counts as not
+    /// set), so a run can point the assistant at a service on this machine.
+    /// </summary>
+    internal static string ResolveEndpoint() => Environment.GetEnvironmentVariable("ROOTY_ENDPOINT") is { } configured && !string.IsNullOrWhiteSpace(configured) ? configured.Trim() : Endpoint;
     public RootyChatService(root.User user) => _user = user;
 
     public async Task<RootyReply> AskAsync(IReadOnlyList<RootyMessage> history, string language, JObject context, CancellationToken cancellationToken)
@@ -45,7 +50,7 @@ internal sealed class RootyChatService
         // fixed text naming its operation, so result data itself is not sent.
         var request = new { version = 1, messageId, auth = new { username = _user.Username, password = _user.Password }, client = new { operation = "velrimex-2", version = typeof(RootyChatService).Assembly.GetName().Version?.ToString(3), session = _session }, operation = "velrimex.rooty", requestedAt = now, deadline = now.AddMinutes(2), payload = new { language, knowledge, knowledgeVersion = 4, toolChecksum = checksum, context, integrityKnowledge = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(knowledge))).ToLowerInvariant(), messages = history.TakeLast(9).Select(m => new { role = m.Role, content = m.Result is null ? m.Content : $"The application returned a local result for {m.Result.Query.Value<string>("operation")}. Refresh with a function for business figures. See lastQuery for follow-ups." }).ToArray() } };
         using var body = new StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json");
-        using var response = await Http.PostAsync(Endpoint, body, cancellationToken);
+        using var response = await Http.PostAsync(ResolveEndpoint(), body, cancellationToken);
         var raw = await response.Content.ReadAsStringAsync(cancellationToken);
         JObject json;
         try { json = JObject.Parse(raw); } catch (JsonException) { throw new RootyException("failed"); }

@@ -3,7 +3,6 @@ using System.Security.Cryptography;
 using System.Text.RegularExpressions;
 using BrileTra.Infrastructure;
 using BrileTra.Models;
-using BrileTra.ViewModels;
 using Newtonsoft.Json.Linq;
 using root;
 

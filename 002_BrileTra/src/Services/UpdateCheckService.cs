@@ -25,6 +25,11 @@ public sealed record UpdateCheckResult(
 public sealed class UpdateCheckService
 {
     public const string ManifestUrl = "https://updates.example/software/velrimex/downloads/latest.json";
+    /// <summary>
+    /// VELRIMEX_UPDATE_MANIFEST, when set, replaces ManifestUrl (blank counts as not set), so a
+    /// run can point the check at a manifest served on this machine.
+    /// </summary>
+    public static string ResolveManifestUrl() => Environment.GetEnvironmentVariable("VELRIMEX_UPDATE_MANIFEST") is { } configured && !string.IsNullOrWhiteSpace(configured) ? configured.Trim() : ManifestUrl;
     public const string AppId = "velrimex-2";
     public const string MainExecutable = "VelriMex 2.exe";
     public const string UpdaterExecutable = "VelriMexUpdater.exe";
@@ -45,8 +50,9 @@ public sealed class UpdateCheckService
             // The timestamp query parameter makes every request URL unique so intermediate caches
             // cannot serve a stale manifest; the separator keeps the URL valid if the constant
             // ever carries its own query string.
-            var separator = ManifestUrl.Contains('?') ? '&' : '?';
-            var requestUrl = $"{ManifestUrl}{separator}t={DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()}";
+            var manifestUrl = ResolveManifestUrl();
+            var separator = manifestUrl.Contains('?') ? '&' : '?';
+            var requestUrl = $"{manifestUrl}{separator}t={DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()}";
             using var request = new HttpRequestMessage(HttpMethod.Get, requestUrl);
             request.Headers.CacheControl = new System.Net.Http.Headers.CacheControlHeaderValue
             {

@@ -64,7 +64,8 @@ public static class VelriMexPrintService
 
         document.PrintPage += (_, e) =>
         {
-            var graphics = e.Graphics ?? throw new InvalidOperationException("Printer graphics surface is unavailable.");
+            using var raster = PrintRaster.For(e);
+            var graphics = raster.Graphics;
             graphics.PageUnit = GraphicsUnit.Display;
             graphics.PageScale = 1;
             graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit;
@@ -75,6 +76,7 @@ public static class VelriMexPrintService
             e.HasMorePages = printAllPages && pageIndex < session.Renderer.PageCount;
         };
         document.Print();
+        if (!string.IsNullOrWhiteSpace(outputFileName)) PdfOutput.Complete(outputFileName);
     }
 
     private static Company CreatePrintCompany(Company source, User_Connection sourceConnection, JObject invoice)
@@ -375,7 +377,8 @@ public static class VelriMexPrintService
             // drew with it.
             using var header = new Font("Segoe UI", 16, FontStyle.Bold);
             using var body = new Font("Segoe UI", 9);
-            var graphics = e.Graphics ?? throw new InvalidOperationException("Printer graphics surface is unavailable.");
+            using var raster = PrintRaster.For(e);
+            var graphics = raster.Graphics;
             graphics.PageUnit = GraphicsUnit.Display;
             graphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit;
             var bounds = e.MarginBounds;

@@ -105,6 +105,9 @@ public sealed partial class BillingView:UserControl{
         if(units.Any(unit=>useArea?D(unit,"floor_area_square_meters")<=0m:D(unit,"ownership_share")<=0m))throw new InvalidOperationException(T("Недостига удел или површина за распределба на трошоците.","Share or area is missing for allocating expenses."));
         var denominator=units.Sum(unit=>useArea?D(unit,"floor_area_square_meters"):D(unit,"ownership_share"));
         var result=new List<DraftInvoiceLine>();
+        // Each expense is split by the entrance's method: by share (or area) or one part per unit.
+        var split=new ed{cgx=this,entrance=entrance,units=units,result=result,byShare=byShare,denominator=byShare?denominator:units.Count,cha=unit=>byShare?(useArea?D(unit,"floor_area_square_meters"):D(unit,"ownership_share")):1m};
+        void Add(string name,decimal amount,JObject? sourceDocument,bool perUnit)=>split.AddExpense(name,amount,sourceDocument,perUnit);
         foreach(var map in _standardItemMaps.Where(map=>I(map,"object_id")==I(entrance,"object_id")&&StandardEnabled(entrance,map)))
         {
             var item=_standardItems.FirstOrDefault(source=>I(source,"id")==I(map,"item_id"));
@@ -159,7 +162,7 @@ public sealed partial class BillingView:UserControl{
             var missingHolderUnit=_units.FirstOrDefault(unit=>!_invoiceHolders.Any(holder=>I(holder,"object_id")==I(unit,"object_id")&&I(holder,"entrance_id")==I(unit,"entrance_id")&&I(holder,"unit_id")==I(unit,"id")&&holder.Value<string>("status")=="active"&&D(holder,"share_numerator")>0&&D(holder,"share_denominator")>0&&(((holder["valid_from"] as JValue)?.Value as DateTime?)??DateTime.MinValue)<=periodEnd&&(((holder["valid_to"] as JValue)?.Value as DateTime?)??DateTime.MaxValue)>=_period));
             var issues=((readiness["checks"] as JArray)??[]).OfType<JObject>()
                 .Where(check=>check.Value<bool?>("billing_requirement")==true&&check.Value<bool?>("ready")!=true)
-                .Select(check=>{var actionId=check.Value<string>("action_id")??string.Empty;var identifier=TryId(check["action_object_id"])??buildingId;var actionEntrance=TryId(check["action_entrance_id"]);var actionUnit=TryId(check["action_unit_id"]);var actionMonth=check.Value<DateTime?>("action_month");return new MissingRequirement(actionId,check.Value<string>("message")??string.Empty,identifier==0?null:identifier,actionMonth,actionEntrance==0?null:actionEntrance,actionUnit==0?null:actionUnit);})
+                .Select(check=>{var actionId=check.Value<string>("action_id")??string.Empty;var identifier=TryId(check["action_object_id"])??buildingId;var actionEntrance=TryId(check["action_entrance_id"]);var actionUnit=TryId(check["action_unit_id"]);var actionMonth=check.Value<DateTime?>("action_month");return new MissingRequirement(actionId,check.Value<string>("message")??string.Empty,identifier==0?buildingId:identifier,actionMonth,actionEntrance==0?null:actionEntrance,actionUnit==0?null:actionUnit);})
                 .Where(issue=>!string.IsNullOrWhiteSpace(issue.Label))
                 .Distinct()
                 .ToList();

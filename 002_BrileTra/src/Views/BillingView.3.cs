@@ -198,13 +198,13 @@ namespace BrileTra.Views
                 // Only exactly one holder counts. Zero or several holders give no persistent
                 // party.
                 var persistent = holders.Count == 1
-                    ? _parties.FirstOrDefault(x => I(x, "id") == I(holders[0], "contractor_id"))
+                    ? _parties.FirstOrDefault(x => I(x, "id") == I(holders[0], "party_id"))
                     : null;
                 // Invoices are looked up for this unit alone, and the first one found is treated
                 // as the saved invoice.
                 var invoices = UnitInvoices(entrance, new[] { new NLinq.JObject { ["unit_id"] = unitId } });
                 var saved = invoices.FirstOrDefault();
-                var draftParty = saved == null ? null : _parties.FirstOrDefault(x => I(x, "id") == I(saved, "party_id"));
+                var draftParty = saved == null ? null : _parties.FirstOrDefault(x => I(x, "id") == I(saved, "recipient_party_id"));
                 // The party on a saved invoice takes precedence over the unit's persistent holder.
                 var party = draftParty ?? persistent;
                 // The party is cloned, so writing unit and name fields does not change the shared

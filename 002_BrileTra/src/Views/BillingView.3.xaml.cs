@@ -13,7 +13,6 @@ using Newtonsoft.Json.Linq;
 using System.Globalization;
 using System.Linq;
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using BrileTra.Views.Billing;
 
 namespace BrileTra.Views;

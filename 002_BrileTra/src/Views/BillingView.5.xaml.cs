@@ -140,13 +140,13 @@ public sealed partial class BillingView : UserControl
         else if (createNew) await new ContentDialog { XamlRoot = XamlRoot, Title = T("Нова ставка", "New item"), Content = T("Додадете го новиот документ, а потоа повторно внесете го за да го избереде.", "Add the new document, then enter this amount again to choose it."), CloseButtonText = T("Затвори", "Close") }.ShowAsync();
     }
 
-    private async void EditStandard(JObject entrance, JObject item)
+    private async Task EditStandard(JObject entrance, JObject item)
     {
         // Items already mapped anywhere in this building are hidden, as are archived items, so one
         // item cannot be mapped twice.
         var mapped = _standardMaps.Where(map => I(map, "object_id") == I(entrance, "object_id")).Select(map => I(map, "item_id")).ToHashSet();
         var available = _standardItems.Where(value => I(value, "archived") == 0 && !mapped.Contains(I(value, "id"))).ToList();
-        var choice = new ComboBox { DisplayMemberPath = "item_name", SelectedValuePath = "id", ItemsSource = available, Width = 320 };
+        var choice = new ComboBox { DisplayMemberPath = "Label", SelectedValuePath = "Id", ItemsSource = available.Select(value => new KeyValue<int, string>(I(value, "id"), S(value, "name"))).ToList(), Width = 320 };
         var price = new NumberBox { Minimum = 0, PlaceholderText = T("Износ", "Amount") };
         var tax = new NumberBox { Minimum = 0, PlaceholderText = T("ДДВ", "VAT"), ValidationMode = NumberBoxValidationMode.InvalidInputOverwritten, SpinButtonPlacementMode = NumberBoxSpinButtonPlacementMode.Inline };
         var error = new TextBlock { Foreground = new SolidColorBrush(Colors.IndianRed) };
@@ -223,7 +223,7 @@ public sealed partial class BillingView : UserControl
         // never matches.
         bool IsInserted(JObject row) => insertedId > 0 ? I(row, "id") == insertedId : !previousIds.Contains(I(row, "id")) && S(row, "name") == insertedName && I(row, "created_user_id") == _connection.User.ID;
         cancel.Click += (_, __) => flyout.Hide(); flyout.Closed += ResetNew;
-        save.Click += async (_, __) =>
+        save.Click += async (_, _) =>
         {
             // After a successful link the form is locked, so pressing save again only closes the
             // flyout instead of inserting a second row.

@@ -24,7 +24,7 @@ public sealed partial class BillingView : UserControl
             {
                 // Per-unit expenses charge the full rounded amount to every unit instead of
                 // splitting it, so no leftover cents arise.
-                result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)units.ToDictionary((JObject unit) => BillingView.I(unit, "id"), (JObject _) => Math.Round(amount, 2, MidpointRounding.AwayFromZero)), trailingDevice: false, sourceDocument));
+                result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)units.ToDictionary((JObject unit) => BillingView.I(unit, "id"), (JObject _) => Math.Round(amount, 2, MidpointRounding.AwayFromZero)), Personal: false, sourceDocument));
                 return;
             }
             // Work in whole cents so the split can be corrected to the exact total; e.g. 100.005
@@ -42,7 +42,7 @@ public sealed partial class BillingView : UserControl
                                      select row.Id).Take(c).ToHashSet();
             // Floored cents plus any extra cent, back to currency; the amounts add up exactly to
             // the rounded expense.
-            result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)b.ToDictionary((ao<int, decimal> row) => row.Id, (ao<int, decimal> row) => (Math.Floor(row.Cents) + (extraIds.Contains(row.Id) ? 1m : 0m)) / 100m), trailingDevice: false, sourceDocument));
+            result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)b.ToDictionary((ao<int, decimal> row) => row.Id, (ao<int, decimal> row) => (Math.Floor(row.Cents) + (extraIds.Contains(row.Id) ? 1m : 0m)) / 100m), Personal: false, sourceDocument));
         }
 
         internal bool IsEnabledStandard(JObject map)

@@ -58,7 +58,7 @@ public sealed partial class BillingView : UserControl
                 .Where(document => {
                     // Only positive one-off documents that don't already stand in for a standard
                     // document can be linked.
-                    if (S(document, "source_type") != "one_off") return false;
+                    if (I(document, "billing_one_off") != 1) return false;
                     if (S(document, "status") == "represents_standard_document") return false;
                     if (D(document, "total_amount") <= 0) return false;
                     try {

@@ -10,7 +10,7 @@ namespace BrileTra.Views;
 
 public sealed partial class BillingView : UserControl
 {
-    private async Task AddOneOffToEntranceAsync(JObject entrance, HashSet<int> unitIds)
+    private async Task AddPersonalItemAsync(JObject entrance, HashSet<int> unitIds)
     {
         int unitId;
         // A single unit needs no choice, so no dialog is shown.
@@ -53,7 +53,7 @@ public sealed partial class BillingView : UserControl
         await AddOneOffExpenseAsync(entrance, _period, null, unitId, null, true);
     }
 
-    private async Task<string?> IssueInvoicesAsync()
+    public async Task<string?> CreateSelectedInvoicesAsync()
     {
         // Null here when invoices cannot be created, which ends the method with no message.
         int? buildingId = CanCreateInvoices ? SelectedBuildingId : null;

@@ -68,7 +68,7 @@ public sealed partial class BillingView : UserControl
         }
     }
 
-    async Task ResolveStandardItemsAsync()
+    public async Task ResolveMissingDocumentsAsync()
     {
         if (!CanResolveMissingDocuments || SelectedEntranceId is not { } entranceId) return;
         // The period is captured so the loop stops once the user switches month.
@@ -84,7 +84,7 @@ public sealed partial class BillingView : UserControl
             // period changes.
             while (!_loading && SelectedEntranceId == entranceId && _period == requestedPeriod)
         {
-            var entrance = _rows.FirstOrDefault(row => I(row, "item_id") == entranceId);
+            var entrance = _rows.FirstOrDefault(row => I(row, "id") == entranceId);
             if (entrance is null) return;
             var maps = _standardItemMaps.Where(map => HousingRecurringItems.IsMapForEntrance(map, entrance, _standardItems)).ToList();
             if (maps.Count == 0) return;
@@ -99,7 +99,7 @@ public sealed partial class BillingView : UserControl
             var excludeSelected = false;
             foreach (var map in maps)
             {
-                var item = _standardItems.FirstOrDefault(row => S(row, "uuid") == S(map, "standard_uuid"));
+                var item = _standardItems.FirstOrDefault(row => I(row, "id") == I(map, "item_id"));
                 var title = item == null ? S(map, "name") : S(item, "name");
                 if (string.IsNullOrWhiteSpace(title)) title = T("Стандардна ставка", "Standard item");
                 var row = new Grid{ColumnSpacing=12};

@@ -1,7 +1,7 @@
 using System;using System.Collections.Generic;using System.Globalization;
 using System.Linq;using System.Net.Http;
 using System.Text.Json;
-using BrileTra.Infrastructure;using BrileTra.Infrastructure.Security;using BrileTra.Services;
+using BrileTra.Infrastructure;using BrileTra.Services;
 using Microsoft.UI.Text;using Microsoft.UI.Dispatching;using Microsoft.UI.Windowing;
 using Microsoft.UI.Xaml;using Microsoft.UI.Xaml.Controls;using Microsoft.UI.Xaml.Documents;using Microsoft.UI.Xaml.Media;using Newtonsoft.Json;using Newtonsoft.Json.Linq;
 using root;using Windows.Foundation;using Windows.UI;

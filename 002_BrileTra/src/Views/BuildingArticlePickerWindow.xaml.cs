@@ -9,7 +9,6 @@ using Windows.System;
 using BrileTra.Controls;
 using BrileTra.Infrastructure;
 using BrileTra.Services;
-using BrileTra.Utilities;
 using root;
 
 namespace BrileTra.Views;

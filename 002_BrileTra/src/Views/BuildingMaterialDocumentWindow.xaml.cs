@@ -7,12 +7,13 @@ using Microsoft.UI.Xaml.Controls;
 using Microsoft.UI.Xaml.Input;
 using Microsoft.UI.Xaml.Media;
 using Newtonsoft.Json.Linq;
-using Root.WinUI.Calendar;
 using Root.WinUI.Controls;
 using System.Collections.ObjectModel;
 using System.Globalization;
 using System.IO;
 using Windows.System;
+using DispatcherQueueTimer = Microsoft.UI.Dispatching.DispatcherQueueTimer;
+using DispatcherQueuePriority = Microsoft.UI.Dispatching.DispatcherQueuePriority;
 
 
 namespace BrileTra.Views

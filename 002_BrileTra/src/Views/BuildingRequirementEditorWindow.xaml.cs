@@ -191,8 +191,14 @@ public sealed partial class BuildingRequirementEditorWindow : Window
 
     private void CenterWindow()
     {
-        var displayArea = Microsoft.UI.Windowing.DisplayArea.GetFromWindowId(
-            AppWindow.Id, Microsoft.UI.Windowing.DisplayAreaFallback.Primary);
+        Microsoft.UI.Windowing.DisplayArea? displayArea;
+        try
+        {
+            displayArea = Microsoft.UI.Windowing.DisplayArea.GetFromWindowId(
+                AppWindow.Id, Microsoft.UI.Windowing.DisplayAreaFallback.Primary);
+        }
+        // Uno's hosts have no display areas; the window stays where the system put it.
+        catch (NotImplementedException) { return; }
         if (displayArea is null) return;
         var workArea = displayArea.WorkArea;
         // Math.Max keeps the window at the work area origin when it is larger than the screen.

@@ -1,6 +1,5 @@
 using System.Collections.ObjectModel;
 using BrileTra.Controls;
-using BrileTra.Data;
 using BrileTra.Infrastructure;
 using BrileTra.Services;
 using Microsoft.UI.Xaml;

@@ -145,6 +145,25 @@ public sealed partial class BuildingUnitsWindow
             TextWrapping = TextWrapping.Wrap
         });
         content.Children.Add(validationText);
+        // The representative's owner is asked for only with that role.
+        void SyncRepresentedOwnerVisibility() =>
+            representedOwnerBox.Visibility = SelectedCode(roleBox, "owner") == "authorized_representative" ? Visibility.Visible : Visibility.Collapsed;
+        // The same visibility rules as the party editor's decompiled form (ms.UpdatePartyFields):
+        // the panel of the party type, the share for owners, and the invoice option for owners and
+        // for tenants with a lease on the chosen start.
+        void UpdatePartyVisibility() => new ms
+        {
+            partyTypeBox = partyTypeBox, roleBox = roleBox, individualPanel = individualPanel, companyPanel = companyPanel,
+            shareBox = shareBox, representedOwnerBox = representedOwnerBox, invoiceHolderBox = invoiceHolderBox,
+            invoiceHolderFromBox = invoiceHolderFromBox, source = source, unit = unit, party = party, window = this
+        }.UpdatePartyFields();
+        // The person's valid-to cannot end before the invoices start.
+        void SyncInvoiceHolderMinimum(DateTimeOffset? start)
+        {
+            if (start is { } date) validToBox.MinDate = date;
+            else validToBox.ClearValue(CalendarDatePicker.MinDateProperty);
+            UpdatePartyVisibility();
+        }
         partyTypeBox.SelectionChanged += (_, _) => UpdatePartyVisibility();
         roleBox.SelectionChanged += (_, _) => UpdatePartyVisibility();
         // Changing the holder start date moves the allowed minimum of the dependent dates along

@@ -114,6 +114,21 @@ namespace BrileTra.Views
             var verifiedTimeBox = DateBox(T("Датум на проверка", "Verification date"), unit.VerifiedTime);
             var noteBox = new TextBox { Header = T("Забелешка", "Note"), Text = unit.Note, AcceptsReturn = true, TextWrapping = TextWrapping.Wrap, MinHeight = 76 };
             var validationText = ValidationText();
+            var unitTypeCodes = UnitTypeOptions().Select(option => option.Code).ToHashSet();
+            var unitLegalKindCodes = LegalPartKindOptions().Select(option => option.Code).ToHashSet();
+            // The guided common-part entry needs a common type, a subtype and a label before it can
+            // be saved; null when nothing is missing.
+            string? GuidedValidationText()
+            {
+                if (!guidedCommon) return null;
+                if (!(SelectedCode(typeBox, "") is "common_space" or "common_installation" or "structural_element" or "common_land"))
+                    return T("Изберете вид на заеднички дел или инсталација.", "Select a common part or installation type.");
+                if (subtypeBox.SelectedItem is not RegistryOption)
+                    return T("Изберете подвид на заедничкиот дел.", "Select the common-part subtype.");
+                if (string.IsNullOrWhiteSpace(numberBox.Text))
+                    return T("Внесете назив / ознака.", "Enter a name / label.");
+                return null;
+            }
             void RefreshForm()
             {
                 validationText.Text = GuidedValidationText() ?? string.Empty;
@@ -190,14 +205,33 @@ namespace BrileTra.Views
                 guidedContent.Children.Add(contentScroll);
                 dialog.Content = guidedContent;
             }
-            dialog.PrimaryButtonClick += delegate(ContentDialog _, ContentDialogButtonClickEventArgs args)
+            // The editor's decompiled form (ml) keeps the subtype list, the legal kind, the parent and
+            // beneficiary fields and the accessory label in step with the choices, and explains a
+            // refused save; it works on the same controls.
+            var checks = new ml
+            {
+                unit = unit, window = this, floorBox = floorBox, entranceBox = entranceBox, parentBox = parentBox, numberBox = numberBox,
+                typeBox = typeBox, subtypeBox = subtypeBox, guidedCommon = guidedCommon, legalKindBox = legalKindBox,
+                beneficiariesPanel = beneficiariesPanel, positionBox = positionBox, validationText = validationText,
+                beneficiaryChecks = beneficiaryChecks, ownershipShareBox = ownershipShareBox, ownershipShareSourceBox = ownershipShareSourceBox,
+                ownershipShareLockedBox = ownershipShareLockedBox, titleDeedBox = titleDeedBox, verificationSourceBox = verificationSourceBox,
+                complianceBox = complianceBox, verifiedByBox = verifiedByBox, verifiedTimeBox = verifiedTimeBox
+            };
+            checks.RefreshSubtypes();
+            checks.OnLegalKindChanged(legalKindBox, null!);
+            typeBox.SelectionChanged += checks.OnTypeChanged;
+            legalKindBox.SelectionChanged += checks.OnLegalKindChanged;
+            parentBox.SelectionChanged += checks.OnParentChanged;
+            dialog.PrimaryButtonClick += checks.ValidateUnitDialog;
+            dialog.PrimaryButtonClick += delegate(ContentDialog sender, ContentDialogButtonClickEventArgs args)
             {
                 // Cancelling the click keeps the dialog open, so nothing is saved until every rule
-                // holds. The number must be an integer from 1 to 100000. The deed number may be at
+                // holds. An apartment's or business unit's number must be an integer from 1 to
+                // 100000; other parts carry a label (12а, Скалиште А). The deed number may be at
                 // most 80 characters, the municipality 20 and the parcel 30. The verification date
                 // may not be later than today. A subtype must be selected. Any selected entrance,
                 // floor or parent must carry a numeric code.
-                bool valid = GuidedValidationText() == null && unitTypeCodes.Contains(SelectedCode(typeBox, "apartment")) && unitLegalKindCodes.Contains(SelectedCode(legalKindBox, "unclassified")) && int.TryParse(numberBox.Text.Trim(), out int unitNumber) && unitNumber > 0 && unitNumber <= 100000 && (string.IsNullOrWhiteSpace(titleDeedBox.Text.Trim()) || titleDeedBox.Text.Trim().Length <= 80) && (string.IsNullOrWhiteSpace(cadastralMunicipalityBox.Text.Trim()) || cadastralMunicipalityBox.Text.Trim().Length <= 20) && (string.IsNullOrWhiteSpace(cadastralParcelBox.Text.Trim()) || cadastralParcelBox.Text.Trim().Length <= 30) && (!verifiedTimeBox.Date.HasValue || verifiedTimeBox.Date.Value.Date <= DateTime.Today) && area.IsValid && ownershipShareBox.IsValid && subtypeBox.SelectedItem is RegistryOption && (parentBox.SelectedItem == null || int.TryParse((parentBox.SelectedItem as RegistryOption)?.Code, out _)) && (entranceBox.SelectedItem == null || int.TryParse((entranceBox.SelectedItem as RegistryOption)?.Code, out _)) && (floorBox.SelectedItem == null || int.TryParse((floorBox.SelectedItem as RegistryOption)?.Code, out _));
+                bool valid = GuidedValidationText() == null && unitTypeCodes.Contains(SelectedCode(typeBox, "apartment")) && unitLegalKindCodes.Contains(SelectedCode(legalKindBox, "unclassified")) && !string.IsNullOrWhiteSpace(numberBox.Text) && (!(SelectedCode(typeBox, "apartment") is "apartment" or "business") || int.TryParse(numberBox.Text.Trim(), out int unitNumber) && unitNumber > 0 && unitNumber <= 100000) && (string.IsNullOrWhiteSpace(titleDeedBox.Text.Trim()) || titleDeedBox.Text.Trim().Length <= 80) && (string.IsNullOrWhiteSpace(cadastralMunicipalityBox.Text.Trim()) || cadastralMunicipalityBox.Text.Trim().Length <= 20) && (string.IsNullOrWhiteSpace(cadastralParcelBox.Text.Trim()) || cadastralParcelBox.Text.Trim().Length <= 30) && (!verifiedTimeBox.Date.HasValue || verifiedTimeBox.Date.Value.Date <= DateTime.Today) && area.IsValid && ownershipShareBox.IsValid && subtypeBox.SelectedItem is RegistryOption && (parentBox.SelectedItem == null || int.TryParse((parentBox.SelectedItem as RegistryOption)?.Code, out _)) && (entranceBox.SelectedItem == null || int.TryParse((entranceBox.SelectedItem as RegistryOption)?.Code, out _)) && (floorBox.SelectedItem == null || int.TryParse((floorBox.SelectedItem as RegistryOption)?.Code, out _));
                 if (!valid)
                     args.Cancel = true;
             };

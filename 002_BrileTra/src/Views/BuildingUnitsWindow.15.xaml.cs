@@ -2,7 +2,6 @@ using System.Collections;
 using System.ComponentModel;
 using BrileTra.Models;
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using Microsoft.UI;
 using Microsoft.UI.Input;
 using Microsoft.UI.Windowing;

@@ -26,7 +26,7 @@ using Windows.Storage.Streams;
 // ReSharper disable CheckNamespace
 namespace BrileTra.Views
 {
-    public sealed partial class BuildingUnitsWindow : Window, IComponentConnector
+    public sealed partial class BuildingUnitsWindow : Window
     {
         private sealed partial class LeaseEditorContext
         {

@@ -300,7 +300,7 @@ public sealed partial class BuildingUnitsWindow
             // back on in finally, even when the save fails.
             okButton.IsEnabled = false;
             backButton.IsEnabled = false;
-            // Dates are saved as yyyy-MM-dd strings, or null when the picker is empty; the
+            // Dates are saved as calendar days, or null when the picker is empty; the
             // represented owner is null when none is selected, whatever the role.
             var value = new BuildingUnitPartyRecord
             {
@@ -310,8 +310,8 @@ public sealed partial class BuildingUnitsWindow
                 CompanyName = companyNameBox.Text,
                 Name = nameBox.Text,
                 Surname = surnameBox.Text,
-                ValidFrom = validFromBox.Date is { } f ? f.Date.ToString("yyyy-MM-dd") : null,
-                ValidTo = validToBox.Date is { } t ? t.Date.ToString("yyyy-MM-dd") : null,
+                ValidFrom = validFromBox.Date is { } f ? f.Date : null,
+                ValidTo = validToBox.Date is { } t ? t.Date : null,
                 OwnershipSharePercent = DecimalValue(shareBox) ?? 0,
                 IsInvoiceHolder = invoiceHolderBox.IsChecked == true,
                 IsSolePartyWithoutLandlord = solePartyBox.IsChecked == true,
@@ -326,10 +326,10 @@ public sealed partial class BuildingUnitsWindow
                 Email = emailBox.Text,
                 Address = addressBox.Text,
                 PersonalDataNoticeDate = personalDataNoticeDateBox.Date is { } noticeDate
-                    ? noticeDate.Date.ToString("yyyy-MM-dd")
+                    ? noticeDate.Date
                     : null,
                 MunicipalRegistrationStatus = SelectedCode(municipalStatusBox, "pending"),
-                MunicipalRegistrationDate = municipalDateBox.Date is { } d ? d.Date.ToString("yyyy-MM-dd") : null,
+                MunicipalRegistrationDate = municipalDateBox.Date is { } d ? d.Date : null,
                 MunicipalRegistrationReference = municipalReferenceBox.Text
             };
             // An ID of 0 with no party marks a new record and goes through SaveOwnerAsync even
@@ -369,7 +369,7 @@ public sealed partial class BuildingUnitsWindow
         // Tenants are listed before owners, and each group is sorted by name. An item's Tag holds
         // the party record itself, not its ID.
         foreach (var person in unit.Parties
-                     .Where(party => !party.IsArchived && party.IsActive(checkDate))
+                     .Where(party => BuildingRecordValidity.Current(party, checkDate))
                      .OrderBy(party => party.Role == "tenant" ? 0 : 1)
                      .ThenBy(party => party.DisplayName, StringComparer.OrdinalIgnoreCase))
         {

@@ -1,6 +1,6 @@
 namespace BrileTra.Views;
 
-public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window, Microsoft.UI.Xaml.Markup.IComponentConnector
+public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
 {
     private async System.Threading.Tasks.Task CorrectInvoiceHolderAsync(int unitId)
     {

@@ -2,7 +2,6 @@ using System;
 using System.Linq;
 using BrileTra.Models;
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using Microsoft.UI;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;

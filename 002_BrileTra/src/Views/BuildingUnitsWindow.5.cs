@@ -1,8 +1,7 @@
 namespace BrileTra.Views;
 
 public sealed partial class BuildingUnitsWindow : 
-    global::Microsoft.UI.Xaml.Window, 
-    global::Microsoft.UI.Xaml.Markup.IComponentConnector
+    global::Microsoft.UI.Xaml.Window
 {
     private partial struct pl : global::System.Runtime.CompilerServices.IAsyncStateMachine
     {
@@ -18,8 +17,8 @@ public sealed partial class BuildingUnitsWindow :
                 global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> awaiter;
                 if (num != 0)
                 {
-                    this.ero = new global::BrileTra.Views.BuildingUnitsWindow.ma();
-                    global::BrileTra.Views.BuildingUnitsWindow.ma ma = this.ero;
+                    this.ero = new global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext();
+                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma = this.ero;
                     ma.eet = this.ern;
                     ma.tenant = this.tenant;
                     // A new lease starts with UnitID and TenantPartyID taken from the tenant and
@@ -65,7 +64,7 @@ public sealed partial class BuildingUnitsWindow :
                     // The validation panel starts Collapsed. Nothing in this method makes it
                     // visible.
                     this.ero.validationText = buildingUnitsWindow.ValidationText();
-                    global::BrileTra.Views.BuildingUnitsWindow.ma ma2 = this.ero;
+                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma2 = this.ero;
                     global::Microsoft.UI.Xaml.Controls.Border border = new global::Microsoft.UI.Xaml.Controls.Border();
                     border.Visibility = global::Microsoft.UI.Xaml.Visibility.Collapsed;
                     border.Padding = new global::Microsoft.UI.Xaml.Thickness(12.0);
@@ -318,5 +317,79 @@ public sealed partial class BuildingUnitsWindow :
         private global::Microsoft.UI.Xaml.Controls.CheckBox erw;
 
         private global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> erx;
+
+        /// <summary>The party editor's own dialog (EditParty), awaited by MoveNext below.</summary>
+        private global::System.Runtime.CompilerServices.TaskAwaiter<global::BrileTra.Models.BuildingUnitPartyEditorResult?> ery;
+
+        void global::System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext()
+        {
+            // err is the resume state as in pl: 0 resumes after the editor, anything else starts it.
+            global::BrileTra.Models.BuildingUnitPartyEditorResult? result;
+            try
+            {
+                global::System.Runtime.CompilerServices.TaskAwaiter<global::BrileTra.Models.BuildingUnitPartyEditorResult?> awaiter;
+                if (this.err != 0)
+                {
+                    awaiter = this.ert.EditParty(this.source, this.unit).GetAwaiter();
+                    if (!awaiter.IsCompleted)
+                    {
+                        this.err = 0;
+                        this.ery = awaiter;
+                        this.ers.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+                        return;
+                    }
+                }
+                else
+                {
+                    awaiter = this.ery;
+                    this.ery = default;
+                    this.err = -1;
+                }
+                result = awaiter.GetResult();
+            }
+            catch (global::System.Exception ex)
+            {
+                this.err = -2;
+                this.ers.SetException(ex);
+                return;
+            }
+            this.err = -2;
+            this.ers.SetResult(result);
+        }
+
+        [global::System.Diagnostics.DebuggerHidden]
+        void global::System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(global::System.Runtime.CompilerServices.IAsyncStateMachine stateMachine)
+        {
+            this.ers.SetStateMachine(stateMachine);
+        }
+    }
+
+    /// <summary>The state of ShowLeaseEditorAsync, run by pl.MoveNext.</summary>
+    private partial struct pl
+    {
+        public int erl;
+        public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?> erm;
+        public global::BrileTra.Views.BuildingUnitsWindow ern;
+        public global::BrileTra.Models.BuildingUnitPartyRecord tenant;
+        public global::BrileTra.Models.BuildingUnitLeaseRecord? source;
+        private global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext? ero;
+        private global::Microsoft.UI.Xaml.Controls.TextBox? erp;
+        private global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> erq;
+    }
+
+    /// <summary>Opens the lease editor for the tenant; null when it is cancelled.</summary>
+    private global::System.Threading.Tasks.Task<global::BrileTra.Models.BuildingUnitLeaseRecord?> ShowLeaseEditorAsync(global::BrileTra.Models.BuildingUnitPartyRecord tenant, global::BrileTra.Models.BuildingUnitLeaseRecord? source)
+    {
+        var stateMachine = new pl { erm = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?>.Create(), ern = this, tenant = tenant, source = source, erl = -1 };
+        stateMachine.erm.Start(ref stateMachine);
+        return stateMachine.erm.Task;
+    }
+
+    /// <summary>Opens the party editor for a new (null) or stored party; null when it is cancelled.</summary>
+    private global::System.Threading.Tasks.Task<global::BrileTra.Models.BuildingUnitPartyEditorResult?> ShowPartyEditorAsync(global::BrileTra.Models.BuildingUnitRecord unit, global::BrileTra.Models.BuildingUnitPartyRecord? source)
+    {
+        var stateMachine = new pm { ers = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitPartyEditorResult?>.Create(), ert = this, unit = unit, source = source, err = -1 };
+        stateMachine.ers.Start(ref stateMachine);
+        return stateMachine.ers.Task;
     }
 }

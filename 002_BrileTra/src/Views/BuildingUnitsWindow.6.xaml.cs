@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using BrileTra.Localization;
 using BrileTra.Models;
 using BrileTra.Services;
 using Microsoft.UI.Xaml;

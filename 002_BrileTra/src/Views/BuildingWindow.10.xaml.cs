@@ -2,11 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using BrileTra.ElectronicService;
 using BrileTra.ElectronicService.Modals;
 using BrileTra.Models;
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Automation;
 using Microsoft.UI.Xaml.Controls;
@@ -35,7 +33,7 @@ namespace BrileTra.Views
             IReadOnlyList<JObject> entranceRows = await _gateway.ReadRowsAsync(_connection, "managed_object_entrances",
                 $"object_id={_building.ID} and status<>'archived'", "sort_order,id");
             List<JObject> entrances = entranceRows.ToList();
-            IReadOnlyList<JObject> units = HousingExpenseAllocation.Units(
+            IReadOnlyList<ExpenseAllocationUnit> units = HousingExpenseAllocation.Units(
                 await _gateway.ReadRowsAsync(_connection, "managed_object_units",
                     $"object_id={_building.ID} and status='active' and legal_part_kind='special'", ""));
             ComboBox scopeBox = new()
@@ -243,6 +241,45 @@ namespace BrileTra.Views
                 // clear button is assigned when the code is reordered; here it is assigned at line
                 // 105.
                 if (clearSupplierButton != null) clearSupplierButton.Visibility = selectedSupplierId > 0 ? Visibility.Visible : Visibility.Collapsed;
+            }
+
+            // The help line explains what the chosen payment category is billed for.
+            void UpdateCategoryHelp() => categoryHelp.Text = ((fundKindBox.SelectedItem as ComboBoxItem)?.Tag as string) switch
+            {
+                "reserve" => T("Резервен фонд (чл. 42–45): се пресметува одделно и се уплатува на резервната сметка.", "Reserve fund (Arts. 42–45): calculated separately and paid to the reserve account."),
+                "manager" => T("Надомест на управителот според договорот за управување (чл. 23).", "The manager's fee under the management agreement (Art. 23)."),
+                "other" => T("Друго плаќање што не е дел од фондовите.", "Another payment outside the funds."),
+                _ => T("Редовен фонд: тековно одржување и заеднички трошоци (чл. 42).", "Regular fund: current maintenance and common costs (Art. 42).")
+            };
+
+            // The map as the dialog's controls describe it now.
+            HousingExpenseMap CreateMap() => new(_connection)
+            {
+                Object_ID = _building.ID,
+                Item_ID = Integer(map, "item_id"),
+                Name = Text(map, "item_name") is { Length: > 0 } itemName ? itemName : Text(FindItem(Integer(map, "item_id")), "name"),
+                Price = double.IsFinite(priceBox.Value) ? (decimal)priceBox.Value : 0m,
+                Tax = Decimal(map, "tax"),
+                Account = Text(map, "account"),
+                Allocation_Method = (allocationBox.SelectedItem as ComboBoxItem)?.Tag?.ToString() ?? "ownership_share",
+                Fund_Kind = (fundKindBox.SelectedItem as ComboBoxItem)?.Tag?.ToString() ?? "regular",
+                Entrance_ID = scopeBox.SelectedItem is ComboBoxItem { Tag: var tag } && Convert.ToInt32(tag) > 0 ? Convert.ToInt32(tag) : null,
+                Supplier_ID = selectedSupplierId > 0 ? selectedSupplierId : null,
+                Supplier_Name = supplierName,
+                Decision_Reference = decisionBox.Text.Trim(),
+                Legal_Basis = legalBox.Text.Trim(),
+                Is_Special_Common = specialBox.IsChecked == true
+            };
+
+            // How the current amount splits over the units in scope (ra.UpdatePreview).
+            void RefreshPreview()
+            {
+                HousingExpenseMap current = CreateMap();
+                int count = units.Count(unit => !(current.Entrance_ID > 0) || unit.EntranceId == current.Entrance_ID);
+                string perUnit = requiresDocument || current.Allocation_Method != "per_unit" || count <= 0
+                    ? string.Empty
+                    : $"{current.Price:N2} ÷ {count} = {current.Price / count:N2} {T("по дел (разлика до 0,01 за заокружување).", "per unit (up to 0.01 rounding difference).")}";
+                previewText.Text = string.Concat($"{T("Активни посебни делови", "Active special units")}: {count}. ", perUnit);
             }
 
             supplierButton.Click += (_, _) =>

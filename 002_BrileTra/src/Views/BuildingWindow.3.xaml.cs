@@ -1,5 +1,4 @@
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using Microsoft.UI;
 using Microsoft.UI.Text;
 using Microsoft.UI.Windowing;

@@ -1,6 +1,6 @@
 using System.Text.Encodings.Web;
 using System.Text.Json;
-using BrileTra.Shared;
+using Newtonsoft.Json.Linq;
 using Microsoft.UI;
 using Microsoft.UI.Text;
 using Microsoft.UI.Xaml;
@@ -296,7 +296,7 @@ public sealed partial class BuildingWindow : Window
 
         ContentDialog dialog = OperationDialogs.ConfigureDefaultButton(new ContentDialog
         {
-            XamlRoot = Content.XamlRoot,
+            XamlRoot = WindowRoot.XamlRoot,
             Title = isNew ? T("Додавање ставка во зграда", "Add item to building") : T("Распределба на ставка", "Edit item allocation"),
             Content = panel,
             PrimaryButtonText = T("Зачувај", "Save"),
@@ -405,7 +405,7 @@ public sealed partial class BuildingWindow : Window
 
         ContentDialog dialog = OperationDialogs.ConfigureDefaultButton(new ContentDialog
         {
-            XamlRoot = Content.XamlRoot,
+            XamlRoot = WindowRoot.XamlRoot,
             Title = T("Додај ставка во зграда", "Add item to building"),
             Content = new StackPanel { Spacing = 10, Width = 400, Children = { search, list } },
             PrimaryButtonText = T("Додај", "Add"),
@@ -475,7 +475,7 @@ public sealed partial class BuildingWindow : Window
     {
         ContentDialog dialog = new()
         {
-            XamlRoot = Content.XamlRoot,
+            XamlRoot = WindowRoot.XamlRoot,
             Title = T("Потврда", "Confirm"),
             Content = message,
             PrimaryButtonText = T("Да", "Yes"),
@@ -489,7 +489,7 @@ public sealed partial class BuildingWindow : Window
     {
         ContentDialog dialog = new()
         {
-            XamlRoot = Content.XamlRoot,
+            XamlRoot = WindowRoot.XamlRoot,
             Title = T("Информација", "Information"),
             Content = message,
             CloseButtonText = T("Во ред", "OK")

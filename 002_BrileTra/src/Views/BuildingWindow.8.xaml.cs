@@ -1,10 +1,6 @@
-using BrileTra.App_Dialogs;
 using BrileTra.Controls;
-using BrileTra.VelriMex_Objects;
 using BrileTra.Models;
 using BrileTra.Services;
-using BrileTra.Utilities;
-using BrileTra.WindowParams;
 using Microsoft.UI;
 using Microsoft.UI.Windowing;
 using Microsoft.UI.Text;

@@ -500,7 +500,7 @@ public sealed partial class BuildingWindow
             PrimaryButtonText = T("OK", "OK"),
             CloseButtonText = T("Откажи", "Cancel"),
             DefaultButton = ContentDialogButton.Primary,
-            XamlRoot = Content!.XamlRoot
+            XamlRoot = WindowRoot.XamlRoot
         };
         if (await dialog.ShowAsync() != ContentDialogResult.Primary)
             return;
@@ -529,7 +529,7 @@ public sealed partial class BuildingWindow
         }
     }
 
-    private async Task PostSelectedInvoiceAsync()
+    private async Task ReverseSelectedInvoiceAsync()
     {
         if (SelectedInvoice() is not {} selectedInvoice)
             return;
@@ -558,7 +558,7 @@ public sealed partial class BuildingWindow
             PrimaryButtonText = T("OK", "OK"),
             CloseButtonText = T("Откажи", "Cancel"),
             DefaultButton = ContentDialogButton.Primary,
-            XamlRoot = Content!.XamlRoot
+            XamlRoot = WindowRoot.XamlRoot
         };
         if (await notice.ShowAsync() != ContentDialogResult.Primary)
             return;
@@ -898,7 +898,7 @@ public sealed partial class BuildingWindow
             PrimaryButtonText = T("OK", "OK"),
             CloseButtonText = T("Откажи", "Cancel"),
             DefaultButton = ContentDialogButton.Primary,
-            XamlRoot = Content!.XamlRoot
+            XamlRoot = WindowRoot.XamlRoot
         };
         // A cancelled dialog, no date, or a non-positive amount records nothing.
         if (await dialog.ShowAsync() != ContentDialogResult.Primary ||

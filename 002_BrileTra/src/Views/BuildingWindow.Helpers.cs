@@ -15,7 +15,6 @@ using Windows.Storage.Streams;
 using root;
 using System.Collections;
 using System.Collections.Concurrent;
-using WinRT.BrileTraVtableClasses;
 
 namespace BrileTra.Views;
 
@@ -266,5 +265,4 @@ public sealed partial class BuildingWindow
 
     private sealed record FundChargeRow(int Uid, DateTime Date, int InvoiceNumber, string ResidentName, decimal Amount);
 
-    private sealed partial record FundMovementRow(int Id, DateTime Date, bool IsPayout, string Document, string PartyOrPurpose, decimal Amount);
 }

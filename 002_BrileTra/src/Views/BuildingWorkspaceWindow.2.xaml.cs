@@ -1,6 +1,5 @@
 using BrileTra.Models;
 using BrileTra.Services;
-using BrileTra.ViewModels;
 using Microsoft.UI.Text;
 using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
@@ -287,7 +286,7 @@ public sealed partial class BuildingWorkspaceWindow
         return;
       }
 
-      await _entranceService.ArchiveAsync(_selectedEntranceId.Value);
+      await _entranceService.ArchiveAsync(_entrances.First(item => item.ID == _selectedEntranceId.Value));
       // The archived entrance drops out of the selector after reload, so the selection is cleared
       // first to avoid pointing at an entrance no longer listed.
       _selectedEntranceId = null;
@@ -421,32 +420,6 @@ public sealed partial class BuildingWorkspaceWindow
       DefaultButton = ContentDialogButton.Primary
     };
     await dialog.ShowAsync();
-  }
-
-  private async Task LoadFloorsAsync()
-  {
-    var floors = await _floorService.GetBuildingStructureAsync(_building.ID);
-    // The list is cleared and refilled rather than replaced, so any code holding a reference to
-    // _floors sees the new data.
-    _floors.Clear();
-    _floors.AddRange(floors);
-    // The reload may no longer contain the selected floor or element, so stale ids are cleared
-    // before rendering. The element check runs against _elements, which this method does not
-    // reload.
-    if (_floors.All(item => item.ID != _selectedFloorId))
-    {
-      _selectedFloorId = null;
-    }
-
-    if (_elements.All(item => item.ID != _selectedElementId))
-    {
-      _selectedElementId = null;
-      _selectedElementDetails = null;
-    }
-
-    RefreshEntranceSelector();
-    RenderFloors();
-    RenderSelectionDetails();
   }
 
   private async Task AddAboveGroundFloorAsync()

@@ -154,7 +154,7 @@ public sealed partial class BuildingWorkspaceWindow : Window
 
         _hostedRegistryWindow = new BuildingUnitsWindow(
             _localization, _gateway, _user, _connection, _building,
-            null, embedded: true);
+            null, hosted: true);
         _hostedRegistryWindow.RegistryChanged += BuildingUnitsWindow_RegistryChanged;
         _hostedRegistryWindow.SelectedUnitChanged += BuildingUnitsWindow_SelectedUnitChanged;
         _hostedRegistryContent = _hostedRegistryWindow.TakeHostedContent();

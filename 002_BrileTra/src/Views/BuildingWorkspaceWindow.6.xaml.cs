@@ -1,5 +1,3 @@
-using BrileTra.Contracts;
-using BrileTra.Controls.BuildingProperties;
 using BrileTra.Infrastructure;
 using BrileTra.Models;
 using BrileTra.Services;
@@ -101,7 +99,7 @@ public sealed partial class BuildingWorkspaceWindow : global::Microsoft.UI.Xaml.
             var cityName = _localization.CityName(city);
             // The database row is written first; the in-memory building is updated only after this
             // call succeeds, so a failed save leaves the model matching the stored data.
-            await _gateway.UpdateAsync(_connection, "managed_objects", _building.ID, new()
+            await _gateway.UpdateAsync(_connection, "managed_objects", _building.ID, new Dictionary<string, object?>
             {
                 ["name"] = address,
                 ["address"] = address,

@@ -53,7 +53,6 @@ public sealed partial class BuildingWorkspaceWindow : Window
     /// </summary>
     private sealed record FloorElementOption(string Code, string Label);
 
-    private sealed partial record BuildingEntranceListItem(BuildingEntranceRecord Entrance, string DisplayName);
 
     /// <summary>
     /// Matching is by ID, not by reference, so a record reloaded or rebuilt with the same ID still

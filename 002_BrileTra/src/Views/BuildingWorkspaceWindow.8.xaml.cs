@@ -7,7 +7,7 @@ using BrileTra.Models;
 
 namespace BrileTra.Views;
 
-public sealed partial class BuildingWorkspaceWindow : Window, IComponentConnector
+public sealed partial class BuildingWorkspaceWindow : Window
 {
     private sealed record BuildingEntranceListItem(BuildingEntranceRecord Entrance, string DisplayName);
 

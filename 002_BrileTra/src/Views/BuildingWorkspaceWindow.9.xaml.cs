@@ -154,8 +154,4 @@ public sealed partial class BuildingWorkspaceWindow : Window
         await new ContentDialog { XamlRoot = WindowRoot.XamlRoot, Title = title, Content = message, CloseButtonText = T("Затвори", "Close") }.ShowAsync();
     }
 
-    private async Task ShowMessageAsync(string message)
-    {
-        await new ContentDialog { XamlRoot = WindowRoot.XamlRoot, Title = "VelriMex 2", Content = message, CloseButtonText = T("Затвори", "Close") }.ShowAsync();
-    }
 }

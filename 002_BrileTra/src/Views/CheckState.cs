@@ -8,4 +8,6 @@ public enum CheckState
     Ready = 0,
     Warning = 1,
     Blocker = 2,
+    /// <summary>The preparation window's name for Ready.</summary>
+    Complete = Ready,
 }

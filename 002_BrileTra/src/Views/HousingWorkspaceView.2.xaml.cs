@@ -1,4 +1,3 @@
-using BrileTra.Helpers;
 using BrileTra.Services;
 using Microsoft.UI;
 using Microsoft.UI.Dispatching;

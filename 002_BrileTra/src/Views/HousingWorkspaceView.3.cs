@@ -118,7 +118,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                         var allocation=A(item!,"allocations").OfType<JObject>().FirstOrDefault(a=>Dt(a,"period_from")==Dt(cost,"period_from")&&Dt(a,"period_to")==Dt(cost,"period_to")&&D(a,"amount")==D(cost,"amount"));
                         // An exact control wins over the generic field-name lookup, since several
                         // allocations share the same field names.
-                        if(allocation!=null)exactField=_contextCorrectionFields.FirstOrDefault(c=>ReferenceEquals(c.Object,allocation)&&c.Field==field).Control;
+                        if(allocation!=null)exactField=_contextCorrectionFields.FirstOrDefault(c=>ReferenceEquals(c.Target,allocation)&&c.Field==field).Control;
                     }
                 }
                 else if(target.Section=="payout")

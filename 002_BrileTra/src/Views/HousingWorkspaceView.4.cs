@@ -134,7 +134,7 @@ async Task ExportPdf(IReadOnlyList<JObject> invoices)
 string path=await SavePath("pdf",$"VelriMex-{_b.ID}-{DateTime.Today:yyyyMMdd}");if(path==null)return;
 // The PDF is produced by sending one copy to the system PDF printer with the chosen path as
 // output.
-HousingStatementPrintService.Print(invoices,"Microsoft Print to PDF",1,_c,_l,path);_status.Text=T("PDF е испратен до системскиот PDF печатач: ","PDF sent to the system PDF printer: ")+path;}
+HousingStatementPrintService.Print(invoices,PdfOutput.PrinterName,1,_c,_l,path);_status.Text=T("PDF е испратен до системскиот PDF печатач: ","PDF sent to the system PDF printer: ")+path;}
 
 /// <summary>
 /// The report range defaults to January 1 of the current year through today.

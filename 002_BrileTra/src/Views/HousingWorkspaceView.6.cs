@@ -30,18 +30,18 @@ public sealed partial class HousingWorkspaceView : UserControl
         var p = ScrollEditor();
         // First throws if the record's kind is not among RecordKinds(), so an unknown kind stops
         // rendering here.
-        var kind = RecordKinds().First(x => x.kind == S(_record,"kind"));
-        Heading(p, kind.hr, kind.en);
+        var kind = RecordKinds().First(x => x.Key == S(_record,"kind"));
+        Heading(p, kind.Mk, kind.En);
         Text(p,_record,"number","Број","Number");Text(p,_record,"title","Наслов","Title");DateBox(p,_record,"date","Датум","Date");
         Text(p,_record,"document_reference","Потпишан документ / доказ","Signed document / evidence",true);
         Text(p,_record,"legal_basis","Правна основа / член / клаузула","Legal grounds / article / clause",true);
-        Lookup(p,_record,"supersedes_id","Оригинален запис за анекс / следна фаза","Original record for amendment / next stage","housing_records",x=>S(x,"status")=="final"&&S(x,"kind")==kind.kind,"id");
+        Lookup(p,_record,"supersedes_id","Оригинален запис за анекс / следна фаза","Original record for amendment / next stage","housing_records",x=>S(x,"status")=="final"&&S(x,"kind")==kind.Key,"id");
         Text(p,_record,"change_reason","Причина за анекс / следна фаза","Amendment / next-stage reason");
         // Read() runs before the attach and the re-render because RenderRecord rebuilds every
         // control from _record. Any unsaved edits would be lost without it.
         Button(p,"Прикачи доказ","Attach evidence",async()=>{Read();await Attach(_record);RenderRecord();});
         Detail(p,string.Join(", ",A(_record,"attachments").Select(x=>S(x,"name"))));
-        switch(kind.kind)
+        switch(kind.Key)
         {
             case "maintenance_plan":
                 DateBox(p,_record,"start_date","План од","Plan from");DateBox(p,_record,"end_date","План до","Plan to");Decision(p);

@@ -18,8 +18,8 @@ public sealed partial class HousingWorkspaceView : UserControl
     /// </summary>
     private void AppendReportTable(string title, string key, (string Key, string Mk, string En)[] columns, StringBuilder html, JObject report)
     {
-        html.Append("<h2>").Append(HtmlEscape(title)).Append("</h2><table><tr>");
-        foreach (var c in columns) html.Append("<th>").Append(HtmlEscape(T(c.Mk, c.En))).Append("</th>");
+        html.Append("<h2>").Append(Html(title)).Append("</h2><table><tr>");
+        foreach (var c in columns) html.Append("<th>").Append(Html(T(c.Mk, c.En))).Append("</th>");
         html.Append("</tr>");
         foreach (var row in A(report, key).OfType<JObject>())
         {
@@ -35,7 +35,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                 // as Regular.
                 if (c.Key is "fund" or "fund_kind")
                     v = v == "reserve" ? T("Резервен", "Reserve") : T("Редовен", "Regular");
-                html.Append("<td>").Append(HtmlEscape(v)).Append("</td>");
+                html.Append("<td>").Append(Html(v)).Append("</td>");
             }
             html.Append("</tr>");
         }

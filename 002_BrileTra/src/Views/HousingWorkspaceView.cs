@@ -49,7 +49,7 @@ public sealed partial class HousingWorkspaceView : UserControl
             // changes made in another window are visible. Any failure is swallowed so the blocker
             // list still refreshes. The continuation posts back through DispatcherQueue because
             // the UI elements can only be touched on their own thread.
-            if (wasInactive && !inactive && IsVisible) _ = Task.Run(async () => { try { await _g.EnsureGovernanceAsync(_c); } catch { } }).ContinueWith(_ => DispatcherQueue.TryEnqueue(async () => { await RefreshBlockersAsync(); QueueCorrectionFocus(); }));
+            if (wasInactive && !inactive && Visibility == Visibility.Visible) _ = Task.Run(async () => { try { await _g.EnsureGovernanceAsync(_c); } catch { } }).ContinueWith(_ => DispatcherQueue.TryEnqueue(async () => { await RefreshBlockersAsync(); QueueCorrectionFocus(); }));
             wasInactive = inactive;
         };
         Grid.SetColumn(border, 1); Grid.SetRowSpan(border, 4); _root.Children.Add(border);

@@ -53,7 +53,8 @@ public sealed partial class InvoiceItemEditorWindow : Window
  _localization.SetLanguage(language);
 
  InitializeComponent();
- ApplyWindowsTitleBarTheme();
+ // dwmapi exists on Windows only.
+ if (OperatingSystem.IsWindows()) ApplyWindowsTitleBarTheme();
  var iconPath = System.IO.Path.Combine(AppContext.BaseDirectory, "Assets", "AppIcon.ico");
  if (System.IO.File.Exists(iconPath))
  {
@@ -365,7 +366,10 @@ public sealed partial class InvoiceItemEditorWindow : Window
 
  private void CenterWindow()
  {
- var displayArea = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary);
+ DisplayArea? displayArea;
+ // Uno's hosts have no display areas; the window then stays where the system put it.
+ try { displayArea = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary); }
+ catch (NotImplementedException) { return; }
  if (displayArea is null)
  {
  return;

@@ -51,7 +51,7 @@ public sealed partial class InvoicePreparationWindow : Window
         AppTitleBar.LanguageChanged += AppTitleBar_LanguageChanged;
         var iconPath = Path.Combine(AppContext.BaseDirectory, "Assets", "AppIcon.ico");
         if (File.Exists(iconPath)) AppWindow.SetIcon(iconPath);
-        AppWindow.Resize(new SizeInt32(width: 1160, height: 820));
+        AppWindow.Resize(new SizeInt32(1160, 820));
         ChecksList.ItemsSource = _checks;
         // The default period is the previous calendar month. In January it becomes December of the
         // previous year, because AddMonths also rolls the year back.

@@ -328,9 +328,9 @@ public sealed partial class InvoicePrintWindow : Window
         if (file is null)
             return;
 
-        // The PDF is produced through the Windows PDF printer driver, with the chosen path as the
-        // print output file.
-        await PrintAsync("Microsoft Print to PDF", file.Path);
+        // The PDF is produced through the PDF printer (Windows' "Microsoft Print to PDF" unless
+        // set otherwise), with the chosen path as the print output file.
+        await PrintAsync(PdfOutput.PrinterName, file.Path);
     }
 
     private async Task PrintAsync(string printer, string? outputFileName)

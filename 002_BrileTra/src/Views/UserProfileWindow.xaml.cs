@@ -492,7 +492,10 @@ public sealed partial class UserProfileWindow : Window
     {
         // With no display for the window, Primary is used. A null area leaves the position
         // unchanged.
-        var area = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary);
+        DisplayArea? area;
+        try { area = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary); }
+        // Uno's hosts have no display areas; the window stays where the system put it.
+        catch (NotImplementedException) { return; }
         if (area is null)
         {
             return;

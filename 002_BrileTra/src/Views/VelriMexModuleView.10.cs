@@ -96,37 +96,38 @@ public sealed partial class VelriMexModuleView : UserControl
             bool perUnit = !Services.StandardItemAmountScope.PerUnit(_standardItemScopeSettings, standardItemId);
             try
             {
-                await Connection.Save(Table.Standard_Items, [
-                    new QueryData("id", standardItemId),
-                    new QueryData("amount_per_unit", perUnit)
-                ]);
+                await Services.StandardItemAmountScope.SaveAsync(_gateway, _connection, standardItemId, perUnit ? "per_unit" : "entrance");
                 // Clearing the cached scope settings forces the next read to pick up the saved
                 // value instead of the old one.
                 _standardItemScopeSettings = null;
-                row.Clear();
                 await RefreshAsync();
             }
             catch (Exception exception)
             {
-                Error(T("Одредите не можат да се зачуваат:", "Work entries cannot be saved:") + "\n" + exception.Message);
+                SetStatus(T("Одредите не можат да се зачуваат:", "Work entries cannot be saved:") + "\n" + exception.Message, true);
             }
         };
         return button;
     }
 
-    private async Task EditStandardItemDefinitionAsync(JObject item)
+    /// <summary>
+    /// Creates a standard item (no item given) or updates one: name, VAT group, price and measure.
+    /// The VAT group sets the item's tax rate; the price is entered with VAT and stored without it.
+    /// </summary>
+    private async Task EditStandardItemDefinitionAsync(JObject? item = null)
     {
         var fields = StandardItemPrice.Fields(this);
+        var name = new TextBox { Header = T("Назив *", "Name *"), Text = item == null ? "" : Text(item, "name") };
         var vatGroup = FormField(T("ДДВ група", "VAT group"), fields.RateGroup);
         var price = FormField(T("Цена", "Price"), fields.Price);
         var meter = FormField(T("Метерење", "Measure"), fields.Meter);
-        int rateGroup = Integer(item, "rate_group");
+        int rateGroup = item == null ? VatRates.ExemptGroup : VatRates.Group(Decimal(item, "tax"));
         var rate = VatRates.Rate(rateGroup);
         // The stored price is shown with VAT added and rounded to money, e.g. 100 at a 0.18 rate
         // shows as 118.
-        fields.Price.Text = Converter.DecimalToString(Converter.MoneyDecimal(Converter.StringToDecimal(Text(item, "price")) * (1 + rate)));
-        fields.RateGroup.SelectedItem = fields.RateGroup.Items.Cast<ComboBoxItem>().FirstOrDefault(option => Converter.StringToInt(option.Tag) == rateGroup);
-        fields.Meter.SelectedItem = Text(item, "meter");
+        fields.Price.Text = Math.Round((item == null ? 0m : Decimal(item, "price")) * (1 + rate), 2, MidpointRounding.AwayFromZero).ToString(CultureInfo.CurrentCulture);
+        fields.RateGroup.SelectedItem = fields.RateGroup.Items.Cast<ComboBoxItem>().FirstOrDefault(option => (int)option.Tag == rateGroup);
+        fields.Meter.SelectedItem = item == null ? null : Text(item, "unit");
         var panel = new StackPanel { Spacing = 10 };
         // The tooltip goes on the VAT group field when the rate is zero, because then no price is
         // needed, and otherwise on the price field.
@@ -139,6 +140,7 @@ public sealed partial class VelriMexModuleView : UserControl
         fields.Meter.Width = 115;
         fields.Price.HorizontalAlignment = HorizontalAlignment.Left;
         fields.Meter.HorizontalAlignment = HorizontalAlignment.Left;
+        panel.Children.Add(name);
         panel.Children.Add(new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, Children = { vatGroup, price, meter } });
         // This closure captures the rate read when the dialog opened; changing the group in the
         // combo box does not change that value.
@@ -150,42 +152,48 @@ public sealed partial class VelriMexModuleView : UserControl
         // Cancel or a successful save ends the loop.
         while (await new ContentDialog
         {
-            Title = T("Промени / дополни услуга", "Update service"),
+            Title = item == null ? T("Нова стандардна ставка", "New standard item") : T("Промени / дополни услуга", "Update service"),
             Content = panel,
             PrimaryButtonText = T("Зачувај", "Save"),
             CloseButtonText = T("Откажи", "Cancel"),
             XamlRoot = XamlRoot
         }.ShowAsync() == ContentDialogResult.Primary)
         {
-            string validation = fields.Validate();
+            string validation = string.IsNullOrWhiteSpace(name.Text) ? T("Внесете назив.", "Enter a name.") : fields.Validate();
             if (validation.Length != 0)
             {
-                Error(validation);
+                SetStatus(validation, true);
                 continue;
             }
 
             try
             {
-                await Connection.Save(Table.Standard_Items, [
-                    new QueryData("id", Integer(item, "id")),
-                    new QueryData("rate_group", fields.RateGroup.SelectedItem is ComboBoxItem option ? Converter.StringToInt(option.Tag) : 0),
-                    new QueryData("price", Converter.StringToDecimal(fields.Price.Text).ToStorageDecimal()),
-                    new QueryData("meter", fields.Meter.SelectedItem?.ToString() ?? "")
-                ]);
-                // Any change to the definition deactivates the item for every building, keyed on
-                // standard_item_id, so each building has to be reviewed again.
-                await Connection.Save(Table.Standard_Items_Buildings, [
-                    new QueryData("standard_item_id", Integer(item, "id")),
-                    new QueryData("is_active", false),
-                    new QueryData("reason_inactive", T("Дефиницијата е променета и бара повторна прегледба по зградите.", "The definition changed and needs building review."))
-                ], "standard_item_id", true);
-                row.Clear();
-                await RefreshFinanceAsync();
+                // The price is stored without VAT at the rate of the chosen group, so the table's
+                // price and VAT columns add up to the price entered here.
+                var group = fields.RateGroup.SelectedItem is ComboBoxItem option ? (int)option.Tag : VatRates.ExemptGroup;
+                var values = new Dictionary<string, object?>
+                {
+                    ["name"] = name.Text.Trim(),
+                    ["tax"] = VatRates.Rate(group) * 100m,
+                    ["vat_code"] = group.ToString(CultureInfo.InvariantCulture),
+                    ["price"] = (StandardItemPrice.Parse(fields.Price.Text) / (1 + VatRates.Rate(group))).ToStorageDecimal(),
+                    ["unit"] = fields.Meter.SelectedItem?.ToString() ?? ""
+                };
+                if (item == null)
+                {
+                    values["archived"] = 0;
+                    values["is_documented"] = 0;
+                    var inserted = await _gateway.InsertAsync(_connection, "common_invoice_items", values);
+                    if ((inserted.Last_Insert_ID ?? 0) <= 0) throw new InvalidOperationException(T("Ставката е креирана без потврден ID. Освежете пред повторно внесување.", "Item created without a confirmed ID. Refresh before adding again."));
+                }
+                else await _gateway.UpdateAsync(_connection, "common_invoice_items", Integer(item, "id"), values);
+                SetStatus(T("Ставката е зачувана.", "The item was saved."), false);
+                await LoadStandardItemsAsync();
                 break;
             }
             catch (Exception exception)
             {
-                Error(T("Дефиницијата не може да се зачува:", "Definition cannot be saved:") + "\n" + exception.Message);
+                SetStatus(T("Дефиницијата не може да се зачува:", "Definition cannot be saved:") + "\n" + exception.Message, true);
             }
         }
     }
@@ -227,21 +235,44 @@ public sealed partial class VelriMexModuleView : UserControl
     private sealed record FinanceFilterOption(int ID, string Label)
     {
         public override string ToString() => Label;
+
+        /// <summary>The text shown for the option in the filter list.</summary>
+        public string Display => Label;
+
+        /// <summary>An empty query matches every option; otherwise the label or the exact ID.</summary>
+        public bool Matches(string query) => string.IsNullOrWhiteSpace(query)
+            || SearchMatches(Label, query.Trim())
+            || ID.ToString(CultureInfo.InvariantCulture) == query.Trim().TrimStart('#');
     }
     private sealed record PostingInvoiceOption(JObject Invoice, string Label, decimal Remaining)
     {
         public override string ToString() => Label;
     }
     internal sealed record BuildingFieldsResult(string Address, string Number, string Country, string City, int Floors,
-        int ConstructionYear, string ContactPerson, string Phone, string Email);
+        int ConstructionYear, string ContactPerson, string Phone, string Email)
+    {
+        /// <summary>The building form fills the fields one by one; counts it leaves unset stay 0.</summary>
+        public BuildingFieldsResult() : this("", "", "", "", 0, 0, "", "", "") { }
+
+        /// <summary>The building form gives the country and city as catalogue codes.</summary>
+        public string CountryCode { get => Country; init => Country = value; }
+
+        public string CityCode { get => City; init => City = value; }
+    }
     private sealed class BuildingChoice(Managed_Object building)
     {
         public Managed_Object Building { get; } = building;
         public override string ToString() => Building.Name;
     }
-    private sealed class ResidentEditorResult(Managed_Object building, string[] values)
+    private sealed class ResidentEditorResult(Managed_Object? building, string[] values)
     {
-        public Managed_Object Building { get; } = building;
+        /// <summary>The resident form without a building choice: seven empty values to fill.</summary>
+        public ResidentEditorResult() : this(null, new string[7]) { }
+
+        public Managed_Object? Building { get; } = building;
         public string[] Values { get; } = values;
+
+        /// <summary>Whether the sensitive fields were unlocked (with a recorded reason) in the form.</summary>
+        public bool SensitiveUnlocked { get; set; }
     }
 }

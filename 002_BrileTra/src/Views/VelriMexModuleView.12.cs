@@ -27,19 +27,16 @@ namespace BrileTra.Views
         /// </summary>
         public async Task<bool> AddManagedObjectAsync()
         {
-            Data_Country countryGateway = new();
-            Data_Dictionary dictionaryGateway = new();
-            Data_Managed_Object objectGateway = new();
+            Country_City_Data_Out catalog = await _gateway.LoadCountryCatalogAsync(_connection.User, _localization.ServerLanguageCode).ConfigureAwait(true);
             ComboBox country = new()
             {
                 Width = 280,
                 DisplayMemberPath = "Name",
-                ItemsSource = (await countryGateway.GetAsync(_connection)
-                    .ConfigureAwait(true)).OrderBy(candidate => CatalogNameSort(candidate.Name)).ToList()
+                ItemsSource = catalog.Countries.OrderBy(candidate => CatalogNameSort(candidate.Name)).ToList()
             };
             foreach (Root_Country candidate in (IEnumerable<Root_Country>)country.ItemsSource)
             {
-                candidate.Name = localization.CountryName(candidate);
+                candidate.Name = _localization.CountryName(candidate);
             }
 
             // The countries are sorted again after their names are localized, because the first
@@ -68,36 +65,27 @@ namespace BrileTra.Views
                     return;
                 }
 
-                Data_City cityGateway = new();
-                List<Root_City> cities = (await cityGateway.GetAsync(_connection)
-                    .ConfigureAwait(true))
+                List<Root_City> cities = catalog.Cities
                     .Where(candidate => candidate.Country_ID == selectedCountry.ID)
                     .ToList();
+                await Task.CompletedTask;
                 foreach (Root_City candidate in cities.OrderBy(CityDisplaySort))
                 {
-                    city.Items.Add(new ComboBoxItem { Content = localization.CityName(candidate), Tag = candidate });
+                    city.Items.Add(new ComboBoxItem { Content = _localization.CityName(candidate), Tag = candidate });
                 }
                 city.SelectedItem = city.Items.OfType<ComboBoxItem>().FirstOrDefault(item =>
                     item.Tag is Root_City candidate && CatalogNameMatches(
-                        preferredCity, localization.CityName(candidate), candidate.Name,
+                        preferredCity, _localization.CityName(candidate), candidate.Name,
                         candidate.Name_MK, candidate.Name_EN, candidate.Name_SQ));
             }
 
             await LoadCitiesAsync("Скопје");
-            Data_Out<Root_Managed_Objects_Type> types = await dictionaryGateway
-                .GetManagedObjectTypesAsync(_connection)
-                .ConfigureAwait(true);
-            foreach (Root_Managed_Objects_Type candidate in types.List)
-            {
-                candidate.Name_MK = localization.ManagedObjectTypeName(candidate);
-            }
-            ComboBox type = new() { Width = 280, DisplayMemberPath = "Name_MK" };
-            type.ItemsSource = types.List.OrderBy(TypeDisplaySort).ToList();
-            string standardType = localization.IsMacedonian ?
-                "МФО (Месни Фондови Организации)." : "LGUs (Local Government Units).";
-            type.SelectedItem = types.List.FirstOrDefault(candidate => CatalogNameMatches(
-                standardType, candidate.Name, candidate.Name_MK, candidate.Name_EN, candidate.Name_SQ)) ??
-                types.List.FirstOrDefault();
+            // The object type is the building's use (managed_objects.building_usage_type);
+            // residential is the standard one.
+            ComboBox type = new() { Width = 280 };
+            foreach (var (tag, mk, en) in new[] { ("residential", "Станбен", "Residential"), ("residential_business", "Станбено-деловен", "Residential-business"), ("business_residential", "Деловно-станбен", "Business-residential"), ("special_purpose", "Станбен објект за посебна намена", "Special-purpose residential") })
+                type.Items.Add(new ComboBoxItem { Content = T(mk, en), Tag = tag });
+            type.SelectedIndex = 0;
             type.IsEditable = true;
             TextBlock validationMessage = new()
             {
@@ -243,29 +231,21 @@ namespace BrileTra.Views
             // Both ways of submitting count: the Save button or Enter in the last field.
             if (result != ContentDialogResult.Primary && !submittedWithEnter) return false;
             Root_City selectedCity = (city.SelectedItem as ComboBoxItem)?.Tag as Root_City;
-            Root_Managed_Objects_Type selectedTypeRecord = type.SelectedItem as Root_Managed_Objects_Type;
-            Dictionary<string, object> record = new()
+            Dictionary<string, object?> record = new()
             {
-                ["Municipality_ID"] = selectedCity?.Municipality_id ?? 1,
-                ["City_ID"] = selectedCity?.ID ?? 0,
-                ["Name"] = address.Text,
-                ["Building_Number"] = number.Text,
-                ["Gift_Code"] = "",
-                ["Contact_Person"] = contactPerson.Text,
-                ["Phone"] = phone.Text,
-                ["Type_ID"] = selectedTypeRecord?.ID ?? 0,
-                ["Email"] = email.Text,
-                ["Remark"] = "",
-                ["Floors"] = int.TryParse(floors.Text, out int floorValue) ? floorValue : null,
-                ["Tax_Tariff"] = null,
-                ["Area_Ownership"] = null,
-                ["Construction_Year"] = int.TryParse(constructionYear.Text, out int year) ? year : null
+                ["city"] = selectedCity?.Code ?? "",
+                ["country"] = (country.SelectedItem as Root_Country)?.Code ?? "",
+                ["name"] = address.Text,
+                ["address"] = address.Text,
+                ["number"] = number.Text,
+                ["contact_person"] = contactPerson.Text,
+                ["phone"] = phone.Text,
+                ["building_usage_type"] = (type.SelectedItem as ComboBoxItem)?.Tag as string ?? "residential",
+                ["email"] = email.Text,
+                ["floors"] = int.TryParse(floors.Text, out int floorValue) ? floorValue : null,
+                ["construction_year"] = int.TryParse(constructionYear.Text, out int year) ? year : null
             };
-            // The input-form copies are added only for values that were entered, so empty fields
-            // send no input-form key.
-            if (record["Floors"] is not null) record["Floors_Input_Form"] = record["Floors"];
-            if (record["Construction_Year"] is not null) record["Construction_Year_Input_Form"] = record["Construction_Year"];
-            SelectedBuildingId = await objectGateway.InsertAsync(_connection, record).ConfigureAwait(true);
+            await _gateway.InsertAsync(_connection, "managed_objects", record).ConfigureAwait(true);
             // The fields are cleared after the insert; they belong to this call's dialog.
             address.Text = "";
             number.Text = "";
@@ -306,7 +286,7 @@ namespace BrileTra.Views
                 selectedBuildingText.Text = building.Name;
             }
 
-            Managed_Object initialBuilding = _objects.FirstOrDefault(building => building.ID == selectedBuildingId);
+            Managed_Object initialBuilding = _buildings.FirstOrDefault(building => building.ID == selectedBuildingId);
             if (initialBuilding is not null) SelectBuilding(initialBuilding);
             for (int index = 0; index < fields.Length; index++)
             {
@@ -359,14 +339,13 @@ namespace BrileTra.Views
         /// </summary>
         public async void PostInvoiceSearchToStatementAsync()
         {
-            Data_Out<Account_Sell_Out_Item> statements = await _gateway.ReadRecordsAsync<Account_Sell_Out_Item>(
-                _connection,
-                "select acc_statement_no from account_sell_out_items limit 1",
-                default).ConfigureAwait(true);
-            Account_Sell_Out_Item statement = statements.List.FirstOrDefault();
+            // The latest posted bank statement (managed_object_payments) gives the number and date.
+            JObject statement = (await _gateway.ReadRowsAsync(_connection, "managed_object_payments",
+                "bank_statement_id is not null and (archived is null or archived = 0)",
+                "bank_statement_date desc, bank_statement_id desc", "1").ConfigureAwait(true)).FirstOrDefault();
             // The next statement number is one more than the number read from a single row; with
             // no rows the numbering starts at 1.
-            int nextStatementNumber = statement is null ? 1 : ExtractStatementNumber(statement.Number) + 1;
+            int nextStatementNumber = statement is null ? 1 : ExtractStatementNumber(Text(statement, "bank_statement_id")) + 1;
             TextBox statementNumber = new()
             {
                 Header = T("Бр. на извод *", "Statement no. *"),
@@ -407,8 +386,7 @@ namespace BrileTra.Views
             };
             try
             {
-                DateOnly latestStatementDate = await _connection.GetDateOnlyValueAsync(
-                    "select max(acc_statement_date) as value from account_sell_out_items").ConfigureAwait(true);
+                DateOnly latestStatementDate = DateOnly.FromDateTime(statement?.Value<DateTime?>("bank_statement_date") ?? throw new InvalidOperationException());
                 // A blacked-out latest statement date is stepped back one day at a time until a
                 // date that is not blacked out is found, and that date is used.
                 if (Root.WinUI.Controls.RootCalendarDayOfWeekStyles.IsBlackedOutDate(latestStatementDate))
@@ -419,9 +397,9 @@ namespace BrileTra.Views
                         previousBusinessDate = previousBusinessDate.AddDays(-1);
                     }
                     while (Root.WinUI.Controls.RootCalendarDayOfWeekStyles.IsBlackedOutDate(previousBusinessDate));
-                    statementDate.SelectedDate = previousBusinessDate;
+                    statementDate.SelectedDate = new DateTimeOffset(previousBusinessDate.ToDateTime(TimeOnly.MinValue));
                 }
-                else statementDate.SelectedDate = latestStatementDate;
+                else statementDate.SelectedDate = new DateTimeOffset(latestStatementDate.ToDateTime(TimeOnly.MinValue));
             }
             catch
             {
@@ -570,9 +548,10 @@ namespace BrileTra.Views
                 // stays the same whatever the local time offset.
                 DatePicker selectedStatementDate = new()
                 {
-                    Date = new DateTimeOffset(statementDate.SelectedDate!.Value.Year, statementDate.SelectedDate.Value.Month, statementDate.SelectedDate.Value.Day, 0, 0, 0, TimeSpan.Zero)
+                    Date = new DateTimeOffset(statementDate.SelectedDate.Year, statementDate.SelectedDate.Month, statementDate.SelectedDate.Day, 0, 0, 0, TimeSpan.Zero)
                 };
-                await _connection.CreateStatementFromInvoiceAsync(selected, selectedStatementDate, paymentDate, number, (decimal)paymentAmount.Value).ConfigureAwait(true);
+                await _gateway.PostPaymentAsync(_connection, selected.Invoice, number, selectedStatementDate.Date.Date, (decimal)paymentAmount.Value,
+                    note: F("Уплата од {0:dd.MM.yyyy}", "Paid on {0:dd.MM.yyyy}", paymentDate.Date)).ConfigureAwait(true);
                 SetStatus(T("Бројот рачно е внесен во PAK Statement и статусот за преносот во двоен запис е празнен. Create Statement остана достапен за рачен повик од PAK. CreateAndSend од PAK останува исклучен.", "The number was manually filled in PAK Statement and the double-entry posting status was cleared. Create Statement remains available for manual PAK use. PAK CreateAndSend remains disabled."));
             }
             catch (Exception exception)
@@ -589,154 +568,18 @@ namespace BrileTra.Views
             return edit;
         }
 
-        /// <summary>
-        /// Edits the price, VAT and name of a standard item by inserting a revised copy under the
-        /// same revision group.
-        /// </summary>
-        private async Task EditStandardItemDefinitionAsync(JObject item)
-        {
-            Root_Taxes_Items record = _connection.AsRecords<Root_Taxes_Items>([item]).First();
-            TextBox name = new() { Header = T("Название *", "Name *"), Text = record.Description };
-            TextBox price = new() { Text = record.Cenovnik_Cena.ToString(CultureInfo.InvariantCulture) };
-            TextBox tax = new() { Text = record.PDV.ToString(CultureInfo.InvariantCulture) };
-            price.HorizontalTextAlignment = TextAlignment.Right;
-            tax.HorizontalTextAlignment = TextAlignment.Right;
-            TextBlock error = new() { Foreground = new SolidColorBrush(Microsoft.UI.Colors.IndianRed), TextWrapping = TextWrapping.Wrap };
-            ContentDialog dialog = new()
-            {
-                XamlRoot = ((UIElement)this).XamlRoot, Title = T("Ажурирај стандардна ставка", "Update standard item"),
-                PrimaryButtonText = T("Зачувај", "Save"), CloseButtonText = T("Откажи", "Cancel"),
-                Content = new StackPanel { Spacing = 8, Children = { name, new StackPanel { Spacing=6, Children = { new TextBlock { Text = T("Цена броило (денари):", "Supply price (denars):") }, price } }, new StackPanel { Spacing=6, Children = { new TextBlock { Text = T("Даночна стапка ДДВ (%):", "VAT rate (%):") }, tax } }, error } }
-            };
-            decimal parsedPrice = 0, parsedTax = 0;
-            // Cancelling the click keeps the dialog open with the error shown; the parsed values
-            // are captured here and used after the dialog closes.
-            dialog.PrimaryButtonClick += (_, args) =>
-            {
-                // Commas are turned into dots and the text is parsed with the invariant culture,
-                // so "12,5" and "12.5" both give 12.5; VAT must be 0 to 100 and the price must not
-                // be negative.
-                if (string.IsNullOrWhiteSpace(name.Text) ||
-                    !decimal.TryParse(price.Text.Replace(',', '.'), NumberStyles.Number, CultureInfo.InvariantCulture, out parsedPrice) || parsedPrice < 0 ||
-                    !decimal.TryParse(tax.Text.Replace(',', '.'), NumberStyles.Number, CultureInfo.InvariantCulture, out parsedTax) || parsedTax < 0 || parsedTax > 100)
-                { args.Cancel = true; error.Text = T("Внесете назив, ненегативен износ и ДДВ од 0 до 100%.", "Enter a name, nonnegative amount and VAT from 0 to 100%."); }
-            };
-            if (await dialog.ShowAsync() != ContentDialogResult.Primary) return;
-            string description = name.Text.Trim();
-            // The edited item is saved as a new record whose ID comes from the description, not as
-            // an update of the old row; its product row uses ten times that ID, e.g. 37 gives 370.
-            long cloneId = TaxItemId(record.Description), cloneProductId = cloneId * 10,
-                revisionGroupId = _connection.AsInteger(item["SYS_MODIFY_GROUP_ID"], record.SYS_MODIFY_GROUP_ID);
-            Dictionary<string, object> clone = new()
-            {
-                ["id"] = cloneId, ["description"] = description, ["description_en"] = record.Description_EN,
-                ["description_mk"] = item["Description_MK"]?.ToString() ?? "", ["description_al"] = record.Description_AL,
-                ["pdv"] = parsedTax, ["cenovnik_cena"] = parsedPrice, ["active_from_D"] = DateTime.Today,
-                ["register_ID"] = 1M, ["added_by_USER_ID"] = UserId('N').ToString(CultureInfo.InvariantCulture),
-                ["SYS_MODIFY_GROUP_ID"] = revisionGroupId,
-                ["MO_Products"] = new[] { new Dictionary<string, object> {
-                    ["id"] = cloneProductId, ["MO_ID"] = SelectedBuildingId.Value, ["measureunit"] = null,
-                    ["moneyvalue"] = null, ["MO_Type_Of_Product_ID"] = (byte)(SelectedBuildingId == 1 ? 11 : 144),
-                    ["MO_Product_Price"] = parsedPrice, ["MO_Product_Price_Calc"] = parsedPrice,
-                    ["MO_Product_Price_Calc_Alter"] = parsedPrice,
-                    ["Cenovnik_Payment_Method_ID_Calc"] = (byte?)null, ["Cenovnik_Payment_Method_ID_Calc_Alter"] = (byte?)null,
-                    ["Cenovnik_Payment_Method_ID_Payment"] = (byte?)null, ["Cenovnik_Payment_Method_ID_Payment_Alter"] = (byte?)null,
-                    ["SYS_MODIFY_GROUP_ID"] = revisionGroupId, ["IsA4"] = false } }
-            };
-            try
-            {
-                Data_Managed_Object objectGateway = new();
-                await objectGateway.InsertCatalogItemAsync(_connection, clone).ConfigureAwait(true);
-                JObject savedRow = new(
-                    new JProperty("id", cloneId),
-                    new JProperty("tax_item_id", cloneId),
-                    new JProperty("MO_id", SelectedBuildingId.Value),
-                    new JProperty("mo_type_of_product_id", ((Dictionary<string, object>[])clone["MO_Products"])[0]["MO_Type_Of_Product_ID"]));
-                JObject savedProduct = new()
-                {
-                    ["id"] = cloneProductId,
-                    ["MO_id"] = SelectedBuildingId.Value,
-                    ["measureunit"] = null,
-                    ["tax_item_id"] = cloneId,
-                    ["tax_item_name"] = description,
-                    ["tax_item_vat"] = parsedTax,
-                    ["aflag"] = null,
-                    ["mo_product_price"] = parsedPrice,
-                    ["mo_product_price_calc"] = parsedPrice,
-                    ["mo_product_price_calc_alter"] = parsedPrice,
-                    ["cenovnik_payment_method_id_calc"] = null,
-                    ["cenovnik_payment_method_id_calc_alter"] = null,
-                    ["cenovnik_payment_method_id_payment"] = null,
-                    ["cenovnik_payment_method_id_payment_alter"] = null,
-                    ["sys_modify_group_id"] = revisionGroupId
-                };
-                // The row is added only if it is not already there, so saving the same definition
-                // again does not add a duplicate.
-                if (!_mutableProducts.Any(row => _connection.AsInteger(row["id"]) == cloneId))
-                {
-                    _mutableProducts.Add(savedRow);
-                }
-                // Any earlier product with the clone ID is removed before the new one is added, so
-                // the list holds one entry per ID.
-                _independentTaxProducts = _independentTaxProducts
-                    .Where(row => _connection.AsInteger(row["id"]) != cloneId)
-                    .Append(savedProduct)
-                    .ToList();
-                CurrentCatalogRevisionGroupId = revisionGroupId;
-                // Resetting the load version and item name makes the next catalog load rebuild
-                // instead of reusing the cached result.
-                _objectCatalogLoadVersion = -1;
-                _objectCatalogLoadedItemName = "";
-                SetStatus(F("Дефиницијата е ажурирана. Ажурираниот запис има нов ID: {0}.", "The definition was updated. The updated record has a new ID: {0}.", cloneId));
-                // In view 63 the rows are rebuilt in place, and the filter is cleared and then set
-                // again so its change handler runs again; the selected tax item is then restored.
-                if (SelectedCouncilIndex == 63)
-                {
-                    var filter = SelectedTaxItemFilterName;
-                    var selected = SelectedTaxItemId;
-                    BuildManagedObjectRows();
-                    if (filter is { Length: > 0 })
-                    {
-                        SelectedTaxItemIncludeRevisedDefinitions = false;
-                        SelectedTaxItemFilterName = "";
-                        SelectedTaxItemFilterName = filter;
-                    }
-                    SelectedTaxItemId = selected;
-                }
-                else await LoadProductCatalogAsync();
-            }
-            catch (Exception ex) { SetStatus(F("Ажурирањето не е извршено: {0}", "The update was not performed: {0}", ex.Message), true); }
-        }
-
-        /// <summary>
-        /// Returns true only when Yes is pressed; closing with Escape counts as No.
-        /// </summary>
-        private async Task<bool> ConfirmAsync(string message)
-        {
-            ContentDialog dialog = new()
-            {
-                XamlRoot = ((UIElement)this).XamlRoot,
-                Title = "VelriMex 2",
-                Content = message,
-                PrimaryButtonText = T("Да", "Yes"),
-                CloseButtonText = T("Не", "No")
-            };
-            return await dialog.ShowAsync() == ContentDialogResult.Primary;
-        }
-
         private async void OpenBuildingPrompt(JObject records)
         {
-            int id = _connection.AsInteger(records["id"]);
-            int type = _connection.AsInteger(records["mo_type_id"]);
+            int id = Integer(records, "id");
+            int type = Integer(records, "mo_type_id");
             string name = records["name"]?.ToString() ?? "";
 
             SetStatus(T("Се ги вчитуваат карактеристиките на зградата...", "Loading building characteristics..."));
-            Data_Managed_Object managedObject = new();
             using CancellationTokenSource managedObjectCancellation = new(TimeSpan.FromSeconds(15));
             // The read is cancelled after 15 seconds; when no row is returned, the card is built
             // from the list row with only ID, name and type.
-            ReadOnlyCollection<Managed_Object> selected = await managedObject.ReadAsync(
-                _connection, id.ToString(CultureInfo.InvariantCulture), cancellationToken: managedObjectCancellation.Token).ConfigureAwait(true);
+            IReadOnlyList<Managed_Object> selected = await _gateway.ReadTableAsync<Managed_Object>(
+                _connection, "managed_objects", "id = " + id.ToString(CultureInfo.InvariantCulture), cancellationToken: managedObjectCancellation.Token).ConfigureAwait(true);
             Managed_Object building = selected.FirstOrDefault() ?? new Managed_Object
             {
                 ID = id,

@@ -112,7 +112,7 @@ public sealed partial class VelriMexModuleView : UserControl
         var dialog = new ContentDialog { XamlRoot = xamlRoot, Title = building == null ? T("Регистрација на зграда", "Building registration") : T("Измени зграда", "Edit building"), Content = new ScrollViewer { Content = content, MaxHeight = 560 }, PrimaryButtonText = T("Зачувај", "Save"), CloseButtonText = T("Откажи", "Cancel"), DefaultButton = ContentDialogButton.Primary };
         BuildingFieldsResult? validatedValues = null;
         bool submittedWithEnter = false;
-        dialog.PrimaryButtonClick += (_, args) =>
+        dialog.PrimaryButtonClick += (sender, args) =>
         {
             // Errors are cleared before each Save attempt, so a field fixed since the last attempt
             // does not keep an old error mark.
@@ -146,7 +146,12 @@ public sealed partial class VelriMexModuleView : UserControl
             // Enter submission the dialog is allowed to close, the error goes to the status line,
             // and the caller receives null.
             if (error != null) { if (reportStatus != null) _ = reportStatus(error, true); args.Cancel = !submittedWithEnter; return; }
-            validatedValues = fields;
+            // The floors and year were checked above; an empty box gives 0 (not set).
+            validatedValues = fields with
+            {
+                Floors = int.TryParse(floors.Text.Trim(), NumberStyles.None, CultureInfo.InvariantCulture, out var floorCount) ? floorCount : 0,
+                ConstructionYear = int.TryParse(constructionYear.Text.Trim(), NumberStyles.None, CultureInfo.InvariantCulture, out var builtYear) ? builtYear : 0
+            };
         };
         // Each key handler records Enter only while Save is enabled. This keeps Enter from
         // submitting in cases where the Save button itself could not be used.

@@ -16,7 +16,6 @@ namespace BrileTra.Views;
 
 public sealed partial class VelriMexModuleView : UserControl
 {
-    readonly Dictionary<int, BuildingAuditResult> _buildingAudits = new();
     readonly TextBlock _buildingAuditLaw = new() { TextWrapping = TextWrapping.Wrap };
 
     public VelriMexModuleView(LocalizationService localization, User_Connection connection, string section)
@@ -24,6 +23,79 @@ public sealed partial class VelriMexModuleView : UserControl
         _localization = localization;
         _connection = connection;
         _section = section;
+        // The controls every section shares, in their plainest form; BuildLayout and the
+        // section's Configure* methods arrange and style them.
+        _toolbar = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, VerticalAlignment = VerticalAlignment.Center };
+        _list = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _overviewCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
+        _buildingCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
+        _residentCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
+        _buildingViewTools = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
+        _buildingSearch = new AutoSuggestBox { Width = 240 };
+        _buildingSort = new ComboBox { MinWidth = 110 };
+        _buildingDirection = new ComboBox { MinWidth = 120 };
+        _residentViewTools = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
+        _residentSearch = new AutoSuggestBox { Width = 240 };
+        _residentSort = new ComboBox { MinWidth = 110 };
+        _residentDirection = new ComboBox { MinWidth = 120 };
+        _residentStatusFilter = new ComboBox { MinWidth = 130 };
+        _standardItemViewTools = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
+        _standardItemSearch = new AutoSuggestBox { Width = 240 };
+        _standardItemStatusFilter = new ComboBox { MinWidth = 130 };
+        _standardItemTables = new Grid { RowSpacing = 12 };
+        _standardItemList = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _standardItemBuildingsList = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _standardItemHeaders = new List<TextBlock>();
+        _standardItemBuildingHeaders = new List<TextBlock>();
+        _invoiceViewTools = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
+        _invoiceSearch = new AutoSuggestBox { Width = 240 };
+        _invoiceSort = new ComboBox { MinWidth = 110 };
+        _invoiceDirection = new ComboBox { MinWidth = 120 };
+        _invoiceTables = new Grid { RowSpacing = 12 };
+        _invoiceList = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _invoiceItemsList = new ListView { SelectionMode = ListViewSelectionMode.None };
+        _invoiceHeaders = new List<TextBlock>();
+        _invoiceItemHeaders = new List<TextBlock>();
+        _financeTable = new Grid();
+        _financeList = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _financeSortHeaders = new List<Button>();
+        _fundTable = new Grid();
+        _fundList = new ListView { SelectionMode = ListViewSelectionMode.Single };
+        _fundSortHeaders = new List<Button>();
+        _overviewLabels = new List<TextBlock>();
+        _status = new TextBlock { TextWrapping = TextWrapping.Wrap };
+        _busy = new ProgressRing { Width = 24, Height = 24, IsActive = false };
+        _buildingPicker = new ComboBox { MinWidth = 220 };
+        _buildingSelector = new Button();
+        _invoiceBuildingSelector = new Button();
+        _buildingSelectorText = new TextBlock();
+        _invoiceBuildingSelectorText = new TextBlock();
+        _month = new NumberBox { Minimum = 1, Maximum = 12, SpinButtonPlacementMode = NumberBoxSpinButtonPlacementMode.Compact };
+        _year = new NumberBox { Minimum = 2000, Maximum = 2100, SpinButtonPlacementMode = NumberBoxSpinButtonPlacementMode.Compact };
+        _fromDate = new RootDatePickerButton();
+        _toDate = new RootDatePickerButton();
+        _fromDateLabel = new TextBlock { VerticalAlignment = VerticalAlignment.Center };
+        _toDateLabel = new TextBlock { VerticalAlignment = VerticalAlignment.Center };
+        _financeBuildingSelector = new Button();
+        _financeResidentSelector = new Button();
+        _financeBuildingSelectorText = new TextBlock();
+        _financeResidentSelectorText = new TextBlock();
+        // The lists start empty, so filters that run while the controls are set up find no rows
+        // rather than no list.
+        _records = new List<object>();
+        _buildings = new List<Managed_Object>();
+        _residents = new List<Resident>();
+        _invoiceRecords = new List<JObject>(); _visibleInvoiceRecords = new List<JObject>();
+        _financePayments = new List<JObject>(); _visibleFinancePayments = new List<JObject>();
+        _fundRows = new List<JObject>(); _selectedInvoiceItems = new List<JObject>();
+        _standardItems = new List<JObject>(); _visibleStandardItems = new List<JObject>();
+        _standardItemMaps = new List<JObject>(); _visibleStandardItemBuildingMaps = new List<JObject>();
+        _standardItemScopeSettings = new List<JObject>();
+        _buildingBankAccountCounts = new Dictionary<int, int>();
+        _residentCharged = new Dictionary<int, decimal>(); _residentDischarged = new Dictionary<int, decimal>();
+        // The card grids start with the five and four columns BuildLayout gives them.
+        _buildingColumnCount = 5;
+        _residentColumnCount = 4;
         Content = BuildLayout();
         ConfigureToolbar();
         // Sizing runs before the awaited refresh, so the tables have their height before data

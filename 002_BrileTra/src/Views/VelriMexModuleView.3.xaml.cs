@@ -20,7 +20,6 @@ using Windows.UI.Notifications;
 using WinRT.Interop;
 using root;
 using Microsoft.Win32;
-using GatewayUserInfo = BrileTra.Infrastructure.RootGateway.UserInfo;
 using MgrSqlUser = root.MGR.SQL.User;
 using MetaSqlUser = root.META.SQL.User;
 

@@ -261,11 +261,11 @@ namespace BrileTra.Views
             var selectedId = _selectedStandardItem == null ? 0 : Integer(_selectedStandardItem, "id");
             // Reads the three tables in one batch. Rows(0..2) follow the order of the queries
             // given here, so reordering them would mix up the results.
-            var batch = await _gateway.ReadTablesAsync(_connection,
-                new TableReadQuery("common_invoice_items", filter: "", columns: "name, id"),
-                new TableReadQuery("common_invoice_items_map", filter: "", columns: "object_id, item_id"),
+            var batch = await _gateway.ReadTablesAsync(_connection, new[] {
+                new TableReadQuery("common_invoice_items", Filter: "", Order: "name, id"),
+                new TableReadQuery("common_invoice_items_map", Filter: "", Order: "object_id, item_id"),
                 new TableReadQuery("my_settings",
-                    filter: "section='velrimex.billing' and key0 like 'velrimex.standard_item.%.amount_scope'"));
+                    Filter: "section='velrimex.billing' and key0 like 'velrimex.standard_item.%.amount_scope'") });
             _standardItems = batch.Rows(0).ToList();
             _standardItemMaps = batch.Rows(1).ToList();
             _standardItemScopeSettings = batch.Rows(2).ToList();
@@ -327,16 +327,23 @@ namespace BrileTra.Views
                         Padding = new Thickness(8, 9, 8, 9)
                     };
                     AddStandardItemTableColumns(row);
-                    AddTableCell(row, Integer(item, "id").ToString(CultureInfo.InvariantCulture), 0, align: TextAlignment.Left, highlight: _standardItemSearch.Text);
+                    AddTableCell(row, Integer(item, "id").ToString(CultureInfo.InvariantCulture), 0, alignment: TextAlignment.Left, highlightQuery: _standardItemSearch.Text);
                     AddTableCell(
                         row,
                         Text(item, "name"),
                         1,
-                        align: TextAlignment.Left,
-                        highlight: _standardItemSearch.Text);
-                    AddTableCell(row, Decimal(item, "price").ToString("N2", CultureInfo.CurrentCulture), 2, align: TextAlignment.Right);
-                    AddTableCell(row, Decimal(item, "tax").ToString("N2", CultureInfo.CurrentCulture) + "%", 3, align: TextAlignment.Right);
-                    AddTableCell(row, Text(item, "account"), 4, align: TextAlignment.Center);
+                        alignment: TextAlignment.Left,
+                        highlightQuery: _standardItemSearch.Text);
+                    // The item's definition (name, VAT group, price, measure) is edited from a
+                    // button at the end of the name cell.
+                    var editButton = StandardItemEditButton(item);
+                    editButton.HorizontalAlignment = HorizontalAlignment.Right;
+                    editButton.Padding = new Thickness(6, 2, 6, 2);
+                    Grid.SetColumn(editButton, 1);
+                    row.Children.Add(editButton);
+                    AddTableCell(row, Decimal(item, "price").ToString("N2", CultureInfo.CurrentCulture), 2, alignment: TextAlignment.Right);
+                    AddTableCell(row, Decimal(item, "tax").ToString("N2", CultureInfo.CurrentCulture) + "%", 3, alignment: TextAlignment.Right);
+                    AddTableCell(row, Text(item, "account"), 4, alignment: TextAlignment.Center);
                     var documentationButton = CreateDocumentationButton(item);
                     Grid.SetColumn(documentationButton, 5);
                     row.Children.Add(documentationButton);
@@ -347,7 +354,7 @@ namespace BrileTra.Views
                         row,
                         Boolean(item, "archived") ? T("Архивирана", "Archived") : T("Активна", "Active"),
                         7,
-                        !Boolean(item, "archived"), align: TextAlignment.Left);
+                        !Boolean(item, "archived"), alignment: TextAlignment.Left);
                     return row;
                 }).ToList();
                 // FindIndex returns -1 when the selected item is not among the visible rows, which

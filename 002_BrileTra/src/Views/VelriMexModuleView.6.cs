@@ -25,7 +25,6 @@ using Orientation = Microsoft.UI.Xaml.Controls.Orientation;
 using ProgressBar = Microsoft.UI.Xaml.Controls.ProgressBar;
 using ResultTextBox = Microsoft.UI.Xaml.Controls.TextBox;
 using SearchTextBox = Microsoft.UI.Xaml.Controls.TextBox;
-using BrileTraCommon = Common.Common;
 
 using PrintPgOrient = root.PrintPage_Orientation;
 namespace BrileTra.Views;
@@ -250,7 +249,7 @@ public sealed partial class VelriMexModuleView : UserControl
         }
         // Both name and address are set from the address field, so the building's name always
         // equals its address.
-        await _gateway.InsertAsync(_connection, "managed_objects", new() { ["name"] = fields.Address, ["address"] = fields.Address, ["number"] = fields.Number, ["city"] = fields.City, ["country"] = fields.Country, ["floors"] = fields.Floors, ["construction_year"] = fields.ConstructionYear, ["contact_person"] = fields.ContactPerson, ["phone"] = fields.Phone, ["email"] = fields.Email });
+        await _gateway.InsertAsync(_connection, "managed_objects", new Dictionary<string, object?> { ["name"] = fields.Address, ["address"] = fields.Address, ["number"] = fields.Number, ["city"] = fields.City, ["country"] = fields.Country, ["floors"] = fields.Floors, ["construction_year"] = fields.ConstructionYear, ["contact_person"] = fields.ContactPerson, ["phone"] = fields.Phone, ["email"] = fields.Email });
         await RefreshAsync();
     }
 
@@ -265,7 +264,7 @@ public sealed partial class VelriMexModuleView : UserControl
         {
             return;
         }
-        await _gateway.UpdateAsync(_connection, "managed_objects", building.ID, new() { ["name"] = fields.Address, ["address"] = fields.Address, ["number"] = fields.Number, ["city"] = fields.City, ["country"] = fields.Country, ["floors"] = fields.Floors, ["construction_year"] = fields.ConstructionYear, ["contact_person"] = fields.ContactPerson, ["phone"] = fields.Phone, ["email"] = fields.Email });
+        await _gateway.UpdateAsync(_connection, "managed_objects", building.ID, new Dictionary<string, object?> { ["name"] = fields.Address, ["address"] = fields.Address, ["number"] = fields.Number, ["city"] = fields.City, ["country"] = fields.Country, ["floors"] = fields.Floors, ["construction_year"] = fields.ConstructionYear, ["contact_person"] = fields.ContactPerson, ["phone"] = fields.Phone, ["email"] = fields.Email });
         await RefreshAsync();
     }
 
@@ -291,7 +290,7 @@ public sealed partial class VelriMexModuleView : UserControl
         {
             return;
         }
-        await _gateway.UpdateAsync(_connection, "managed_objects", building.ID, new()
+        await _gateway.UpdateAsync(_connection, "managed_objects", building.ID, new Dictionary<string, object?>
         {
             ["status"] = "archived",
             ["archived_user_id"] = _connection.User.ID,
@@ -346,7 +345,7 @@ public sealed partial class VelriMexModuleView : UserControl
         {
             throw new InvalidOperationException(T("Ставката е креирана без ID.", "The charge was created without an ID."));
         }
-        await _gateway.InsertAsync(_connection, "common_invoice_items_map", new() { ["object_id"] = building.ID, ["item_id"] = itemId, ["price"] = price, ["account"] = values[3] });
+        await _gateway.InsertAsync(_connection, "common_invoice_items_map", new Dictionary<string, object?> { ["object_id"] = building.ID, ["item_id"] = itemId, ["price"] = price, ["account"] = values[3] });
         SetStatus(T("Ставката е додадена.", "Charge added."), false);
     }
 
@@ -357,7 +356,7 @@ public sealed partial class VelriMexModuleView : UserControl
             return;
         }
         // Residents are added through the building's unit registry rather than directly here.
-        await OpenBuildingWindow(building).OpenUnitRegistryForResidentAsync();
+        await OpenBuildingWindow(building).OpenUnitRegistryForResidentAsync(null!);
         SetStatus(T("Новите лица се внесуваат во законскиот регистар на посебни делови.", "New people are entered in the statutory unit registry."), false);
     }
     private async Task AddStandardItemAsync() => await EditStandardItemDefinitionAsync();
@@ -369,7 +368,7 @@ public sealed partial class VelriMexModuleView : UserControl
         }
         // Flips the archived flag of the selected standard item, then reloads the list to show the
         // new state.
-        await _gateway.UpdateAsync(_connection, "common_invoice_items", Integer(item, "id"), new() { ["archived"] = Boolean(item, "archived") ? 0 : 1 });
+        await _gateway.UpdateAsync(_connection, "common_invoice_items", Integer(item, "id"), new Dictionary<string, object?> { ["archived"] = Boolean(item, "archived") ? 0 : 1 });
         await LoadStandardItemsAsync();
     }
 

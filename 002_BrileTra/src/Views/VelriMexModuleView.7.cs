@@ -343,9 +343,9 @@ public sealed partial class VelriMexModuleView : UserControl
         var uidList = string.Join(',', uids);
         // Payments and items for all found invoices are read in one call; Rows(0) and Rows(1)
         // follow the order of the queries given here.
-        var financeTables = await _gateway.ReadTablesAsync(_connection,
+        var financeTables = await _gateway.ReadTablesAsync(_connection, new[] {
             new TableReadQuery("managed_object_payments", $"uid in ({uidList}) and (archived is null or archived = 0)"),
-            new TableReadQuery("outgoing_invoice_items", $"uid in ({uidList}) and (archived is null or archived = 0)"));
+            new TableReadQuery("outgoing_invoice_items", $"uid in ({uidList}) and (archived is null or archived = 0)") });
         var payments = financeTables.Rows(0).GroupBy(item => Integer(item, "uid")).ToDictionary(group => group.Key, group => group.Sum(item => Decimal(item, "amount")));
         var items = financeTables.Rows(1);
         // Invoice total is the sum of quantity × price_out over its items, for example 2 × 150.00
@@ -512,7 +512,7 @@ public sealed partial class VelriMexModuleView : UserControl
             }
         }
         foreach (var box in boxes) panel.Children.Add(box);
-        var dialog = new ContentDialog { Title = title, Content = new ScrollViewer { Content = panel, MaxHeight = 520 }, PrimaryButtonText = T("Сними", "OK"), CloseButtonText = T("Откажи", "Cancel"), DefaultButton = ContentDialogButton.Primary };
+        var dialog = new ContentDialog { XamlRoot = XamlRoot, Title = title, Content = new ScrollViewer { Content = panel, MaxHeight = 520 }, PrimaryButtonText = T("Сними", "OK"), CloseButtonText = T("Откажи", "Cancel"), DefaultButton = ContentDialogButton.Primary };
         var primaryClicked = false;
         var cancelClicked = false;
         dialog.PrimaryButtonClick += (_, _) => primaryClicked = true;
@@ -538,6 +538,7 @@ public sealed partial class VelriMexModuleView : UserControl
             {
                 dialogInstance = new ContentDialog
                 {
+                    XamlRoot = XamlRoot,
                     Title = title,
                     Content = new ScrollViewer { Content = panel, MaxHeight = 520 },
                     PrimaryButtonText = T("Сними", "Save"),
@@ -604,7 +605,7 @@ public sealed partial class VelriMexModuleView : UserControl
     /// </summary>
     private async Task<bool> ConfirmAsync(string message)
     {
-        var dialog = new ContentDialog { Title = T("Потврда", "Confirmation"), Content = message, PrimaryButtonText = T("Да", "Yes"), CloseButtonText = T("Не", "No"), DefaultButton = ContentDialogButton.Close };
+        var dialog = new ContentDialog { XamlRoot = XamlRoot, Title = T("Потврда", "Confirmation"), Content = message, PrimaryButtonText = T("Да", "Yes"), CloseButtonText = T("Не", "No"), DefaultButton = ContentDialogButton.Close };
         var result = false;
         dialog.PrimaryButtonClick += (_, _) => result = true;
         try
@@ -620,7 +621,7 @@ public sealed partial class VelriMexModuleView : UserControl
             ContentDialog? dialogInstance = null;
             void CreateDialog()
             {
-                dialogInstance = new ContentDialog { Title = T("Бирање", "Choose"), Content = message, PrimaryButtonText = T("Так", "Yes"), CloseButtonText = T("Не", "No"), DefaultButton = ContentDialogButton.Close };
+                dialogInstance = new ContentDialog { XamlRoot = XamlRoot, Title = T("Бирање", "Choose"), Content = message, PrimaryButtonText = T("Так", "Yes"), CloseButtonText = T("Не", "No"), DefaultButton = ContentDialogButton.Close };
                 dialogInstance.PrimaryButtonClick += (_, _) => result = true;
                 tasks.Add(dialogInstance.ShowAsync().AsTask());
             }

@@ -182,7 +182,7 @@ public sealed partial class VelriMexModuleView : UserControl
             AutomationProperties.SetName(openButton, T("Отвори зграда", "Open building") + " " + building.Name);
             // The Click handler queues the workspace opening on the dispatcher instead of running
             // it inside the click event. The returned task is discarded.
-            openButton.Click += (_, _) => DispatcherQueue.TryEnqueue(() => _ = OpenBuildingWorkspaceWindow(building));
+            openButton.Click += (_, _) => DispatcherQueue.TryEnqueue(() => OpenBuildingWorkspaceWindow(building));
             Grid.SetColumn(nameText, 1);
             Grid.SetColumn(openButton, 1);
             panel.Children.Add(openButton);
@@ -268,7 +268,7 @@ public sealed partial class VelriMexModuleView : UserControl
                 // Marking the double tap handled stops it from bubbling to parent elements once
                 // the workspace has been asked to open.
                 args.Handled = true;
-                _ = OpenBuildingWorkspaceWindow(building);
+                OpenBuildingWorkspaceWindow(building);
             };
             // Cards fill rows left to right. With 3 columns, index 7 goes to row 7/3 = 2, column
             // 7%3 = 1.

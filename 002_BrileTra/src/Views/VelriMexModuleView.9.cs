@@ -276,7 +276,7 @@ public sealed partial class VelriMexModuleView : UserControl
     }
 
     private TextBlock HighlightedText(string value, string query, double fontSize,
-        Windows.UI.Text.FontWeight fontWeight, Brush? foreground)
+        Windows.UI.Text.FontWeight fontWeight, Brush? foreground = null)
     {
         var safeValue = value ?? string.Empty;
         var text = new TextBlock { FontSize = fontSize, FontWeight = fontWeight };
@@ -500,7 +500,7 @@ public sealed partial class VelriMexModuleView : UserControl
         IsEnabled = !value;
     }
 
-    private void SetStatus(string message, bool error)
+    private void SetStatus(string message, bool error = false)
     {
         _status.Text = message;
         _status.Foreground = ThemePalette.Brush(this, error ? "VelriMexErrorBrush" : "VelriMexMutedTextBrush");

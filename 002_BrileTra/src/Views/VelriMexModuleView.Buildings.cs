@@ -1,6 +1,6 @@
 using BrileTra.Controls;
 using BrileTra.Infrastructure;
-using BrileTra.Infrastructure.Api;
+using root;
 using BrileTra.Models;
 using BrileTra.Services;
 using Microsoft.UI;
@@ -237,13 +237,13 @@ public sealed partial class VelriMexModuleView
                 : Math.Round(constructionYear.Value);
             // The two fields are saved by separate calls, so if the second fails the first may
             // already be stored on the server while the card still shows the old values.
-            var savedFloors = await Module.UpdateObjectValue(building, "Floors", floorsValue);
-            var savedYear = await Module.UpdateObjectValue(building, "Construction_Year", yearValue);
+            var savedFloors = await UpdateBuildingValueAsync(building, "floors", floorsValue);
+            var savedYear = await UpdateBuildingValueAsync(building, "construction_year", yearValue);
             // The card text is only updated after both saves report success, so the card never
             // shows values the server did not confirm.
             if (!savedFloors.Success || !savedYear.Success)
             {
-                await ShowInfoAsync(LocalizationService.Text(
+                await ShowInfoAsync(T(
                     "Записът на промените не беше потвърден от сървъра. Проверете връзката и опитайте отново.",
                     "The changes were not confirmed by the server. Check the connection and try again."));
                 // The flyout stays open on failure so the user can retry without retyping.

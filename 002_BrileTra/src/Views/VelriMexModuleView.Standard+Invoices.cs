@@ -327,10 +327,10 @@ namespace BrileTra.Views
                     var resident = _residents.FirstOrDefault(item => item.ID == Integer(invoice, "client_id"));
                     bool paid = IsPaidInvoice(invoice);
                     var row = CreateTableRow(false);
-                    AddTableCell(row, "#" + Integer(invoice, "number"), 0, search: _invoiceSearch.Text);
-                    AddTableCell(row, Date(invoice, "date").ToString("dd.MM.yyyy", CultureInfo.CurrentCulture), 1, search: _invoiceSearch.Text);
-                    AddTableCell(row, resident?.Display_Name ?? Integer(invoice, "client_id").ToString(CultureInfo.CurrentCulture), 2, search: _invoiceSearch.Text);
-                    AddTableCell(row, paid ? T("Платена", "paid") : T("Неплатена", "unpaid"), 3, paid, search: _invoiceSearch.Text);
+                    AddTableCell(row, "#" + Integer(invoice, "number"), 0, highlightQuery: _invoiceSearch.Text);
+                    AddTableCell(row, Date(invoice, "date").ToString("dd.MM.yyyy", CultureInfo.CurrentCulture), 1, highlightQuery: _invoiceSearch.Text);
+                    AddTableCell(row, resident?.Display_Name ?? Integer(invoice, "client_id").ToString(CultureInfo.CurrentCulture), 2, highlightQuery: _invoiceSearch.Text);
+                    AddTableCell(row, paid ? T("Платена", "paid") : T("Неплатена", "unpaid"), 3, paid, highlightQuery: _invoiceSearch.Text);
                     return row;
                 }).ToList();
                 _invoiceList.SelectedIndex = _selectedInvoice is null

@@ -29,7 +29,6 @@ namespace BrileTra.Views
         bool _buildingAuditCurrent;
         bool _buildingAuditPrepared;
         DateTime? _buildingAuditCaptured;
-        readonly TextBlock _buildingAuditLaw;
         /// <summary>
         /// Builds the legal note. The "Loaded" line appears only after a snapshot has been captured
         /// at least once. The "refresh required" suffix is added whenever the last refresh failed,
@@ -57,11 +56,11 @@ namespace BrileTra.Views
                 {
                     await _gateway.EnsureBuildingRegistryAsync(_connection);
                      await _gateway.EnsureGovernanceAsync(_connection);
-                    await _gateway.HousingAsync(_connection, "portfolio_prepare");
+                    await _gateway.HousingAsync(_connection, "portfolio_prepare", 0);
                     _buildingAuditPrepared = true;
                 }
                 // The snapshot is fetched on every refresh, even when preparation was skipped.
-                raw = await _gateway.HousingAsync(_connection, "portfolio_snapshot");
+                raw = await _gateway.HousingAsync(_connection, "portfolio_snapshot", 0);
                 // Snapshot parsing and the per-building analysis run off the UI thread. Only the
                 // results are applied to fields and controls after the await.
                 var parsed = await Task.Run(() =>
@@ -149,7 +148,7 @@ namespace BrileTra.Views
         const string ActiveFinancialRecordFilter = "(archived is null or archived = 0)";
         readonly LocalizationService _localization;
         readonly User_Connection _connection;
-        readonly RootGateway _gateway;
+        readonly RootGateway _gateway = new();
         readonly string _section;
         readonly StackPanel _toolbar;
         readonly ListView _list;

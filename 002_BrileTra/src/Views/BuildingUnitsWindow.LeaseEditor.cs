@@ -1,0 +1,61 @@
+using BrileTra.Models;
+using Microsoft.UI.Xaml.Documents;
+
+namespace BrileTra.Views;
+
+public sealed partial class BuildingUnitsWindow
+{
+    /// <summary>
+    /// The captured state of the lease editor (ShowLeaseEditorAsync, run by pl) and the short
+    /// names its decompiled body calls, each standing for one of the named members in
+    /// BuildingUnitsWindow.2.cs.
+    /// </summary>
+    private sealed partial class LeaseEditorContext
+    {
+        public BuildingUnitsWindow eet = null!;
+        public BuildingUnitPartyRecord tenant = null!;
+        public BuildingUnitLeaseRecord lease = null!;
+        public TextBox contractNumberBox = null!;
+        public TextBox documentReferenceBox = null!;
+        public CalendarDatePicker leaseStartBox = null!;
+        public CalendarDatePicker leaseEndBox = null!;
+        public ComboBox municipalStatusBox = null!;
+        public CalendarDatePicker municipalDateBox = null!;
+        public TextBox municipalReferenceBox = null!;
+        public TextBlock validationText = null!;
+        public Border validationPanel = null!;
+        public TextBlock referenceStatus = null!;
+        public List<Action> indicators = new();
+        public Func<BuildingUnitLeaseRecord, string>? eev;
+        public Func<BuildingUnitLeaseRecord, bool>? eew;
+
+        /// <summary>Gives the field a header with a star that shows while it is required and turns green once valid.</summary>
+        internal void eex(Control field, string label, Func<bool> required, Func<bool> valid)
+        {
+            var indicator = new RequiredFieldIndicator { context = this, field = field, required = required, valid = valid, star = new Run(), header = new TextBlock() };
+            indicator.header.Inlines.Add(new Run { Text = label });
+            indicator.header.Inlines.Add(indicator.star);
+            switch (field)
+            {
+                case TextBox text: text.Header = indicator.header; break;
+                case CalendarDatePicker date: date.Header = indicator.header; break;
+                case ComboBox choice: choice.Header = indicator.header; break;
+            }
+            indicators.Add(indicator.Refresh);
+        }
+
+        internal bool eey() => IsSubmitted();
+        internal bool eez() => HasContractNumber();
+        internal bool efa() => HasLeaseStart();
+        internal bool efb() => HasMunicipalDate();
+        internal bool efc() => HasMunicipalReference();
+        internal void efd() => RefreshIndicators();
+        internal void efe(object sender, TextChangedEventArgs e) => OnTextChanged(sender, e);
+        internal void eff(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) => OnLeaseDateChanged(sender, e);
+        internal void efg(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) => OnMunicipalDateChanged(sender, e);
+        internal void efh(object sender, SelectionChangedEventArgs e) => OnStatusChanged(sender, e);
+        internal void efi() => UpdateReferenceStatus();
+        internal void efj(object sender, TextChangedEventArgs e) => OnDocumentReferenceChanged(sender, e);
+        internal void efl(ContentDialog sender, ContentDialogButtonClickEventArgs args) => OnPrimaryButtonClick(sender, args);
+    }
+}

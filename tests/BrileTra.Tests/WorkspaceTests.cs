@@ -1,0 +1,280 @@
+using BrileTra.Infrastructure;
+using Newtonsoft.Json.Linq;
+using root;
+
+namespace BrileTra.Tests;
+
+/// <summary>
+/// The company workspace's sections (dashboard, company settings, user profile, building
+/// requirements) against the stand-in command server: each job through the gateway calls its
+/// section makes, then the rules those calls rest on.
+/// </summary>
+public class WorkspaceTests
+{
+    private const string ActiveRecordFilter = "(status is null or status <> 'archived')";
+    private readonly RootGateway _gateway = new();
+
+    private async Task<int> AddBuildingAsync(User_Connection company, string address)
+        => (await _gateway.InsertAsync(company, "managed_objects", new Dictionary<string, object?>
+        {
+            ["name"] = address, ["address"] = address, ["number"] = "12", ["city"] = "Скопје", ["country"] = "MK",
+            ["floors"] = 5, ["construction_year"] = 1985
+        })).Last_Insert_ID!.Value;
+
+    /// <summary>An issued invoice of the building: one item of the given amount.</summary>
+    private async Task<int> AddInvoiceAsync(User_Connection company, int building, int uid, decimal amount)
+    {
+        await _gateway.InsertAsync(company, "outgoing_invoices", new Dictionary<string, object?>
+        {
+            ["uid"] = uid, ["number"] = uid % 1000, ["date"] = DateTime.Today, ["subject_id"] = building,
+            ["status"] = "issued", ["total_amount"] = amount, ["payment_status"] = "unpaid"
+        });
+        await _gateway.InsertAsync(company, "outgoing_invoice_items", new Dictionary<string, object?>
+        {
+            ["uid"] = uid, ["name"] = "Одржување", ["quantity"] = 1m, ["price_out"] = amount, ["subject_id"] = building
+        });
+        return uid;
+    }
+
+    private async Task<IEnumerable<string?>> PortfolioNamesAsync(User_Connection company)
+        => ((JArray)(await _gateway.HousingAsync(company, "portfolio_snapshot", 0))["managed_objects"]!)
+            .OfType<JObject>().Select(row => row.Value<string>("name"));
+
+    [Fact]
+    public async Task Buildings_are_created_edited_and_archived_in_the_portfolio()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        await _gateway.HousingAsync(company, "portfolio_prepare", 0);
+
+        var id = await AddBuildingAsync(company, "Партизанска");
+        Assert.Contains("Партизанска", await PortfolioNamesAsync(company));
+
+        await _gateway.UpdateAsync(company, "managed_objects", id, new Dictionary<string, object?> { ["name"] = "Илинденска", ["address"] = "Илинденска" });
+        Assert.Equal(new[] { "Илинденска" }, await PortfolioNamesAsync(company));
+
+        await _gateway.UpdateAsync(company, "managed_objects", id, new Dictionary<string, object?> { ["status"] = "archived", ["archived_time"] = DateTime.Now });
+        Assert.Empty(await PortfolioNamesAsync(company));
+    }
+
+    [Fact]
+    public async Task Residents_are_listed_with_their_building()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        await _gateway.InsertAsync(company, "residents", new Dictionary<string, object?> { ["object_id"] = building, ["name"] = "Ана", ["surname"] = "Петрова", ["house_number"] = "3" });
+
+        var batch = await _gateway.ReadTablesAsync(company, new[]
+        {
+            new TableReadQuery("managed_objects", ActiveRecordFilter, "name"),
+            new TableReadQuery("residents", "", "object_id, house_number, surname, name")
+        });
+
+        var resident = Assert.Single(batch.Rows<Resident>(1));
+        Assert.Equal(building, resident.Object_ID);
+        Assert.Equal("3", resident.House_Number);
+    }
+
+    [Fact]
+    public async Task Standard_item_is_created_edited_archived_and_mapped_to_a_building()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var item = (await _gateway.InsertAsync(company, "common_invoice_items", new Dictionary<string, object?>
+        { ["name"] = "Лифт", ["price"] = 300m, ["tax"] = 0m, ["vat_code"] = "0", ["unit"] = "unit", ["archived"] = 0, ["is_documented"] = 0 })).Last_Insert_ID!.Value;
+
+        await _gateway.UpdateAsync(company, "common_invoice_items", item, new Dictionary<string, object?> { ["name"] = "Одржување лифт", ["price"] = 254.24m, ["tax"] = 18m, ["vat_code"] = "1" });
+        await _gateway.UpdateAsync(company, "common_invoice_items", item, new Dictionary<string, object?> { ["archived"] = 1 });
+        var map = (await _gateway.InsertAsync(company, "common_invoice_items_map", new Dictionary<string, object?> { ["object_id"] = building, ["item_id"] = item, ["price"] = 254.24m })).Last_Insert_ID!.Value;
+
+        var stored = (await _gateway.ReadRowsAsync(company, "common_invoice_items", "id = " + item)).Single();
+        Assert.Equal(("Одржување лифт", 254.24m, 18m, true), (stored.Value<string>("name"), stored.Value<decimal>("price"), stored.Value<decimal>("tax"), stored.Value<bool>("archived")));
+        Assert.Equal(building, (await _gateway.ReadRowsAsync(company, "common_invoice_items_map", "item_id = " + item)).Single().Value<int>("object_id"));
+
+        await _gateway.DeleteAsync(company, "common_invoice_items_map", map);
+        Assert.Empty(await _gateway.ReadRowsAsync(company, "common_invoice_items_map", "item_id = " + item));
+    }
+
+    [Fact]
+    public async Task Invoice_is_listed_and_cancelled_with_its_reason_kept()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var uid = await AddInvoiceAsync(company, building, 7001, 1200m);
+        var today = DateTime.Today.ToString("yyyy-MM-dd");
+        Assert.Single(await _gateway.ReadRowsAsync(company, "outgoing_invoices", $"date between '{today}' and '{today}' and {ActiveRecordFilter}"));
+
+        await _gateway.DeleteInvoiceAsync(company, uid, " Погрешен износ ");
+
+        var invoice = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + uid)).Single();
+        Assert.Equal(("cancelled", "Погрешен износ"), (invoice.Value<string>("status"), invoice.Value<string>("cancellation_reason")));
+        var audit = (await _gateway.ReadRowsAsync(company, "managed_object_invoice_audit", "invoice_uid = " + uid)).Single();
+        Assert.Equal(("cancelled", building), (audit.Value<string>("action"), audit.Value<int>("object_id")));
+    }
+
+    [Fact]
+    public async Task Invoice_cancellation_is_refused_without_a_reason_and_once_posted()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var uid = await AddInvoiceAsync(company, building, 7002, 1200m);
+
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.DeleteInvoiceAsync(company, uid, "  "));
+
+        var invoice = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + uid)).Single();
+        await _gateway.PostPaymentAsync(company, invoice, 5, DateTime.Today, 100m);
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.DeleteInvoiceAsync(company, uid, "Погрешен износ"));
+        Assert.Equal("issued", (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + uid)).Single().Value<string>("status"));
+    }
+
+    [Fact]
+    public async Task Finance_posting_is_listed_and_unposted()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var uid = await AddInvoiceAsync(company, building, 7003, 1200m);
+        var invoice = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + uid)).Single();
+
+        await _gateway.PostPaymentAsync(company, invoice, 12, DateTime.Today, 500m, "налог 1");
+        var posting = Assert.Single(await _gateway.ReadRowsAsync(company, "managed_object_payments", "(archived is null or archived = 0)"));
+        Assert.Equal((uid, 12, 500m), (posting.Value<int>("uid"), posting.Value<int>("bank_statement_id"), posting.Value<decimal>("amount")));
+
+        await _gateway.UnpostFundPaymentAsync(company, uid, 12, DateTime.Today, building);
+
+        Assert.Empty(await _gateway.ReadRowsAsync(company, "managed_object_payments", "(archived is null or archived = 0)"));
+        var settled = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + uid)).Single();
+        Assert.Equal((0m, "unpaid"), (settled.Value<decimal>("paid_amount"), settled.Value<string>("payment_status")));
+    }
+
+    [Fact]
+    public async Task Fund_balance_follows_payments_and_a_payout()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var invoice = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + await AddInvoiceAsync(company, building, 7004, 1200m))).Single();
+        await _gateway.PostPaymentAsync(company, invoice, 1, DateTime.Today, 1200m);
+
+        await _gateway.AddFundPayoutAsync(company, building, DateTime.Today, "Ф-1", "Поправка на лифт", 450m, "", company.User.ID, company.User.Display_Name);
+
+        var fund = Assert.Single(await _gateway.ReadFundAsync(company, DateTime.Today.AddDays(-1), DateTime.Today));
+        Assert.Equal((1200m, 1200m, 450m, 750m), (fund.Value<decimal>("charged_fund"), fund.Value<decimal>("paid_fund"), fund.Value<decimal>("payout_fund"), fund.Value<decimal>("available_fund")));
+    }
+
+    [Fact]
+    public async Task Fund_payout_is_refused_without_an_amount()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AddFundPayoutAsync(company, building, DateTime.Today, "Ф-1", "Поправка", 0m, "", company.User.ID, company.User.Display_Name));
+    }
+
+    [Fact]
+    public async Task Period_totals_count_the_invoices_and_payments_of_the_period()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        await AddInvoiceAsync(company, building, 7005, 1000m);
+        var paid = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + await AddInvoiceAsync(company, building, 7006, 400m))).Single();
+        await _gateway.PostPaymentAsync(company, paid, 3, DateTime.Today, 400m);
+        var today = DateTime.Today.ToString("yyyy-MM-dd");
+
+        var invoices = await _gateway.ReadRowsAsync(company, "outgoing_invoices", $"date between '{today}' and '{today}' and {ActiveRecordFilter}");
+        var items = await _gateway.ReadRowsAsync(company, "outgoing_invoice_items", $"uid in ({string.Join(',', invoices.Select(i => i.Value<int>("uid")))}) and (archived is null or archived = 0)");
+        var payments = await _gateway.ReadRowsAsync(company, "managed_object_payments", $"date between '{today}' and '{today}' and (archived is null or archived = 0)");
+
+        var charged = items.Sum(item => item.Value<decimal>("quantity") * item.Value<decimal>("price_out"));
+        Assert.Equal((1400m, 400m, 1000m), (charged, payments.Sum(p => p.Value<decimal>("amount")), charged - payments.Sum(p => p.Value<decimal>("amount"))));
+    }
+
+    [Fact]
+    public async Task Company_settings_are_saved_with_a_catalogue_city_and_read_back_at_sign_in()
+    {
+        var (account, company) = await StandIn.SignedInWithCompanyAsync();
+        var catalog = await _gateway.LoadCountryCatalogAsync(company.User, "mk");
+        var country = catalog.Countries.First(item => item.Code == "MK");
+        var city = catalog.Cities.Last(item => item.Country_ID == country.ID);
+
+        var saved = await _gateway.UpdateCompanyAsync(company.User, new Update_Company_Data
+        {
+            Company_GUID = company.Company_ID ?? "", Company_Row_ID = company.Company_Row_ID, Short_Name = "Кука Центар 2",
+            Whole_Name = "Кука Центар ДООЕЛ", Address = "Илинденска", Number = "7", Country = country.Name_MK, City = city.Name_MK,
+            Phone = "070111222", Email = "info@example.mk", PID = "7654321", Tax_Number = "4030000000001"
+        });
+        Assert.True(saved.Success, saved.Message);
+
+        Assert.True((await account.SignInAsync(company.User.Username, "Lozinka123")).Success);
+        var reread = Assert.Single(account.Companies);
+        Assert.Equal(("Кука Центар 2", "Илинденска", city.Name_MK), (reread.Short_Name, reread.Address, reread.City));
+    }
+
+    [Fact]
+    public async Task Profile_and_password_are_saved_and_the_new_password_signs_in()
+    {
+        var (account, company) = await StandIn.SignedInWithCompanyAsync();
+        var user = company.User;
+
+        var saved = await _gateway.UpdateUserAsync(user, new Update_User_Data { Name = "Марија", Surname = "Тест", Phone = "070333444", Email = user.EMail, Username = user.Username, Password = "NovaLozinka9" });
+        Assert.True(saved.Success, saved.Message);
+
+        Assert.False((await account.SignInAsync(user.Username, "Lozinka123")).Success);
+        Assert.True((await account.SignInAsync(user.Username, "NovaLozinka9")).Success);
+        Assert.Equal("Марија", account.Session.User!.Name);
+    }
+
+    [Fact]
+    public async Task A_profile_saved_without_a_new_password_keeps_the_old_one()
+    {
+        var (account, company) = await StandIn.SignedInWithCompanyAsync();
+        var user = company.User;
+
+        Assert.True((await _gateway.UpdateUserAsync(user, new Update_User_Data { Name = "Марија", Username = user.Username, Password = null })).Success);
+
+        Assert.True((await account.SignInAsync(user.Username, "Lozinka123")).Success);
+    }
+
+    [Fact]
+    public async Task Requirement_is_added_for_every_building_advanced_and_exempted()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var first = await AddBuildingAsync(company, "Партизанска");
+        var second = await AddBuildingAsync(company, "Илинденска");
+        var added = await _gateway.AddBuildingRequirementAsync(company, "Противпожарен апарат", "Сервис на апаратите", DateTime.Today.AddMonths(1));
+        var requirement = added.Last_Insert_ID!.Value;
+
+        await _gateway.AdvanceBuildingRequirementAsync(company, requirement, first);
+        await _gateway.ExemptBuildingRequirementAsync(company, requirement, second);
+
+        var states = (await _gateway.ReadBuildingRequirementAssignmentsAsync(company, requirement)).ToDictionary(item => item.Object_ID, item => item.Status);
+        Assert.Equal(("started", "exempted"), (states[first], states[second]));
+        var summary = Assert.Single(await _gateway.ReadBuildingRequirementsAsync(company));
+        Assert.Equal((2, 1, 1), (summary.Building_Count, summary.Started_Count, summary.Exempted_Count));
+    }
+
+    [Fact]
+    public async Task Requirement_steps_run_pending_started_completed_and_stop_there()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var building = await AddBuildingAsync(company, "Партизанска");
+        var exempted = await AddBuildingAsync(company, "Илинденска");
+        var requirement = (await _gateway.AddBuildingRequirementAsync(company, "Проверка на лифт", "", null)).Last_Insert_ID!.Value;
+
+        await _gateway.AdvanceBuildingRequirementAsync(company, requirement, building);
+        await _gateway.AdvanceBuildingRequirementAsync(company, requirement, building);
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AdvanceBuildingRequirementAsync(company, requirement, building));
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.ExemptBuildingRequirementAsync(company, requirement, building));
+
+        await _gateway.ExemptBuildingRequirementAsync(company, requirement, exempted);
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AdvanceBuildingRequirementAsync(company, requirement, exempted));
+
+        var states = (await _gateway.ReadBuildingRequirementAssignmentsAsync(company, requirement)).ToDictionary(item => item.Object_ID, item => item.Status);
+        Assert.Equal(("completed", "exempted"), (states[building], states[exempted]));
+    }
+
+    [Fact]
+    public async Task A_requirement_needs_a_title()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+
+        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AddBuildingRequirementAsync(company, " ", "опис", null));
+    }
+}
