@@ -1,3 +1,5 @@
+// System.Drawing runs over libgdiplus here (System.Drawing.EnableUnixSupport).
+#pragma warning disable CA1416
 using System.Drawing;
 using BrileTra.Infrastructure;
 using BrileTra.Models;

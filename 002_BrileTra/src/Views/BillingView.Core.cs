@@ -314,9 +314,9 @@ public sealed partial class BillingView
         var residentHeader = DetailText(T("Станари и фактури", "Residents and invoices"), 16);
         residentHeader.FontWeight = FontWeights.SemiBold;
         page.Children.Add(residentHeader);
-        var people = new Grid { ColumnSpacing = 12, Height = 560 };
-        people.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(330) });
-        people.ColumnDefinitions.Add(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+        var people = new Grid { RowSpacing = 12 };
+        people.RowDefinitions.Add(new RowDefinition { Height = new GridLength(220) });
+        people.RowDefinitions.Add(new RowDefinition { Height = new GridLength(620) });
         var list = new Grid { RowSpacing = 6 };
         list.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
         list.RowDefinitions.Add(new RowDefinition { Height = new GridLength(1, GridUnitType.Star) });
@@ -327,7 +327,7 @@ public sealed partial class BillingView
         Grid.SetRow(scope.residents, 1); list.Children.Add(scope.residents);
         Grid.SetRow(scope.empty, 1); list.Children.Add(scope.empty);
         scope.residentInvoicePanel = new Grid();
-        Grid.SetColumn(scope.residentInvoicePanel, 1);
+        Grid.SetRow(scope.residentInvoicePanel, 1);
         people.Children.Add(list); people.Children.Add(scope.residentInvoicePanel);
         page.Children.Add(people);
         scope.residents.SelectionChanged += scope.ResidentsSelectionChanged;

@@ -265,7 +265,8 @@ public sealed partial class HousingWorkspaceView : UserControl
             row.RowDefinitions.Clear();foreach(var (field,_) in fields){Grid.SetRow(field,0);Grid.SetColumnSpan(field,1);}
             for(var i=0;i<fields.Length;i++)
             {
-                row.ColumnDefinitions.Add(new ColumnDefinition{Width=new GridLength(fields[i].proportion,GridUnitType.Star)});
+                // As in ArrangeRow: a positive proportion is a fixed width, a negative one a star weight.
+                row.ColumnDefinitions.Add(new ColumnDefinition{Width=fields[i].proportion>0?new GridLength(fields[i].proportion):new GridLength(-fields[i].proportion,GridUnitType.Star)});
                 Grid.SetColumn(fields[i].field,i);
             }
         }

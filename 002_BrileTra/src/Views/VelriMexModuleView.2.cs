@@ -27,7 +27,7 @@ public sealed partial class VelriMexModuleView : UserControl
         // section's Configure* methods arrange and style them.
         _toolbar = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, VerticalAlignment = VerticalAlignment.Center };
         _list = new ListView { SelectionMode = ListViewSelectionMode.Single };
-        _overviewCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
+        _overviewCards = new Grid { ColumnSpacing = 14, RowSpacing = 14, VerticalAlignment = VerticalAlignment.Top };
         _buildingCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
         _residentCards = new Grid { ColumnSpacing = 14, RowSpacing = 14 };
         _buildingViewTools = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };

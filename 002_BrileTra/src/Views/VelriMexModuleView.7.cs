@@ -93,6 +93,7 @@ public sealed partial class VelriMexModuleView : UserControl
         Grid.SetColumn(unlockButton, 1);
         var dialog = new ContentDialog
         {
+            XamlRoot = XamlRoot,
             Title = resident is null ? T("Нов ставач", "New resident") : T("Уреди ставач", "Edit resident"),
             PrimaryButtonText = T("Зачувај", "Save"),
             CloseButtonText = T("Откажи", "Cancel"),
@@ -227,6 +228,7 @@ public sealed partial class VelriMexModuleView : UserControl
     {
         var dialog = new ContentDialog
         {
+            XamlRoot = XamlRoot,
             Title = T("Влезни документи", "Incoming documents"),
             Content = new TextBlock
             {
@@ -450,7 +452,7 @@ public sealed partial class VelriMexModuleView : UserControl
 
     private async Task ShowPrintingTemporarilyDisabledAsync()
     {
-        var dialog = new ContentDialog { Title = T("Печатење", "Printing"), Content = T("Функцијата за печатење моментално е оневозможена. Во случај на итна потреба, контактирајте ја поддршката Northwind Labs.", "Printing is temporarily disabled. For urgent needs, contact Northwind Labs support."), CloseButtonText = T("Во ред", "OK") };
+        var dialog = new ContentDialog { XamlRoot = XamlRoot, Title = T("Печатење", "Printing"), Content = T("Функцијата за печатење моментално е оневозможена. Во случај на итна потреба, контактирајте ја поддршката Northwind Labs.", "Printing is temporarily disabled. For urgent needs, contact Northwind Labs support."), CloseButtonText = T("Во ред", "OK") };
         await dialog.ShowAsync();
     }
 

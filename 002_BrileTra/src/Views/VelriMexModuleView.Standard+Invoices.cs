@@ -330,7 +330,8 @@ namespace BrileTra.Views
                     AddTableCell(row, "#" + Integer(invoice, "number"), 0, highlightQuery: _invoiceSearch.Text);
                     AddTableCell(row, Date(invoice, "date").ToString("dd.MM.yyyy", CultureInfo.CurrentCulture), 1, highlightQuery: _invoiceSearch.Text);
                     AddTableCell(row, resident?.Display_Name ?? Integer(invoice, "client_id").ToString(CultureInfo.CurrentCulture), 2, highlightQuery: _invoiceSearch.Text);
-                    AddTableCell(row, paid ? T("Платена", "paid") : T("Неплатена", "unpaid"), 3, paid, highlightQuery: _invoiceSearch.Text);
+                    // A cancelled ("archived") invoice stays in the list, marked as such.
+                    AddTableCell(row, Text(invoice, "status") == "cancelled" ? T("Сторнирана", "cancelled") : paid ? T("Платена", "paid") : T("Неплатена", "unpaid"), 3, paid, highlightQuery: _invoiceSearch.Text);
                     return row;
                 }).ToList();
                 _invoiceList.SelectedIndex = _selectedInvoice is null
