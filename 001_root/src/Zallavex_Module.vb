@@ -25,6 +25,13 @@ Public Module Zallavex_Module
     End Function
 
     ''' <summary>
+    ''' Signs in at the command server: the result carries the user and the user's company connections.
+    ''' </summary>
+    Public Function Login(username As String, password As String) As Data_Out_Login
+        Return XNetRootDataClient.SendLogin(username, password)
+    End Function
+
+    ''' <summary>
     ''' The date alone, in the form MySQL reads inside a quoted literal, e.g. 2024-03-09.
     ''' </summary>
     Public Function DateToSql(d As Date) As String

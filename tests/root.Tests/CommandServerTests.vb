@@ -28,15 +28,15 @@ Public Class CommandServerFixture
 
         ConfirmEmail(endpoint, username, password)
 
-        Dim login = XNetRootDataClient.SendLogin(username, password)
-        If Not login.Success OrElse login.User.Confirmed <> True Then Throw New InvalidOperationException("login: " & login.Message)
+        Dim signedIn = Login(username, password)
+        If Not signedIn.Success OrElse signedIn.User.Confirmed <> True Then Throw New InvalidOperationException("login: " & signedIn.Message)
 
-        Dim created = Get_Data(New Data_In(login.User, Operation_Type.New_Company) With {
+        Dim created = Get_Data(New Data_In(signedIn.User, Operation_Type.New_Company) With {
             .New_Company_Data = New New_Company_Data_In With {.Short_Name = "Тест Управител", .City = "Скопје", .Tax_Number = "4030000000001"}}, "")
         If Not created.Success OrElse String.IsNullOrWhiteSpace(created.New_Company_Result?.GUID) Then Throw New InvalidOperationException("company: " & created.Message)
 
-        login = XNetRootDataClient.SendLogin(username, password)
-        User = login.User
+        signedIn = Login(username, password)
+        User = signedIn.User
         Connection = User.Connections.Single(Function(c) c.Company_ID = created.New_Company_Result.GUID)
     End Sub
 
