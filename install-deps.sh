@@ -1,9 +1,13 @@
 #!/usr/bin/env bash
 # Installs the Debian packages the build, tests and program need: libgdiplus (System.Drawing on
 # Linux), MariaDB (the stand-in command server's data), Xvfb and fonts (the app's window).
+# With --app also what the running app's open/save dialogs need on Uno's X11 host (a desktop
+# portal on a D-Bus session).
 set -euo pipefail
+want=(libgdiplus mariadb-server mariadb-client xvfb fonts-dejavu-core)
+[ "${1:-}" = "--app" ] && want+=(dbus xdg-desktop-portal xdg-desktop-portal-gtk)
 need=()
-for p in libgdiplus mariadb-server mariadb-client xvfb fonts-dejavu-core; do
+for p in "${want[@]}"; do
   dpkg -s "$p" >/dev/null 2>&1 || need+=("$p")
 done
 if [ ${#need[@]} -gt 0 ]; then

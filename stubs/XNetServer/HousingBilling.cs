@@ -427,9 +427,16 @@ public static partial class Housing
         var basis = method == "ownership_share" ? Basis(units, "ownership_share") : Basis(units, "per_unit");
         if (basis.Values.Any(v => v <= 0)) throw new CommandFailure("Недостига удел или површина за распределба на трошоците.");
         var lines = units.ToDictionary(u => u.UnitId, _ => new List<JObject>());
-        void Add(string name, Dictionary<int, decimal> amounts)
+        // A shared line carries its entrance total, the unit's basis and share and the method, as
+        // the statements print them.
+        void Add(string name, Dictionary<int, decimal> amounts, string lineMethod = null)
         {
-            foreach (var (unitId, amount) in amounts) if (amount != 0) lines[unitId].Add(new JObject { ["name"] = name, ["amount"] = amount });
+            var total = amounts.Values.Sum();
+            var weights = lineMethod == "per_unit" ? amounts.Keys.ToDictionary(k => k, _ => 1m) : basis;
+            var sum = weights.Values.Sum();
+            foreach (var (unitId, amount) in amounts)
+                if (amount != 0) lines[unitId].Add(lineMethod == null ? new JObject { ["name"] = name, ["amount"] = amount }
+                    : Item(name, amount, total, weights[unitId], sum == 0 ? 0 : weights[unitId] / sum, lineMethod, amounts.Count, "regular"));
         }
         var prefix = MonthKey(r, entranceId, year, month);
         // The month's expense documents of the building, as the billing view loads them.
@@ -456,7 +463,7 @@ public static partial class Housing
                 if (candidates.Count == 1) amount = D(candidates[0], "total_amount");
             }
             var perUnit = !documented && Setting(r, $"velrimex.standard_item.{map.Value<int>("item_id")}.amount_scope") == "per_unit";
-            Add(map.Value<string>("item_name") ?? map.Value<string>("name") ?? "Стандардна ставка", perUnit ? units.ToDictionary(u => u.UnitId, _ => amount) : Split(amount, basis));
+            Add(map.Value<string>("item_name") ?? map.Value<string>("name") ?? "Стандардна ставка", perUnit ? units.ToDictionary(u => u.UnitId, _ => amount) : Split(amount, basis), perUnit ? "per_unit" : method);
         }
         // One-off expenses: documents of the month not linked to a standard item, with an
         // allocation to the whole entrance (or building) for exactly the month; those of this
@@ -474,7 +481,7 @@ public static partial class Housing
         var oneOffs = monthDocuments.Where(OneOff).ToList();
         var own = oneOffs.Where(OfEntrance).ToList();
         foreach (var document in own.Count > 0 ? own : oneOffs.Where(d => I(d, "entrance_id") == 0))
-            Add(string.IsNullOrWhiteSpace(document.Value<string>("description")) ? "Еднократен трошок" : document.Value<string>("description"), Split(document.Value<decimal>("total_amount"), basis));
+            Add(string.IsNullOrWhiteSpace(document.Value<string>("description")) ? "Еднократен трошок" : document.Value<string>("description"), Split(document.Value<decimal>("total_amount"), basis), method);
         var denominator = basis.Values.Sum();
         Add("Заокружување на цел денар нагоре", basis.ToDictionary(p => p.Key, p => Math.Ceiling(p.Value / denominator)));
         foreach (var document in r.Query("SELECT id, structured_json FROM managed_object_incoming_documents WHERE object_id = @id AND document_kind = 'expense' AND status = 'active' AND structured_json IS NOT NULL", new { id = r.ObjectId }))

@@ -75,7 +75,9 @@ public static class VelriMexPrintService
             pageIndex++;
             e.HasMorePages = printAllPages && pageIndex < session.Renderer.PageCount;
         };
-        document.Print();
+        // The preview window renders the same session; libgdiplus (System.Drawing off Windows)
+        // does not survive overlapping renders.
+        lock (session.Renderer) document.Print();
         if (!string.IsNullOrWhiteSpace(outputFileName)) PdfOutput.Complete(outputFileName);
     }
 

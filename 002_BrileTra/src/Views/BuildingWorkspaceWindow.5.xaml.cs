@@ -94,18 +94,19 @@ public sealed partial class BuildingWorkspaceWindow : Window
             ShowHostedContent(new HousingWorkspaceView(
                 _localization, _gateway, _connection, _building, this, "ledger"));
         }
-        else if (onTag == "MaterialDocuments" || onTag == "ExpenseDocuments")
+        else if (onTag == "ExpenseDocuments")
         {
-            // Материјалните и трошковните документи се разделуваат на посебни
-            // вкоренети работни површини.
+            // Трошковните документи со месечните распределби се на посебна вкоренета работна
+            // површина; материјалните документи (прием на материјали со артикли) се во
+            // регистарот на влезни документи подолу.
             ShowHostedContent(new HousingWorkspaceView(
-                _localization, _gateway, _connection, _building, this,
-                onTag == "MaterialDocuments" ? "material" : "expense", null));
+                _localization, _gateway, _connection, _building, this, "expense", null));
         }
-        else if (onTag == "Suppliers")
+        else if (onTag == "Suppliers" || onTag == "MaterialDocuments")
         {
-            // Only "Suppliers" reaches this branch, so the switch always yields
-            // IncomingDocumentsSection.Suppliers; the other arms are not reached from here.
+            // Suppliers and material documents (with their supplier and article pickers and the
+            // material document window) share the incoming-documents view; expense documents
+            // are handled above, so the last arm is not reached from here.
             var section = onTag switch
             {
                 "Suppliers" => IncomingDocumentsSection.Suppliers,

@@ -168,6 +168,9 @@ public sealed partial class HousingWorkspaceView : UserControl
                 void EmitGroup()
                 {
                     if(fields.Count<2)return;
+                    // An element has one parent, so the fields leave the panel before joining the grid.
+                    var at=panel.Children.IndexOf(fields[0]);
+                    foreach(var field in fields)panel.Children.Remove(field);
                     var grid=new Grid{ColumnSpacing=16,RowSpacing=12,HorizontalAlignment=HorizontalAlignment.Stretch};
                     // Each column's star weight is the field's Width, or else its MinWidth, or
                     // else 280. For example, widths of 140 and 280 give a 1:2 split.
@@ -180,8 +183,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                     }
                     // The grid takes the first field's slot, which keeps the order relative to the
                     // non-field children around it.
-                    panel.Children[panel.Children.IndexOf(fields[0])]=grid;
-                    foreach(var field in fields.Skip(1))panel.Children.Remove(field);
+                    panel.Children.Insert(at,grid);
                     fields.Clear();
                 }
                 EmitGroup();panel.Spacing=12;return;

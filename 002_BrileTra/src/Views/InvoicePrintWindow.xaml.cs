@@ -4,6 +4,7 @@ using System.Drawing.Printing;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
+using System.Runtime.InteropServices.WindowsRuntime;
 using System.Threading;
 using System.Threading.Tasks;
 using BrileTra.Controls;
@@ -194,10 +195,13 @@ public sealed partial class InvoicePrintWindow : Window
             using var bitmap = new System.Drawing.Bitmap(827, 1169);
             using var graphics = System.Drawing.Graphics.FromImage(bitmap);
 
-            _session.Renderer.RenderPage(
-                graphics,
-                pageIndex,
-                System.Drawing.GraphicsUnit.Pixel);
+            // One render of the session at a time: selection changes start overlapping renders,
+            // and libgdiplus (System.Drawing off Windows) does not survive them.
+            lock (_session.Renderer)
+                _session.Renderer.RenderPage(
+                    graphics,
+                    pageIndex,
+                    System.Drawing.GraphicsUnit.Pixel);
 
             using var stream = new MemoryStream();
             bitmap.Save(stream, System.Drawing.Imaging.ImageFormat.Png);
@@ -212,15 +216,10 @@ public sealed partial class InvoicePrintWindow : Window
 
         using var preview = new InMemoryRandomAccessStream();
 
-        using (var writer = new DataWriter(preview))
-        {
-            writer.WriteBytes(pngBytes);
-            await writer.StoreAsync();
-            await writer.FlushAsync();
-            // Detaching keeps the stream open when the writer is disposed; otherwise the writer
-            // would close the stream before the bitmap reads it.
-            writer.DetachStream();
-        }
+        // Written straight to the stream: a DataWriter would close the stream when disposed, and
+        // Uno has no DataWriter.DetachStream to keep it open.
+        await preview.WriteAsync(pngBytes.AsBuffer());
+        await preview.FlushAsync();
 
         if (_isClosed || cancellationToken.IsCancellationRequested)
             return;
