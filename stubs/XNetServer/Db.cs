@@ -30,9 +30,11 @@ public static partial class Db
             AllowUserVariables = true,
             ConvertZeroDateTime = true
         };
-        if (!string.IsNullOrEmpty(database)) builder.Database = database;
+        // One pool for every database: each company's own connection string would keep a pool of
+        // its own, and MariaDB runs out of connections.
         var connection = new MySqlConnection(builder.ConnectionString);
         connection.Open();
+        if (!string.IsNullOrEmpty(database)) connection.ChangeDatabase(database);
         return connection;
     }
 

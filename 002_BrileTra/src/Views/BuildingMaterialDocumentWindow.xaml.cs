@@ -836,6 +836,9 @@ namespace BrileTra.Views
                 case VirtualKey.Enter:
                     e.Handled = true;
                     _articleSearchTimer.Stop();
+                    // An empty box has nothing to search inline; Enter then opens the article
+                    // picker window with the whole list (EntryControl_KeyDown's ItemNameBox case).
+                    if (ItemNameBox.Text.Length == 0) { OpenArticlePicker(); break; }
                     if (ArticleSearchResultsPanel.Visibility != Visibility.Visible) ApplyArticleSearch();
                     AcceptSelectedArticle();
                     break;
