@@ -85,4 +85,341 @@ public class BuildingTests
         await registry.ArchiveUnitAsync(stored);
         Assert.True((await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == id).IsArchived);
     }
+
+    private static BuildingUnitPartyRecord Tenant(int unitId, string name) => new()
+    {
+        UnitID = unitId, Role = BuildingUnitPartyRoles.Tenant, PartyType = BuildingUnitPartyTypes.Individual, Name = name, Surname = "Закупец",
+        ValidFrom = DateTime.Today.AddMonths(-3), EvidenceDocumentReference = "ДЗ 7/2026"
+    };
+
+    private static async Task<BuildingAuditResult> AuditAsync(Site site)
+    {
+        var snapshot = new BuildingAuditSnapshot(await site.Gateway.HousingAsync(site.Company, "portfolio_snapshot"), site.Company.Database);
+        return BuildingDeficiencyAudit.Analyze(snapshot, snapshot.Buildings.Single(b => b.Value<int>("id") == site.BuildingId));
+    }
+
+    private static Dictionary<string, object?> Account(Site site, string purpose, string number) => new()
+    {
+        ["object_id"] = site.BuildingId, ["bank"] = "Стопанска банка", ["account"] = number, ["iban"] = "", ["swift"] = "",
+        ["purpose"] = purpose, ["status"] = "ok", ["is_foreign"] = false, ["valid_from"] = DateTime.Today.AddYears(-1), ["valid_to"] = null, ["note"] = ""
+    };
+
+    [Fact]
+    public async Task Building_legal_and_management_details_are_saved_and_clear_their_deficiencies()
+    {
+        var (_, company) = await StandIn.SignedInWithCompanyAsync();
+        var gateway = new RootGateway();
+        var building = (await gateway.InsertAsync(company, "managed_objects", new Dictionary<string, object?> { ["name"] = "Нова" })).Last_Insert_ID!.Value;
+        var site = new Site(company, gateway, building, 0, new BuildingFloorRecord());
+        var before = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.Contains("address", before);
+        Assert.Contains("construction", before);
+        Assert.Contains("manager_register", before);
+
+        // The columns the workspace's "Building data" form writes.
+        Assert.True((await gateway.UpdateAsync(company, "managed_objects", building, new Dictionary<string, object?>
+        {
+            ["name"] = "Илинден", ["address"] = "Илинден", ["number"] = "4", ["city"] = "Битола", ["country"] = "Македонија", ["floors"] = 5,
+            ["construction_year"] = 1978, ["building_usage_type"] = "residential", ["management_mode"] = "manager",
+            ["management_contract_number"] = "ДУ-3/2026", ["management_contract_date"] = DateTime.Today.AddMonths(-1),
+            ["manager_register_reference"] = "РУ 15/2025"
+        })).Success);
+
+        var stored = Assert.Single(await gateway.ReadRowsAsync(company, "managed_objects", $"id = {building}"));
+        Assert.Equal("Битола", stored.Value<string>("city"));
+        var after = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.DoesNotContain("address", after);
+        Assert.DoesNotContain("construction", after);
+        Assert.DoesNotContain("manager_register", after);
+    }
+
+    [Fact]
+    public async Task Owners_tenants_and_leases_are_registered_and_the_tenant_holds_invoices_only_with_a_lease()
+    {
+        var site = await SiteAsync();
+        var registry = Registry(site);
+        var unitId = await registry.InsertUnitAsync(Apartment(site, "1", 1, 100m, 60m));
+        var unit = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+
+        var owner = Owner(unitId, "Марко");
+        owner.IsInvoiceHolder = true;
+        await registry.SaveOwnerAsync(site.BuildingId, unit, owner);
+        var tenant = Tenant(unitId, "Јана");
+        await registry.SavePartyAsync(site.BuildingId, tenant);
+
+        // A tenant without a lease cannot take over the invoices, nor can anyone from a future date.
+        await Assert.ThrowsAsync<InvalidOperationException>(() => registry.ValidateInvoiceHolderChangeAsync(site.BuildingId, unit, tenant, DateTime.Today));
+        await Assert.ThrowsAsync<InvalidOperationException>(() => registry.ValidateInvoiceHolderChangeAsync(site.BuildingId, unit, owner, DateTime.Today.AddDays(5)));
+
+        await registry.SaveLeaseAsync(site.BuildingId, new BuildingUnitLeaseRecord
+        {
+            UnitID = unitId, TenantPartyID = tenant.ID, StartDate = DateTime.Today.AddMonths(-2), ContractNumber = "ЗК-1/2026", DocumentReference = "Арх. 15"
+        });
+        await registry.ValidateInvoiceHolderChangeAsync(site.BuildingId, unit, tenant, DateTime.Today);
+        await registry.SetInvoiceHolderAsync(site.BuildingId, unit, tenant, effectiveFrom: DateTime.Today);
+
+        var stored = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+        Assert.Equal(2, stored.Parties.Count(p => !p.IsArchived));
+        Assert.Equal("ЗК-1/2026", Assert.Single(stored.Leases).ContractNumber);
+        Assert.Equal(tenant.ID, BuildingUnitRegistryService.CurrentHolder(stored, DateTime.Today)!.PartyID);
+        Assert.Equal(owner.ID, BuildingUnitRegistryService.CurrentHolder(stored, DateTime.Today.AddDays(-1))!.PartyID);
+
+        // Closing the tenant ends the holder period today.
+        await registry.ArchivePartyAsync(site.BuildingId, stored.Parties.Single(p => p.ID == tenant.ID));
+        var after = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+        Assert.True(after.Parties.Single(p => p.ID == tenant.ID).IsArchived);
+        Assert.Equal(DateTime.Today, after.InvoiceHolders.Single(h => h.PartyID == tenant.ID).ValidTo);
+    }
+
+    [Fact]
+    public async Task Bank_accounts_are_added_and_edited_and_clear_the_fund_account_deficiencies()
+    {
+        var site = await SiteAsync();
+        var before = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.Contains("regular_account", before);
+        Assert.Contains("reserve_account", before);
+
+        var regular = (await site.Gateway.InsertAsync(site.Company, "managed_object_bank_accounts", Account(site, "regular_fund", "300000000012345"))).Last_Insert_ID!.Value;
+        var reserve = (await site.Gateway.InsertAsync(site.Company, "managed_object_bank_accounts", Account(site, "reserve_fund", "300000000012345"))).Last_Insert_ID!.Value;
+        Assert.Contains("separate_accounts", (await AuditAsync(site)).Deficiencies.Select(d => d.Key));
+
+        var edit = Account(site, "reserve_fund", "300000000099999");
+        Assert.True((await site.Gateway.UpdateAsync(site.Company, "managed_object_bank_accounts", reserve, edit)).Success);
+        var rows = await site.Gateway.ReadRowsAsync(site.Company, "managed_object_bank_accounts", $"object_id = {site.BuildingId}", "id");
+        Assert.Equal(new[] { regular, reserve }, rows.Select(r => r.Value<int>("id")));
+        Assert.Equal("300000000099999", rows[1].Value<string>("account"));
+
+        var after = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.DoesNotContain("regular_account", after);
+        Assert.DoesNotContain("reserve_account", after);
+        Assert.DoesNotContain("separate_accounts", after);
+    }
+
+    [Fact]
+    public async Task Suppliers_and_articles_are_kept_and_a_material_document_is_registered_with_its_articles()
+    {
+        var site = await SiteAsync();
+        var supplier = (await site.Gateway.InsertAsync(site.Company, "managed_object_suppliers", new Dictionary<string, object?>
+        {
+            ["object_id"] = site.BuildingId, ["supplier_type"] = "company", ["name"] = "Градежен Материјал ДОО", ["tax_number"] = "4030012345678",
+            ["address"] = "", ["contact_person"] = "", ["phone"] = "", ["email"] = "", ["bank_account"] = "", ["note"] = "", ["status"] = "active"
+        })).Last_Insert_ID!.Value;
+        var article = (await site.Gateway.InsertAsync(site.Company, "managed_object_articles", new Dictionary<string, object?>
+        {
+            ["object_id"] = site.BuildingId, ["code"] = "1", ["name"] = "Цемент 25kg", ["unit"] = "вреќа", ["purchase_price"] = 354m, ["tax_percent"] = 18m, ["status"] = "active"
+        })).Last_Insert_ID!.Value;
+
+        // As BuildingMaterialDocumentWindow registers: a numbered header found by its key, then the items.
+        var number = await site.Gateway.GetNextNumberAsync(site.Company, $"managed_object_incomings_{DateTime.Today.Year}");
+        var key = Guid.NewGuid().ToString("N");
+        await site.Gateway.InsertAsync(site.Company, "managed_object_incoming_documents", new Dictionary<string, object?>
+        {
+            ["object_id"] = site.BuildingId, ["supplier_id"] = supplier, ["document_kind"] = "material", ["document_number"] = number.ToString(),
+            ["document_date"] = DateTime.Today, ["due_date"] = DateTime.Today.AddDays(15), ["total_amount"] = 3540m, ["tax_amount"] = 540m,
+            ["currency"] = "MKD", ["payment_status"] = "unpaid", ["status"] = "active", ["registration_key"] = key
+        });
+        var document = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_object_incoming_documents", $"registration_key='{key}'", limit: "1"));
+        await site.Gateway.InsertAsync(site.Company, "managed_object_incoming_document_items", new Dictionary<string, object?>
+        {
+            ["document_id"] = document.Value<int>("id"), ["object_id"] = site.BuildingId, ["article_id"] = article, ["name"] = "Цемент 25kg",
+            ["quantity"] = 10m, ["unit"] = "вреќа", ["unit_price"] = 354m, ["tax_percent"] = 18m, ["entry_batch_key"] = key
+        });
+
+        var items = await site.Gateway.ReadRowsAsync(site.Company, "managed_object_incoming_document_items", $"document_id = {document.Value<int>("id")}");
+        Assert.Equal(article, Assert.Single(items).Value<int>("article_id"));
+        Assert.Equal(3540m, items.Sum(i => i.Value<decimal>("quantity") * i.Value<decimal>("unit_price")));
+        Assert.Equal("Градежен Материјал ДОО", Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_object_suppliers", $"object_id = {site.BuildingId}")).Value<string>("name"));
+    }
+
+    [Fact]
+    public async Task Deficiencies_are_found_and_each_has_a_correction_screen_and_a_correction_clears_it()
+    {
+        var site = await SiteAsync();
+        var registry = Registry(site);
+        var unitId = await registry.InsertUnitAsync(Apartment(site, "1", 1, 100m, 60m));
+
+        var found = (await AuditAsync(site)).Deficiencies;
+        Assert.Contains(found, d => d.Key == $"unit_{unitId}_owners");
+        Assert.Contains(found, d => d.Key == $"unit_{unitId}_cadastre");
+        // Every deficiency the audit reports can be routed to the screen that corrects it.
+        var targets = found.Select(BuildingCorrectionTarget.From).ToList();
+        Assert.Equal(new BuildingCorrectionTarget("units", "owners", unitId), targets[found.ToList().FindIndex(d => d.Key == $"unit_{unitId}_owners")]);
+        Assert.Equal("accounts", BuildingCorrectionTarget.From(found.Single(d => d.Key == "regular_account")).Section);
+
+        // Corrected through the unit registry: an owner, then the cadastre entries.
+        var unit = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+        await registry.SaveOwnerAsync(site.BuildingId, unit, Owner(unitId, "Марко"));
+        unit.TitleDeedNumber = "ИЛ 123"; unit.CadastralMunicipality = "Центар 1"; unit.CadastralParcel = "КП 1234";
+        await registry.UpdateUnitAsync(unit);
+
+        var after = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.DoesNotContain($"unit_{unitId}_owners", after);
+        Assert.DoesNotContain($"unit_{unitId}_cadastre", after);
+    }
+
+    [Fact]
+    public async Task Governance_records_are_saved_with_their_history()
+    {
+        var site = await SiteAsync();
+        var governance = new BuildingGovernanceService(site.Gateway, site.Company);
+        var record = new BuildingGovernanceRecord
+        {
+            ObjectID = site.BuildingId, Kind = "decision", Number = "О-1/2026", Title = "Одлука за фасада", Status = "draft"
+        };
+        await governance.SaveAsync(record);
+        var saved = Assert.Single(await governance.LoadAsync(site.BuildingId));
+        Assert.Equal("Одлука за фасада", saved.Title);
+
+        // Confirming needs date, place, every clause of the kind and participants.
+        saved.Status = "final";
+        Assert.Throws<InvalidOperationException>(() => BuildingGovernanceService.Validate(saved));
+        saved.Place = "Скопје";
+        foreach (var clause in BuildingGovernanceService.ClauseKeys("decision")) saved.Clauses[clause] = "внесено";
+        saved.Participants.Add(new GovernanceParticipant { Name = "Марко Тест", Share = 100m, Present = true, Vote = "yes" });
+        await governance.SaveAsync(saved);
+
+        var reloaded = Assert.Single(await governance.LoadAsync(site.BuildingId));
+        Assert.Equal("final", reloaded.Status);
+        Assert.Equal("Скопје", reloaded.Place);
+        Assert.NotEmpty(await governance.HistoryAsync(site.BuildingId, reloaded.ID));
+    }
+
+    [Fact]
+    public async Task A_payment_is_posted_against_an_invoice_and_reaches_the_fund()
+    {
+        var site = await SiteAsync();
+        var uid = 900000 + Random.Shared.Next(99999);
+        await site.Gateway.InsertAsync(site.Company, "outgoing_invoices", new Dictionary<string, object?>
+        {
+            ["uid"] = uid, ["number"] = 1, ["date"] = DateTime.Today, ["client_id"] = 1, ["subject_id"] = site.BuildingId, ["subject_type"] = 1,
+            ["status"] = "issued", ["total_amount"] = 1200m, ["paid_amount"] = 0m, ["payment_status"] = "unpaid"
+        });
+        await site.Gateway.InsertAsync(site.Company, "outgoing_invoice_items", new Dictionary<string, object?>
+        {
+            ["uid"] = uid, ["client_id"] = 1, ["number"] = 1, ["name"] = "Одржување", ["quantity"] = 1m, ["price_base"] = 1200m, ["price_out"] = 1200m, ["subject_id"] = site.BuildingId
+        });
+        var invoice = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "outgoing_invoices", $"uid = {uid}"));
+
+        Assert.True((await site.Gateway.PostPaymentAsync(site.Company, invoice, 15, DateTime.Today, 1200m, "ИЗВ-15", "")).Success);
+
+        var paid = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "outgoing_invoices", $"uid = {uid}"));
+        Assert.Equal(1200m, paid.Value<decimal>("paid_amount"));
+        Assert.Equal("ИЗВ-15", Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_object_payments", $"uid = {uid}")).Value<string>("payment_reference"));
+        var building = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_objects", $"id = {site.BuildingId}"));
+        Assert.Equal(1200m, building.Value<decimal>("fund"));
+    }
+
+    [Fact]
+    public async Task Standard_items_are_mapped_to_the_building_with_their_allocation()
+    {
+        var site = await SiteAsync();
+        var item = (await site.Gateway.InsertAsync(site.Company, ProjectTables.CommonInvoiceItems, new Dictionary<string, object?>
+        {
+            ["name"] = "Одржување лифт", ["price"] = 250m, ["tax"] = 18m, ["account"] = "", ["vat_code"] = "", ["unit"] = "Apartment"
+        })).Last_Insert_ID!.Value;
+        var map = (await site.Gateway.InsertAsync(site.Company, "common_invoice_items_map", new Dictionary<string, object?>
+        {
+            ["object_id"] = site.BuildingId, ["item_id"] = item, ["price"] = 250m, ["tax"] = 18m, ["account"] = "",
+            ["allocation_method"] = "ownership_share", ["allocation_scope"] = "building", ["fund_kind"] = "regular"
+        })).Last_Insert_ID!.Value;
+
+        var stored = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "common_invoice_items_map", $"object_id = {site.BuildingId}"));
+        Assert.Equal(item, stored.Value<int>("item_id"));
+        Assert.Equal("ownership_share", stored.Value<string>("allocation_method"));
+
+        Assert.True((await site.Gateway.DeleteAsync(site.Company, "common_invoice_items_map", map)).Success);
+        Assert.Empty(await site.Gateway.ReadRowsAsync(site.Company, "common_invoice_items_map", $"object_id = {site.BuildingId}"));
+    }
+
+    // ---- rules --------------------------------------------------------------------------------
+
+    [Fact]
+    public void Technical_validation_applies_the_minimums_of_the_unit_kind()
+    {
+        var apartment = new BuildingUnitRecord { UnitType = "apartment" };
+        var keys = new List<string>();
+        var errors = BuildingTechnicalValidation.Validate(apartment,
+            new JObject { ["living_area_m2"] = 20.0, ["living_room_has_dining"] = "yes", ["floor_area_m2"] = 40.0, ["window_area_m2"] = 4.9 },
+            [apartment], (_, english) => english, keys);
+        Assert.Equal(new[] { "living_area_m2", "window_area_m2" }, keys);
+        Assert.Equal(2, errors.Count);
+        Assert.Empty(BuildingTechnicalValidation.Validate(apartment, new JObject { ["living_area_m2"] = 20.0, ["floor_area_m2"] = 40.0, ["window_area_m2"] = 5.0 }, [apartment]));
+
+        var garage = new BuildingUnitRecord { UnitType = "garage", SubtypeCode = "garage_box" };
+        Assert.Single(BuildingTechnicalValidation.Validate(garage, new JObject { ["width_m"] = 2.8, ["length_m"] = 5.4 }, [garage]));
+
+        // A riser of 17 cm passes only when the building has a lift.
+        var stairs = new BuildingUnitRecord { UnitType = "common_space", SubtypeCode = "stairs" };
+        var lift = new BuildingUnitRecord { UnitType = "common_installation", SubtypeCode = "lift" };
+        var riser = new JObject { ["riser_height_cm"] = 17.0 };
+        Assert.Single(BuildingTechnicalValidation.Validate(stairs, riser, [stairs]));
+        Assert.Empty(BuildingTechnicalValidation.Validate(stairs, riser, [stairs, lift]));
+    }
+
+    [Fact]
+    public void Record_validity_counts_dates_inclusively_and_needs_evidence_and_submission()
+    {
+        var today = DateTime.Today;
+        Assert.True(BuildingRecordValidity.InPeriod(today.AddDays(-5), today, today));
+        Assert.False(BuildingRecordValidity.InPeriod(today.AddDays(1), null, today));
+        Assert.True(BuildingRecordValidity.InPeriod(null, null, today));
+
+        Assert.False(BuildingRecordValidity.Current(new BuildingUnitLeaseRecord { StartDate = null }, today));
+        Assert.True(BuildingRecordValidity.Current(new BuildingUnitLeaseRecord { StartDate = today }, today));
+        Assert.False(BuildingRecordValidity.Current(new BuildingUnitPartyRecord { Status = "archived" }, today));
+
+        Assert.True(BuildingRecordValidity.Submission("not_required", null, null));
+        Assert.False(BuildingRecordValidity.Submission("submitted", today, " "));
+        Assert.False(BuildingRecordValidity.Submission("submitted", today.AddDays(1), "Бр. 5"));
+        Assert.True(BuildingRecordValidity.Submission("submitted", today, "Бр. 5"));
+
+        Assert.True(BuildingRecordValidity.Evidence(new BuildingUnitPartyRecord { EvidenceDocumentReference = "ИЛ 1" }, today));
+        Assert.False(BuildingRecordValidity.Evidence(new BuildingUnitPartyRecord { EvidenceDocumentReference = "ИЛ 1", EvidenceDocumentDate = today.AddDays(1) }, today));
+        Assert.False(BuildingRecordValidity.Evidence(new BuildingUnitPartyRecord(), today));
+    }
+
+    [Fact]
+    public async Task Entrances_need_a_unique_code_and_floors_a_number_from_minus_99_to_999_once_per_entrance()
+    {
+        var site = await SiteAsync();
+        var entrances = new BuildingEntranceService(site.Gateway, site.Company, site.Company.User);
+        var floors = new BuildingFloorService(site.Gateway, site.Company, site.Company.User);
+
+        await Assert.ThrowsAsync<ArgumentException>(() => entrances.RegisterAsync(site.BuildingId, " ", "", "", false, 2));
+        await Assert.ThrowsAsync<InvalidOperationException>(() => entrances.RegisterAsync(site.BuildingId, "А", "Пак А", "", false, 2));
+        await Assert.ThrowsAsync<ArgumentOutOfRangeException>(() => floors.RegisterAsync(site.BuildingId, site.EntranceId, 1000, false));
+        await Assert.ThrowsAsync<ArgumentOutOfRangeException>(() => floors.RegisterAsync(site.BuildingId, site.EntranceId, -100, false));
+        await Assert.ThrowsAsync<InvalidOperationException>(() => floors.RegisterAsync(site.BuildingId, site.EntranceId, 0, true));
+        Assert.Equal(-99, (await floors.RegisterAsync(site.BuildingId, site.EntranceId, -99, false)).FloorNumber);
+    }
+
+    [Fact]
+    public async Task Units_are_numbered_along_floors_and_positions_and_shares_total_one_hundred()
+    {
+        var site = await SiteAsync();
+        var registry = Registry(site);
+        var first = await registry.InsertUnitAsync(Apartment(site, "1", 1, 50m, 50m));
+        // Number 3 in position 2 leaves the numbering valid (it still rises), but the shares total 90.
+        var second = await registry.InsertUnitAsync(Apartment(site, "3", 2, 40m, 40m));
+        var keys = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.Contains("building_shares", keys);
+        Assert.DoesNotContain($"unit_{first}_numbering", keys);
+
+        // Position 3 with no position 2 on the floor breaks the left-to-right order of the entrance.
+        var units = (await registry.LoadAsync(site.BuildingId)).Units;
+        var secondUnit = units.Single(u => u.ID == second);
+        secondUnit.PositionFromLeft = 3; secondUnit.OwnershipShare = 50m;
+        await registry.UpdateUnitAsync(secondUnit);
+        keys = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
+        Assert.DoesNotContain("building_shares", keys);
+        Assert.Contains($"unit_{first}_numbering", keys);
+
+        // Owner shares within a unit must total 100 as well.
+        var unit = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == first);
+        await registry.SavePartyAsync(site.BuildingId, Owner(first, "Марко", 50m));
+        await registry.SavePartyAsync(site.BuildingId, Owner(first, "Ана", 49.9m));
+        Assert.Contains($"unit_{first}_owner_shares", (await AuditAsync(site)).Deficiencies.Select(d => d.Key));
+        await registry.SavePartyAsync(site.BuildingId, Owner(first, "Петар", 0.1m));
+        Assert.DoesNotContain($"unit_{first}_owner_shares", (await AuditAsync(site)).Deficiencies.Select(d => d.Key));
+    }
 }

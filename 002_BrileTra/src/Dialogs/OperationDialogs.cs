@@ -37,7 +37,9 @@ public static class OperationDialogs
         var title = Titles.TryGetValue(titleKey, out var text) ? localization.Translate(text.Macedonian, text.English) : localization.Text(titleKey);
         return ConfigureDefaultButton(new ContentDialog
         {
-            XamlRoot = owner.Content?.XamlRoot,
+            // A building window shown inside the workspace has given its content away; its
+            // dialogs then open on the root element that now sits in the workspace.
+            XamlRoot = (owner as BrileTra.Views.BuildingWindow)?.DialogXamlRoot ?? owner.Content?.XamlRoot,
             Title = title,
             Content = content,
             PrimaryButtonText = kind == OperationDialogKind.Create ? localization.Translate("Додај", "Add") : localization.Translate("Зачувај", "Save"),

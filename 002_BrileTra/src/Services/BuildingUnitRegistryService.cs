@@ -292,8 +292,9 @@ public sealed class BuildingUnitRegistryService
         {
             ["status"] = "archived", ["valid_to"] = party.ValidTo, ["is_primary"] = false
         }, cancellationToken));
+        // The holder period ends today like the party, so the next period would start tomorrow.
         foreach (var holder in await ReadOpenHoldersAsync($"party_id = {party.ID}", cancellationToken))
-            await CloseHolderAsync(holder, DateTime.Today, cancellationToken);
+            await CloseHolderAsync(holder, DateTime.Today.AddDays(1), cancellationToken);
     }
 
     public Task ArchivePartyAsync(BuildingUnitPartyRecord party, int unitId, CancellationToken cancellationToken = default)

@@ -218,8 +218,11 @@ public sealed partial class BuildingWindow : Window
         // Archived catalog items cannot be picked. The exclusion set passed here is empty, so
         // items already mapped to the building still appear.
         var standardItems = _standardItems.Where(item => !Boolean(item, "archived")).ToList();
-        Newtonsoft.Json.Linq.JObject? selected = await SelectItemAsync(standardItems,
-            () => new HashSet<int>());
+        // With an empty catalog the search picker has nothing to show; the template picker then
+        // says so and offers "New item", which stores a catalog item and lists it.
+        Newtonsoft.Json.Linq.JObject? selected = standardItems.Count == 0
+            ? await PickTemplateItemAsync(standardItems, () => new HashSet<int>())
+            : await SelectItemAsync(standardItems, () => new HashSet<int>());
         if (selected == null) return;
 
         // The new mapping starts from the catalog price, tax and account, with ownership-share

@@ -117,6 +117,9 @@ public sealed partial class BuildingWindow : Window
     /// <summary>The workspace window that shows this building's hosted sections, for owned dialogs and windows.</summary>
     public Window? PresentationParent { get; set; }
 
+    /// <summary>Where this window's dialogs open, also while its content is hosted elsewhere.</summary>
+    internal XamlRoot? DialogXamlRoot => WindowRoot.XamlRoot;
+
     /// <summary>Hands the window's content to the building workspace: the title bar row is dropped and the data loads there.</summary>
     public FrameworkElement TakeHostedContent()
     {

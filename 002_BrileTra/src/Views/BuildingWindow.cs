@@ -34,10 +34,10 @@ namespace BrileTra.Views
 			}
 
 			// The invoice total is the sum of quantity × price_out over the cached building
-			// invoice items with a matching invoice_uid. For example, 2 × 150.00 + 1 × 75.50 gives
+			// invoice items with a matching uid. For example, 2 × 150.00 + 1 × 75.50 gives
 			// 375.50.
 			decimal invoiceAmount = Integer(invoice, "uid") is var invoiceUid
-				? _buildingInvoiceItems.Where(item => Integer(item, "invoice_uid") == invoiceUid).Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"))
+				? _buildingInvoiceItems.Where(item => Integer(item, "uid") == invoiceUid).Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"))
 				: 0;
 			IReadOnlyList<JObject> uidPayments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"uid={Integer(invoice, "uid")} and (archived is null or archived = 0)");
 			// Paid amounts come only from payments that are not archived. Overpayment is clamped
@@ -210,7 +210,7 @@ namespace BrileTra.Views
 				{
 					int uid = Integer(invoice, "uid");
 					decimal invoiceAmount = _buildingInvoiceItems
-						.Where(item => Integer(item, "invoice_uid") == uid)
+						.Where(item => Integer(item, "uid") == uid)
 						.Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
 					return (Invoice: invoice, Remaining: invoiceAmount);
 				})

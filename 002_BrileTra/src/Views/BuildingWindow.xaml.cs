@@ -135,7 +135,9 @@ public sealed partial class BuildingWindow : Window
         InvoiceToDateButton.SelectedDateChanged += async (_, _) =>
             await RunAsync(ApplyInvoiceDateFilterAsync);
         DeleteInvoiceButton.Click += async (_, _) => await RunAsync(DeleteInvoiceAsync);
-        InvoicesList.RightTapped += InvoicesList_RightTapped;
+        // Registered for handled events too: the list items mark the right tap handled before
+        // it bubbles to the list, and the post menu would then never open.
+        InvoicesList.AddHandler(UIElement.RightTappedEvent, new RightTappedEventHandler(InvoicesList_RightTapped), true);
         AddInvoiceItemButton.Click += (_, _) => OpenInvoiceItemEditor(false);
         EditInvoiceItemButton.Click += (_, _) => OpenInvoiceItemEditor(true);
         DeleteInvoiceItemButton.Click += async (_, _) => await RunAsync(DeleteInvoiceItemAsync);
@@ -253,8 +255,11 @@ public sealed partial class BuildingWindow : Window
         {
             source = VisualTreeHelper.GetParent(source);
         }
+        // A tap on a row's empty area can report the list's scroll presenter as its source; the
+        // row is then the container whose height band holds the tap.
+        var container = source as ListViewItem ?? RowAt(args);
         // Taps outside any row are marked handled, so no menu appears.
-        if (source is not ListViewItem container)
+        if (container is null)
         {
             args.Handled = true;
             return;
@@ -276,6 +281,17 @@ public sealed partial class BuildingWindow : Window
             container,
             args.GetPosition(container));
         args.Handled = true;
+    }
+
+    private ListViewItem? RowAt(RightTappedRoutedEventArgs args)
+    {
+        for (var index = 0; index < _visibleInvoices.Count; index++)
+        {
+            if (InvoicesList.ContainerFromIndex(index) is not ListViewItem row) continue;
+            var point = args.GetPosition(row);
+            if (point.Y >= 0 && point.Y < row.ActualHeight) return row;
+        }
+        return null;
     }
 
     private MenuFlyout CreateInvoiceContextMenu()

@@ -392,13 +392,15 @@ public sealed partial class BuildingWorkspaceWindow : Window
             BuildingCountryBox.Items.Add(new ComboBoxItem { Content = _localization.CountryName(country), Tag = country });
         }
 
-        // The stored country is a plain name, so it is compared with the localized name and every
-        // catalog variant. When nothing matches, no country is selected and the city list stays
+        // The stored country is a plain name or code, so it is compared with the localized name,
+        // every catalog variant and the code. When nothing matches, no country is selected and the city list stays
         // empty.
         var selectedComboCountry = BuildingCountryBox.Items.OfType<ComboBoxItem>().FirstOrDefault(item =>
             item.Tag is root.Root_Country candidate &&
             CatalogNameMatches(_building.Country,
-                _localization.CountryName(candidate), candidate.Name, candidate.Name_MK, candidate.Name_EN, candidate.Name_SQ));
+                _localization.CountryName(candidate), candidate.Name, candidate.Name_MK, candidate.Name_EN, candidate.Name_SQ,
+                // The company dashboard's building dialog stores the country code ("MK").
+                candidate.Code));
         BuildingCountryBox.SelectedItem = selectedComboCountry;
         RebuildBuildingCities(selectedComboCountry?.Tag as root.Root_Country, _building.City);
         _suppressBuildingCountrySelection = false;
