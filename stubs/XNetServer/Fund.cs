@@ -220,6 +220,42 @@ public static class Fund
     }
 
     /// <summary>
+    /// After a write to a registry party or invoice-holder row: the party's billing account (the
+    /// residents row invoices go to) follows it. An owner, or a party that holds a unit's invoices,
+    /// has one, kept in step with its name, id number, unit, phone and status and linked back
+    /// through legacy_resident_id (a write that leaves that empty keeps the link it had).
+    /// </summary>
+    public static void ProjectResident(MySqlConnection db, string table, int id, int? priorResidentId, MySqlTransaction tx = null)
+    {
+        var partyId = string.Equals(table, "managed_object_unit_parties", StringComparison.OrdinalIgnoreCase) ? id
+            : string.Equals(table, "managed_object_unit_invoice_holders", StringComparison.OrdinalIgnoreCase)
+                ? Db.Scalar<int?>(db, "SELECT party_id FROM managed_object_unit_invoice_holders WHERE id = @id", new { id }, tx) ?? 0 : 0;
+        var party = partyId <= 0 ? null : Db.One(db, @"SELECT p.*, u.object_id, u.unit_number,
+                EXISTS(SELECT 1 FROM managed_object_unit_invoice_holders h WHERE h.party_id = p.id AND h.status = 'active') AS holds
+            FROM managed_object_unit_parties p JOIN managed_object_units u ON u.id = p.unit_id WHERE p.id = @partyId", new { partyId }, tx);
+        if (party == null) return;
+        var residentId = party.Value<int?>("legacy_resident_id") ?? priorResidentId ?? 0;
+        if (Db.One(db, "SELECT id FROM residents WHERE id = @residentId", new { residentId }, tx) == null) residentId = 0;
+        if (residentId <= 0 && party.Value<string>("role") != "owner" && party.Value<int>("holds") == 0) return;
+        var company = party.Value<string>("company_name");
+        var personal = party.Value<string>("personal_id");
+        var values = new Dictionary<string, object>
+        {
+            ["name"] = string.IsNullOrWhiteSpace(company) ? party.Value<string>("name") : company.Trim(),
+            ["surname"] = string.IsNullOrWhiteSpace(company) ? party.Value<string>("surname") : "",
+            ["pid"] = string.IsNullOrWhiteSpace(personal) ? party.Value<string>("tax_number") : personal,
+            ["house_number"] = party.Value<string>("unit_number"), ["phone"] = party.Value<string>("phone"),
+            ["object_id"] = party.Value<int?>("object_id"), ["archived"] = party.Value<string>("status") == "active" ? 0 : 1,
+            ["id"] = residentId, ["party"] = partyId
+        };
+        if (residentId > 0)
+            Db.Exec(db, "UPDATE residents SET name = @name, surname = @surname, pid = @pid, house_number = @house_number, phone = @phone, object_id = @object_id, archived = @archived WHERE id = @id", values, tx);
+        else
+            values["id"] = Db.Insert(db, "INSERT INTO residents (name, surname, pid, house_number, phone, object_id, archived) VALUES (@name, @surname, @pid, @house_number, @phone, @object_id, @archived)", values, tx);
+        Db.Exec(db, "UPDATE managed_object_unit_parties SET legacy_resident_id = @id WHERE id = @party", values, tx);
+    }
+
+    /// <summary>
     /// Saves a governance record (Note = the record as JSON). A stored record must still be at the
     /// version the client edited; each save raises the version and keeps the old one in history.
     /// </summary>

@@ -184,6 +184,7 @@ public static partial class RootData
         var pairs = Pairs(RawPayload(raw, "Insert_Data")?["List"]);
         using var db = Db.Open(database);
         var id = InsertRow(db, database, insert.Table, pairs.Select(p => (p.Column, (object)p.Value)));
+        Fund.ProjectResident(db, insert.Table, (int)id, null);
         var result = Ok();
         result.Last_Insert_ID = (int)id;
         return result;
@@ -240,7 +241,12 @@ public static partial class RootData
         using var db = Db.Open(database);
         using var tx = db.BeginTransaction();
         foreach (var table in update.Tables ?? new List<string>())
+        {
+            var resident = update.ID > 0 && string.Equals(table, "managed_object_unit_parties", StringComparison.OrdinalIgnoreCase)
+                ? Db.Scalar<int?>(db, "SELECT legacy_resident_id FROM managed_object_unit_parties WHERE id = @id", new { id = update.ID }, tx) : null;
             UpdateRows(db, database, table, update.ID, update.UID, pairs.Select(p => (p.Column, (object)p.Value)), tx);
+            if (update.ID > 0) Fund.ProjectResident(db, table, update.ID.Value, resident, tx);
+        }
         tx.Commit();
         return Ok();
     }

@@ -172,6 +172,28 @@ public class BuildingTests
     }
 
     [Fact]
+    public async Task An_owner_registered_as_invoice_holder_gets_the_resident_account_invoices_go_to()
+    {
+        var site = await SiteAsync();
+        var registry = Registry(site);
+        var unitId = await registry.InsertUnitAsync(Apartment(site, "7", 1, 100m, 60m));
+        var unit = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+        var owner = Owner(unitId, "Марко");
+        owner.IsInvoiceHolder = true;
+        await registry.SaveOwnerAsync(site.BuildingId, unit, owner);
+        owner.Phone = "070111222";
+        await registry.SavePartyAsync(site.BuildingId, owner);
+
+        // As the Residents section and the building window read them.
+        var residents = await site.Gateway.ReadTableAsync<Resident>(site.Company, "residents", $"object_id = {site.BuildingId}");
+        var resident = Assert.Single(residents);
+        Assert.Equal(("Марко Тест", "7", "070111222", false), (resident.Display_Name, resident.House_Number, resident.Phone, resident.Archived));
+        Assert.Equal(resident.ID, (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId).Parties.Single().LegacyResidentID);
+        var building = new Managed_Object { ID = site.BuildingId };
+        Assert.Equal(resident.ID, Assert.Single(await site.Gateway.ResolveInvoiceRecipientsAsync(site.Company, building, residents)).ID);
+    }
+
+    [Fact]
     public async Task Bank_accounts_are_added_and_edited_and_clear_the_fund_account_deficiencies()
     {
         var site = await SiteAsync();
@@ -255,6 +277,78 @@ public class BuildingTests
         var after = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
         Assert.DoesNotContain($"unit_{unitId}_owners", after);
         Assert.DoesNotContain($"unit_{unitId}_cadastre", after);
+    }
+
+    [Fact]
+    public async Task A_building_set_up_in_full_through_its_correction_screens_has_no_deficiencies_left()
+    {
+        var site = await SiteAsync();
+        var registry = Registry(site);
+        var apartment = Apartment(site, "1", 1, 100m, 60m);
+        apartment.TitleDeedNumber = "ИЛ 123"; apartment.CadastralMunicipality = "Центар 1"; apartment.CadastralParcel = "КП 1234";
+        apartment.ComplianceStatus = "compliant"; apartment.VerificationSource = "Елаборат 5/2020"; apartment.VerifiedBy = "Инж. Петров";
+        apartment.VerifiedTime = DateTime.Today.AddDays(-10);
+        apartment.TechnicalDetailsJson = new JObject
+        {
+            ["living_area_m2"] = 20.5, ["occupants"] = 2, ["floor_area_m2"] = 60, ["window_area_m2"] = 8, ["air_volume_m3"] = 160,
+            ["has_electricity"] = "yes", ["has_water"] = "yes", ["has_drainage"] = "yes"
+        }.ToString();
+        var unitId = await registry.InsertUnitAsync(apartment);
+        var unit = (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId);
+        var owner = Owner(unitId, "Марко");
+        owner.IsInvoiceHolder = true; owner.MunicipalSubmissionStatus = "submitted"; owner.MunicipalSubmissionDate = DateTime.Today.AddDays(-5);
+        owner.MunicipalSubmissionReference = "ОП 7/2026";
+        await registry.SaveOwnerAsync(site.BuildingId, unit, owner);
+        await site.Gateway.InsertAsync(site.Company, "managed_object_bank_accounts", Account(site, "regular_fund", "300000000012345"));
+        await site.Gateway.InsertAsync(site.Company, "managed_object_bank_accounts", Account(site, "reserve_fund", "300000000099999"));
+        await site.Gateway.UpdateAsync(site.Company, "managed_objects", site.BuildingId, new Dictionary<string, object?>
+        {
+            ["management_mode"] = "manager", ["manager_register_reference"] = "РУ 15/2025", ["municipal_register_status"] = "submitted",
+            ["municipal_submission_date"] = DateTime.Today.AddDays(-5), ["municipal_register_reference"] = "ОП 8/2026"
+        });
+
+        // Governance: the management and mutual-relations agreements and the decision adopting the plan.
+        var governance = new BuildingGovernanceService(site.Gateway, site.Company);
+        async Task<int> Final(string kind, string number, Action<BuildingGovernanceRecord>? more = null)
+        {
+            var record = new BuildingGovernanceRecord
+            {
+                ObjectID = site.BuildingId, Kind = kind, Number = number, Title = number, Status = "final", Place = "Скопје",
+                Date = DateTime.Today.AddMonths(-1), StartDate = DateTime.Today.AddMonths(-1), EndDate = DateTime.Today.AddMonths(11)
+            };
+            foreach (var clause in BuildingGovernanceService.ClauseKeys(kind)) record.Clauses[clause] = "внесено";
+            record.Participants.Add(new GovernanceParticipant { Name = "Марко Тест", Share = 100m, Present = true, Vote = "yes",
+                SignedDate = DateTime.Today.AddMonths(-1), SignatureReference = "Потпис 1" });
+            more?.Invoke(record);
+            await governance.SaveAsync(record);
+            return (await governance.LoadAsync(site.BuildingId)).Single(r => r.Number == number).ID;
+        }
+        var contract = await Final("management_contract", "ДУ-1/2026");
+        await Final("mutual_contract", "ДЗ-1/2026");
+        var decision = await Final("decision", "О-1/2026", record => record.Outcome = "accepted");
+
+        // Monthly operations: settings and the maintenance plan.
+        await site.Gateway.HousingAsync(site.Company, "save_settings", site.BuildingId, new JObject
+        {
+            ["settings"] = new JObject
+            {
+                ["issuer_name"] = "Кука Центар", ["issuer_address"] = "Партизанска 1", ["issuer_tax_number"] = "4030000000001",
+                ["management_contract_id"] = contract, ["payment_due_days"] = 15, ["payment_due_clause"] = "fee_and_due",
+                ["manager_license_number"] = "Л-12", ["manager_license_until"] = DateTime.Today.AddYears(2), ["manager_license_reference"] = "Реш. 3/2025",
+                ["construction_kind"] = "reinforced", ["data_basis"] = "договор", ["retention_years"] = 10
+            }
+        });
+        await site.Gateway.HousingAsync(site.Company, "save_record", site.BuildingId, new JObject
+        {
+            ["record"] = new JObject
+            {
+                ["kind"] = "maintenance_plan", ["status"] = "final", ["number"] = "П-1/2026", ["title"] = "План", ["date"] = DateTime.Today.AddDays(-3),
+                ["document_reference"] = "Арх. 20", ["start_date"] = DateTime.Today.AddDays(-3), ["end_date"] = DateTime.Today.AddDays(-3).AddYears(1).AddDays(-1),
+                ["measures"] = new JArray("фасада"), ["decision_id"] = decision
+            }
+        });
+
+        Assert.Equal("", string.Join(", ", (await AuditAsync(site)).Deficiencies.Select(d => d.Key)));
     }
 
     [Fact]

@@ -63,7 +63,16 @@ namespace BrileTra.Views
 
         private void CenterWindow()
         {
-            var displayArea = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary);
+            DisplayArea? displayArea;
+            try
+            {
+                displayArea = DisplayArea.GetFromWindowId(AppWindow.Id, DisplayAreaFallback.Primary);
+            }
+            catch (NotImplementedException)
+            {
+                // Uno's hosts have no display areas; the window stays where the system put it.
+                return;
+            }
             if (displayArea is null)
             {
                 return;
