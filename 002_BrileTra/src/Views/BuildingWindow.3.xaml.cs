@@ -106,7 +106,7 @@ public sealed partial class BuildingWindow : Window
             });
         _invoiceItemEditorWindow.Closed += InvoiceItemEditorWindow_Closed;
 
-        var hwnd = WindowNative.GetWindowHandle(this);
+        var hwnd = WindowNative.GetWindowHandle(PresentationParent ?? this);
         var childHwnd = WindowNative.GetWindowHandle(_invoiceItemEditorWindow);
         // Index -8 is GWLP_HWNDPARENT: setting it makes this window the owner of the editor, so
         // the editor stays above it and is minimized with it. The editor's handle must already
@@ -231,10 +231,10 @@ public sealed partial class BuildingWindow : Window
         // re-enable step is skipped then, and only the subscription is released.
         if (!_isClosed)
         {
-            var hwnd = WindowNative.GetWindowHandle(this);
+            var hwnd = WindowNative.GetWindowHandle(PresentationParent ?? this);
             EnableWindow(hwnd, true);
             ModalBlurOverlay.Visibility = Visibility.Collapsed;
-            Activate();
+            (PresentationParent ?? this).Activate();
             SetForegroundWindow(hwnd);
         }
     }
