@@ -223,6 +223,8 @@ namespace BrileTra.Views
             legalKindBox.SelectionChanged += checks.OnLegalKindChanged;
             parentBox.SelectionChanged += checks.OnParentChanged;
             dialog.PrimaryButtonClick += checks.ValidateUnitDialog;
+            // A refused save's message sits under the last field: scroll down so it is seen.
+            dialog.PrimaryButtonClick += (_, args) => { if (args.Cancel && !string.IsNullOrEmpty(validationText.Text)) contentScroll.ChangeView(null, contentScroll.ScrollableHeight, null); };
             dialog.PrimaryButtonClick += delegate(ContentDialog sender, ContentDialogButtonClickEventArgs args)
             {
                 // Cancelling the click keeps the dialog open, so nothing is saved until every rule
@@ -230,8 +232,9 @@ namespace BrileTra.Views
                 // 100000; other parts carry a label (12а, Скалиште А). The deed number may be at
                 // most 80 characters, the municipality 20 and the parcel 30. The verification date
                 // may not be later than today. A subtype must be selected. Any selected entrance,
-                // floor or parent must carry a numeric code.
-                bool valid = GuidedValidationText() == null && unitTypeCodes.Contains(SelectedCode(typeBox, "apartment")) && unitLegalKindCodes.Contains(SelectedCode(legalKindBox, "unclassified")) && !string.IsNullOrWhiteSpace(numberBox.Text) && (!(SelectedCode(typeBox, "apartment") is "apartment" or "business") || int.TryParse(numberBox.Text.Trim(), out int unitNumber) && unitNumber > 0 && unitNumber <= 100000) && (string.IsNullOrWhiteSpace(titleDeedBox.Text.Trim()) || titleDeedBox.Text.Trim().Length <= 80) && (string.IsNullOrWhiteSpace(cadastralMunicipalityBox.Text.Trim()) || cadastralMunicipalityBox.Text.Trim().Length <= 20) && (string.IsNullOrWhiteSpace(cadastralParcelBox.Text.Trim()) || cadastralParcelBox.Text.Trim().Length <= 30) && (!verifiedTimeBox.Date.HasValue || verifiedTimeBox.Date.Value.Date <= DateTime.Today) && area.IsValid && ownershipShareBox.IsValid && subtypeBox.SelectedItem is RegistryOption && (parentBox.SelectedItem == null || int.TryParse((parentBox.SelectedItem as RegistryOption)?.Code, out _)) && (entranceBox.SelectedItem == null || int.TryParse((entranceBox.SelectedItem as RegistryOption)?.Code, out _)) && (floorBox.SelectedItem == null || int.TryParse((floorBox.SelectedItem as RegistryOption)?.Code, out _));
+                // floor or parent must carry a numeric code; the empty code of "whole building" and
+                // "no specific floor" stands for none.
+                bool valid = GuidedValidationText() == null && unitTypeCodes.Contains(SelectedCode(typeBox, "apartment")) && unitLegalKindCodes.Contains(SelectedCode(legalKindBox, "unclassified")) && !string.IsNullOrWhiteSpace(numberBox.Text) && (!(SelectedCode(typeBox, "apartment") is "apartment" or "business") || int.TryParse(numberBox.Text.Trim(), out int unitNumber) && unitNumber > 0 && unitNumber <= 100000) && (string.IsNullOrWhiteSpace(titleDeedBox.Text.Trim()) || titleDeedBox.Text.Trim().Length <= 80) && (string.IsNullOrWhiteSpace(cadastralMunicipalityBox.Text.Trim()) || cadastralMunicipalityBox.Text.Trim().Length <= 20) && (string.IsNullOrWhiteSpace(cadastralParcelBox.Text.Trim()) || cadastralParcelBox.Text.Trim().Length <= 30) && (!verifiedTimeBox.Date.HasValue || verifiedTimeBox.Date.Value.Date <= DateTime.Today) && area.IsValid && ownershipShareBox.IsValid && subtypeBox.SelectedItem is RegistryOption && (parentBox.SelectedItem == null || int.TryParse((parentBox.SelectedItem as RegistryOption)?.Code, out _)) && (string.IsNullOrEmpty((entranceBox.SelectedItem as RegistryOption)?.Code) || int.TryParse((entranceBox.SelectedItem as RegistryOption)?.Code, out _)) && (string.IsNullOrEmpty((floorBox.SelectedItem as RegistryOption)?.Code) || int.TryParse((floorBox.SelectedItem as RegistryOption)?.Code, out _));
                 if (!valid)
                     args.Cancel = true;
             };
