@@ -234,36 +234,14 @@ public sealed partial class MainPage : Page
 
         RegistrationResult? registered = null;
         var dialog = CreateDialog(_localization.Text("RegisterUser"), form, _localization.Text("Register"));
-        dialog.PrimaryButtonClick += async (_, args) =>
+        SubmitOnPrimary(dialog, status, _localization.Text("Registering"), async () =>
         {
-            var deferral = args.GetDeferral();
-            try
-            {
-                SetStatus(status, _localization.Text("Registering"), false);
-                dialog.IsPrimaryButtonEnabled = false;
-                var result = await _account.RegisterAsync(new RegistrationRequest(name.Text, surname.Text, username.Text,
-                    email.Text, phone.Text, password.Password, confirmPassword.Password));
-                if (result.Success)
-                {
-                    registered = result;
-                }
-                else
-                {
-                    SetStatus(status, result.Message, true);
-                    args.Cancel = true;
-                }
-            }
-            catch (Exception exception)
-            {
-                SetStatus(status, exception.Message, true);
-                args.Cancel = true;
-            }
-            finally
-            {
-                dialog.IsPrimaryButtonEnabled = true;
-                deferral.Complete();
-            }
-        };
+            var result = await _account.RegisterAsync(new RegistrationRequest(name.Text, surname.Text, username.Text,
+                email.Text, phone.Text, password.Password, confirmPassword.Password));
+            if (result.Success)
+                registered = result;
+            return (result.Success, result.Message);
+        });
 
         await dialog.ShowAsync();
         return registered;
@@ -280,31 +258,12 @@ public sealed partial class MainPage : Page
 
         var confirmed = false;
         var dialog = CreateDialog(_localization.Text("Confirmation"), form, _localization.Text("ConfirmAccount"));
-        dialog.PrimaryButtonClick += async (_, args) =>
+        SubmitOnPrimary(dialog, status, null, async () =>
         {
-            var deferral = args.GetDeferral();
-            try
-            {
-                dialog.IsPrimaryButtonEnabled = false;
-                var result = await _account.ConfirmAsync(registration.PendingUser!, code.Text);
-                confirmed = result.Success;
-                if (!result.Success)
-                {
-                    SetStatus(status, result.Message, true);
-                    args.Cancel = true;
-                }
-            }
-            catch (Exception exception)
-            {
-                SetStatus(status, exception.Message, true);
-                args.Cancel = true;
-            }
-            finally
-            {
-                dialog.IsPrimaryButtonEnabled = true;
-                deferral.Complete();
-            }
-        };
+            var result = await _account.ConfirmAsync(registration.PendingUser!, code.Text);
+            confirmed = result.Success;
+            return (result.Success, result.Message);
+        });
 
         await dialog.ShowAsync();
         return confirmed;
@@ -450,37 +409,15 @@ public sealed partial class MainPage : Page
                 SetStatus(status, exception.Message, true);
             }
         };
-        dialog.PrimaryButtonClick += async (_, args) =>
+        SubmitOnPrimary(dialog, status, _localization.Text("CompanyCreating"), async () =>
         {
-            var deferral = args.GetDeferral();
-            try
-            {
-                dialog.IsPrimaryButtonEnabled = false;
-                SetStatus(status, _localization.Text("CompanyCreating"), false);
-                var result = await _account.CreateCompanyAsync(new CompanyRegistrationRequest(shortName.Text, wholeName.Text,
-                    taxNumber.Text, pid.Text, (country.SelectedItem as ComboBoxItem)?.Tag as Root_Country,
-                    (city.SelectedItem as ComboBoxItem)?.Tag as Root_City, address.Text, number.Text, taxObligated.IsChecked == true));
-                if (result.Success)
-                {
-                    created = result;
-                }
-                else
-                {
-                    SetStatus(status, result.Message, true);
-                    args.Cancel = true;
-                }
-            }
-            catch (Exception exception)
-            {
-                SetStatus(status, exception.Message, true);
-                args.Cancel = true;
-            }
-            finally
-            {
-                dialog.IsPrimaryButtonEnabled = true;
-                deferral.Complete();
-            }
-        };
+            var result = await _account.CreateCompanyAsync(new CompanyRegistrationRequest(shortName.Text, wholeName.Text,
+                taxNumber.Text, pid.Text, (country.SelectedItem as ComboBoxItem)?.Tag as Root_Country,
+                (city.SelectedItem as ComboBoxItem)?.Tag as Root_City, address.Text, number.Text, taxObligated.IsChecked == true));
+            if (result.Success)
+                created = result;
+            return (result.Success, result.Message);
+        });
 
         await dialog.ShowAsync();
         return created;
@@ -554,6 +491,40 @@ public sealed partial class MainPage : Page
     }
 
     private static TextBlock StatusBlock() => new() { TextWrapping = TextWrapping.Wrap, Visibility = Visibility.Collapsed };
+
+    /// <summary>
+    /// Runs the dialog's primary action; a failure or an error keeps the dialog open with its
+    /// message.
+    /// </summary>
+    private void SubmitOnPrimary(ContentDialog dialog, TextBlock status, string? busyText, Func<Task<(bool Success, string Message)>> submit)
+    {
+        dialog.PrimaryButtonClick += async (_, args) =>
+        {
+            var deferral = args.GetDeferral();
+            try
+            {
+                dialog.IsPrimaryButtonEnabled = false;
+                if (busyText is not null)
+                    SetStatus(status, busyText, false);
+                var (success, message) = await submit();
+                if (!success)
+                {
+                    SetStatus(status, message, true);
+                    args.Cancel = true;
+                }
+            }
+            catch (Exception exception)
+            {
+                SetStatus(status, exception.Message, true);
+                args.Cancel = true;
+            }
+            finally
+            {
+                dialog.IsPrimaryButtonEnabled = true;
+                deferral.Complete();
+            }
+        };
+    }
 
     private void SetStatus(TextBlock status, string message, bool isError)
     {
