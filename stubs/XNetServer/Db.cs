@@ -16,6 +16,12 @@ public static partial class Db
     /// <summary>Connection string without a database (env XNET_STUB_DB).</summary>
     public static string ServerConnection { get; set; } = "Server=127.0.0.1;Port=3306;User ID=xnet_stub;Password=xnet_stub;";
 
+    /// <summary>
+    /// This machine's MariaDB address and the user the login hands to a signed-in client for its
+    /// direct SQL on the company database (User_Connection.AccountSQL): those of XNET_STUB_DB.
+    /// </summary>
+    public static MySqlConnectionStringBuilder Direct => new(ServerConnection);
+
     /// <summary>The server's own database (env XNET_STUB_DB_NAME).</summary>
     public static string ServerDatabase { get; set; } = "xnet_stub";
 

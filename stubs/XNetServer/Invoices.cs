@@ -24,27 +24,7 @@ public static class Invoices
         {
             var baseTable = string.IsNullOrWhiteSpace(invoice.Base_Table) ? "outgoing_invoices" : invoice.Base_Table;
             var itemsTable = string.IsNullOrWhiteSpace(invoice.Items_Table) ? "outgoing_invoice_items" : invoice.Items_Table;
-            var total = invoice.Items.Sum(item => Math.Round(item.Quantity * item.Price_Out, 2, MidpointRounding.AwayFromZero));
-            var header = new Dictionary<string, object>
-            {
-                ["ident"] = invoice.Ident, ["date"] = Day(invoice.Date), ["document_date"] = Day(invoice.Document_Date),
-                ["expire_date"] = Day(invoice.Expire_Date), ["client_id"] = invoice.Client_ID, ["subject_id"] = invoice.Subject_ID,
-                ["subject_type"] = invoice.Subject_Type, ["pc_name"] = invoice.PC_Name, ["note"] = invoice.Note,
-                ["document_number"] = invoice.Document_Number, ["total_amount"] = total, ["paid_amount"] = invoice.Paid_Amount,
-                ["payment_method"] = invoice.Payment_Method, ["warehouse_id"] = invoice.Warehouse_ID, ["currency_id"] = invoice.Currency_ID,
-                ["currency_rate"] = invoice.Currency_Rate, ["fiscal"] = invoice.Fiscal ? 1 : 0, ["tax_free"] = invoice.Tax_Free ? 1 : 0,
-                ["invoice_type"] = invoice.Invoice_Type, ["archived"] = 0
-            };
-            var items = invoice.Items.Select((item, index) => new Dictionary<string, object>
-            {
-                ["line_number"] = item.Line_Number > 0 ? item.Line_Number : index + 1, ["article_id"] = item.Article_ID, ["name"] = item.Name,
-                ["unit"] = item.Unit, ["code"] = item.Code, ["client_id"] = item.Client_ID == 0 ? invoice.Client_ID : item.Client_ID,
-                ["quantity"] = item.Quantity, ["price_in"] = item.Price_In, ["price_base"] = item.Price_Base, ["price_out"] = item.Price_Out,
-                ["discount_percent"] = item.Discount_Percent, ["tax_in"] = item.Tax_In, ["tax_out"] = item.Tax_Out, ["tax_percent"] = item.Tax_Percent,
-                ["date"] = Day(item.Date) ?? Day(invoice.Date), ["pc_name"] = item.PC_Name, ["note"] = item.Note, ["user_id"] = ctx.UserId,
-                ["warehouse_id"] = item.Warehouse_ID, ["archived"] = 0
-            }).ToList();
-            var (uid, number) = Create(db, database, baseTable, itemsTable, header, items, tx);
+            var (uid, number) = Create(db, database, baseTable, itemsTable, Header(invoice), Items(ctx, invoice), tx);
             firstUid ??= uid;
             firstNumber ??= number;
         }
@@ -55,7 +35,38 @@ public static class Invoices
         return result;
     }
 
-    static object Day(DateTime date) => date == default ? null : date.Date;
+    /// <summary>
+    /// The header row as the request gives it; the total is the items' quantity times price. A
+    /// document without a date is dated by its document date.
+    /// </summary>
+    public static Dictionary<string, object> Header(New_Invoice_Data invoice) => new()
+    {
+        ["ident"] = invoice.Ident, ["date"] = Day(invoice.Date) ?? Day(invoice.Document_Date), ["document_date"] = Day(invoice.Document_Date),
+        ["expire_date"] = Day(invoice.Expire_Date), ["client_id"] = invoice.Client_ID, ["subject_id"] = invoice.Subject_ID,
+        ["subject_type"] = invoice.Subject_Type, ["pc_name"] = invoice.PC_Name, ["note"] = invoice.Note,
+        ["document_number"] = invoice.Document_Number, ["total_amount"] = invoice.Items.Sum(item => Math.Round(item.Quantity * item.Price_Out, 2, MidpointRounding.AwayFromZero)),
+        ["paid_amount"] = invoice.Paid_Amount, ["payment_method"] = invoice.Payment_Method, ["warehouse_id"] = invoice.Warehouse_ID,
+        ["currency_id"] = invoice.Currency_ID, ["currency_rate"] = invoice.Currency_Rate, ["fiscal"] = invoice.Fiscal ? 1 : 0,
+        ["tax_free"] = invoice.Tax_Free ? 1 : 0, ["invoice_type"] = invoice.Invoice_Type, ["request_id"] = invoice.Request_ID,
+        ["legal_record_type"] = invoice.Legal_Record_Type, ["received_at"] = invoice.Received_At, ["change_stock"] = invoice.Change_Stock ? 1 : 0,
+        ["archived"] = 0
+    };
+
+    /// <summary>The item rows in list order; an item without a client, date or warehouse takes the header's.</summary>
+    public static List<Dictionary<string, object>> Items(RootContext ctx, New_Invoice_Data invoice)
+        => invoice.Items.Select((item, index) => new Dictionary<string, object>
+        {
+            ["line_number"] = item.Line_Number > 0 ? item.Line_Number : index + 1, ["article_id"] = item.Article_ID, ["name"] = item.Name,
+            ["unit"] = item.Unit, ["code"] = item.Code, ["client_id"] = item.Client_ID == 0 ? invoice.Client_ID : item.Client_ID,
+            ["quantity"] = item.Quantity, ["price_in"] = item.Price_In, ["price_base"] = item.Price_Base, ["price_out"] = item.Price_Out,
+            ["discount_percent"] = item.Discount_Percent, ["tax_in"] = item.Tax_In, ["tax_out"] = item.Tax_Out, ["tax_percent"] = item.Tax_Percent,
+            ["date"] = Day(item.Date) ?? Day(invoice.Date) ?? Day(invoice.Document_Date), ["pc_name"] = item.PC_Name, ["note"] = item.Note, ["user_id"] = ctx.UserId,
+            ["warehouse_id"] = item.Warehouse_ID != 0 ? item.Warehouse_ID : invoice.Warehouse_ID, ["supplier_code"] = item.Supplier_Code,
+            ["barcode"] = item.Barcode, ["variations"] = item.Variations, ["currency_id"] = item.Currency_ID, ["currency_rate"] = item.Currency_Rate,
+            ["lot_code"] = item.Lot_Code_Override ?? item.Lot_Code, ["lot_expiry_date"] = Day(item.Lot_Expiry_Date), ["archived"] = 0
+        }).ToList();
+
+    static object Day(DateTime? date) => date == null || date == default(DateTime) ? null : date.Value.Date;
 
     /// <summary>
     /// Inserts one document: the next uid (over the header table) and number (over the year of its

@@ -101,6 +101,16 @@ public static partial class RootData
             case Operation_Type.Operator_Action_Log_List:
             case Operation_Type.Operator_Action_Log_Get:
                 return ActionLog.Handle(ctx, operation, dataIn, raw);
+            case Operation_Type.Register_Sale:
+            case Operation_Type.Register_Compliant_Sale:
+            case Operation_Type.Register_Outgoing_Lot:
+            case Operation_Type.Register_Incoming:
+            case Operation_Type.Register_Compliant_Incoming:
+            case Operation_Type.Register_Incoming_Lot:
+                return VbOnly.Register(ctx, operation, dataIn);
+            case Operation_Type.Get_Article_Lot_Stock: return VbOnly.ArticleLotStock(ctx, dataIn);
+            case Operation_Type.Get_Lot_Overview: return VbOnly.LotOverview(ctx, dataIn);
+            case Operation_Type.Get_Accounatn_Client_States: return VbOnly.AccountantClientStates(ctx, dataIn);
             case Operation_Type.Get_Uncensused_Quantities: return VbOnly.UncensusedQuantities(ctx, dataIn);
             case Operation_Type.Client_Subjects_Read: return VbOnly.ClientSubjects(ctx, dataIn);
             default:

@@ -91,7 +91,7 @@ public static class UserCommands
                 ["role"] = row["role"],
                 ["warehouseId"] = null,
                 ["shortName"] = row["short_name"],
-                ["serverAddress"] = "",
+                ["serverAddress"] = Db.Direct.Server,
                 ["database"] = row["database_name"],
                 ["expireDate"] = null,
                 ["localIp"] = null,
@@ -106,8 +106,8 @@ public static class UserCommands
                 ["mail"] = row["email"],
                 ["bankAmount"] = 0m,
                 ["hadisenAmount"] = 0m,
-                ["databaseUsername"] = null,
-                ["databasePassword"] = null,
+                ["databaseUsername"] = Db.Direct.UserID,
+                ["databasePassword"] = Db.Direct.Password,
                 ["cost"] = 0,
                 ["logo"] = row["logo"]
             }))

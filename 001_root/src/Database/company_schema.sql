@@ -442,7 +442,7 @@ CREATE TABLE IF NOT EXISTS common_invoice_items_map (
   item_id INT NOT NULL,
   name VARCHAR(255) NULL,
   price DECIMAL(18,2) NULL,
-  tax DECIMAL(18,6) NULL,
+  tax DECIMAL(18,6) NULL DEFAULT 0,
   account VARCHAR(50) NULL,
   allocation_method VARCHAR(50) NULL,
   allocation_scope VARCHAR(100) NULL,
@@ -667,6 +667,140 @@ CREATE TABLE IF NOT EXISTS lot_user_roles (
   UNIQUE KEY ux_lot_user_role (user_connection_id, lot_role)
 );
 
+-- The company's articles (Articles.Reload), account plan (Insert_New_Account_In_Plan) and
+-- warrants (accounting entries: warrant numbering, Change_Warrant_Number/_Date, the warrant item
+-- reads). An internal company's tables carry its prefix (zz_0000042_articles).
+CREATE TABLE IF NOT EXISTS articles (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  code INT NULL,
+  name VARCHAR(255) NULL,
+  unit VARCHAR(30) NULL
+);
+
+CREATE TABLE IF NOT EXISTS account_x_plan (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  type INT NULL,
+  number VARCHAR(50) NULL,
+  sub SMALLINT NULL,
+  name VARCHAR(255) NULL,
+  description TEXT NULL
+);
+
+CREATE TABLE IF NOT EXISTS warrants (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  uid INT NOT NULL,
+  number INT NULL,
+  warrant_date DATE NULL,
+  KEY ix_warrants_uid (uid)
+);
+
+CREATE TABLE IF NOT EXISTS warrant_items (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  uid INT NOT NULL,
+  number INT NULL,
+  warrant_date DATE NULL,
+  document_date DATE NULL,
+  account_x VARCHAR(50) NULL,
+  sub_account_id INT NULL,
+  KEY ix_warrant_items_uid (uid)
+);
+
+-- The stock documents of the VB library: sales (Company.Sale), incomings and returnings
+-- (Register_Magmat_Incoming, Register_Returning) and offers (Create_Offer), with their items. The
+-- library writes yearly copies (sales_2026, sale_items_2026 ...), which it has the server make
+-- LIKE these (Create_Table) when they are missing.
+CREATE TABLE IF NOT EXISTS sales (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  uid INT NOT NULL,
+  number INT NULL,
+  request_id VARCHAR(100) NULL,
+  legal_record_type VARCHAR(10) NULL,
+  invoice_type VARCHAR(30) NULL,
+  date DATE NULL,
+  document_date DATE NULL,
+  document_number VARCHAR(100) NULL,
+  expire_date DATE NULL,
+  received_at DATETIME NULL,
+  client_id INT NULL,
+  subject_id INT NULL,
+  subject_type INT NULL,
+  warehouse_id INT NULL,
+  fiscal TINYINT(1) NOT NULL DEFAULT 0,
+  tax_free TINYINT(1) NOT NULL DEFAULT 0,
+  change_stock TINYINT(1) NOT NULL DEFAULT 0,
+  paid_amount DECIMAL(18,2) NOT NULL DEFAULT 0,
+  payment_method INT NULL,
+  currency_id INT NULL,
+  currency_rate DECIMAL(18,6) NULL,
+  total_amount DECIMAL(18,2) NOT NULL DEFAULT 0,
+  note TEXT NULL,
+  pc_name VARCHAR(100) NULL,
+  archived TINYINT(1) NOT NULL DEFAULT 0,
+  UNIQUE KEY ux_sales_uid (uid),
+  KEY ix_sales_request (request_id)
+);
+
+CREATE TABLE IF NOT EXISTS sale_items (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  uid INT NOT NULL,
+  number INT NULL,
+  line_number INT NULL,
+  article_id INT NULL,
+  name VARCHAR(255) NULL,
+  unit VARCHAR(30) NULL,
+  code VARCHAR(50) NULL,
+  supplier_code VARCHAR(50) NULL,
+  barcode VARCHAR(50) NULL,
+  variations VARCHAR(255) NULL,
+  client_id INT NULL,
+  quantity DECIMAL(18,4) NOT NULL DEFAULT 0,
+  price_in DECIMAL(18,2) NOT NULL DEFAULT 0,
+  price_base DECIMAL(18,2) NOT NULL DEFAULT 0,
+  discount_percent DECIMAL(18,6) NOT NULL DEFAULT 0,
+  price_out DECIMAL(18,2) NOT NULL DEFAULT 0,
+  tax_in DECIMAL(18,6) NULL,
+  tax_out DECIMAL(18,6) NULL,
+  tax_percent DECIMAL(18,6) NULL,
+  date DATE NULL,
+  warehouse_id INT NULL,
+  currency_id INT NULL,
+  currency_rate DECIMAL(18,6) NULL,
+  lot_code VARCHAR(100) NULL,
+  lot_expiry_date DATE NULL,
+  note TEXT NULL,
+  pc_name VARCHAR(100) NULL,
+  user_id INT NULL,
+  subject_id INT NULL,
+  subject_type INT NULL,
+  archived TINYINT(1) NOT NULL DEFAULT 0,
+  KEY ix_sale_items_uid (uid)
+);
+
+CREATE TABLE IF NOT EXISTS incomings LIKE sales;
+CREATE TABLE IF NOT EXISTS incoming_items LIKE sale_items;
+CREATE TABLE IF NOT EXISTS returnings LIKE sales;
+CREATE TABLE IF NOT EXISTS returning_items LIKE sale_items;
+CREATE TABLE IF NOT EXISTS offers LIKE sales;
+CREATE TABLE IF NOT EXISTS offer_items LIKE sale_items;
+
+-- Kept by the command server: every move of a lot, from the stock documents' lot items. A lot is
+-- an article's lot code in one warehouse; lot_id is the id of its first move. Lot stock is the sum
+-- of a lot's moves (Get_Article_Lot_Stock, Get_Lot_Overview).
+CREATE TABLE IF NOT EXISTS article_lot_movements (
+  id INT AUTO_INCREMENT PRIMARY KEY,
+  lot_id INT NULL,
+  article_id INT NOT NULL,
+  warehouse_id INT NOT NULL DEFAULT 0,
+  lot_code VARCHAR(100) NOT NULL,
+  expiry_date DATE NULL,
+  quantity DECIMAL(18,4) NOT NULL,
+  document_table VARCHAR(64) NULL,
+  document_uid INT NULL,
+  line_number INT NULL,
+  date DATE NULL,
+  KEY ix_lot_movements_article (article_id, warehouse_id)
+);
+
 -- Subjects of a client (a building, a site ...) named on documents (Client_Subjects_Read).
 CREATE TABLE IF NOT EXISTS client_subjects (
   id INT AUTO_INCREMENT PRIMARY KEY,
@@ -686,3 +820,6 @@ ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS is_sole_party_w
 ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS personal_data_basis VARCHAR(100) NULL;
 ALTER TABLE managed_object_unit_parties ADD COLUMN IF NOT EXISTS personal_data_notice_date DATE NULL;
 ALTER TABLE managed_object_unit_leases ADD COLUMN IF NOT EXISTS note TEXT NULL;
+-- A map written without a tax (Common_Invoice_Items_Maps.RegisterItem) reads back as 0, in
+-- databases made before too.
+ALTER TABLE common_invoice_items_map ALTER COLUMN tax SET DEFAULT 0;
