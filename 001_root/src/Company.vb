@@ -1250,8 +1250,8 @@ Retry_Run_Query:
     End Function
 
     ''' <summary>
-    ''' A plain insert, followed by a read-back. A mismatch, or a missing row, throws even when
-    ''' the insert reported success.
+    ''' An insert, or an update of the article's row when it has one, followed by a read-back. A
+    ''' mismatch, or a missing row, throws even when the save reported success.
     ''' </summary>
     Public Sub SaveArticleLotSetting(articleId As Integer, lotEnabled As Boolean)
         If articleId <= 0 Then Throw New InvalidOperationException("Недостасува article_id за LOT поставка.")
@@ -1260,7 +1260,9 @@ Retry_Run_Query:
             Throw New InvalidOperationException("Конекцијата за LOT артиклите не е достапна.")
         End If
 
-        Dim Result = Get_Data(New Data_In(connection.User, Operation_Type.Insert) With {
+        Dim rows = connection.Get_Records("article_lot_settings", $"article_id = {articleId}",, "1")
+        Dim existingId = If(String.IsNullOrWhiteSpace(rows), Nothing, Newtonsoft.Json.Linq.JArray.Parse(rows).FirstOrDefault()?.Value(Of Integer?)("id"))
+        Dim Result = If(existingId.HasValue, Update_Tables(New List(Of String) From {"article_lot_settings"}, existingId, Nothing, New List(Of Insert_Pair) From {New Insert_Pair("lot_enabled", If(lotEnabled, "1", "0"))}), Get_Data(New Data_In(connection.User, Operation_Type.Insert) With {
             .Insert_Data = New Insert_Data With {
                 .Database = connection.Database,
                 .Table = "article_lot_settings",
@@ -1269,7 +1271,7 @@ Retry_Run_Query:
                     New Insert_Pair("lot_enabled", If(lotEnabled, "1", "0"))
                 }
             }
-        }, connection.Server_Address)
+        }, connection.Server_Address))
         If Result Is Nothing OrElse Not Result.Success Then
             Throw New InvalidOperationException(If(Result?.Message, "LOT поставката за артиклот не е зачувана."))
         End If
@@ -1619,6 +1621,9 @@ Retrying:
                                 .PC_Name = PC_Name,
                                 .Warehouse_ID = Parent_Connection.Warehouse_ID.GetValueOrDefault()
                                 }
+        ' As in Sale: before the items are copied, so the Lot_Enabled flags it sets from the
+        ' article settings reach the request and the expiry check below.
+        Dim hasLotItems = HasLotEnabledItems(Doc.Items)
         Dim ItemIndex As Integer = 0
         For Each Item In Doc.Items.ToList
             ItemIndex += 1
@@ -1675,7 +1680,6 @@ Retrying:
             New_Invoice.Items.Add(newitem)
         Next
         list.Add(New_Invoice)
-        Dim hasLotItems = HasLotEnabledItems(Doc.Items)
         If hasLotItems Then
             EnsureLotOperatorAccess()
             ' Every lot item must carry an expiry date before anything is sent, matching the

@@ -1,5 +1,6 @@
 ''' <summary>
 ''' No validation; unset numbers read 0, flags False, and non-nullable dates Date.MinValue.
+''' Expire_Date and Currency_ID are nullable, as on the DocumentX that Create_Invoice copies.
 ''' </summary>
 Public Class New_Invoice_Data
     Public Property Fiscal_Action As String
@@ -11,7 +12,7 @@ Public Class New_Invoice_Data
     Public Property Request_ID As String
     Public Property Legal_Record_Type As String
     ''' <summary>
-    ''' Nullable, so Nothing marks a missing receipt time, unlike the other dates here.
+    ''' Nullable, so Nothing marks a missing receipt time.
     ''' </summary>
     Public Property Received_At As Date?
     Public Property Source_Details_JSON As String
@@ -30,11 +31,11 @@ Public Class New_Invoice_Data
     ''' Brackets are needed because Date is a Visual Basic keyword.
     ''' </summary>
     Public Property [Date] As Date
-    Public Property Expire_Date As Date
+    Public Property Expire_Date As Date?
     Public Property Fiscal As Boolean
     Public Property Tax_Free As Boolean
     Public Property Warehouse_ID As Integer
-    Public Property Currency_ID As Integer
+    Public Property Currency_ID As Integer?
     Public Property Currency_Rate As Decimal
     Public Property Note As String
     Public Property Ident As String
