@@ -7,8 +7,8 @@ Public Class Articles
     Private ReadOnly Parent_Company As Company
     Private Loaded As Boolean
 
-    Public Sub New(company As Company)
-        Parent_Company = company
+    Public Sub New(Company As Company)
+        Parent_Company = Company
     End Sub
 
     ''' <summary>
@@ -17,11 +17,11 @@ Public Class Articles
     Public Property List As New List(Of Article)
 
     ''' <summary>
-    ''' Without force the table is read only when the list was never read and is still empty, so
+    ''' Without Force the table is read only when the list was never read and is still empty, so
     ''' a list a caller filled is kept. A failed read throws and leaves List as it was.
     ''' </summary>
-    Public Sub Reload(force As Boolean)
-        If Not force AndAlso (Loaded OrElse List.Count > 0) Then Return
+    Public Sub Reload(Force As Boolean)
+        If Not Force AndAlso (Loaded OrElse List.Count > 0) Then Return
         Dim connection = Parent_Company?.Parent_Connection
         If connection Is Nothing Then Throw New InvalidOperationException("Конекцијата за артиклите не е достапна.")
 

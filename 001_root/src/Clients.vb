@@ -4,8 +4,8 @@
 Public Class Clients
     Private ReadOnly Parent_Company As Company
 
-    Public Sub New(company As Company)
-        Parent_Company = company
+    Public Sub New(Company As Company)
+        Parent_Company = Company
     End Sub
 
     Public Property List As New List(Of Client)
