@@ -81,6 +81,58 @@ Public Module Program
         Dim history = JArray.Parse(connection.Get_Records("log_documents", $"document_uid = {document.UID}", "id"))
         Show("document history", String.Join("; ", history.Select(Function(h) $"{h.Value(Of String)("operation")} [{h.Value(Of String)("old_value")} → {h.Value(Of String)("new_value")}]")))
 
+        ' Stock: three articles, an incoming document, a sale of two items and the stock they leave
+        ' (Warehouse.Get_Uncensused: fiscal figures and the non-fiscal *_Gray ones).
+        Dim articles = {"Кабел 3x1.5", "Сијалица LED", "Силикон"}.Select(Function(name) Get_Data(New Data_In(user, Operation_Type.Insert) With {
+            .Insert_Data = New Insert_Data With {.Database = connection.Database, .Table = "articles", .List = New List(Of Insert_Pair) From {
+                New Insert_Pair("name", name), New Insert_Pair("unit", "парче")}}}, connection.Server_Address).Last_Insert_ID.Value).ToArray()
+        Dim received As New DocumentX(connection, Item_Direction.In) With {.Document_Date = Date.Today, .Document_Number = "ПР-1", .Fiscal = True}
+        received.Items.Add(New DocumentXItem With {.Article_ID = articles(0), .Quantity = 100, .Price_In = 40D, .Tax_In = 18D})
+        received.Items.Add(New DocumentXItem With {.Article_ID = articles(1), .Quantity = 20, .Price_In = 90D, .Tax_In = 18D})
+        company.Register_Magmat_Incoming(received, Environment.MachineName)
+        Show("incoming document", $"no. {received.Number} (uid {received.UID}) {received.Document_Number}: {String.Join(", ", received.Items.Select(Function(i) $"{i.Quantity} x article {i.Article_ID}"))}")
+        Dim retail As New DocumentX(connection, Item_Direction.Out) With {.Date = Date.Today}
+        retail.Items.Add(New DocumentXItem With {.Article_ID = articles(0), .Quantity = 30, .Price_Out = 59D, .Tax_Out = 18D})
+        retail.Items.Add(New DocumentXItem With {.Article_ID = articles(1), .Quantity = 5, .Price_Out = 150D, .Tax_Out = 18D})
+        company.Sale(retail, retail.Amount_Out, Payment_Method.Cash, 0, False, "")
+        Dim stock = New Warehouse(connection).Get_Uncensused(Nothing)
+        Show("sale", $"no. {retail.Number} (uid {retail.UID}), {If(retail.Fiscal, "fiscal", "non-fiscal")}, {retail.Amount_Out.ToString(Mk)}; stock left: {String.Join("; ", stock.GroupBy(Function(s) s.Article_ID).Select(Function(g) $"article {g.Key}: in {g.Sum(Function(s) s.Received + s.Received_Gray).ToString(Mk)} (fiscal {g.Sum(Function(s) s.Received).ToString(Mk)}) - sold {g.Sum(Function(s) s.Sold + s.Sold_Gray).ToString(Mk)} (non-fiscal {g.Sum(Function(s) s.Sold_Gray).ToString(Mk)}) = {g.Sum(Function(s) s.Received + s.Received_Gray - s.Sold - s.Sold_Gray).ToString(Mk)}"))}")
+
+        ' Lots: the third article is kept by lot (its flag saved twice, off then on), two lots come
+        ' in, a sale takes the earliest-expiring first (FEFO), then the lot stock.
+        company.SaveArticleLotSetting(articles(2), False)
+        company.SaveArticleLotSetting(articles(2), True)
+        company.SaveCompanyLotSettings("FEFO")
+        Dim lots As New DocumentX(connection, Item_Direction.In) With {.Document_Date = Date.Today, .Document_Number = "ПР-2", .Fiscal = True}
+        lots.Items.Add(New DocumentXItem With {.Article_ID = articles(2), .Quantity = 12, .Price_In = 180D, .Lot_Code = "S-0612", .Lot_Expiry_Date = Date.Today.AddMonths(6)})
+        lots.Items.Add(New DocumentXItem With {.Article_ID = articles(2), .Quantity = 8, .Price_In = 175D, .Lot_Code = "S-0303", .Lot_Expiry_Date = Date.Today.AddMonths(3)})
+        company.Register_Magmat_Incoming(lots, Environment.MachineName)
+        Dim lotSale As New DocumentX(connection, Item_Direction.Out) With {.Date = Date.Today, .Fiscal = True}
+        lotSale.Items.Add(New DocumentXItem With {.Article_ID = articles(2), .Quantity = 10, .Price_Out = 290D, .Tax_Out = 18D})
+        company.Sale(lotSale, lotSale.Amount_Out, Payment_Method.Cash, 0, False, "")
+        Dim lotStock = company.GetArticleLotStock(articles(2), 0)
+        Show("lot stock", $"article {articles(2)} after sale no. {lotSale.Number} of 10 (FEFO): {String.Join("; ", lotStock.Rows.Cast(Of DataRow)().Select(Function(r) $"{r("lot_code")} (until {r("expiry_date")}) {CDec(r("quantity")).ToString(Mk)}"))}; overview: {company.GetLotOverview().Movements.Rows.Count} lot movements")
+
+        ' Warrant numbers: the next number of the year, a warrant written with it and renumbered,
+        ' then the next number again.
+        Dim year = Date.Today.Year
+        Dim nextWarrant = company.Get_Warrant_Next_Ordinal_Number(year)
+        For Each table In {company.Warrant_Table(year), company.Warrant_Items_Table(year)}
+            Get_Data(New Data_In(user, Operation_Type.Insert) With {.Insert_Data = New Insert_Data With {.Database = connection.Database, .Table = table,
+                .List = New List(Of Insert_Pair) From {New Insert_Pair("uid", 1), New Insert_Pair("number", nextWarrant), New Insert_Pair("warrant_date", Date.Today.ToString("yyyy-MM-dd"))}}}, connection.Server_Address)
+        Next
+        Dim renumbered = company.Change_Warrant_Number(1, nextWarrant, nextWarrant + 10, year)
+        Show("warrant number", $"next {nextWarrant}; warrant uid 1 renumbered to {nextWarrant + 10}: {renumbered.Success}; next now {company.Get_Warrant_Next_Ordinal_Number(year)}")
+
+        ' An offer of the first article; a year's offer tables are made on the first offer.
+        Dim offer As New DocumentX(connection, Item_Direction.Out) With {.Date = Date.Today, .Client_ID = 1}
+        offer.Items.Add(New DocumentXItem With {.Article = New Article With {.ID = articles(0)}, .Quantity = 50, .Price_Out = 55D, .Tax_Out = 18D})
+        Dim offered = company.Create_Offer(connection, offer, "")
+        While Not offered.Success AndAlso company.Solved_Exception(New Exception(offered.Message))
+            offered = company.Create_Offer(connection, offer, "")
+        End While
+        Show("offer", If(offered.Success, $"no. {offered.First_Number} (uid {offered.First_UID}): 50 x article {articles(0)}", offered.Message))
+
         ' E-invoice draft from the document: net, VAT and gross per line, then the checks.
         Dim draft As New EInvoiceDraft With {
             .CompanyKey = connection.Company_ID, .InvoiceNumber = $"{document.Number}/{document.Date.Value.Year}",
