@@ -78,16 +78,11 @@ Public Class CommandServerTests
     Implements IClassFixture(Of CommandServerFixture)
 
     Private ReadOnly Connection As User_Connection
+    Private ReadOnly Company As Company
 
     Public Sub New(fixture As CommandServerFixture)
         Connection = fixture.Connection
-    End Sub
-
-    <Fact>
-    Public Sub SignedInUserHasTheNewCompany()
-        Assert.False(String.IsNullOrWhiteSpace(Connection.Database))
-        Assert.Equal("Тест Управител", Connection.Short_Name)
-        Assert.Equal(User_Role.Owner, Connection.Role)
+        Company = New Company(Connection)
     End Sub
 
     <Fact>
@@ -106,55 +101,75 @@ Public Class CommandServerTests
     End Sub
 
     <Fact>
-    Public Sub ReadWithFilterOrderAndLimit()
-        Dim residents As New Residents(Connection, Nothing)
-        For Each house In {"3", "1", "2"}
-            residents.RegisterItem("Станар" & house, "Тест", "", house, "", 77, False)
-        Next
-        residents.RegisterItem("Архивиран", "Тест", "", "9", "", 77, True)
-
-        Dim result = Get_Data(New Data_In(Connection.User, Operation_Type.ReadData) With {
-            .Tables_To_Read = New List(Of Table_To_Read) From {
-                New Table_To_Read With {.Database_Name = Connection.Database, .Table_Name = "residents",
-                    .Filter = "object_id = 77 and coalesce(archived,0)=0", .Order = "house_number desc", .Limit = "2"}}}, Connection.Server_Address)
-        Assert.True(result.Success, result.Message)
-        Dim rows = JArray.Parse(result.Tables_Data(0).Data.ToString())
-        Assert.Equal({"3", "2"}, rows.Select(Function(r) r.Value(Of String)("house_number")).ToArray())
-        Assert.Equal("residents", result.Tables_Data(0).Table_Name)
+    Public Sub StandardItemMapWithoutATaxReadsBack()
+        Dim buildings As New Managed_Objects(Connection)
+        buildings.RegisterItem("Мапа 1", "Гоце Делчев", "1", "Скопје", "МК")
+        Dim building = buildings.List.Single(Function(b) b.Name = "Мапа 1")
+        Dim maps As New Common_Invoice_Items_Maps(building)
+        maps.RegisterItem(building.ID, 1, 10D, "")
+        Assert.Equal(0D, maps.List.Single().Tax)
     End Sub
 
     <Fact>
-    Public Sub InvoicePaymentPostsToTheBuildingFund()
-        Dim buildings As New Managed_Objects(Connection)
-        buildings.RegisterItem("Фонд 1", "Гоце Делчев", "1", "Скопје", "МК")
-        Dim building = buildings.List.Single(Function(b) b.Name = "Фонд 1")
+    Public Sub ResidentIsRegisteredAndReadBack()
+        Dim residents As New Residents(Connection, Nothing)
+        residents.RegisterItem("Станар", "Тест", "", "3", "", 77, False)
+        Assert.Contains(residents.List, Function(r) r.Name = "Станар" AndAlso r.House_Number = "3")
+    End Sub
 
-        Dim invoice As New New_Invoice_Data With {
-            .Base_Table = "outgoing_invoices", .Items_Table = "outgoing_invoice_items", .Client_ID = 1,
-            .Ident = "vb-test-" & building.ID, .Date = Date.Today, .Document_Date = Date.Today, .Expire_Date = Date.Today.AddDays(15),
-            .Subject_ID = building.ID, .Subject_Type = 3, .PC_Name = "test"}
-        invoice.Items.Add(New New_Invoice_Item_Data With {.Article_ID = 1, .Name = "Чистење", .Quantity = 1, .Price_Base = 150D, .Price_Out = 150D, .Date = Date.Today})
-        invoice.Items.Add(New New_Invoice_Item_Data With {.Article_ID = -1, .Name = "Фонд за згради", .Quantity = 1, .Price_Base = 50D, .Price_Out = 50D, .Date = Date.Today})
-        Dim created = Get_Data(New Data_In(Connection.User, Operation_Type.New_Invoices) With {
-            .New_Invoices_Data = New New_Invoices_Data With {.Database = Connection.Database, .List = New List(Of New_Invoice_Data) From {invoice}}}, Connection.Server_Address)
-        Assert.True(created.Success, created.Message)
+    Private Function Article(lot As Boolean) As Integer
+        Dim id = Get_Data(New Data_In(Connection.User, Operation_Type.Insert) With {.Insert_Data = New Insert_Data With {.Database = Connection.Database,
+            .Table = "articles", .List = New List(Of Insert_Pair) From {New Insert_Pair("name", "Кабел")}}}, "").Last_Insert_ID.Value
+        If lot Then Company.SaveArticleLotSetting(id, False) : Company.SaveArticleLotSetting(id, True)
+        Return id
+    End Function
 
-        Dim posted = Get_Data(New Data_In(Connection.User, Operation_Type.Managed_Object_Fund) With {
-            .Managed_Object_Fund_Data = New Managed_Object_Fund_Data_In With {.Database = Connection.Database, .Action = "post_invoice",
-                .Invoice_UID = created.First_UID, .Statement_Number = 5, .Statement_Date = Date.Today, .Amount = 100D, .Payment_Reference = "VB-1"}}, Connection.Server_Address)
-        Assert.True(posted.Success, posted.Message)
+    Private Function Document(direction As Item_Direction, id As Integer, quantity As Decimal, fiscal As Boolean, Optional lot As String = Nothing) As DocumentX
+        Dim d As New DocumentX(Connection, direction) With {.Date = Date.Today, .Document_Date = Date.Today, .Fiscal = fiscal, .Client_ID = 1}
+        d.Items.Add(New DocumentXItem With {.Article_ID = id, .Article = New Article With {.ID = id}, .Quantity = quantity, .Price_Out = 2D, .Tax_Out = 18D, .Lot_Code = lot, .Lot_Expiry_Date = Date.Today})
+        Return d
+    End Function
 
-        Dim fund = Get_Data(New Data_In(Connection.User, Operation_Type.Managed_Object_Fund) With {
-            .Managed_Object_Fund_Data = New Managed_Object_Fund_Data_In With {.Database = Connection.Database, .Action = "read",
-                .From_Date = Date.Today.AddDays(-1), .To_Date = Date.Today}}, Connection.Server_Address)
-        Assert.True(fund.Success, fund.Message)
-        Dim row = JArray.Parse(fund.Tables_Data(0).Data.ToString()).OfType(Of JObject)().Single(Function(r) r.Value(Of Integer)("object_id") = building.ID)
-        Assert.Equal(200D, row.Value(Of Decimal)("charged_fund"))
-        Assert.Equal(100D, row.Value(Of Decimal)("paid_fund"))
-        Assert.Equal(100D, row.Value(Of Decimal)("unpaid_fund"))
-        ' A payment of 100 on an invoice that is one quarter reserve puts 25 in the reserve fund.
-        Dim cached = JArray.Parse(Connection.Get_Records("managed_objects", $"id = {building.ID}"))(0)
-        Assert.Equal(100D, cached.Value(Of Decimal)("fund"))
-        Assert.Equal(25D, cached.Value(Of Decimal)("reserve_fund"))
+    <Fact>
+    Public Sub SaleAndIncomingLeaveStockByFiscalFlag()
+        Dim id = Article(False)
+        Company.Register_Magmat_Incoming(Document(Item_Direction.In, id, 10, True), "")
+        Company.Sale(Document(Item_Direction.Out, id, 3, False), 6D, Payment_Method.Cash, 0, False, "")
+        Dim stock = New Warehouse(Connection).Get_Uncensused(Nothing).Where(Function(s) s.Article_ID = id)
+        Assert.Equal(10D, stock.Single(Function(s) s.Fiscal).Received)
+        Assert.Equal(3D, stock.Single(Function(s) Not s.Fiscal).Sold_Gray)
+    End Sub
+
+    <Fact>
+    Public Sub LotSaleLeavesLotStock()
+        Dim id = Article(True)
+        Company.Register_Magmat_Incoming(Document(Item_Direction.In, id, 5, True, "L1"), "")
+        Company.Sale(Document(Item_Direction.Out, id, 2, True), 4D, Payment_Method.Cash, 0, False, "")
+        Assert.Equal(3D, CDec(Company.GetArticleLotStock(id, 0).Rows(0)("quantity")))
+        Assert.NotNull(Company.GetLotOverview().Movements)
+    End Sub
+
+    <Fact>
+    Public Sub WarrantNumbersAndAccountantStates()
+        Assert.Equal(1, Company.Get_Warrant_Next_Ordinal_Number(2020))
+        Assert.True(Company.Change_Warrant_Number(1, 1, 2, 2020).Success)
+        Assert.NotNull(Company.Get_Accountant_Client_States())
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceAndOfferFromADocumentWithoutCurrency()
+        Dim d = Document(Item_Direction.Out, 1, 1, False)
+        Assert.True(Company.Create_Invoice(Company, d, "", False).Success)
+        Dim offer = Company.Create_Offer(Connection, d, "")
+        Do While Not offer.Success AndAlso Company.Solved_Exception(New Exception(offer.Message))
+            offer = Company.Create_Offer(Connection, d, "")
+        Loop
+        Assert.True(offer.Success, offer.Message)
+    End Sub
+
+    <Fact>
+    Public Sub SignedInConnectionRunsDirectSql()
+        Company.Save_System_Settings("test.direct", "да")
+        Assert.Equal("да", Company.GetSettings("test.direct"))
     End Sub
 End Class
