@@ -15,6 +15,5 @@ public static class BuildingModel
     public const string AllocationNone = "none";
     public const string AllocationScopeBuilding = "building";
     public const string AllocationScopeEntrance = "entrance";
-    public const string FundKindRegular = "regular";
     public const string FundKindReserve = "reserve";
 }
