@@ -148,9 +148,8 @@ public sealed partial class BuildingUnitsWindow
         // The representative's owner is asked for only with that role.
         void SyncRepresentedOwnerVisibility() =>
             representedOwnerBox.Visibility = SelectedCode(roleBox, "owner") == "authorized_representative" ? Visibility.Visible : Visibility.Collapsed;
-        // The same visibility rules as the party editor's decompiled form (ms.UpdatePartyFields):
-        // the panel of the party type, the share for owners, and the invoice option for owners and
-        // for tenants with a lease on the chosen start.
+        // Shows the panel of the party type, the share for owners, and the invoice option for
+        // owners and for tenants with a lease on the chosen start.
         void UpdatePartyVisibility() => new ms
         {
             partyTypeBox = partyTypeBox, roleBox = roleBox, individualPanel = individualPanel, companyPanel = companyPanel,

@@ -205,9 +205,9 @@ namespace BrileTra.Views
                 guidedContent.Children.Add(contentScroll);
                 dialog.Content = guidedContent;
             }
-            // The editor's decompiled form (ml) keeps the subtype list, the legal kind, the parent and
-            // beneficiary fields and the accessory label in step with the choices, and explains a
-            // refused save; it works on the same controls.
+            // The checks keep the subtype list, the legal kind, the parent and beneficiary fields
+            // and the accessory label in step with the choices, and explain a refused save; they
+            // work on the same controls.
             var checks = new ml
             {
                 unit = unit, window = this, floorBox = floorBox, entranceBox = entranceBox, parentBox = parentBox, numberBox = numberBox,

@@ -323,7 +323,7 @@ public sealed partial class BuildingUnitsWindow :
 
         void global::System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext()
         {
-            // err is the resume state as in pl: 0 resumes after the editor, anything else starts it.
+            // err is the resume state: 0 resumes after the editor, anything else opens it.
             global::BrileTra.Models.BuildingUnitPartyEditorResult? result;
             try
             {
@@ -364,7 +364,7 @@ public sealed partial class BuildingUnitsWindow :
         }
     }
 
-    /// <summary>The state of ShowLeaseEditorAsync, run by pl.MoveNext.</summary>
+    /// <summary>What ShowLeaseEditorAsync keeps while the lease editor is open: its task builder, the window, the tenant and the lease.</summary>
     private partial struct pl
     {
         public int erl;

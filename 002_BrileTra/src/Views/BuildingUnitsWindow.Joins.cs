@@ -8,8 +8,8 @@ namespace BrileTra.Views;
 /// The names the registry window's parts call under another name than the one their definition
 /// carries (ShowUnitEditorAsync → EditUnitAsync, ShowHolderCorrectionAsync →
 /// CorrectInvoiceHolderAsync, SelectTenantForLeaseAsync → SelectTenantAsync), the small dialog
-/// helpers of the first party and holder dialogs (BuildingUnitsWindow.3.cs), and the state the
-/// decompiled display classes (mg, ml, mx, my, nb, nc, lw) read.
+/// helpers of the first party and holder dialogs (BuildingUnitsWindow.3.cs), and the state of the
+/// party removal, the unit editor's checks and the holder correction.
 /// </summary>
 public sealed partial class BuildingUnitsWindow
 {
@@ -120,9 +120,9 @@ public sealed partial class BuildingUnitsWindow
         await ExecuteMutationAsync(save);
     }
 
-    // ---- decompiled display classes --------------------------------------------------------
+    // ---- party removal, unit editor checks, holder correction ------------------------------
 
-    /// <summary>The state of the decompiled party removal (RemovePartyAsync).</summary>
+    /// <summary>The party removal's state (RemovePartyAsync): the window, the party and its unit.</summary>
     private sealed partial class mg
     {
         public BuildingUnitsWindow efz = null!;
@@ -130,14 +130,14 @@ public sealed partial class BuildingUnitsWindow
         public int unitId;
     }
 
-    /// <summary>The unit editor's decompiled state: egn is the window, ego the cached numbering projection.</summary>
+    /// <summary>The unit editor's checks: egn is the window, ego ranks a unit by floor and number for the numbering check.</summary>
     private sealed partial class ml
     {
         public BuildingUnitsWindow egn => window;
         public Func<BuildingUnitRecord, aq<BuildingUnitRecord, int, int>>? ego;
     }
 
-    /// <summary>The compiler's cached lambdas of the unit editor's checks (its &lt;&gt;c class).</summary>
+    /// <summary>The unit editor's checks that need no state: a ticked box, a floor from the ground up, a unit's floor and position.</summary>
     private sealed class lw
     {
         public static readonly lw dxj = new();

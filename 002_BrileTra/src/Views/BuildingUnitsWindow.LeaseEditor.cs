@@ -6,8 +6,8 @@ namespace BrileTra.Views;
 public sealed partial class BuildingUnitsWindow
 {
     /// <summary>
-    /// The captured state of the lease editor (ShowLeaseEditorAsync, run by pl) and the short
-    /// names its decompiled body calls, each standing for one of the named members in
+    /// The lease editor's state (ShowLeaseEditorAsync): its fields, the required-field header (eex),
+    /// and the checks and handlers its code calls, each calling one of the named members in
     /// BuildingUnitsWindow.2.cs.
     /// </summary>
     private sealed partial class LeaseEditorContext

@@ -271,7 +271,7 @@ namespace BrileTra.Views
                 Is_Special_Common = specialBox.IsChecked == true
             };
 
-            // How the current amount splits over the units in scope (ra.UpdatePreview).
+            // Shows how the current amount splits over the units in scope.
             void RefreshPreview()
             {
                 HousingExpenseMap current = CreateMap();

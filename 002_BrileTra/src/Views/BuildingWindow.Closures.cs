@@ -6,9 +6,8 @@ using Newtonsoft.Json.Linq;
 namespace BrileTra.Views;
 
 /// <summary>
-/// The state of the decompiled closures of the building window's expense-map dialog (ra) and
-/// invoice-draft dialog (rp), and the short names their bodies call, each standing for one of the
-/// named members of the same class.
+/// The state of the building window's expense-map dialog (ra) and invoice-draft dialog (rp), and
+/// the short members their code calls, each calling one of the named members of the same class.
 /// </summary>
 public sealed partial class BuildingWindow
 {
@@ -49,7 +48,7 @@ public sealed partial class BuildingWindow
         internal bool ffu(RootGateway.InvoiceAllocationPreview row) => MatchesTargetResident(row);
     }
 
-    /// <summary>The compiler's cached lambda of RefreshTotal: a preview row's reserve-fund amount.</summary>
+    /// <summary>A preview row's reserve-fund amount, which RefreshTotal adds up.</summary>
     private sealed class ql
     {
         public static readonly ql ewh = new();

@@ -1,6 +1,6 @@
 namespace BrileTra.Views;
 
 /// <summary>
-/// The decompiler's name for the anonymous type { Id, Cents } of the per-unit cent split.
+/// A unit's id and its share of a billing line in cents, fraction kept, in the per-unit cent split.
 /// </summary>
 internal sealed record ao<TId, TCents>(TId Id, TCents Cents);

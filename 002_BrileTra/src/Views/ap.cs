@@ -1,6 +1,6 @@
 namespace BrileTra.Views;
 
 /// <summary>
-/// The decompiler's name for the anonymous type { Id, Label } of a combo box choice.
+/// A combo box choice: the id it selects and the label it shows (a supplier's id and name).
 /// </summary>
 internal sealed record ap<TId, TLabel>(TId Id, TLabel Label);
