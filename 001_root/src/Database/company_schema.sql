@@ -453,8 +453,13 @@ CREATE TABLE IF NOT EXISTS common_invoice_items_map (
   supplier_id INT NULL,
   supplier_name VARCHAR(255) NULL,
   entrance_id INT NULL,
+  is_active TINYINT(1) NOT NULL DEFAULT 1,
+  reason_inactive VARCHAR(255) NULL,
   is_special_common TINYINT(1) NOT NULL DEFAULT 0
 );
+-- Databases made before the deactivation columns get them here.
+ALTER TABLE common_invoice_items_map ADD COLUMN IF NOT EXISTS is_active TINYINT(1) NOT NULL DEFAULT 1;
+ALTER TABLE common_invoice_items_map ADD COLUMN IF NOT EXISTS reason_inactive VARCHAR(255) NULL;
 
 CREATE TABLE IF NOT EXISTS outgoing_invoices (
   id INT AUTO_INCREMENT PRIMARY KEY,
