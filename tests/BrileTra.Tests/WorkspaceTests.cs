@@ -82,13 +82,14 @@ public class WorkspaceTests
         var item = (await _gateway.InsertAsync(company, "common_invoice_items", new Dictionary<string, object?>
         { ["name"] = "Лифт", ["price"] = 300m, ["tax"] = 0m, ["vat_code"] = "0", ["unit"] = "unit", ["archived"] = 0, ["is_documented"] = 0 })).Last_Insert_ID!.Value;
 
-        await _gateway.UpdateAsync(company, "common_invoice_items", item, new Dictionary<string, object?> { ["name"] = "Одржување лифт", ["price"] = 254.24m, ["tax"] = 18m, ["vat_code"] = "1" });
-        await _gateway.UpdateAsync(company, "common_invoice_items", item, new Dictionary<string, object?> { ["archived"] = 1 });
         var map = (await _gateway.InsertAsync(company, "common_invoice_items_map", new Dictionary<string, object?> { ["object_id"] = building, ["item_id"] = item, ["price"] = 254.24m })).Last_Insert_ID!.Value;
+        await _gateway.UpdateStandardItemAsync(company, item, new Dictionary<string, object?> { ["name"] = "Одржување лифт", ["price"] = 254.24m, ["tax"] = 18m, ["vat_code"] = "1" }, "Review");
+        await _gateway.UpdateAsync(company, "common_invoice_items", item, new Dictionary<string, object?> { ["archived"] = 1 });
 
         var stored = (await _gateway.ReadRowsAsync(company, "common_invoice_items", "id = " + item)).Single();
         Assert.Equal(("Одржување лифт", 254.24m, 18m, true), (stored.Value<string>("name"), stored.Value<decimal>("price"), stored.Value<decimal>("tax"), stored.Value<bool>("archived")));
-        Assert.Equal(building, (await _gateway.ReadRowsAsync(company, "common_invoice_items_map", "item_id = " + item)).Single().Value<int>("object_id"));
+        var mapped = (await _gateway.ReadRowsAsync(company, "common_invoice_items_map", "item_id = " + item)).Single();
+        Assert.Equal((building, false, "Review"), (mapped.Value<int>("object_id"), mapped.Value<bool>("is_active"), mapped.Value<string>("reason_inactive")));
 
         await _gateway.DeleteAsync(company, "common_invoice_items_map", map);
         Assert.Empty(await _gateway.ReadRowsAsync(company, "common_invoice_items_map", "item_id = " + item));

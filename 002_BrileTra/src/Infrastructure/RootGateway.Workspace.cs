@@ -27,4 +27,16 @@ public sealed partial class RootGateway
             ["created_time"] = DateTime.Now
         }, cancellationToken);
     }
+
+    /// <summary>
+    /// Saves a standard item's definition. Any change to it deactivates the item for every building
+    /// (its rows in common_invoice_items_map), so each building has to be reviewed again.
+    /// </summary>
+    public async Task UpdateStandardItemAsync(User_Connection connection, int id, IEnumerable<KeyValuePair<string, object?>> values,
+        string reasonInactive, CancellationToken cancellationToken = default)
+    {
+        await UpdateAsync(connection, "common_invoice_items", id, values, cancellationToken);
+        await ExecuteAsync(connection, "UPDATE common_invoice_items_map SET is_active = 0, reason_inactive = @reason WHERE item_id = @id",
+            new Dictionary<string, object?> { ["id"] = id, ["reason"] = reasonInactive }, cancellationToken);
+    }
 }

@@ -186,7 +186,8 @@ public sealed partial class VelriMexModuleView : UserControl
                     var inserted = await _gateway.InsertAsync(_connection, "common_invoice_items", values);
                     if ((inserted.Last_Insert_ID ?? 0) <= 0) throw new InvalidOperationException(T("Ставката е креирана без потврден ID. Освежете пред повторно внесување.", "Item created without a confirmed ID. Refresh before adding again."));
                 }
-                else await _gateway.UpdateAsync(_connection, "common_invoice_items", Integer(item, "id"), values);
+                else await _gateway.UpdateStandardItemAsync(_connection, Integer(item, "id"), values,
+                    T("Дефиницијата е променета и бара повторна прегледба по зградите.", "The definition changed and needs building review."));
                 SetStatus(T("Ставката е зачувана.", "The item was saved."), false);
                 await LoadStandardItemsAsync();
                 break;
