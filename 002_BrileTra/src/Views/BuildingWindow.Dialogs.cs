@@ -72,7 +72,7 @@ public sealed partial class BuildingWindow
 
                 var printDialog = new ContentDialog
                 {
-                    XamlRoot = (Content as FrameworkElement)?.XamlRoot,
+                    XamlRoot = WindowRoot.XamlRoot,
                     Title = T("Печатење месечна пресметка", "Print monthly statement"),
                     Content = printPanel,
                     PrimaryButtonText = T("Печати", "Print"),

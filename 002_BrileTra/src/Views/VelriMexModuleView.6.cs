@@ -218,26 +218,36 @@ public sealed partial class VelriMexModuleView : UserControl
 
     private async Task LoadReportsAsync()
     {
-        var invoices = await _gateway.ReadRowsAsync(_connection, "outgoing_invoices", $"date between '{SqlDate(SelectedFromDate())}' and '{SqlDate(SelectedToDate())}' and {ActiveRecordFilter}");
-        // Only positive, distinct invoice uids are used. An empty list skips the second query,
-        // since "uid in ()" would be invalid SQL.
-        var invoiceIds = invoices.Select(invoice => Integer(invoice, "uid")).Where(uid => uid > 0).Distinct().ToList();
-        var items = invoiceIds.Count == 0
-            ? []
-            : (await _gateway.ReadRowsAsync(_connection, "outgoing_invoice_items", $"uid in ({string.Join(',', invoiceIds)}) and (archived is null or archived = 0)")).ToList();
-        // Payments here have no row limit, unlike the finance list, so totals cover the whole
-        // range.
-        var payments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"date between '{SqlDate(SelectedFromDate())}' and '{SqlDate(SelectedToDate())}' and (archived is null or archived = 0)");
-        // Charged total is the sum of quantity × price_out over items, e.g. 2 × 150.00 + 1 × 75.50
-        // = 375.50. Balance is charged minus paid, so it is negative when payments exceed charges.
-        var totalCharged = items.Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
-        var totalPaid = payments.Sum(item => Decimal(item, "amount"));
+        var (totalCharged, totalPaid, itemCount, paymentCount) = await PeriodTotalsAsync(_gateway, _connection, SelectedFromDate(), SelectedToDate());
         ShowOverviewCards(false,
             (T("Вкупно задолжено", "Total charged"), totalCharged.ToString("N2", CultureInfo.CurrentCulture), "\uE8A5"),
             (T("Вкупно наплатено", "Total paid"), totalPaid.ToString("N2", CultureInfo.CurrentCulture), "\uE8C7"),
             (T("Салдо", "Balance"), (totalCharged - totalPaid).ToString("N2", CultureInfo.CurrentCulture), "\uE9D2"),
-            (T("Фактурни ставки", "Invoice items"), items.Count.ToString(CultureInfo.CurrentCulture), "\uEA37"),
-            (T("Уплати", "Payments"), payments.Count.ToString(CultureInfo.CurrentCulture), "\uE8CB"));
+            (T("Фактурни ставки", "Invoice items"), itemCount.ToString(CultureInfo.CurrentCulture), "\uEA37"),
+            (T("Уплати", "Payments"), paymentCount.ToString(CultureInfo.CurrentCulture), "\uE8CB"));
+    }
+
+    /// <summary>
+    /// The period's totals the Reports cards show.
+    /// </summary>
+    internal static async Task<(decimal Charged, decimal Paid, int Items, int Payments)> PeriodTotalsAsync(RootGateway gateway, User_Connection connection, DateTime from, DateTime to)
+    {
+        var invoices = await gateway.ReadRowsAsync(connection, "outgoing_invoices", $"date between '{SqlDate(from)}' and '{SqlDate(to)}' and {ActiveRecordFilter}");
+        // Only positive, distinct invoice uids are used, and cancelled invoices are left out, as the
+        // invoice list marks them. An empty list skips the second query, since "uid in ()" would be
+        // invalid SQL.
+        var invoiceIds = invoices.Where(invoice => Text(invoice, "status") != "cancelled").Select(invoice => Integer(invoice, "uid")).Where(uid => uid > 0).Distinct().ToList();
+        var items = invoiceIds.Count == 0
+            ? []
+            : (await gateway.ReadRowsAsync(connection, "outgoing_invoice_items", $"uid in ({string.Join(',', invoiceIds)}) and (archived is null or archived = 0)")).ToList();
+        // Payments here have no row limit, unlike the finance list, so totals cover the whole
+        // range.
+        var payments = await gateway.ReadRowsAsync(connection, "managed_object_payments", $"date between '{SqlDate(from)}' and '{SqlDate(to)}' and (archived is null or archived = 0)");
+        // Charged total is the sum of quantity × price_out over items, e.g. 2 × 150.00 + 1 × 75.50
+        // = 375.50. Balance is charged minus paid, so it is negative when payments exceed charges.
+        var totalCharged = items.Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
+        var totalPaid = payments.Sum(item => Decimal(item, "amount"));
+        return (totalCharged, totalPaid, items.Count, payments.Count);
     }
 
     private async Task AddBuildingAsync()

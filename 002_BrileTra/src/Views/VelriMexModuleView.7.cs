@@ -281,11 +281,13 @@ public sealed partial class VelriMexModuleView : UserControl
     }
 
     /// <summary>
-    /// Opens the same preview as PrintInvoiceAsync; nothing is printed here.
+    /// Opens the same preview as PrintInvoiceAsync for the selected posting's invoice; nothing is
+    /// printed here.
     /// </summary>
     private async Task PostInvoiceAsync()
     {
-        if (Selected<JObject>() is not { } invoice) return;
+        if (Selected<JObject>() is not { } payment
+            || (await _gateway.ReadRowsAsync(_connection, "outgoing_invoices", $"uid = {Integer(payment, "uid")}")).FirstOrDefault() is not { } invoice) return;
         var items = await _gateway.ReadRowsAsync(_connection, "outgoing_invoice_items",
             $"uid = {Integer(invoice, "uid")} and (archived is null or archived = 0)");
         var resident = _residents.FirstOrDefault(item => item.ID == Integer(invoice, "client_id"));
