@@ -58,6 +58,7 @@ public static class UserCommands
     public static JObject Profile(MySqlConnection db, JObject user)
     {
         var connections = Db.Query(db, @"SELECT uc.id, uc.user_id, uc.company_id, uc.role, uc.user_ok, uc.company_ok, uc.archived,
+                c.whole_name, c.number, c.pid, c.tax_number,
                 c.guid, c.short_name, c.address, c.city, c.country, c.phone, c.email, c.logo, c.industry, c.database_name
             FROM user_connections uc JOIN companies c ON c.id = uc.company_id
             WHERE uc.user_id = @id AND uc.archived = 0 ORDER BY uc.id", new { id = user.Value<int>("id") });
@@ -104,6 +105,10 @@ public static class UserCommands
                 ["country"] = row["country"],
                 ["phone"] = row["phone"],
                 ["mail"] = row["email"],
+                ["wholeName"] = row["whole_name"],
+                ["number"] = row["number"],
+                ["pid"] = row["pid"],
+                ["taxNumber"] = row["tax_number"],
                 ["bankAmount"] = 0m,
                 ["hadisenAmount"] = 0m,
                 ["databaseUsername"] = null,

@@ -14,6 +14,7 @@ using Path = System.IO.Path;
 using root;
 using Root.WinUI.Controls;
 using Windows.Foundation;
+using System.Runtime.InteropServices.WindowsRuntime;
 using Windows.Storage.Streams;
 using BrileTra.Services;
 using TranslateX;
@@ -151,15 +152,10 @@ public sealed partial class VelriMexTitleBar : UserControl
             // fail to decode.
             var bytes = Convert.FromBase64String(trimmed.Replace("\r", "").Replace("\n", ""));
             using var stream = new InMemoryRandomAccessStream();
-            using (var writer = new DataWriter(stream))
-            {
-                writer.WriteBytes(bytes);
-                await writer.StoreAsync();
-                await writer.FlushAsync();
-                // The stream is detached so that disposing the writer does not also close the
-                // stream the bitmap reads from.
-                writer.DetachStream();
-            }
+            // Written straight to the stream: a DataWriter would close the stream when disposed, and
+            // Uno has no DataWriter.DetachStream to keep it open.
+            await stream.WriteAsync(bytes.AsBuffer());
+            await stream.FlushAsync();
 
             // The stream is rewound after writing, because SetSourceAsync reads from the current
             // position, which is now at the end.

@@ -472,7 +472,7 @@ public sealed partial class RootGateway
         {
             ID = profile.Id, Name = profile.Name, Surname = profile.Surname, PID = profile.Pid,
             Address = profile.Address, City = profile.City, Country = profile.Country, Phone = profile.Phone,
-            EMail = profile.Email, Confirmed = profile.Confirmed, Birthday = profile.Birthday,
+            EMail = profile.Email, Confirmed = profile.Confirmed, Birthday = profile.Birthday, Image_Data = profile.ProfilePicture,
             Language_ID = (int)profile.LanguageId, Username = profile.Username, Password = password
         };
         // Each connection points back to the same user object. Missing connections give an empty
@@ -489,6 +489,8 @@ public sealed partial class RootGateway
             Address = connection.Address, City = connection.City, Country = connection.Country, Phone = connection.Phone, Mail = connection.Mail,
             Bank_Amount = connection.BankAmount, Hadisen_Amount = connection.HadisenAmount, Database_Username = connection.DatabaseUsername,
             Database_Password = connection.DatabasePassword, Cost = connection.Cost ?? 0, Logo = connection.Logo, Internal_ID = connection.InternalId ?? 0,
+            // The fields only the company holds, so the company settings show and keep them.
+            Company = new Company { Whole_Name = connection.WholeName, Number = connection.Number, PID = connection.Pid, Tax_Number = connection.TaxNumber },
             User = user
         }).ToList();
         return user;

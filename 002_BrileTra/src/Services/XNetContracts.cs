@@ -8,8 +8,8 @@ namespace BrileTra.Services
 
   /// <summary>
   /// Positional record, so equality compares every field, including DatabasePassword. BankAmount
-  /// and HadisenAmount are non-nullable and default to zero when absent; InternalId is the only
-  /// optional constructor parameter and defaults to null.
+  /// and HadisenAmount are non-nullable and default to zero when absent; InternalId and the company's
+  /// whole name, number, PID and tax number are optional and default to null.
   /// </summary>
   public sealed record XNetVelriMexConnection
   (
@@ -43,7 +43,11 @@ namespace BrileTra.Services
     string? DatabasePassword,
     int? Cost,
     string? Logo,
-    int? InternalId = default
+    int? InternalId = default,
+    string? WholeName = default,
+    string? Number = default,
+    string? Pid = default,
+    string? TaxNumber = default
   );
 
   #endregion

@@ -341,9 +341,8 @@ public sealed partial class CompanySettingsWindow : Window
         _connection.Country = country;
         _connection.City = city;
 
-        // The connection fields are always updated. A connection from sign-in has no nested
-        // company yet; one is made here, so the fields only it holds (whole name, number, PID, tax
-        // number) show again when the settings are reopened.
+        // The connection fields are always updated, and so are the fields only the company holds
+        // (whole name, number, PID, tax number), so they show again when the settings are reopened.
         _connection.Company ??= new Company();
         _connection.Company.Short_Name = ShortNameBox.Text.Trim();
         _connection.Company.Whole_Name = WholeNameBox.Text.Trim();

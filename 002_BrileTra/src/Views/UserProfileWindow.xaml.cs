@@ -12,6 +12,7 @@ using System.Threading.Tasks;
 using TranslateX;
 using Windows.Storage;
 using Windows.Storage.Pickers;
+using System.Runtime.InteropServices.WindowsRuntime;
 using Windows.Storage.Streams;
 using Windows.UI.ViewManagement;
 
@@ -322,15 +323,10 @@ public sealed partial class UserProfileWindow : Window
             // Line breaks are removed, because wrapped Base64 would otherwise fail to decode.
             var bytes = Convert.FromBase64String(value.Replace("\r", "").Replace("\n", ""));
             using var stream = new InMemoryRandomAccessStream();
-            using (var writer = new DataWriter(stream))
-            {
-                writer.WriteBytes(bytes);
-                await writer.StoreAsync();
-                await writer.FlushAsync();
-                // The writer is detached so that disposing it leaves the stream open for the
-                // bitmap to read.
-                writer.DetachStream();
-            }
+            // Written straight to the stream: a DataWriter would close the stream when disposed, and
+            // Uno has no DataWriter.DetachStream to keep it open.
+            await stream.WriteAsync(bytes.AsBuffer());
+            await stream.FlushAsync();
 
             // The stream position sits at the end after writing, so it must be reset before
             // decoding.
