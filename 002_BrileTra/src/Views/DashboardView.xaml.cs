@@ -190,11 +190,12 @@ public sealed partial class DashboardView : UserControl
         {
             _requirementsView = null;
             _currentModule = new VelriMexModuleView(_localization, _connection, key);
-            // A module may ask to open Buildings; selecting the item goes through SelectionChanged
-            // rather than calling RenderSection directly.
+            // A module may ask to open Buildings or Standard items; selecting the item goes through
+            // SelectionChanged rather than calling RenderSection directly.
             _currentModule.SectionRequested += section =>
             {
                 if (section == "Buildings") Navigation.SelectedItem = BuildingsItem;
+                else if (section == "StandardItems") Navigation.SelectedItem = StandardItemsItem;
             };
             _currentModule.BuildingWindowVisibilityChanged += hidden =>
                 ChildWindowVisibilityChanged?.Invoke(hidden);

@@ -155,15 +155,15 @@ public sealed partial class VelriMexModuleView : UserControl
         UpdateFundTableTexts();
         if (_section == "Residents" || _section == "Invoices" || _section == "IncomingDocuments")
             PopulateBuildingPicker();
-        // The Count check guards the fixed indexes 0 to 4 when the label list was not built with
-        // five entries.
-        if (_section == "Overview" && _overviewLabels.Count == 5)
+        // The Count checks guard the fixed indexes: the Overview builds six cards, the Reports five.
+        if (_section == "Overview" && _overviewLabels.Count == 6)
         {
             _overviewLabels[0].Text = T("Активни објекти", "Active buildings");
             _overviewLabels[1].Text = T("Активни станари", "Active residents");
             _overviewLabels[2].Text = T("Неплатени фактури", "Unpaid invoices");
             _overviewLabels[3].Text = T("Состојба на фонд", "Fund balance");
             _overviewLabels[4].Text = T("Стандардни ставки", "Standard items");
+            _overviewLabels[5].Text = T("Жиро сметки", "Bank accounts");
         }
         else if (_section == "Reports" && _overviewLabels.Count == 5)
         {
