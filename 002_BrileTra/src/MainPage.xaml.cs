@@ -373,7 +373,8 @@ public sealed partial class MainPage : Page
         var number = new TextBox { Header = _localization.Text("Number") };
         var taxObligated = new CheckBox { Content = _localization.Text("TaxObligated") };
         var status = StatusBlock();
-        var form = Form(shortName, wholeName, taxNumber, pid, country, city, address, number, taxObligated, status);
+        // The message stands above the fields: the form is taller than the dialog shows.
+        var form = Form(status, shortName, wholeName, taxNumber, pid, country, city, address, number, taxObligated);
 
         Country_City_Data_Out? catalog = null;
         country.SelectionChanged += (_, _) =>
