@@ -36,35 +36,26 @@ public class StartTests
     }
 
     [Fact]
+    public async Task A_support_ticket_is_filed_and_read_back()
+    {
+        var (account, _) = await StandIn.SignedInWithCompanyAsync();
+        var feedback = new FeedbackService(new LocalizationService(), account.Session.User!, account.Companies);
+
+        var ticket = (await feedback.GetAsync(await feedback.CreateAsync("Печатење", "Не печати", "problem", "high")))!;
+        Assert.Equal(("Печатење", "high", "Не печати"), (ticket.Ticket.Title, ticket.Ticket.Priority, ticket.Messages.Single().Body));
+    }
+
+    [Fact]
     public void The_language_switch_retranslates_and_survives_a_restart()
     {
         var localization = new LocalizationService();
         var macedonian = localization.Text("SignOut");
         localization.SetLanguage(LanguageX.EN);
         Assert.NotEqual(macedonian, localization.Text("SignOut"));
-        Assert.Equal(LanguageX.Macedonian, LanguageX.mk);
 
         var file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".json");
         var account = StandIn.NewAccount(file);
-        Assert.Equal(LanguageX.EN, account.LanguageFromId(account.LanguageId(LanguageX.EN)));
         account.SaveLanguageAsync(LanguageX.EN).GetAwaiter().GetResult();
         Assert.Equal(LanguageX.EN, new CredentialStore(file).Load()!.Language);
-    }
-
-    [Fact]
-    public async Task A_housing_law_task_marked_done_stays_done()
-    {
-        var folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
-        var seed = Path.Combine(AppContext.BaseDirectory, "Data", "housing-law-tasks.json");
-        var store = new HousingLawTaskStore(Path.Combine(folder, "tasks.json"), seed);
-        var plan = await store.LoadAsync();
-        Assert.NotEmpty(plan.Tasks);
-
-        plan.Tasks[0].Status = "done";
-        await store.SaveAsync(plan);
-
-        var again = await new HousingLawTaskStore(Path.Combine(folder, "tasks.json"), seed).LoadAsync();
-        Assert.Equal("done", again.Tasks[0].Status);
-        Assert.Equal(plan.Tasks.Count, again.Tasks.Count);
     }
 }

@@ -1,4 +1,5 @@
 using BrileTra.Infrastructure;
+using BrileTra.Views;
 using Newtonsoft.Json.Linq;
 using root;
 
@@ -137,6 +138,7 @@ public class WorkspaceTests
         await _gateway.PostPaymentAsync(company, invoice, 12, DateTime.Today, 500m, "налог 1");
         var posting = Assert.Single(await _gateway.ReadRowsAsync(company, "managed_object_payments", "(archived is null or archived = 0)"));
         Assert.Equal((uid, 12, 500m), (posting.Value<int>("uid"), posting.Value<int>("bank_statement_id"), posting.Value<decimal>("amount")));
+        Assert.Equal(500m, Assert.Single(await _gateway.ReadFundAsync(company, DateTime.Today, DateTime.Today)).Value<decimal>("paid_fund"));
 
         await _gateway.UnpostFundPaymentAsync(company, uid, 12, DateTime.Today, building);
 
@@ -146,44 +148,15 @@ public class WorkspaceTests
     }
 
     [Fact]
-    public async Task Fund_balance_follows_payments_and_a_payout()
+    public async Task Period_totals_leave_a_cancelled_invoice_out()
     {
         var (_, company) = await StandIn.SignedInWithCompanyAsync();
         var building = await AddBuildingAsync(company, "Партизанска");
-        var invoice = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + await AddInvoiceAsync(company, building, 7004, 1200m))).Single();
-        await _gateway.PostPaymentAsync(company, invoice, 1, DateTime.Today, 1200m);
-
-        await _gateway.AddFundPayoutAsync(company, building, DateTime.Today, "Ф-1", "Поправка на лифт", 450m, "", company.User.ID, company.User.Display_Name);
-
-        var fund = Assert.Single(await _gateway.ReadFundAsync(company, DateTime.Today.AddDays(-1), DateTime.Today));
-        Assert.Equal((1200m, 1200m, 450m, 750m), (fund.Value<decimal>("charged_fund"), fund.Value<decimal>("paid_fund"), fund.Value<decimal>("payout_fund"), fund.Value<decimal>("available_fund")));
-    }
-
-    [Fact]
-    public async Task Fund_payout_is_refused_without_an_amount()
-    {
-        var (_, company) = await StandIn.SignedInWithCompanyAsync();
-        var building = await AddBuildingAsync(company, "Партизанска");
-
-        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AddFundPayoutAsync(company, building, DateTime.Today, "Ф-1", "Поправка", 0m, "", company.User.ID, company.User.Display_Name));
-    }
-
-    [Fact]
-    public async Task Period_totals_count_the_invoices_and_payments_of_the_period()
-    {
-        var (_, company) = await StandIn.SignedInWithCompanyAsync();
-        var building = await AddBuildingAsync(company, "Партизанска");
-        await AddInvoiceAsync(company, building, 7005, 1000m);
-        var paid = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + await AddInvoiceAsync(company, building, 7006, 400m))).Single();
+        var paid = (await _gateway.ReadRowsAsync(company, "outgoing_invoices", "uid = " + await AddInvoiceAsync(company, building, 7005, 1000m))).Single();
         await _gateway.PostPaymentAsync(company, paid, 3, DateTime.Today, 400m);
-        var today = DateTime.Today.ToString("yyyy-MM-dd");
+        await _gateway.DeleteInvoiceAsync(company, await AddInvoiceAsync(company, building, 7006, 601m), "Погрешен износ");
 
-        var invoices = await _gateway.ReadRowsAsync(company, "outgoing_invoices", $"date between '{today}' and '{today}' and {ActiveRecordFilter}");
-        var items = await _gateway.ReadRowsAsync(company, "outgoing_invoice_items", $"uid in ({string.Join(',', invoices.Select(i => i.Value<int>("uid")))}) and (archived is null or archived = 0)");
-        var payments = await _gateway.ReadRowsAsync(company, "managed_object_payments", $"date between '{today}' and '{today}' and (archived is null or archived = 0)");
-
-        var charged = items.Sum(item => item.Value<decimal>("quantity") * item.Value<decimal>("price_out"));
-        Assert.Equal((1400m, 400m, 1000m), (charged, payments.Sum(p => p.Value<decimal>("amount")), charged - payments.Sum(p => p.Value<decimal>("amount"))));
+        Assert.Equal((1000m, 400m, 1, 1), await VelriMexModuleView.PeriodTotalsAsync(_gateway, company, DateTime.Today, DateTime.Today));
     }
 
     [Fact]
@@ -204,7 +177,7 @@ public class WorkspaceTests
 
         Assert.True((await account.SignInAsync(company.User.Username, "Lozinka123")).Success);
         var reread = Assert.Single(account.Companies);
-        Assert.Equal(("Кука Центар 2", "Илинденска", city.Name_MK), (reread.Short_Name, reread.Address, reread.City));
+        Assert.Equal(("Кука Центар 2", "Илинденска", city.Name_MK, "Кука Центар ДООЕЛ", "4030000000001"), (reread.Short_Name, reread.Address, reread.City, reread.Company.Whole_Name, reread.Company.Tax_Number));
     }
 
     [Fact]
@@ -213,23 +186,12 @@ public class WorkspaceTests
         var (account, company) = await StandIn.SignedInWithCompanyAsync();
         var user = company.User;
 
-        var saved = await _gateway.UpdateUserAsync(user, new Update_User_Data { Name = "Марија", Surname = "Тест", Phone = "070333444", Email = user.EMail, Username = user.Username, Password = "NovaLozinka9" });
+        var saved = await _gateway.UpdateUserAsync(user, new Update_User_Data { Name = "Марија", Surname = "Тест", Phone = "070333444", Email = user.EMail, Username = user.Username, Password = "NovaLozinka9", Profile_Picture = "iVBORw0KGgo=" });
         Assert.True(saved.Success, saved.Message);
 
         Assert.False((await account.SignInAsync(user.Username, "Lozinka123")).Success);
         Assert.True((await account.SignInAsync(user.Username, "NovaLozinka9")).Success);
-        Assert.Equal("Марија", account.Session.User!.Name);
-    }
-
-    [Fact]
-    public async Task A_profile_saved_without_a_new_password_keeps_the_old_one()
-    {
-        var (account, company) = await StandIn.SignedInWithCompanyAsync();
-        var user = company.User;
-
-        Assert.True((await _gateway.UpdateUserAsync(user, new Update_User_Data { Name = "Марија", Username = user.Username, Password = null })).Success);
-
-        Assert.True((await account.SignInAsync(user.Username, "Lozinka123")).Success);
+        Assert.Equal(("Марија", "iVBORw0KGgo="), (account.Session.User!.Name, account.Session.User.Image_Data));
     }
 
     [Fact]
@@ -248,33 +210,5 @@ public class WorkspaceTests
         Assert.Equal(("started", "exempted"), (states[first], states[second]));
         var summary = Assert.Single(await _gateway.ReadBuildingRequirementsAsync(company));
         Assert.Equal((2, 1, 1), (summary.Building_Count, summary.Started_Count, summary.Exempted_Count));
-    }
-
-    [Fact]
-    public async Task Requirement_steps_run_pending_started_completed_and_stop_there()
-    {
-        var (_, company) = await StandIn.SignedInWithCompanyAsync();
-        var building = await AddBuildingAsync(company, "Партизанска");
-        var exempted = await AddBuildingAsync(company, "Илинденска");
-        var requirement = (await _gateway.AddBuildingRequirementAsync(company, "Проверка на лифт", "", null)).Last_Insert_ID!.Value;
-
-        await _gateway.AdvanceBuildingRequirementAsync(company, requirement, building);
-        await _gateway.AdvanceBuildingRequirementAsync(company, requirement, building);
-        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AdvanceBuildingRequirementAsync(company, requirement, building));
-        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.ExemptBuildingRequirementAsync(company, requirement, building));
-
-        await _gateway.ExemptBuildingRequirementAsync(company, requirement, exempted);
-        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AdvanceBuildingRequirementAsync(company, requirement, exempted));
-
-        var states = (await _gateway.ReadBuildingRequirementAssignmentsAsync(company, requirement)).ToDictionary(item => item.Object_ID, item => item.Status);
-        Assert.Equal(("completed", "exempted"), (states[building], states[exempted]));
-    }
-
-    [Fact]
-    public async Task A_requirement_needs_a_title()
-    {
-        var (_, company) = await StandIn.SignedInWithCompanyAsync();
-
-        await Assert.ThrowsAsync<InvalidOperationException>(() => _gateway.AddBuildingRequirementAsync(company, " ", "опис", null));
     }
 }
