@@ -210,6 +210,14 @@ public static class Fund
             foreach (var beneficiary in beneficiaries.Values<int>().Distinct())
                 Db.Exec(db, "INSERT INTO managed_object_unit_beneficiaries (common_part_unit_id, beneficiary_unit_id, status, archived) VALUES (@id, @beneficiary, 'active', 0)", new { id, beneficiary }, tx);
         }
+        // Article 17(1): the share of a special unit that is not locked to a document follows its
+        // area, over what the locked shares leave of 100; a locked share stays as typed.
+        Db.Exec(db, @"UPDATE managed_object_units u JOIN (SELECT object_id,
+                    SUM(CASE WHEN ownership_share_locked = 1 THEN COALESCE(ownership_share, 0) ELSE 0 END) AS locked,
+                    SUM(CASE WHEN ownership_share_locked = 1 THEN 0 ELSE COALESCE(area_m2, 0) END) AS area
+                FROM managed_object_units WHERE object_id = (SELECT object_id FROM managed_object_units WHERE id = @id) AND status = 'active' AND legal_part_kind = 'special' GROUP BY object_id) t ON t.object_id = u.object_id
+            SET u.ownership_share = ROUND(GREATEST(100 - t.locked, 0) * COALESCE(u.area_m2, 0) / t.area, 6)
+            WHERE u.status = 'active' AND u.legal_part_kind = 'special' AND u.ownership_share_locked = 0 AND t.area > 0", new { id }, tx);
         var unit = Db.One(db, "SELECT * FROM managed_object_units WHERE id = @id", new { id }, tx);
         Db.Exec(db, "INSERT INTO managed_object_unit_audit (object_id, unit_id, action, snapshot_json, user_id, user_name, created_time) VALUES (@object, @id, @action, @snapshot, @user, @name, NOW())",
             new { @object = unit?.Value<int?>("object_id"), id, action = insert ? "insert" : "update", snapshot = unit?.ToString(Formatting.None), user = ctx.UserId, name = ctx.DisplayName }, tx);

@@ -184,21 +184,22 @@ public static partial class Housing
         var noBasis = units.Where(u => D(u, "ownership_share") <= 0 && D(u, "area_m2") <= 0 && D(u, "floor_area_square_meters") <= 0).ToList();
         var noOwner = units.Where(u => !owners.Contains(u.Value<int>("id"))).ToList();
         var noHolder = units.Where(u => !holders.Contains(u.Value<int>("id"))).ToList();
-        JObject Check(string code, bool ready, bool billing, string legal, string message, int actionId = 0, int unitId = 0) => new()
+        // action_id is the correction code the billing view opens (HousingReadinessNavigation).
+        JObject Check(string code, bool ready, bool billing, string legal, string message, int unitId = 0) => new()
         {
             ["code"] = code, ["ready"] = ready, ["billing_requirement"] = billing, ["legal_basis"] = legal,
-            ["message"] = ready ? "" : message, ["label"] = message, ["action_id"] = actionId, ["action_object_id"] = r.ObjectId,
+            ["message"] = ready ? "" : message, ["label"] = message, ["action_id"] = code, ["action_object_id"] = r.ObjectId,
             ["action_entrance_id"] = 0, ["action_unit_id"] = unitId, ["action_month"] = null
         };
         var checks = new JArray
         {
             Check("settings", settings.Count > 0 && S(settings, "configuration_status") == "complete", true, "Закон за домување, член 33",
                 settings.Count == 0 ? "Подесувањата за пресметка не се зачувани." : "Подесувањата се нецелосни: " + S(settings, "validation_message")),
-            Check("management_contract", finalContract, true, "Закон за домување, членови 20–22", "Нема избран потврден договор за управување.", contract),
+            Check("management_contract", finalContract, true, "Закон за домување, членови 20–22", "Нема избран потврден договор за управување."),
             Check("units", units.Count > 0, true, "Закон за домување, членови 15–17", "Нема активни посебни делови."),
-            Check("shares", units.Count > 0 && noBasis.Count == 0, true, "Закон за домување, членови 15–17", "Без удел или површина: " + Units(noBasis), 0, noBasis.FirstOrDefault()?.Value<int>("id") ?? 0),
-            Check("owners", units.Count > 0 && noOwner.Count == 0, true, "Закон за домување, член 15", "Без активен сопственик: " + Units(noOwner), 0, noOwner.FirstOrDefault()?.Value<int>("id") ?? 0),
-            Check("invoice_holders", units.Count > 0 && noHolder.Count == 0, true, "Закон за домување, член 33", "Без носител на фактура: " + Units(noHolder), 0, noHolder.FirstOrDefault()?.Value<int>("id") ?? 0),
+            Check("shares", units.Count > 0 && noBasis.Count == 0, true, "Закон за домување, членови 15–17", "Без удел или површина: " + Units(noBasis), noBasis.FirstOrDefault()?.Value<int>("id") ?? 0),
+            Check("owners", units.Count > 0 && noOwner.Count == 0, true, "Закон за домување, член 15", "Без активен сопственик: " + Units(noOwner), noOwner.FirstOrDefault()?.Value<int>("id") ?? 0),
+            Check("invoice_holders", units.Count > 0 && noHolder.Count == 0, true, "Закон за домување, член 33", "Без носител на фактура: " + Units(noHolder), noHolder.FirstOrDefault()?.Value<int>("id") ?? 0),
             Check("bank_accounts", accounts.Contains("regular_fund") && accounts.Contains("reserve_fund"), true, "Закон за домување, членови 42–45", "Потребни се посебни сметки за редовниот и резервниот фонд."),
             Check("maintenance_plan", plan != null, false, "Закон за домување, член 38", "Нема потврден план за одржување.")
         };

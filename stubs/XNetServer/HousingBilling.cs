@@ -368,6 +368,10 @@ public static partial class Housing
             var corrected = invoice.Value<int?>("correction_of_uid") is int c ? r.One("SELECT number FROM outgoing_invoices WHERE uid = @c", new { c }) : null;
             var items = r.Query("SELECT * FROM outgoing_invoice_items WHERE uid = @uid AND COALESCE(archived,0) = 0 ORDER BY id", new { uid = invoice.Value<int>("uid") });
             var periodFrom = Dt(invoice, "period_from") ?? DateTime.Today;
+            // The units a line was shared over: the building's active special units, or its
+            // entrance's for a line scoped to the entrance.
+            int Units(JObject item) => r.One("SELECT COUNT(*) AS n FROM managed_object_units WHERE object_id = @id AND status = 'active' AND legal_part_kind = 'special' AND (@entrance = 0 OR entrance_id = @entrance)",
+                new { id = r.ObjectId, entrance = item.Value<string>("allocation_scope") == "Влез" ? unit?.Value<int?>("entrance_id") ?? 0 : 0 }).Value<int>("n");
             statements.Add(new JObject
             {
                 ["uid"] = invoice["uid"], ["number"] = invoice["number"], ["status"] = invoice["status"], ["document_kind"] = invoice["document_kind"],
@@ -386,7 +390,7 @@ public static partial class Housing
                     ["name"] = i["name"], ["fund_kind"] = i.Value<string>("fund_kind") == "reserve" || i.Value<int?>("article_id") == -1 ? "reserve" : "other",
                     ["document_number"] = i["evidence_reference"], ["document_date"] = i["evidence_date"], ["supplier_name"] = i["supplier_name"],
                     ["evidence_reference"] = i["evidence_reference"], ["decision_reference"] = i["decision_reference"], ["building_total"] = i["building_total"],
-                    ["allocation_count"] = items.Count, ["allocation_method"] = i["allocation_method"], ["allocation_basis"] = i["allocation_basis"],
+                    ["allocation_count"] = Units(i), ["allocation_method"] = i["allocation_method"], ["allocation_basis"] = i["allocation_basis"],
                     ["allocation_share"] = i["allocation_share"], ["amount"] = i.Value<decimal>("price_out") * i.Value<decimal>("quantity"),
                     ["reserve_rate"] = i.Value<int?>("article_id") == -1 ? D(settings, "reserve_rate") : null, ["minimum_rate"] = i.Value<int?>("article_id") == -1 ? 0m : null
                 })),
@@ -482,8 +486,8 @@ public static partial class Housing
         var own = oneOffs.Where(OfEntrance).ToList();
         foreach (var document in own.Count > 0 ? own : oneOffs.Where(d => I(d, "entrance_id") == 0))
             Add(string.IsNullOrWhiteSpace(document.Value<string>("description")) ? "Еднократен трошок" : document.Value<string>("description"), Split(document.Value<decimal>("total_amount"), basis), method);
-        var denominator = basis.Values.Sum();
-        Add("Заокружување на цел денар нагоре", basis.ToDictionary(p => p.Key, p => Math.Ceiling(p.Value / denominator)));
+        // What rounds each unit's shared lines up to a whole denar (0 when whole), as the view does.
+        Add("Заокружување на цел денар нагоре", lines.ToDictionary(p => p.Key, p => { var sum = p.Value.Sum(l => l.Value<decimal>("amount")); return Math.Ceiling(sum) - sum; }));
         foreach (var document in r.Query("SELECT id, structured_json FROM managed_object_incoming_documents WHERE object_id = @id AND document_kind = 'expense' AND status = 'active' AND structured_json IS NOT NULL", new { id = r.ObjectId }))
             foreach (var item in (Body(document, "structured_json")["items"] as JArray ?? new JArray()).OfType<JObject>())
                 foreach (var allocation in (item["allocations"] as JArray ?? new JArray()).OfType<JObject>())

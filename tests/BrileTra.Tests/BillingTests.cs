@@ -92,10 +92,10 @@ public class BillingTests
         var b = await BuildingAsync();
         var invoices = await IssueEntranceMonthAsync(b);
 
-        // 100 by share 30/30/40, 50 the same way, a denar of rounding each, 20 on unit 1 only.
-        Assert.Equal(new[] { 66m, 46m, 61m }, invoices.Select(x => x.Value<decimal>("total_amount")));
+        // 100 by share 30/30/40, 50 the same way (whole, so no rounding), 20 on unit 1 only.
+        Assert.Equal(new[] { 65m, 45m, 60m }, invoices.Select(x => x.Value<decimal>("total_amount")));
         var stored = await b.Gateway.ReadRowsAsync(b.Company, "outgoing_invoices", $"subject_id={b.Id} and status='issued'", "unit_id");
-        Assert.Equal(new[] { 66m, 46m, 61m }, stored.Select(x => x.Value<decimal>("total_amount")));
+        Assert.Equal(new[] { 65m, 45m, 60m }, stored.Select(x => x.Value<decimal>("total_amount")));
     }
 
     [Fact]
@@ -107,8 +107,8 @@ public class BillingTests
 
         var preview = await b.Gateway.HousingAsync(b.Company, "billing_preview", b.Id, Month(b));
 
-        // No saved method means equal parts: 33.34/33.33/33.33 plus the round-up denar.
-        Assert.Equal(new[] { 34.34m, 34.33m, 34.33m }, preview["invoices"]!.Select(x => x.Value<decimal>("total_amount")));
+        // No saved method means equal parts: 33.34/33.33/33.33, each rounded up to a whole denar.
+        Assert.Equal(new[] { 34m, 34m, 34m }, preview["invoices"]!.Select(x => x.Value<decimal>("total_amount")));
     }
 
     [Fact]
@@ -122,7 +122,7 @@ public class BillingTests
         await b.Gateway.HousingAsync(b.Company, "billing_standard_document", b.Id, Month(b, new JObject { ["map_id"] = map["map_id"], ["document_id"] = document["id"], ["expected_document_id"] = 0 }));
         var preview = await b.Gateway.HousingAsync(b.Company, "billing_preview", b.Id, Month(b));
 
-        Assert.Equal(90m + 3m, preview["invoices"]!.Sum(x => x.Value<decimal>("total_amount")));
+        Assert.Equal(90m, preview["invoices"]!.Sum(x => x.Value<decimal>("total_amount")));
         // A link that changed in between is refused.
         await Assert.ThrowsAsync<InvalidOperationException>(() => b.Gateway.HousingAsync(b.Company, "billing_standard_document", b.Id,
             Month(b, new JObject { ["map_id"] = map["map_id"], ["document_id"] = 0, ["expected_document_id"] = 0 })));
@@ -172,6 +172,7 @@ public class BillingTests
         var list = statements["invoices"]!.OfType<JObject>().ToList();
         Assert.Equal(3, list.Count);
         Assert.Contains(list, x => x.Value<string>("status") == "cancelled");
+        Assert.All(list.SelectMany(x => x["items"]!), item => Assert.Equal(3, item.Value<int>("allocation_count")));
         var pdf = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".pdf");
         HousingStatementPrintService.Print(list, PdfPrinter, 1, b.Company, new LocalizationService(), pdf);
         Assert.Equal("%PDF", File.ReadAllText(pdf)[..4]);
@@ -183,7 +184,7 @@ public class BillingTests
         var b = await BuildingAsync();
         await IssueEntranceMonthAsync(b);
         var invoice = (await b.Gateway.ReadRowsAsync(b.Company, "outgoing_invoices", $"subject_id={b.Id} and status='issued'", "unit_id", "1")).Single();
-        var payment = new JObject { ["date"] = DateTime.Today, ["amount"] = 66m, ["fund_kind"] = "regular", ["reference"] = "REF-" + Guid.NewGuid().ToString("N")[..8], ["statement_number"] = 7, ["invoice_uid"] = invoice["uid"], ["request_id"] = Guid.NewGuid().ToString() };
+        var payment = new JObject { ["date"] = DateTime.Today, ["amount"] = 65m, ["fund_kind"] = "regular", ["reference"] = "REF-" + Guid.NewGuid().ToString("N")[..8], ["statement_number"] = 7, ["invoice_uid"] = invoice["uid"], ["request_id"] = Guid.NewGuid().ToString() };
         await b.Gateway.HousingAsync(b.Company, "payment", b.Id, payment);
         await b.Gateway.HousingAsync(b.Company, "payout", b.Id, new JObject { ["date"] = DateTime.Today, ["amount"] = 10m, ["fund_kind"] = "regular", ["reference"] = "OUT-1", ["purpose"] = "Сијалици", ["request_id"] = Guid.NewGuid().ToString() });
         var ledger = await b.Gateway.HousingAsync(b.Company, "ledger", b.Id);
@@ -220,7 +221,7 @@ public class BillingTests
         var report = await b.Gateway.HousingAsync(b.Company, "report", b.Id, new JObject { ["from"] = LastMonth, ["to"] = DateTime.Today });
 
         Assert.Equal(b.Id, report.Value<int>("object_id"));
-        Assert.Equal(66m + 46m + 61m, report["obligations"]!.Sum(x => x.Value<decimal>("outstanding")));
+        Assert.Equal(65m + 45m + 60m, report["obligations"]!.Sum(x => x.Value<decimal>("outstanding")));
         Assert.Equal("&lt;b&gt;", BrileTra.Views.HousingWorkspaceView.Html("<b>"));
     }
 

@@ -191,6 +191,9 @@ public class BuildingTests
         Assert.Equal(resident.ID, (await registry.LoadAsync(site.BuildingId)).Units.Single(u => u.ID == unitId).Parties.Single().LegacyResidentID);
         var building = new Managed_Object { ID = site.BuildingId };
         Assert.Equal(resident.ID, Assert.Single(await site.Gateway.ResolveInvoiceRecipientsAsync(site.Company, building, residents)).ID);
+        // The holder takes the unit's invoices whole, as the billing view's holder check reads it.
+        var holder = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, BuildingUnitRegistryService.HoldersTable, $"unit_id = {unitId}"));
+        Assert.Equal((1m, 1m), (holder.Value<decimal>("share_numerator"), holder.Value<decimal>("share_denominator")));
     }
 
     [Fact]
@@ -485,6 +488,11 @@ public class BuildingTests
         await Assert.ThrowsAsync<ArgumentOutOfRangeException>(() => floors.RegisterAsync(site.BuildingId, site.EntranceId, -100, false));
         await Assert.ThrowsAsync<InvalidOperationException>(() => floors.RegisterAsync(site.BuildingId, site.EntranceId, 0, true));
         Assert.Equal(-99, (await floors.RegisterAsync(site.BuildingId, site.EntranceId, -99, false)).FloorNumber);
+
+        // The workspace and its unit registry migrate a building with no entrance at once: one "A".
+        var bare = (await site.Gateway.InsertAsync(site.Company, "managed_objects", new Dictionary<string, object?> { ["name"] = "Липа" })).Last_Insert_ID!.Value;
+        await Task.WhenAll(entrances.LoadAndMigrateAsync(bare), new BuildingEntranceService(site.Gateway, site.Company, site.Company.User).LoadAndMigrateAsync(bare));
+        Assert.Single(await entrances.LoadAsync(bare));
     }
 
     [Fact]
@@ -492,17 +500,20 @@ public class BuildingTests
     {
         var site = await SiteAsync();
         var registry = Registry(site);
-        var first = await registry.InsertUnitAsync(Apartment(site, "1", 1, 50m, 50m));
-        // Number 3 in position 2 leaves the numbering valid (it still rises), but the shares total 90.
-        var second = await registry.InsertUnitAsync(Apartment(site, "3", 2, 40m, 40m));
+        Task<int> Locked(string number, int position, decimal share) { var unit = Apartment(site, number, position, share, share); unit.OwnershipShareLocked = true; return registry.InsertUnitAsync(unit); }
+        var first = await Locked("1", 1, 50m);
+        // Number 3 in position 2 leaves the numbering valid (it still rises), but the locked shares,
+        // kept as typed, total 90.
+        var second = await Locked("3", 2, 40m);
         var keys = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
         Assert.Contains("building_shares", keys);
         Assert.DoesNotContain($"unit_{first}_numbering", keys);
 
-        // Position 3 with no position 2 on the floor breaks the left-to-right order of the entrance.
+        // Position 3 with no position 2 on the floor breaks the left-to-right order of the entrance;
+        // unlocked, the share follows the area and takes what the locked 50 leave.
         var units = (await registry.LoadAsync(site.BuildingId)).Units;
         var secondUnit = units.Single(u => u.ID == second);
-        secondUnit.PositionFromLeft = 3; secondUnit.OwnershipShare = 50m;
+        secondUnit.PositionFromLeft = 3; secondUnit.OwnershipShareLocked = false;
         await registry.UpdateUnitAsync(secondUnit);
         keys = (await AuditAsync(site)).Deficiencies.Select(d => d.Key).ToList();
         Assert.DoesNotContain("building_shares", keys);

@@ -21,9 +21,20 @@ public sealed class BuildingEntranceService
         _user = user;
     }
 
+    // The workspace and its embedded unit registry load at once; one migration at a time keeps
+    // the second from finding no entrance and adding another default "A".
+    private static readonly SemaphoreSlim MigrationGate = new(1, 1);
+
     public async Task<IReadOnlyList<BuildingEntranceRecord>> LoadAndMigrateAsync(
         int objectId,
         CancellationToken cancellationToken = default)
+    {
+        await MigrationGate.WaitAsync(cancellationToken);
+        try { return await MigrateAsync(objectId, cancellationToken); }
+        finally { MigrationGate.Release(); }
+    }
+
+    private async Task<IReadOnlyList<BuildingEntranceRecord>> MigrateAsync(int objectId, CancellationToken cancellationToken)
     {
         await _gateway.EnsureBuildingRegistryAsync(_connection, cancellationToken);
         var entrances = (await LoadAsync(objectId, cancellationToken)).ToList();

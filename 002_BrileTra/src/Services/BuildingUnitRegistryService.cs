@@ -414,7 +414,9 @@ public sealed class BuildingUnitRegistryService
         var values = new Dictionary<string, object?>
         {
             ["object_id"] = buildingId > 0 ? buildingId : unit.ObjectID, ["entrance_id"] = unit.EntranceID,
-            ["unit_id"] = unit.ID, ["party_id"] = party.ID, ["status"] = "active", ["valid_from"] = from, ["valid_to"] = null
+            ["unit_id"] = unit.ID, ["party_id"] = party.ID, ["status"] = "active", ["valid_from"] = from, ["valid_to"] = null,
+            // The holder takes the unit's invoices whole.
+            ["share_numerator"] = 1m, ["share_denominator"] = 1m
         };
         var id = Ensure(await _gateway.InsertAsync(_connection, HoldersTable, values, cancellationToken)).Last_Insert_ID ?? 0;
         unit.InvoiceHolders.Add(new BuildingUnitInvoiceHolderRecord

@@ -101,12 +101,12 @@ public sealed partial class BillingView:UserControl{
         // check below throws.
         var useArea=byShare&&units.All(unit=>D(unit,"ownership_share")<=0m);
         // The basis must be positive for every unit, not just in total. A single zero would leave
-        // that unit out of the split without any error.
-        if(units.Any(unit=>useArea?D(unit,"floor_area_square_meters")<=0m:D(unit,"ownership_share")<=0m))throw new InvalidOperationException(T("Недостига удел или површина за распределба на трошоците.","Share or area is missing for allocating expenses."));
-        var denominator=units.Sum(unit=>useArea?D(unit,"floor_area_square_meters"):D(unit,"ownership_share"));
+        // that unit out of the split without any error. Equal parts need no basis.
+        if(byShare&&units.Any(unit=>useArea?D(unit,"area_m2")<=0m:D(unit,"ownership_share")<=0m))throw new InvalidOperationException(T("Недостига удел или површина за распределба на трошоците.","Share or area is missing for allocating expenses."));
+        var denominator=units.Sum(unit=>useArea?D(unit,"area_m2"):D(unit,"ownership_share"));
         var result=new List<DraftInvoiceLine>();
         // Each expense is split by the entrance's method: by share (or area) or one part per unit.
-        var split=new ed{cgx=this,entrance=entrance,units=units,result=result,byShare=byShare,denominator=byShare?denominator:units.Count,cha=unit=>byShare?(useArea?D(unit,"floor_area_square_meters"):D(unit,"ownership_share")):1m};
+        var split=new ed{cgx=this,entrance=entrance,units=units,result=result,byShare=byShare,denominator=byShare?denominator:units.Count,cha=unit=>byShare?(useArea?D(unit,"area_m2"):D(unit,"ownership_share")):1m};
         void Add(string name,decimal amount,JObject? sourceDocument,bool perUnit)=>split.AddExpense(name,amount,sourceDocument,perUnit);
         foreach(var map in _standardItemMaps.Where(map=>I(map,"object_id")==I(entrance,"object_id")&&StandardEnabled(entrance,map)))
         {
@@ -128,16 +128,9 @@ public sealed partial class BillingView:UserControl{
             var source=_expenseDocuments.FirstOrDefault(candidate=>I(candidate,"id") == I(document,"id"));
             Add(name,D(document,"total_amount"),source??document,false);
         }
-        // Each unit's exact fraction of the whole is its share (or area) divided by the entrance
-        // total. For example, shares 30, 30 and 40 over 100 give 0.3, 0.3 and 0.4. The denominator
-        // cannot be zero, because every unit was checked above to have a positive value.
-        var exact=units.ToDictionary(unit=>I(unit,"id"),unit=>useArea?D(unit,"floor_area_square_meters")/denominator:D(unit,"ownership_share")/denominator);
-        // This is the maximum fraction rounded up. It is computed here but never read again in
-        // this method.
-        var equalTotal=Math.Ceiling(exact.Values.Max());
-        // Every positive fraction rounds up to 1. So the rounding line gives each unit 1 whenever
-        // its share or area is positive, and the check above guarantees that is every unit.
-        var displayed=exact.ToDictionary(pair=>pair.Key,pair=>Math.Ceiling(pair.Value));
+        // What rounds each unit's total so far up to a whole denar: 12.30 gives 0.70, a whole
+        // total 0.
+        var displayed=units.ToDictionary(unit=>I(unit,"id"),split.CeilingGap);
         if(displayed.Values.Any(amount=>amount>0))result.Add(new(T("Заокружување на цел денар нагоре","Round up to a whole denar"),displayed,false));
         // Each personal expense becomes a line where only its own unit has a nonzero amount.
         if(includePersonal){foreach(var expense in PersonalExpenses(entrance))result.Add(new(expense.Name,units.ToDictionary(unit=>I(unit,"id"),unit=>I(unit,"id")==expense.UnitId?expense.Amount:0m),true));
@@ -162,7 +155,7 @@ public sealed partial class BillingView:UserControl{
             var missingHolderUnit=_units.FirstOrDefault(unit=>!_invoiceHolders.Any(holder=>I(holder,"object_id")==I(unit,"object_id")&&I(holder,"entrance_id")==I(unit,"entrance_id")&&I(holder,"unit_id")==I(unit,"id")&&holder.Value<string>("status")=="active"&&D(holder,"share_numerator")>0&&D(holder,"share_denominator")>0&&(((holder["valid_from"] as JValue)?.Value as DateTime?)??DateTime.MinValue)<=periodEnd&&(((holder["valid_to"] as JValue)?.Value as DateTime?)??DateTime.MaxValue)>=_period));
             var issues=((readiness["checks"] as JArray)??[]).OfType<JObject>()
                 .Where(check=>check.Value<bool?>("billing_requirement")==true&&check.Value<bool?>("ready")!=true)
-                .Select(check=>{var actionId=check.Value<string>("action_id")??string.Empty;var identifier=TryId(check["action_object_id"])??buildingId;var actionEntrance=TryId(check["action_entrance_id"]);var actionUnit=TryId(check["action_unit_id"]);var actionMonth=check.Value<DateTime?>("action_month");return new MissingRequirement(actionId,check.Value<string>("message")??string.Empty,identifier==0?buildingId:identifier,actionMonth,actionEntrance==0?null:actionEntrance,actionUnit==0?null:actionUnit);})
+                .Select(check=>{var actionId=check.Value<string>("action_id")??string.Empty;var identifier=TryId(check["action_object_id"])??buildingId;var actionEntrance=TryId(check["action_entrance_id"]);var actionUnit=TryId(check["action_unit_id"]);var actionMonth=check.Value<DateTime?>("action_month");return new MissingRequirement(actionId,HousingReadinessNavigation.Label(check,_localization),identifier==0?buildingId:identifier,actionMonth,actionEntrance==0?null:actionEntrance,actionUnit==0?null:actionUnit);})
                 .Where(issue=>!string.IsNullOrWhiteSpace(issue.Label))
                 .Distinct()
                 .ToList();

@@ -35,7 +35,7 @@ public sealed partial class HousingWorkspaceView
         Text(form, _document, "description", "Опис / основ за набавка", "Description / purchase grounds", true);
         Text(form, _document, "attachment_reference", "Патека/референца до оригиналот", "Original document path/reference");
         var attachments = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
-        Button(attachments, "Прикачи оригинал", "Attach original", () => Attach(_document));
+        Button(attachments, "Прикачи оригинал", "Attach original", AttachToDocumentAsync);
         form.Children.Add(attachments);
         Detail(form, string.Join(", ", A(_document, "attachments").Select(x => S(x, "name"))));
         // Only an active document of the same kind, other than this one, can be chosen as the
@@ -61,7 +61,7 @@ public sealed partial class HousingWorkspaceView
         RefreshTotals();
         // Appending a remainder is offered only for a document that already has an id and is
         // finalized (status "active").
-        if (I(_document, "id") > 0 && S(_document, "status") == "active") Button(form, "Дораспредели зачуван остаток во нов месец", "Allocate saved remainder to another month", AppendRemaining);
+        if (I(_document, "id") > 0 && S(_document, "status") == "active") Button(form, "Дораспредели зачуван остаток во нов месец", "Allocate saved remainder to another month", AllocateRemainderAsync);
         // The item and allocation lists are snapshotted with ToList, because the remove handlers
         // mutate the underlying JArrays.
         foreach (var item in A(_document, "items").OfType<JObject>().ToList())
@@ -133,9 +133,9 @@ public sealed partial class HousingWorkspaceView
         // The file is embedded as base64 in a new array built from the existing attachments plus
         // this one. Picking the same file twice adds it twice.
         target["attachments"] = new JArray(A(target, "attachments").Concat(new[] { new JObject { ["name"] = file.Name, ["content_type"] = file.ContentType, ["base64_content"] = System.Convert.ToBase64String(ms.ToArray()) } }));
-        // The refreshed name list is appended to the host panel rather than replacing the earlier
-        // line.
-        Detail((FindName("Host") as ScrollViewer)?.Content as StackPanel, string.Join(", ", A(target, "attachments").Select(x => S(x, "name"))));
+        // The refreshed name list is appended to the editor's panel rather than replacing the
+        // earlier line.
+        Detail(_editor, string.Join(", ", A(target, "attachments").Select(x => S(x, "name"))));
     }
 
     internal void RequestDeficiencyCorrection(BuildingCorrectionTarget target)

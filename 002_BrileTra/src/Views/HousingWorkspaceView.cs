@@ -73,7 +73,8 @@ public sealed partial class HousingWorkspaceView : UserControl
                 button.Click += async (_, _) =>
                 {
                     // When navigation yields a detailed target, the section is switched and the
-                    // workspace reloaded before focusing; otherwise focus falls back to the code.
+                    // workspace reloaded before focusing; the unit registry and fund-account codes
+                    // open their own windows; otherwise focus falls back to the code.
                     if (await HousingReadinessNavigation.OpenAsync(code, _c, _g, _l) is { } target)
                     {
                         _detailedCorrection = target;
@@ -81,6 +82,8 @@ public sealed partial class HousingWorkspaceView : UserControl
                         await Load();
                         QueueDetailedCorrection();
                     }
+                    else if (code is "units" or "shares" or "owners" or "invoice_holders" or "holders" or "bank_accounts")
+                        await Run(() => HousingReadinessNavigation.OpenAsync(_l, _g, _c, _b.ID, code, _window));
                     else RequestCorrectionFocus(code);
                 };
                 _blockers.Children.Add(button);
