@@ -150,9 +150,10 @@ public sealed partial class BillingView:UserControl{
         {
             var readiness=await _gateway.HousingAsync(_connection,"readiness",buildingId);
             var periodEnd=_period.AddMonths(1).AddDays(-1);
-            // A unit counts as covered only by an active holder with a positive share fraction
-            // whose validity overlaps the month. A missing date is treated as open-ended.
-            var missingHolderUnit=_units.FirstOrDefault(unit=>!_invoiceHolders.Any(holder=>I(holder,"object_id")==I(unit,"object_id")&&I(holder,"entrance_id")==I(unit,"entrance_id")&&I(holder,"unit_id")==I(unit,"id")&&holder.Value<string>("status")=="active"&&D(holder,"share_numerator")>0&&D(holder,"share_denominator")>0&&(((holder["valid_from"] as JValue)?.Value as DateTime?)??DateTime.MinValue)<=periodEnd&&(((holder["valid_to"] as JValue)?.Value as DateTime?)??DateTime.MaxValue)>=_period));
+            // A unit of the selected entrance counts as covered only by an active holder with a
+            // positive share fraction whose validity overlaps the month. A missing date is treated
+            // as open-ended.
+            var missingHolderUnit=_units.FirstOrDefault(unit=>I(unit,"entrance_id")==SelectedEntranceId&&!_invoiceHolders.Any(holder=>I(holder,"object_id")==I(unit,"object_id")&&I(holder,"entrance_id")==I(unit,"entrance_id")&&I(holder,"unit_id")==I(unit,"id")&&holder.Value<string>("status")=="active"&&D(holder,"share_numerator")>0&&D(holder,"share_denominator")>0&&(((holder["valid_from"] as JValue)?.Value as DateTime?)??DateTime.MinValue)<=periodEnd&&(((holder["valid_to"] as JValue)?.Value as DateTime?)??DateTime.MaxValue)>=_period));
             var issues=((readiness["checks"] as JArray)??[]).OfType<JObject>()
                 .Where(check=>check.Value<bool?>("billing_requirement")==true&&check.Value<bool?>("ready")!=true)
                 .Select(check=>{var actionId=check.Value<string>("action_id")??string.Empty;var identifier=TryId(check["action_object_id"])??buildingId;var actionEntrance=TryId(check["action_entrance_id"]);var actionUnit=TryId(check["action_unit_id"]);var actionMonth=check.Value<DateTime?>("action_month");return new MissingRequirement(actionId,HousingReadinessNavigation.Label(check,_localization),identifier==0?buildingId:identifier,actionMonth,actionEntrance==0?null:actionEntrance,actionUnit==0?null:actionUnit);})
@@ -160,8 +161,8 @@ public sealed partial class BillingView:UserControl{
                 .Distinct()
                 .ToList();
             // The holder gap is added locally only when the readiness service has not already
-            // reported a "holders" issue. This avoids listing it twice.
-            if(missingHolderUnit!=null&&issues.All(issue=>issue.Code!="holders"))issues.Add(new("holders",T("Избери носител на фактура за месецот","Select an invoice holder for the month"),buildingId,_period,SelectedEntranceId,I(missingHolderUnit,"id")));
+            // reported a holders issue ("holders" or "invoice_holders"). This avoids listing it twice.
+            if(missingHolderUnit!=null&&issues.All(issue=>issue.Code is not("holders" or "invoice_holders")))issues.Add(new("holders",T("Избери носител на фактура за месецот","Select an invoice holder for the month"),buildingId,_period,SelectedEntranceId,I(missingHolderUnit,"id")));
             MissingRequirements=issues;
         }
         catch{}
