@@ -371,7 +371,7 @@ public static partial class Housing
             // The units a line was shared over: the building's active special units, or its
             // entrance's for a line scoped to the entrance.
             int Units(JObject item) => r.One("SELECT COUNT(*) AS n FROM managed_object_units WHERE object_id = @id AND status = 'active' AND legal_part_kind = 'special' AND (@entrance = 0 OR entrance_id = @entrance)",
-                new { id = r.ObjectId, entrance = item.Value<string>("allocation_scope") == "Влез" ? unit?.Value<int?>("entrance_id") ?? 0 : 0 }).Value<int>("n");
+                new { id = r.ObjectId, entrance = (item.Value<string>("allocation_scope") ?? "").StartsWith("Влез") ? unit?.Value<int?>("entrance_id") ?? 0 : 0 }).Value<int>("n");
             statements.Add(new JObject
             {
                 ["uid"] = invoice["uid"], ["number"] = invoice["number"], ["status"] = invoice["status"], ["document_kind"] = invoice["document_kind"],
