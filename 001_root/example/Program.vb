@@ -98,6 +98,22 @@ Public Module Program
         Dim stock = New Warehouse(connection).Get_Uncensused(Nothing)
         Show("sale", $"no. {retail.Number} (uid {retail.UID}), {If(retail.Fiscal, "fiscal", "non-fiscal")}, {retail.Amount_Out.ToString(Mk)}; stock left: {String.Join("; ", stock.GroupBy(Function(s) s.Article_ID).Select(Function(g) $"article {g.Key}: in {g.Sum(Function(s) s.Received + s.Received_Gray).ToString(Mk)} (fiscal {g.Sum(Function(s) s.Received).ToString(Mk)}) - sold {g.Sum(Function(s) s.Sold + s.Sold_Gray).ToString(Mk)} (non-fiscal {g.Sum(Function(s) s.Sold_Gray).ToString(Mk)}) = {g.Sum(Function(s) s.Received + s.Received_Gray - s.Sold - s.Sold_Gray).ToString(Mk)}"))}")
 
+        ' A returning: a customer brings back 4 of the first article, written through a company just
+        ' opened (its articles not read yet), then the stock that leaves. The call makes no missing
+        ' table: the caller makes each of the year's returnings tables and sends it again.
+        Dim returning As New DocumentX(connection, Item_Direction.In) With {.Document_Date = Date.Today}
+        returning.Items.Add(New DocumentXItem With {.Article_ID = articles(0), .Quantity = 4, .Price_Out = 59D, .Tax_Out = 18D})
+        Dim opened As New Company(connection)
+        Do
+            Try
+                opened.Register_Returning(returning)
+                Exit Do
+            Catch ex As Exception When opened.Solved_Exception(ex)
+            End Try
+        Loop
+        Dim first = New Warehouse(connection).Get_Uncensused(Nothing).Where(Function(s) s.Article_ID = articles(0))
+        Show("returning", $"no. {returning.Number} (uid {returning.UID}): 4 x article {articles(0)}; its stock: in {first.Sum(Function(s) s.Received + s.Received_Gray).ToString(Mk)} - sold {first.Sum(Function(s) s.Sold + s.Sold_Gray).ToString(Mk)} + returned {first.Sum(Function(s) s.Returned + s.Returned_Gray).ToString(Mk)} = {first.Sum(Function(s) s.Received + s.Received_Gray - s.Sold - s.Sold_Gray + s.Returned + s.Returned_Gray).ToString(Mk)}")
+
         ' Lots: the third article is kept by lot (its flag saved twice, off then on), two lots come
         ' in, a sale takes the earliest-expiring first (FEFO), then the lot stock.
         company.SaveArticleLotSetting(articles(2), False)

@@ -1818,6 +1818,8 @@ Retrying:
         If Rezult.Success Then
             Doc.UID = Rezult.First_UID.Value
             Doc.Number = Rezult.First_Number.Value
+            If Me.Articles Is Nothing Then Me.Articles = New Articles(Me)
+            If Me.Articles.List Is Nothing Then Me.Articles.Reload(False)
             For Each item In New_Invoice.Items
                 Dim Artikal = Me.Articles.List.Find(Function(x) x.ID = item.Article_ID)
             Next

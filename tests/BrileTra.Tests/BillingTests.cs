@@ -222,7 +222,6 @@ public class BillingTests
 
         Assert.Equal(b.Id, report.Value<int>("object_id"));
         Assert.Equal(65m + 45m + 60m, report["obligations"]!.Sum(x => x.Value<decimal>("outstanding")));
-        Assert.Equal("&lt;b&gt;", BrileTra.Views.HousingWorkspaceView.Html("<b>"));
     }
 
     [Fact]

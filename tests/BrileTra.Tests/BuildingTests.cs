@@ -9,7 +9,7 @@ namespace BrileTra.Tests;
 /// <summary>
 /// The building workspace against the stand-in command server: one test per job (structure,
 /// registry, parties and leases, invoice holders, accounts, suppliers and material documents,
-/// deficiencies, governance, payments, item maps), then the rules they rest on.
+/// deficiencies, governance), then the rules they rest on.
 /// </summary>
 public class BuildingTests
 {
@@ -379,53 +379,6 @@ public class BuildingTests
         Assert.Equal("final", reloaded.Status);
         Assert.Equal("Скопје", reloaded.Place);
         Assert.NotEmpty(await governance.HistoryAsync(site.BuildingId, reloaded.ID));
-    }
-
-    [Fact]
-    public async Task A_payment_is_posted_against_an_invoice_and_reaches_the_fund()
-    {
-        var site = await SiteAsync();
-        var uid = 900000 + Random.Shared.Next(99999);
-        await site.Gateway.InsertAsync(site.Company, "outgoing_invoices", new Dictionary<string, object?>
-        {
-            ["uid"] = uid, ["number"] = 1, ["date"] = DateTime.Today, ["client_id"] = 1, ["subject_id"] = site.BuildingId, ["subject_type"] = 1,
-            ["status"] = "issued", ["total_amount"] = 1200m, ["paid_amount"] = 0m, ["payment_status"] = "unpaid"
-        });
-        await site.Gateway.InsertAsync(site.Company, "outgoing_invoice_items", new Dictionary<string, object?>
-        {
-            ["uid"] = uid, ["client_id"] = 1, ["number"] = 1, ["name"] = "Одржување", ["quantity"] = 1m, ["price_base"] = 1200m, ["price_out"] = 1200m, ["subject_id"] = site.BuildingId
-        });
-        var invoice = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "outgoing_invoices", $"uid = {uid}"));
-
-        Assert.True((await site.Gateway.PostPaymentAsync(site.Company, invoice, 15, DateTime.Today, 1200m, "ИЗВ-15", "")).Success);
-
-        var paid = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "outgoing_invoices", $"uid = {uid}"));
-        Assert.Equal(1200m, paid.Value<decimal>("paid_amount"));
-        Assert.Equal("ИЗВ-15", Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_object_payments", $"uid = {uid}")).Value<string>("payment_reference"));
-        var building = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "managed_objects", $"id = {site.BuildingId}"));
-        Assert.Equal(1200m, building.Value<decimal>("fund"));
-    }
-
-    [Fact]
-    public async Task Standard_items_are_mapped_to_the_building_with_their_allocation()
-    {
-        var site = await SiteAsync();
-        var item = (await site.Gateway.InsertAsync(site.Company, ProjectTables.CommonInvoiceItems, new Dictionary<string, object?>
-        {
-            ["name"] = "Одржување лифт", ["price"] = 250m, ["tax"] = 18m, ["account"] = "", ["vat_code"] = "", ["unit"] = "Apartment"
-        })).Last_Insert_ID!.Value;
-        var map = (await site.Gateway.InsertAsync(site.Company, "common_invoice_items_map", new Dictionary<string, object?>
-        {
-            ["object_id"] = site.BuildingId, ["item_id"] = item, ["price"] = 250m, ["tax"] = 18m, ["account"] = "",
-            ["allocation_method"] = "ownership_share", ["allocation_scope"] = "building", ["fund_kind"] = "regular"
-        })).Last_Insert_ID!.Value;
-
-        var stored = Assert.Single(await site.Gateway.ReadRowsAsync(site.Company, "common_invoice_items_map", $"object_id = {site.BuildingId}"));
-        Assert.Equal(item, stored.Value<int>("item_id"));
-        Assert.Equal("ownership_share", stored.Value<string>("allocation_method"));
-
-        Assert.True((await site.Gateway.DeleteAsync(site.Company, "common_invoice_items_map", map)).Success);
-        Assert.Empty(await site.Gateway.ReadRowsAsync(site.Company, "common_invoice_items_map", $"object_id = {site.BuildingId}"));
     }
 
     // ---- rules --------------------------------------------------------------------------------

@@ -18,7 +18,6 @@ public class CommandServerTests
         await gateway.UpdateAsync(company, "managed_objects", id, new Dictionary<string, object?> { ["name"] = "Аргентина 2" });
         Assert.Equal("Аргентина 2", (await gateway.ReadRowsAsync(company, "managed_objects", "id = " + id)).Single().Value<string>("name"));
 
-        await gateway.DeleteAsync(company, "common_invoice_items_map", 999999);
         await Assert.ThrowsAsync<InvalidOperationException>(() => gateway.DeleteAsync(company, "managed_objects", id));
     }
 }

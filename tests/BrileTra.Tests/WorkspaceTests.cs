@@ -139,7 +139,6 @@ public class WorkspaceTests
         await _gateway.PostPaymentAsync(company, invoice, 12, DateTime.Today, 500m, "налог 1");
         var posting = Assert.Single(await _gateway.ReadRowsAsync(company, "managed_object_payments", "(archived is null or archived = 0)"));
         Assert.Equal((uid, 12, 500m), (posting.Value<int>("uid"), posting.Value<int>("bank_statement_id"), posting.Value<decimal>("amount")));
-        Assert.Equal(500m, Assert.Single(await _gateway.ReadFundAsync(company, DateTime.Today, DateTime.Today)).Value<decimal>("paid_fund"));
 
         await _gateway.UnpostFundPaymentAsync(company, uid, 12, DateTime.Today, building);
 

@@ -146,14 +146,34 @@ Public Class CommandServerTests
         Company.Register_Magmat_Incoming(Document(Item_Direction.In, id, 5, True, "L1"), "")
         Company.Sale(Document(Item_Direction.Out, id, 2, True), 4D, Payment_Method.Cash, 0, False, "")
         Assert.Equal(3D, CDec(Company.GetArticleLotStock(id, 0).Rows(0)("quantity")))
-        Assert.NotNull(Company.GetLotOverview().Movements)
+        Assert.Equal({-2D, 5D}, Company.GetLotOverview().Movements.Rows.Cast(Of DataRow)().Where(Function(r) CInt(r("article_id")) = id).Select(Function(r) CDec(r("quantity"))))
     End Sub
 
     <Fact>
-    Public Sub WarrantNumbersAndAccountantStates()
-        Assert.Equal(1, Company.Get_Warrant_Next_Ordinal_Number(2020))
-        Assert.True(Company.Change_Warrant_Number(1, 1, 2, 2020).Success)
-        Assert.NotNull(Company.Get_Accountant_Client_States())
+    Public Sub ReturningOnAFreshlyOpenedCompanyLeavesStock()
+        Dim id = Article(False)
+        Dim returning = Document(Item_Direction.In, id, 4, False)
+        Dim opened As New Company(Connection)
+        Do
+            Try
+                Assert.True(opened.Register_Returning(returning))
+                Exit Do
+            Catch ex As Exception When opened.Solved_Exception(ex)
+            End Try
+        Loop
+        Assert.Equal(4D, New Warehouse(Connection).Get_Uncensused(Nothing).Single(Function(s) s.Article_ID = id).Returned_Gray)
+    End Sub
+
+    <Fact>
+    Public Sub RenumberedWarrantIsFollowedByTheNextNumber()
+        Dim year = Date.Today.Year
+        Dim number = Company.Get_Warrant_Next_Ordinal_Number(year)
+        For Each table In {Company.Warrant_Table(year), Company.Warrant_Items_Table(year)}
+            Get_Data(New Data_In(Connection.User, Operation_Type.Insert) With {.Insert_Data = New Insert_Data With {.Database = Connection.Database, .Table = table,
+                .List = New List(Of Insert_Pair) From {New Insert_Pair("uid", 1), New Insert_Pair("number", number), New Insert_Pair("warrant_date", Date.Today.ToString("yyyy-MM-dd"))}}}, "")
+        Next
+        Assert.True(Company.Change_Warrant_Number(1, number, number + 10, year).Success)
+        Assert.Equal(number + 11, Company.Get_Warrant_Next_Ordinal_Number(year))
     End Sub
 
     <Fact>

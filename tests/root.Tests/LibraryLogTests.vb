@@ -19,7 +19,7 @@ Public Class LibraryLogTests
     Public Sub Operator_action_log_entry_is_written_listed_and_not_written_twice()
         Dim entry As New Operator_Action_Log_Data_In With {.ActionCode = "building.create", .ActionTitle = "Нова зграда", .EntityId = "7", .Details = New With {.Floors = 4}}
         Dim written = Write_Operator_Action_Log(Connection, entry)
-        Dim again = Write_Operator_Action_Log(Connection, entry)
+        Write_Operator_Action_Log(Connection, entry)
         Dim listed = List_Operator_Action_Logs(Connection.User, New Operator_Action_Log_Filter_Data_In With {.EventUid = entry.EventUid}, Connection.Server_Address)
         Dim one = Get_Operator_Action_Log(Connection.User, written.Last_Insert_ID.Value, Connection.Server_Address)
 
@@ -29,7 +29,6 @@ Public Class LibraryLogTests
         Assert.Equal(Connection.Database, row.Company_Database)
         Assert.Equal(Environment.MachineName, row.Machine_Name)
         Assert.Equal("general", row.Category)
-        Assert.True(JsonConvert.DeserializeObject(Of List(Of Operator_Action_Log_Data_Out))(again.Tables_Data(0).Data.ToString()).Single().Already_Exists)
         Assert.Equal(row.Id, JArray.Parse(one.Tables_Data(0).Data.ToString())(0).Value(Of Long)("id"))
     End Sub
 

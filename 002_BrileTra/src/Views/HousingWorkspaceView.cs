@@ -179,7 +179,7 @@ public sealed partial class HousingWorkspaceView : UserControl
     string T(string mk, string en) => _l.Translate(mk, en);
     static int I(JToken? n, string k) => n?.Value<int?>(k) ?? 0; static decimal D(JToken? n, string k) => n?.Value<decimal?>(k) ?? 0M;
     static string S(JToken? n, string k) => n?.Value<string>(k) ?? ""; static JArray A(JToken? n, string k) => n?[k] as JArray ?? new();
-    static DateTime? Dt(JToken? n, string k) => n?.Value<DateTime?>(k);
+    static DateTime? Dt(JToken? n, string k) => n?[k] is JValue { Value: "" } ? null : n?.Value<DateTime?>(k);
     IEnumerable<JObject> Rows(string name) => A(_workspace, name).OfType<JObject>();
     string Label(JToken n)
     {
