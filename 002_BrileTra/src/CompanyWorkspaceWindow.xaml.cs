@@ -556,6 +556,11 @@ public sealed partial class CompanyWorkspaceWindow : Window
 
     private async Task ShowMessageAsync(string message)
     {
+        if (_isClosed)
+        {
+            return;
+        }
+
         var dialog = new ContentDialog
         {
             XamlRoot = WindowRoot.XamlRoot,
