@@ -216,7 +216,7 @@ public sealed partial class AnimatedTextField : UserControl
 
     /// <summary>
     /// Typing in either box lands here. The flag also blocks the re-entrant call from
-    /// OnTextChanged, since SetValue below triggers it and the boxes already hold the value.
+    /// OnTextChanged, since SetValue below triggers it; both boxes are updated here instead.
     /// </summary>
     private void SyncText(string value)
     {
@@ -227,6 +227,17 @@ public sealed partial class AnimatedTextField : UserControl
 
         _syncingText = true;
         SetValue(TextProperty, value);
+
+        if (InputBox.Text != value)
+        {
+            InputBox.Text = value;
+        }
+
+        if (PasswordInput.Password != value)
+        {
+            PasswordInput.Password = value;
+        }
+
         _syncingText = false;
     }
 
