@@ -112,7 +112,7 @@ public static class HousingStatementPrintService
         if (S(invoice, "status") == "cancelled") Add(L("СТОРНИРАНА ПРЕСМЕТКА — само историски примерок", "CANCELLED STATEMENT — historical copy"), Bold: true);
         // Zero or negative ids are treated as no correction; the prior number falls back to its
         // uid when absent.
-        if (invoice.Value<int?>("correction_of_uid") is int priorId && priorId > 0) Add(L("Исправка на претходна пресметка бр.: ", "Correction of prior statement no.: ") + (invoice.Value<int?>("correction_of_number") ?? priorId), Bold: true);
+        if (invoice.Value<int?>("correction_of_uid") is int priorId && priorId > 0) Add(L("Исправка на претходна пресметка бр.: ", "Correction of prior statement no.: ") + (S(invoice, "correction_of_number") is { Length: > 0 } priorNumber ? priorNumber : priorId.ToString()), Bold: true);
         // An empty issuer name falls back to the connection's company full name, then its short
         // name.
         Add(S(invoice, "issuer_name").Length is > 0 ? S(invoice, "issuer_name") : connection.Company?.Whole_Name ?? connection.Short_Name, Bold: true);
