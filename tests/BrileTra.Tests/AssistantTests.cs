@@ -76,6 +76,22 @@ public class AssistantTests
     }
 
     [Fact]
+    public async Task Monthly_unpaid_with_overdue_only_still_counts_a_unit_whose_invoice_is_not_yet_due_as_invoiced()
+    {
+        var (company, building, _) = await CompanyWithAnInvoiceAsync();
+        var gateway = new RootGateway();
+        var invoice = (await gateway.ReadRowsAsync(company, "outgoing_invoices", $"subject_id={building}")).Single();
+        await gateway.UpdateAsync(company, "outgoing_invoices", invoice.Value<int>("id"), new Dictionary<string, object?> { ["expire_date"] = DateTime.Today.AddDays(30) });
+        var executor = new RootyOperationExecutor(company, English());
+        await executor.ContextAsync(CancellationToken.None);
+
+        var result = await executor.ExecuteAsync(new JObject { ["operation"] = "monthly_unpaid", ["building_id"] = building, ["period"] = $"{DateTime.Today:yyyy-MM}", ["overdue_only"] = true }, CancellationToken.None);
+
+        Assert.Empty(result.Rows);
+        Assert.Contains("Active units without an invoice for the month: 0", result.Summary);
+    }
+
+    [Fact]
     public async Task A_payment_prepared_by_the_assistant_is_committed_after_confirmation_and_reconciled()
     {
         var (company, building, number) = await CompanyWithAnInvoiceAsync();

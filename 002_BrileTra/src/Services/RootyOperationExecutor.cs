@@ -323,12 +323,13 @@ internal sealed class RootyOperationExecutor
                 // filters, legacy rows without a unit stay visible.
                 rows = rows.Where(r => (entrance == 0 && RootyFinance.Text(q, "unit_number").Length == 0 || unitIds.Contains(r.UnitId))
                     && (period is null || r.Period.Year == period.Value.Year && r.Period.Month == period.Value.Month)).ToList();
+                var monthRows = rows;
                 if (q.Value<bool?>("overdue_only") == true) rows = rows.Where(r => r.Overdue).ToList();
                 if (operation == "monthly_unpaid")
                 {
                     // Rows without a unit are left out here, so they never count as an invoiced
                     // unit.
-                    var exactUnitRows = rows.Where(r => r.UnitId > 0).GroupBy(r => (r.BuildingId, r.UnitId)).ToList();
+                    var exactUnitRows = monthRows.Where(r => r.UnitId > 0).GroupBy(r => (r.BuildingId, r.UnitId)).ToList();
                     var (unpaid, partial) = RootyFinance.Monthly(rows);
                     var invoiced = exactUnitRows.Select(g => g.Key.UnitId).ToHashSet();
                     int uninvoiced = selected.SelectMany(b => ResolveUnits(b, entrance, RootyFinance.Text(q, "unit_number")))
