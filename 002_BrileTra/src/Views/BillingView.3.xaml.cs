@@ -60,6 +60,7 @@ public sealed partial class BillingView : UserControl
             Margin = new Thickness(0, 6, 0, 8)
         };
         var error = new TextBlock { Foreground = new SolidColorBrush(Colors.Red), TextWrapping = TextWrapping.Wrap };
+        var currencyBox = new ComboBox { ItemsSource = currencies, SelectedItem = "MKD", Height = 36, Width = 130 };
 
         var dialogContent = new StackPanel
         {
@@ -72,7 +73,7 @@ public sealed partial class BillingView : UserControl
                 Txt(Loc.T("supplier"), supplier),
                 Txt(Loc.T("expense_commodity_description"), description),
                 Txt(Loc.T("expense_document_no"), number),
-                new StackPanel{Spacing=0,Children={Txt(Loc.T("date"),date),Txt(Loc.T("currency"),isNew?(FrameworkElement)new ComboBox { ItemsSource=currencies, SelectedItem="MKD", Height=36, Width=130 }:new TextBox { Text=currencies[0], IsReadOnly=true, Opacity=.72, Height=36, Width=130 }),Txt(Loc.T("total_amount"),amount)}},
+                new StackPanel{Spacing=0,Children={Txt(Loc.T("date"),date),Txt(Loc.T("currency"),isNew?(FrameworkElement)currencyBox:new TextBox { Text=S(original, "currency"), IsReadOnly=true, Opacity=.72, Height=36, Width=130 }),Txt(Loc.T("total_amount"),amount)}},
                 Txt(Loc.T("payment_deadline"),due),
                 Txt(Loc.T("tax_amount"),tax),
                 error
@@ -123,9 +124,10 @@ public sealed partial class BillingView : UserControl
             // when the readers run on save.
             itemReaders.Add(() => line["kol_vo"] = Convert.ToDecimal(n.Value));
         }
-        var itemsEditorPanel = isPersonalExpense ? null : (Microsoft.UI.Xaml.Controls.Panel)dialogContent.FindName("ItemsEditorPanel");
+        var itemsEditorPanel = isPersonalExpense ? null : (Microsoft.UI.Xaml.Controls.Panel)new StackPanel { Name = "ItemsEditorPanel" };
         if (!isPersonalExpense && !detailedSource && itemsEditorPanel is not null)
         {
+            dialogContent.Children.Add(itemsEditorPanel);
             RenderExpenseCommodityEditor(itemsEditorPanel, items, document, itemReaders);
         }
         var reference = new TextBox { Height = 36, Margin = new Thickness(0, 6, 0, 8) };
@@ -203,6 +205,10 @@ public sealed partial class BillingView : UserControl
                 {
                     originalItems.Add(new JObject { ["item_id"] = I(original, "item_id"), ["unit_id"] = personalUnitId, ["entrance_id"] = entranceId, ["period_from"] = period, ["period_to"] = period.AddMonths(1).AddDays(-1), ["kol_vo"] = Convert.ToDecimal(amount.Value), ["izmerenie"] = 3, ["kol_vo_delova"] = 0m });
                 }
+                else if (personal && existingPersonal is not null)
+                {
+                    existingPersonal["kol_vo"] = Convert.ToDecimal(amount.Value);
+                }
                 // The request is wrapped as [{ data: { Data: {...} } }].
                 var payload = new JObject();
                 payload["Data"] = new JObject
@@ -210,7 +216,7 @@ public sealed partial class BillingView : UserControl
                     ["object_id"] = _objectId, ["series_id"] = I(original, "series_id"),
                     ["id"] = I(original, "id"), ["supplier_id"] = I(supplierItem, "value"),
                     ["document_number"] = number.Text.Trim(), ["document_date"] = date.Date?.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture),
-                    ["currency"] = S(original, "currency"), ["total_amount"] = Convert.ToDecimal(amount.Value), ["tax_amount"] = Convert.ToDecimal(tax.Value),
+                    ["currency"] = isNew ? (currencyBox.SelectedItem as string ?? S(original, "currency")) : S(original, "currency"), ["total_amount"] = Convert.ToDecimal(amount.Value), ["tax_amount"] = Convert.ToDecimal(tax.Value),
                     ["payment_due_date"] = due.Date?.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture), ["status"] = newDocument ? "draft" : S(original, "status"),
                     ["reference"] = reference.Text.Trim(),
                     ["uslugi"] = originalItems,
