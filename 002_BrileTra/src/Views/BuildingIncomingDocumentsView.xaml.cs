@@ -200,15 +200,16 @@ public sealed partial class BuildingIncomingDocumentsView : UserControl
 
     private async Task LoadItemsAsync()
     {
-        _items.Clear(); _documentItems.Clear();
         var document = _section == IncomingDocumentsSection.MaterialDocuments ? SelectedRecord() : null;
         if (document == null)
         {
+            _items.Clear(); _documentItems.Clear();
             UpdateActions();
             return;
         }
         var rows = await _gateway.ReadRowsAsync(_connection, "managed_object_incoming_document_items",
             $"document_id={Integer(document, "id")} and coalesce(archived,0)=0", "id");
+        _items.Clear();
         _documentItems = rows.ToList();
         foreach (var row in _documentItems)
         {
@@ -353,7 +354,7 @@ public sealed partial class BuildingIncomingDocumentsView : UserControl
             ["standard_item_id"] = _section == IncomingDocumentsSection.ExpenseDocuments
                 ? (standardItem.SelectedItem as Choice)?.Id
                 : null,
-            ["total_amount"] = (decimal)amount.Value, ["tax_amount"] = (decimal)tax.Value,
+            ["total_amount"] = Amount(amount), ["tax_amount"] = Amount(tax),
             ["currency"] = currency.Text.Trim().ToUpperInvariant(), ["description"] = description.Text.Trim(),
             ["attachment_reference"] = attachment.Text.Trim(), ["status"] = "active", ["updated_user_id"] = _connection.User.ID, ["updated_time"] = DateTime.Now
         };
@@ -382,8 +383,8 @@ public sealed partial class BuildingIncomingDocumentsView : UserControl
         var values = new Dictionary<string, object?>
         {
             ["document_id"] = Integer(document, "id"), ["object_id"] = _building.ID, ["name"] = name.Text.Trim(),
-            ["quantity"] = (decimal)qty.Value, ["unit"] = unit.Text.Trim(), ["unit_price"] = (decimal)price.Value,
-            ["tax_percent"] = (decimal)tax.Value, ["note"] = note.Text.Trim(), ["updated_user_id"] = _connection.User.ID,
+            ["quantity"] = Amount(qty), ["unit"] = unit.Text.Trim(), ["unit_price"] = Amount(price),
+            ["tax_percent"] = Amount(tax), ["note"] = note.Text.Trim(), ["updated_user_id"] = _connection.User.ID,
             ["updated_time"] = DateTime.Now
         };
         if (source == null)
@@ -562,6 +563,8 @@ public sealed partial class BuildingIncomingDocumentsView : UserControl
     private static string Money(decimal value, string currency) => $"{value:N2} {currency}";
     private static TextBox Box(string header, string text) => new() { Header = header, Text = text, MinWidth = 420 };
     private static NumberBox Number(string header, decimal value) => new() { Header = header, Value = (double)value, Minimum = 0, SpinButtonPlacementMode = NumberBoxSpinButtonPlacementMode.Hidden, MinWidth = 420 };
+    // A cleared NumberBox reports NaN, which is stored as 0.
+    private static decimal Amount(NumberBox box) => double.IsNaN(box.Value) ? 0m : (decimal)box.Value;
     private static CalendarDatePicker DateBox(string header, DateTime value) => new() { Header = header, Date = new DateTimeOffset(value), MinWidth = 420 };
     private static ComboBox Combo(string header, params (string Text, string Tag)[] values)
     {
