@@ -401,6 +401,9 @@ namespace BrileTra.Views
             // Set only after the header insert returns, so the rollback archives a header that
             // this call created and never an edited one.
             var createdNew = false;
+            // Set just before an edited document's header is updated, so the rollback knows the
+            // header and old items may need to be put back.
+            var headerChanged = false;
             try
             {
                 // New documents take the next number from a counter keyed by the document year,
@@ -465,10 +468,13 @@ namespace BrileTra.Views
                     });
                 }
                 // When editing, the header is updated and the old items are archived only after
-                // all new items are in. A failure in this block still archives the new batch, but
-                // header fields and old items already changed stay as they are.
+                // all new items are in. A failure in this block archives the new batch and puts the
+                // header fields and old items back as they were loaded.
                 if (_sourceDocument is not null)
                 {
+                    // An edited document keeps its stored payment status.
+                    values.Remove("payment_status");
+                    headerChanged = true;
                     await _gateway.UpdateAsync(_connection, "managed_object_incoming_documents", documentId, values);
                     foreach (var old in _sourceItems)
                     {
@@ -507,6 +513,29 @@ namespace BrileTra.Views
                                 ["archived"] = 1,
                                 ["archived_user_id"] = _connection.User.ID,
                                 ["archived_time"] = DateTime.Now
+                            });
+                    }
+                    if (headerChanged)
+                    {
+                        foreach (var old in _sourceItems)
+                        {
+                            await _gateway.UpdateAsync(_connection, "managed_object_incoming_document_items", Integer(old, "id"),
+                                new Dictionary<string, object?>
+                                {
+                                    ["archived"] = 0,
+                                    ["archived_user_id"] = null,
+                                    ["archived_time"] = null
+                                });
+                        }
+                        await _gateway.UpdateAsync(_connection, "managed_object_incoming_documents", documentId,
+                            new Dictionary<string, object?>
+                            {
+                                ["supplier_id"] = Integer(_sourceDocument, "supplier_id"),
+                                ["document_date"] = Date(_sourceDocument, "document_date"),
+                                ["due_date"] = DateOrToday(_sourceDocument, "due_date"),
+                                ["total_amount"] = Decimal(_sourceDocument, "total_amount"),
+                                ["tax_amount"] = Decimal(_sourceDocument, "tax_amount"),
+                                ["currency"] = Currency(_sourceDocument)
                             });
                     }
                     // Only a header created in this attempt is archived; an edited document's
