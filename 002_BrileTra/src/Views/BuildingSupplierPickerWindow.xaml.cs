@@ -23,6 +23,7 @@ public sealed partial class BuildingSupplierPickerWindow : Window
     private readonly int _initialSupplierId;
     private List<JObject> _suppliers = new();
     private bool _busy;
+    private int _selectAfterClear;
 
     public BuildingSupplierPickerWindow(LocalizationService localization, RootGateway gateway, User_Connection connection, Managed_Object building, int initialSupplierId)
     {
@@ -223,8 +224,9 @@ public sealed partial class BuildingSupplierPickerWindow : Window
             // The name match ignores case and uses the trimmed text, as saved. If no row fits, the
             // ID passed on is 0, so ApplyFilter selects the first row.
             var created = _suppliers.Where(row => Integer(row, "id") > beforeId && Text(row, "name").Equals(name.Text.Trim(), StringComparison.CurrentCultureIgnoreCase)).OrderByDescending(row => Integer(row, "id")).FirstOrDefault();
-            // Clearing the search raises TextChanged, but _busy is still true, so that handler
-            // skips its own filter. This explicit call is the one that selects the new row.
+            // Clearing the search raises TextChanged later, after _busy is cleared, so that handler
+            // reapplies the filter with the ID kept in _selectAfterClear. This call selects it now.
+            _selectAfterClear = SearchBox.Text.Length > 0 && created is not null ? Integer(created, "id") : 0;
             SearchBox.Text = string.Empty; ApplyFilter(created is null ? 0 : Integer(created, "id"));
             StatusText.Text = T("Клиентот е внесен.", "The client was created.");
         }
@@ -285,7 +287,7 @@ public sealed partial class BuildingSupplierPickerWindow : Window
     /// While loading or inserting, filtering is skipped. Those paths call ApplyFilter themselves
     /// once the data is replaced.
     /// </summary>
-    private void SearchBox_TextChanged(object sender, TextChangedEventArgs e) { if (!_busy) ApplyFilter(); }
+    private void SearchBox_TextChanged(object sender, TextChangedEventArgs e) { if (!_busy) { ApplyFilter(_selectAfterClear); _selectAfterClear = 0; } }
     private void SearchBox_KeyDown(object sender, KeyRoutedEventArgs e)
     {
         switch (e.Key)
