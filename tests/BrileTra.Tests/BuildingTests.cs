@@ -480,4 +480,12 @@ public class BuildingTests
         await registry.SavePartyAsync(site.BuildingId, Owner(first, "Петар", 0.1m));
         Assert.DoesNotContain($"unit_{first}_owner_shares", (await AuditAsync(site)).Deficiencies.Select(d => d.Key));
     }
+
+    [Fact]
+    public void Unit_numbers_mixing_plain_and_lettered_labels_sort_the_same_from_any_starting_order()
+    {
+        string[][] orders = [["2", "10", "1a"], ["10", "1a", "2"], ["1a", "2", "10"], ["1a", "10", "2"]];
+        foreach (var order in orders)
+            Assert.Equal(["2", "10", "1a"], order.OrderBy(number => number, BrileTra.Views.NaturalTextComparer.Instance));
+    }
 }

@@ -110,12 +110,18 @@ public sealed class NaturalTextComparer : IComparer<string?>
         right = right?.Trim() ?? string.Empty;
 
         // Numeric order applies only when both labels parse under the current culture, so "10"
-        // sorts after "9"; if either side fails, both fall back to text comparison, so "9" and "A"
-        // sort as plain strings.
-        if (decimal.TryParse(left, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, out var leftNumber)
-            && decimal.TryParse(right, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, out var rightNumber))
+        // sorts after "9"; a label that parses sorts before one that does not, and two labels that
+        // both fail fall back to text comparison.
+        var leftIsNumber = decimal.TryParse(left, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, out var leftNumber);
+        var rightIsNumber = decimal.TryParse(right, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.CurrentCulture, out var rightNumber);
+        if (leftIsNumber && rightIsNumber)
         {
             return leftNumber.CompareTo(rightNumber);
+        }
+
+        if (leftIsNumber != rightIsNumber)
+        {
+            return leftIsNumber ? -1 : 1;
         }
 
         return StringComparer.CurrentCultureIgnoreCase.Compare(left, right);
