@@ -278,7 +278,7 @@ public sealed partial class BuildingWindow
         await _gateway.UpdateInvoiceArchiveSettingsAsync(
             _connection,
             _building.ID,
-            _building.InvoiceFolder,
+            pdfFolder.Path,
             _building.InvoiceMonths);
 
         int created = 0, replaced = 0, skipped = 0;
@@ -312,7 +312,7 @@ public sealed partial class BuildingWindow
             }
             // Each distinct archive folder, compared case-insensitively, produces its own invoice,
             // so created and replaced count once per folder.
-            foreach (var folderPath in _building.InvoiceMonths.Distinct(StringComparer.OrdinalIgnoreCase))
+            foreach (var folderPath in _building.InvoiceMonths.Append(pdfFolder.Path).Distinct(StringComparer.OrdinalIgnoreCase))
             {
                 try
                 {
@@ -900,9 +900,10 @@ public sealed partial class BuildingWindow
             DefaultButton = ContentDialogButton.Primary,
             XamlRoot = WindowRoot.XamlRoot
         };
-        // A cancelled dialog, no date, or a non-positive amount records nothing.
+        // A cancelled dialog, no date, or an empty or non-positive amount records nothing.
         if (await dialog.ShowAsync() != ContentDialogResult.Primary ||
             datePicker.Date is not { } selected ||
+            double.IsNaN(amountBox.Value) ||
             amountBox.Value <= 0)
             return;
 
