@@ -157,6 +157,7 @@ namespace BrileTra.Views
 				double.IsNaN(statementNumber.Value) ||
 				statementNumber.Value > int.MaxValue ||
 				statementNumber.Value != Math.Truncate(statementNumber.Value) ||
+				double.IsNaN(paymentAmount.Value) ||
 				statementDate.Date == null)
 			{
 				return;
@@ -202,8 +203,16 @@ namespace BrileTra.Views
 				"date,number",
 				"");
 
-			// Each amount is that invoice's item total. Invoices whose items sum to zero or less
-			// are left out of the certificate and out of its total.
+			Dictionary<int, decimal> paidByUid = new();
+			foreach (JObject row in invoices)
+			{
+				int rowUid = Integer(row, "uid");
+				IReadOnlyList<JObject> rowPayments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"uid={rowUid} and (archived is null or archived = 0)");
+				paidByUid[rowUid] = rowPayments.Sum(payment => Decimal(payment, "amount"));
+			}
+
+			// Each amount is that invoice's item total less its non-archived payments. Invoices
+			// whose remaining amount is zero or less are left out of the certificate and out of its total.
 			List<(JObject Invoice, decimal Remaining)> unpaid = invoices
 				.ToList()
 				.Select(invoice =>
@@ -212,7 +221,7 @@ namespace BrileTra.Views
 					decimal invoiceAmount = _buildingInvoiceItems
 						.Where(item => Integer(item, "uid") == uid)
 						.Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
-					return (Invoice: invoice, Remaining: invoiceAmount);
+					return (Invoice: invoice, Remaining: Math.Max(0, invoiceAmount - paidByUid[uid]));
 				})
 				.Where(item => item.Remaining > 0)
 				.ToList();
