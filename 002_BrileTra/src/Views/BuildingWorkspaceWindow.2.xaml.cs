@@ -377,7 +377,9 @@ public sealed partial class BuildingWorkspaceWindow
         Name = nameBox.Text.Trim(),
         AddressSuffix = addressBox.Text.Trim(),
         IsMain = mainBox.IsChecked == true,
-        SortOrder = Convert.ToInt32(Math.Round(sortBox.Value, MidpointRounding.AwayFromZero)),
+        SortOrder = double.IsNaN(sortBox.Value)
+            ? source?.SortOrder ?? _entrances.Count + 1
+            : Convert.ToInt32(Math.Round(sortBox.Value, MidpointRounding.AwayFromZero)),
         IsArchived = source?.IsArchived == true,
         ArchivedAt = source?.ArchivedAt
       };
@@ -496,8 +498,9 @@ public sealed partial class BuildingWorkspaceWindow
       DefaultButton = ContentDialogButton.Primary
     };
     // The NumberBox value is a double, so it is rounded half away from zero before conversion; 2.5
-    // becomes 3 and -2.5 becomes -3. Any button other than the primary one yields null.
-    return await dialog.ShowAsync() == ContentDialogResult.Primary
+    // becomes 3 and -2.5 becomes -3. Any button other than the primary one, or an empty value,
+    // yields null.
+    return await dialog.ShowAsync() == ContentDialogResult.Primary && !double.IsNaN(numberBox.Value)
         ? Convert.ToInt32(Math.Round(numberBox.Value, MidpointRounding.AwayFromZero))
         : null;
   }
