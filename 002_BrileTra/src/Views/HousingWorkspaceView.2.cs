@@ -119,7 +119,7 @@ public sealed partial class HousingWorkspaceView
         Lookup(b, line, "agreement_id", "Потврден договор за метод/опфат", "Final agreement for method/scope", "managed_object_governance", x => S(x, "status") == "final", "id");
         Text(b, line, "agreement_clause", "Конкретна договорна клаузула", "Specific agreement clause");
         // remove is supplied by the caller; with removable false, no removal button is offered.
-        if (removable) Button(b, "Отстрани распределба", "Remove allocation", () => { Read(); remove(); return Task.CompletedTask; });
+        if (removable) Button(b, "Отстрани распределба", "Remove allocation", () => { Read(); remove(); Render(); return Task.CompletedTask; });
     }
 
     private async Task Attach(JObject target)
