@@ -52,7 +52,7 @@ Task AddDocumentItem(){Read();A(_document,"items").Add(new JObject{["name"]="",[
 /// </summary>
 Task AddItemAllocation(JObject item){Read();var from=new DateTime(DateTime.Today.Year,DateTime.Today.Month,1).AddMonths(-1);A(item,"allocations").Add(new JObject{["period_from"]=from,["period_to"]=from.AddMonths(1).AddDays(-1),["amount"]=D(item,"quantity")*D(item,"unit_price"),["allocation_method"]="ownership_share",["fund_kind"]="regular"});RenderDocument();return Task.CompletedTask;}
 Task RemoveDocumentItem(JObject item){Read();A(_document,"items").Remove(item);RenderDocument();return Task.CompletedTask;}
-void RemoveItemAllocation(JObject item,JObject allocation){A(item,"allocations").Remove(allocation);RenderDocument();}
+void RemoveItemAllocation(JObject item,JObject allocation){Read();A(item,"allocations").Remove(allocation);RenderDocument();}
 /// <summary>
 /// The returned document replaces the local one, and the workspace is reloaded so the section lists
 /// show the new status.
