@@ -138,6 +138,15 @@ public sealed partial class HousingWorkspaceView : UserControl
         try
         {
             _readers.Clear();
+            var rendered = panel.Children.Count;
+            source.SelectionChanged += (_, _) =>
+            {
+                Read();
+                allocation["amount"] = D(sources[source.SelectedIndex].item, "unallocated_amount");
+                while (panel.Children.Count > rendered) panel.Children.RemoveAt(rendered);
+                _readers.Clear();
+                RenderAllocation(panel, allocation, () => { }, false);
+            };
             RenderAllocation(panel, allocation, () => { }, false);
             var dialog = new ContentDialog
             {
