@@ -79,7 +79,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                     {
                         _detailedCorrection = target;
                         _section = target.Section;
-                        await Load();
+                        await Run(Load);
                         QueueDetailedCorrection();
                     }
                     else if (code is "units" or "shares" or "owners" or "invoice_holders" or "holders" or "bank_accounts")
