@@ -233,6 +233,12 @@ public sealed partial class InvoiceItemEditorWindow : Window
 
  e.Handled = true;
 
+ // While a save is running the Save button is off, and Enter waits for that save too.
+ if (!SaveButton.IsEnabled)
+ {
+ return;
+ }
+
  // Enter on the last field closes the window when nothing changed since opening; otherwise it runs
  // the same checks and save as the Save button.
  if (!HasChanges())
