@@ -33,6 +33,7 @@ public sealed partial class InvoicePreparationWindow : Window
     private readonly int? _targetResidentId;
     private bool _busy;
     private bool _ready;
+    private bool _refreshPending;
 
     public InvoicePreparationWindow(LocalizationService localization, RootGateway gateway, User user,
         User_Connection connection, Managed_Object building, IReadOnlyList<Resident> residents,
@@ -72,9 +73,16 @@ public sealed partial class InvoicePreparationWindow : Window
     {
         // Both NumberBoxes report NaN while they are empty, so no check runs until a full month
         // and year are entered. The _busy flag keeps a second refresh from starting while one is
-        // still in progress; that call returns and does nothing.
-        if (_busy || double.IsNaN(MonthBox.Value) || double.IsNaN(YearBox.Value)) return;
+        // still in progress; that call marks a refresh as pending, which runs when the current one ends.
+        if (_busy || double.IsNaN(MonthBox.Value) || double.IsNaN(YearBox.Value))
+        {
+            if (_busy) _refreshPending = true;
+            _ready = false;
+            ContinueButton.IsEnabled = false;
+            return;
+        }
         _busy = true;
+        _ready = false;
         BusyRing.IsActive = true;
         BusyRing.Visibility = Visibility.Visible;
         ChecksList.IsEnabled = false;
@@ -317,6 +325,11 @@ public sealed partial class InvoicePreparationWindow : Window
             BusyRing.Visibility = Visibility.Collapsed;
             ChecksList.IsEnabled = true;
             RefreshButton.IsEnabled = true;
+            if (_refreshPending)
+            {
+                _refreshPending = false;
+                await RefreshAsync();
+            }
         }
     }
 
@@ -387,7 +400,7 @@ public sealed partial class InvoicePreparationWindow : Window
 
     private void ContinueButton_Click(object sender, RoutedEventArgs e)
     {
-        if (!_ready) return;
+        if (!_ready || double.IsNaN(MonthBox.Value) || double.IsNaN(YearBox.Value)) return;
         // The event carries year first, then month, taken from the boxes as they are at the moment
         // of the click.
         PreparationAccepted?.Invoke(this, new InvoicePreparationAcceptedEventArgs(
