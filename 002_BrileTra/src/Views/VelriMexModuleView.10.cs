@@ -142,9 +142,10 @@ public sealed partial class VelriMexModuleView : UserControl
         fields.Meter.HorizontalAlignment = HorizontalAlignment.Left;
         panel.Children.Add(name);
         panel.Children.Add(new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8, Children = { vatGroup, price, meter } });
-        // This closure captures the rate read when the dialog opened; changing the group in the
-        // combo box does not change that value.
-        Action updatePriceState = () => fields.Price.IsEnabled = PriceEditorRequirement.Allowed(rate);
+        // This closure reads the rate of the group currently selected in the combo box, so changing
+        // the group updates the price field.
+        Action updatePriceState = () => fields.Price.IsEnabled = PriceEditorRequirement.Allowed(
+            VatRates.Rate(fields.RateGroup.SelectedItem is ComboBoxItem selected ? (int)selected.Tag : rateGroup));
         updatePriceState();
         fields.RateGroup.SelectionChanged += (_, _) => updatePriceState();
 
