@@ -153,15 +153,16 @@ public sealed partial class VelriMexModuleView : UserControl
                 ConstructionYear = int.TryParse(constructionYear.Text.Trim(), NumberStyles.None, CultureInfo.InvariantCulture, out var builtYear) ? builtYear : 0
             };
         };
-        // Each key handler records Enter only while Save is enabled. This keeps Enter from
+        // Each text box key handler records Enter only while Save is enabled. This keeps Enter from
         // submitting in cases where the Save button itself could not be used.
         address.KeyDown += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
         number.KeyDown += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
         floors.KeyDown += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
         constructionYear.KeyDown += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
-        // The combo boxes use KeyUp, while the text boxes use KeyDown.
-        country.KeyUp += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
-        city.KeyUp += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
+        // The combo boxes use KeyUp, while the text boxes use KeyDown. Enter in a combo box only
+        // confirms the dropdown choice, so it clears the recorded Enter state.
+        country.KeyUp += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = false; };
+        city.KeyUp += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = false; };
         contactPerson.KeyDown += (_, args) => { if (args.Key == VirtualKey.Enter) submittedWithEnter = dialog.IsPrimaryButtonEnabled; };
         // This reset runs once while the dialog is built, before any key handler can fire, so
         // Enter state always starts false when the dialog opens.
