@@ -52,7 +52,7 @@ public sealed partial class VelriMexModuleView : UserControl
         var surnameBox = new TextBox { Header = T("Презиме", "Surname"), Text = resident?.Surname ?? "" };
         var pidBox = new TextBox { Header = T("Единствен матичен број", "Identification number"), Text = resident?.PID ?? "", MaxLength = 13 };
         var houseBox = new TextBox { Header = T("Број на станот", "Apartment number"), Text = resident?.House_Number ?? "" };
-        var phoneBox = new TextBox { Header = T("Телефон", "Phone"), Text = resident?.Phone_Number ?? "" };
+        var phoneBox = new TextBox { Header = T("Телефон", "Phone"), Text = MaskResidentPhone(resident?.Phone_Number ?? "") };
         var m2Box = new TextBox
         {
             Header = "m²",
@@ -158,7 +158,6 @@ public sealed partial class VelriMexModuleView : UserControl
             result.SensitiveUnlocked = true;
             phoneBox.Text = resident?.Phone_Number ?? "";
             unlockButton.Content = T("Сокриј осетливи податоци", "Hide sensitive data");
-            dialog.Hide();
         };
         if (await dialog.ShowAsync() != ContentDialogResult.Primary) return null;
         // Commas are turned into dots before parsing with the current culture, and the normalized
@@ -172,7 +171,8 @@ public sealed partial class VelriMexModuleView : UserControl
         result.Values[1] = surnameBox.Text;
         result.Values[2] = pidBox.Text;
         result.Values[3] = houseBox.Text;
-        result.Values[4] = phoneBox.Text;
+        // A phone still shown masked keeps the stored number.
+        result.Values[4] = !result.SensitiveUnlocked && phoneBox.Text == MaskResidentPhone(resident?.Phone_Number ?? "") ? resident?.Phone_Number ?? "" : phoneBox.Text;
         result.Values[5] = NormalizeResidentNumericValue(m2Box.Text);
         result.Values[6] = NormalizeResidentNumericValue(m2PriceBox.Text);
         return result;
@@ -444,7 +444,7 @@ public sealed partial class VelriMexModuleView : UserControl
     {
         if (Selected<JObject>() is not { } fund) return;
         var values = await FieldsAsync(T("Нов расход од фонд", "New fund payout"), (T("Датум yyyy-MM-dd", "Date yyyy-MM-dd"), SqlDate(DateTime.Today)), (T("Документ", "Document"), ""), (T("Намена", "Purpose"), ""), (T("Износ", "Amount"), "0"), (T("Забелешка", "Note"), ""));
-        if (values is null || !decimal.TryParse(values[3], NumberStyles.Any, CultureInfo.InvariantCulture, out var amount)) return;
+        if (values is null || !decimal.TryParse(values[3].Replace(',', '.'), NumberStyles.Any, CultureInfo.InvariantCulture, out var amount)) return;
         if (!DateTime.TryParse(values[0], CultureInfo.InvariantCulture, DateTimeStyles.None, out var date)) return;
         // The building id is read from "object_id" ignoring case; a missing user records id 0 and
         // an empty name.
@@ -551,7 +551,8 @@ public sealed partial class VelriMexModuleView : UserControl
                 };
                 dialogInstance.PrimaryButtonClick += (_, _) => primaryClicked = true;
                 dialogInstance.CloseButtonClick += (_, _) => cancelClicked = true;
-                tasks.Add(dialogInstance.ShowAsync().AsTask());
+                try { tasks.Add(dialogInstance.ShowAsync().AsTask()); }
+                catch (Exception ex) { tasks.Add(Task.FromException<ContentDialogResult>(ex)); }
             }
             DispatcherQueue.GetForCurrentThread().TryEnqueue(CreateDialog);
             while (tasks.Count == 0) await Task.Delay(10);
@@ -567,14 +568,14 @@ public sealed partial class VelriMexModuleView : UserControl
                 {
                     try { dialogInstance?.Hide(); } catch { }
                     // A placeholder result is added so that the second CreateDialog lands at index
-                    // 1; the wait loop below then waits until the count reaches 2.
+                    // 2; the wait loop below then waits until the count reaches 3.
                     tasks.Add(Task.FromResult(ContentDialogResult.None));
                     // Short pause before the second attempt so the hidden instance can finish
                     // closing.
                     await Task.Delay(500);
                     DispatcherQueue.GetForCurrentThread().TryEnqueue(CreateDialog);
-                    while (tasks.Count < 2) await Task.Delay(10);
-                    task = tasks[1];
+                    while (tasks.Count < 3) await Task.Delay(10);
+                    task = tasks[2];
                     while (!task.IsCompleted) await Task.Delay(25);
                 }
                 else throw firstException;
@@ -643,8 +644,8 @@ public sealed partial class VelriMexModuleView : UserControl
                     tasks.Add(Task.FromResult(ContentDialogResult.None));
                     await Task.Delay(500);
                     DispatcherQueue.GetForCurrentThread().TryEnqueue(CreateDialog);
-                    while (tasks.Count < 2) await Task.Delay(10);
-                    task = tasks[1];
+                    while (tasks.Count < 3) await Task.Delay(10);
+                    task = tasks[2];
                     while (!task.IsCompleted) await Task.Delay(25);
                 }
                 else throw firstException;
