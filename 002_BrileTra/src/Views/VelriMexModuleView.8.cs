@@ -128,6 +128,8 @@ public sealed partial class VelriMexModuleView : UserControl
         _overviewCards.Visibility = Visibility.Collapsed;
         _residentCards.Visibility = Visibility.Collapsed;
         _invoiceTables.Visibility = Visibility.Collapsed;
+        _financeTable.Visibility = Visibility.Collapsed;
+        _fundTable.Visibility = Visibility.Collapsed;
         // Cards, rows and both selection fields are cleared before rebuilding, so no selection
         // points at a removed card.
         _buildingCards.Children.Clear();
