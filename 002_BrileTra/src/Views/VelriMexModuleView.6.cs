@@ -322,10 +322,10 @@ public sealed partial class VelriMexModuleView : UserControl
             (T("Вкупен износ за зградата", "Total building amount"), "1000"),
             (T("ДДВ %", "Tax %"), "0"),
             (T("Конто", "Account"), ""));
-        // The total amount is parsed with the invariant culture, so "1000.50" is read as 1000.50
-        // regardless of UI locale. Any unparsable amount or a cancelled dialog silently adds
-        // nothing.
-        if (values is null || !decimal.TryParse(values[1], NumberStyles.Any, CultureInfo.InvariantCulture, out var price))
+        // The total amount is parsed with the invariant culture after a comma becomes a dot, so
+        // "1000.50" and "1000,50" are both read as 1000.50 regardless of UI locale. Any unparsable
+        // amount or a cancelled dialog silently adds nothing.
+        if (values is null || !decimal.TryParse(values[1].Replace(',', '.'), NumberStyles.Any, CultureInfo.InvariantCulture, out var price))
         {
             return;
         }
