@@ -8,7 +8,7 @@ namespace BrileTra.Views;
 /// The names the registry window's parts call under another name than the one their definition
 /// carries (ShowUnitEditorAsync → EditUnitAsync, ShowHolderCorrectionAsync →
 /// CorrectInvoiceHolderAsync, SelectTenantForLeaseAsync → SelectTenantAsync), the small dialog
-/// helpers of the first party and holder dialogs (BuildingUnitsWindow.3.cs), and the state of the
+/// helpers of the first party and holder dialogs (BuildingUnitsWindow.PartyDialogs.cs), and the state of the
 /// party removal, the unit editor's checks and the holder correction.
 /// </summary>
 public sealed partial class BuildingUnitsWindow

@@ -8,7 +8,7 @@ public sealed partial class BuildingUnitsWindow
     /// <summary>
     /// The lease editor's state (ShowLeaseEditorAsync): its fields, the required-field header (eex),
     /// and the checks and handlers its code calls, each calling one of the named members in
-    /// BuildingUnitsWindow.2.cs.
+    /// BuildingUnitsWindow.LeaseEditorChecks.cs.
     /// </summary>
     private sealed partial class LeaseEditorContext
     {
