@@ -20,8 +20,6 @@ using Windows.UI.Notifications;
 using WinRT.Interop;
 using root;
 using Microsoft.Win32;
-using MgrSqlUser = root.MGR.SQL.User;
-using MetaSqlUser = root.META.SQL.User;
 
 namespace BrileTra.Views;
 
