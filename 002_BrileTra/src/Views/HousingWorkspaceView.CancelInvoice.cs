@@ -19,10 +19,10 @@ public sealed partial class HousingWorkspaceView
         int existing = I(obj, "existing_uid"); if (existing <= 0) return;
         var reason = new TextBox { Header = T("Причина", "Reason"), AcceptsReturn = true };
         if (await new ContentDialog { XamlRoot = XamlRoot, Title = T("Сторнирање со историја", "Cancellation with history"), Content = reason, PrimaryButtonText = T("Сторнирај", "Cancel invoice"), CloseButtonText = T("Назад", "Back") }.ShowAsync() != ContentDialogResult.Primary) return;
-        await _g.HousingAsync(_c, "cancel_invoice", _b.ID, new JObject { ["invoice_uid"] = existing, ["reason"] = reason.Text });
+        await _gateway.HousingAsync(_connection, "cancel_invoice", _building.ID, new JObject { ["invoice_uid"] = existing, ["reason"] = reason.Text });
         // The preview is dropped and issuing disabled, since it no longer matches the stored
         // invoices.
-        _preview = null; _issue.IsEnabled = false; _workspace = await _g.HousingAsync(_c, "workspace", _b.ID);
+        _preview = null; _issue.IsEnabled = false; _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID);
         DataSaved?.Invoke();
     }
 }
