@@ -10,7 +10,7 @@ namespace BrileTra.Views;
 
 public sealed partial class BillingView : UserControl
 {
-    private sealed partial class ed
+    private sealed partial class ExpenseSplit
     {
         internal void AddExpense(string name, decimal amount, JObject sourceDocument = null, bool perUnit = false)
         {
@@ -18,38 +18,38 @@ public sealed partial class BillingView : UserControl
             // rejected.
             if (amount < 0m)
             {
-                throw new InvalidOperationException(cgx.T("Трошокот не смее да биде негативен.", "Expense cannot be negative."));
+                throw new InvalidOperationException(view.T("Трошокот не смее да биде негативен.", "Expense cannot be negative."));
             }
             if (perUnit)
             {
                 // Per-unit expenses charge the full rounded amount to every unit instead of
                 // splitting it, so no leftover cents arise.
-                result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)units.ToDictionary((JObject unit) => BillingView.I(unit, "id"), (JObject _) => Math.Round(amount, 2, MidpointRounding.AwayFromZero)), Personal: false, sourceDocument));
+                result.Add(new BillingView.DraftInvoiceLine(name, units.ToDictionary((JObject unit) => BillingView.I(unit, "id"), (JObject _) => Math.Round(amount, 2, MidpointRounding.AwayFromZero)), Personal: false, sourceDocument));
                 return;
             }
             // Work in whole cents so the split can be corrected to the exact total; e.g. 100.005
             // rounds to 100.01, giving 10001 cents.
             decimal cents = Math.Round(amount, 2, MidpointRounding.AwayFromZero) * 100m;
-            // Each unit's raw share is proportional to cha(unit) over denominator and may be
+            // Each unit's raw share is proportional to weightOf(unit) over denominator and may be
             // fractional; the fractions are settled below.
-            List<ao<int, decimal>> b = units.Select((JObject unit) => new ao<int, decimal>(BillingView.I(unit, "id"), cents * cha(unit) / denominator)).ToList();
+            List<UnitCents> shares = units.Select((JObject unit) => new UnitCents(BillingView.I(unit, "id"), cents * weightOf(unit) / denominator)).ToList();
             // Cents lost by flooring every share; e.g. three equal shares of 100 cents floor to 33
             // each, leaving 1 cent to hand out.
-            int c = (int)(cents - b.Sum((ao<int, decimal> row) => Math.Floor(row.Cents)));
+            int leftoverCents = (int)(cents - shares.Sum((UnitCents row) => Math.Floor(row.Cents)));
             // Leftover cents go one each to the units with the largest fractional parts, ties
             // broken by lowest id, so the same input always yields the same split.
-            HashSet<int> extraIds = (from row in b.OrderByDescending((ao<int, decimal> row) => row.Cents - Math.Floor(row.Cents)).ThenBy((ao<int, decimal> row) => row.Id)
-                                     select row.Id).Take(c).ToHashSet();
+            HashSet<int> extraIds = (from row in shares.OrderByDescending((UnitCents row) => row.Cents - Math.Floor(row.Cents)).ThenBy((UnitCents row) => row.UnitId)
+                                     select row.UnitId).Take(leftoverCents).ToHashSet();
             // Floored cents plus any extra cent, back to currency; the amounts add up exactly to
             // the rounded expense.
-            result.Add(new BillingView.DraftInvoiceLine(name, (IReadOnlyDictionary<int, decimal>)b.ToDictionary((ao<int, decimal> row) => row.Id, (ao<int, decimal> row) => (Math.Floor(row.Cents) + (extraIds.Contains(row.Id) ? 1m : 0m)) / 100m), Personal: false, sourceDocument));
+            result.Add(new BillingView.DraftInvoiceLine(name, shares.ToDictionary((UnitCents row) => row.UnitId, (UnitCents row) => (Math.Floor(row.Cents) + (extraIds.Contains(row.UnitId) ? 1m : 0m)) / 100m), Personal: false, sourceDocument));
         }
 
         internal bool IsEnabledStandard(JObject map)
         {
             // A standard counts only when its map belongs to the same building as the current
             // entrance and is enabled for that entrance.
-            return BillingView.I(map, "object_id") == BillingView.I(entrance, "object_id") && cgx.StandardEnabled(entrance, map);
+            return BillingView.I(map, "object_id") == BillingView.I(entrance, "object_id") && view.StandardEnabled(entrance, map);
         }
 
         internal decimal UnitTotal(JObject unit)
@@ -68,9 +68,9 @@ public sealed partial class BillingView : UserControl
 
         internal decimal CeilingGap(JObject unit)
         {
-            decimal num = result.Sum((BillingView.DraftInvoiceLine line) => line.UnitAmounts[BillingView.I(unit, "id")]);
+            decimal total = result.Sum((BillingView.DraftInvoiceLine line) => line.UnitAmounts[BillingView.I(unit, "id")]);
             // Distance to the next whole amount, e.g. 12.30 gives 0.70; a whole total gives 0.
-            return Math.Ceiling(num) - num;
+            return Math.Ceiling(total) - total;
         }
     }
 
@@ -82,21 +82,21 @@ public sealed partial class BillingView : UserControl
 
         public HashSet<int> extraIds;
 
-        public BillingView.ed owner;
+        public BillingView.ExpenseSplit owner;
 
         internal decimal RoundedAmount(JObject unit)
         {
             return Math.Round(amount, 2, MidpointRounding.AwayFromZero);
         }
 
-        internal ao<int, decimal> UnitShare(JObject unit)
+        internal UnitCents UnitShare(JObject unit)
         {
-            return new ao<int, decimal>(BillingView.I(unit, "id"), cents * owner.cha(unit) / owner.denominator);
+            return new UnitCents(BillingView.I(unit, "id"), cents * owner.weightOf(unit) / owner.denominator);
         }
 
-        internal decimal UnitAmount(ao<int, decimal> row)
+        internal decimal UnitAmount(UnitCents row)
         {
-            return (Math.Floor(row.Cents) + (extraIds.Contains(row.Id) ? 1m : 0m)) / 100m;
+            return (Math.Floor(row.Cents) + (extraIds.Contains(row.UnitId) ? 1m : 0m)) / 100m;
         }
     }
 
@@ -132,11 +132,11 @@ public sealed partial class BillingView : UserControl
         {
             if (BillingView.I(unit, "object_id") == buildingId)
             {
-                int num = BillingView.I(unit, "entrance_id");
+                int unitEntranceId = BillingView.I(unit, "entrance_id");
                 int? selectedEntranceId = view.SelectedEntranceId;
                 // Only units of this building in the selected entrance are checked; with no
                 // entrance selected nothing is reported.
-                if (num == selectedEntranceId.GetValueOrDefault() && selectedEntranceId.HasValue)
+                if (unitEntranceId == selectedEntranceId.GetValueOrDefault() && selectedEntranceId.HasValue)
                 {
                     // Exactly one active holder is required; zero and more than one both count as
                     // lacking.
@@ -158,8 +158,7 @@ public sealed partial class BillingView : UserControl
             // carry no unit id.
             if (!(BillingView.S(check, "code") == "holders") || missingHolderUnit == null)
             {
-                int? num = null;
-                unitId = num;
+                unitId = null;
             }
             else
             {

@@ -462,7 +462,7 @@ public sealed partial class BillingView
         var firstItem = editor.originalItems.FirstOrDefault() as JObject;
         editor.supplier = new ComboBox { Header = T("Добавувач", "Supplier"), DisplayMemberPath = "Label", SelectedValuePath = "Id", HorizontalAlignment = HorizontalAlignment.Stretch };
         foreach (var row in await _gateway.ReadRowsAsync(_connection, "managed_object_suppliers", $"object_id={editor.buildingId} and status='active'", "name,id"))
-            editor.supplier.Items.Add(new ap<int, string>(I(row, "id"), S(row, "name")));
+            editor.supplier.Items.Add(new SupplierChoice(I(row, "id"), S(row, "name")));
         if (source is not null && I(source, "supplier_id") > 0) editor.supplier.SelectedValue = I(source, "supplier_id");
         var newSupplier = new Button { Content = new SymbolIcon(Symbol.Add), VerticalAlignment = VerticalAlignment.Bottom };
         ToolTipService.SetToolTip(newSupplier, T("Нов добавувач", "New supplier"));
@@ -563,13 +563,13 @@ public sealed partial class BillingView
 
     // ---- the draft's split -------------------------------------------------------------------
 
-    private sealed partial class ed
+    private sealed partial class ExpenseSplit
     {
-        public BillingView cgx = null!;
+        public BillingView view = null!;
         public JObject entrance = null!;
         public List<JObject> units = null!;
         public List<DraftInvoiceLine> result = null!;
-        public Func<JObject, decimal> cha = null!;
+        public Func<JObject, decimal> weightOf = null!;
         public decimal denominator;
         public decimal equalTotal;
         public bool byShare;

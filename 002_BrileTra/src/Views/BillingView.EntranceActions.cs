@@ -18,16 +18,16 @@ public sealed partial class BillingView : UserControl
         addStandard.IsEnabled = false;
         try
         {
-            await _cfm.AddPermanentStandardItemAsync(entrance);
+            await AddPermanentStandardItemAsync(entrance);
         }
         catch (Exception ex)
         {
             await new ContentDialog
             {
-                XamlRoot = _cfm.XamlRoot,
-                Title = _cfm.T("Неуспешно додавање", "Add failed"),
+                XamlRoot = XamlRoot,
+                Title = T("Неуспешно додавање", "Add failed"),
                 Content = ex.Message,
-                CloseButtonText = _cfm.T("Затвори", "Close")
+                CloseButtonText = T("Затвори", "Close")
             }.ShowAsync();
         }
         finally
@@ -41,16 +41,16 @@ public sealed partial class BillingView : UserControl
         addExpense.IsEnabled = false;
         try
         {
-            await _cfm.AddOneOffExpenseAsync(entrance, _cfm._period, null, null, null, true);
+            await AddOneOffExpenseAsync(entrance, _period, null, null, null, true);
         }
         catch (Exception ex)
         {
             await new ContentDialog
             {
-                XamlRoot = _cfm.XamlRoot,
-                Title = _cfm.T("Трошокот не е зачуван", "Expense not saved"),
+                XamlRoot = XamlRoot,
+                Title = T("Трошокот не е зачуван", "Expense not saved"),
                 Content = ex.Message,
-                CloseButtonText = _cfm.T("Затвори", "Close")
+                CloseButtonText = T("Затвори", "Close")
             }.ShowAsync();
         }
         finally
@@ -78,23 +78,23 @@ public sealed partial class BillingView : UserControl
         {
             if (delete)
             {
-                await _cfm.DeleteOneOffExpenseAsync(entrance, id);
+                await DeleteOneOffExpenseAsync(entrance, id);
             }
             else
             {
                 // Passing the selected id instead of null makes this call clone that expense into
                 // the current period rather than create a blank one.
-                await _cfm.AddOneOffExpenseAsync(entrance, _cfm._period, id, null, null, true);
+                await AddOneOffExpenseAsync(entrance, _period, id, null, null, true);
             }
         }
         catch (Exception ex)
         {
             await new ContentDialog
             {
-                XamlRoot = _cfm.XamlRoot,
-                Title = _cfm.T("Неуспешна постапка", "Action failed"),
+                XamlRoot = XamlRoot,
+                Title = T("Неуспешна постапка", "Action failed"),
                 Content = ex.Message,
-                CloseButtonText = _cfm.T("Затвори", "Close")
+                CloseButtonText = T("Затвори", "Close")
             }.ShowAsync();
         }
         finally
@@ -162,16 +162,16 @@ public sealed partial class BillingView : UserControl
         toggle.IsEnabled = false;
         try
         {
-            await _cfm.ToggleStandardItemAsync(entrance, map, enabled);
+            await ToggleStandardItemAsync(entrance, map, enabled);
         }
         catch (Exception ex)
         {
             await new ContentDialog
             {
-                XamlRoot = _cfm.XamlRoot,
-                Title = _cfm.T("Ставката не е променета", "Item was not changed"),
+                XamlRoot = XamlRoot,
+                Title = T("Ставката не е променета", "Item was not changed"),
                 Content = ex.Message,
-                CloseButtonText = _cfm.T("Затвори", "Close")
+                CloseButtonText = T("Затвори", "Close")
             }.ShowAsync();
         }
         finally
@@ -189,16 +189,16 @@ public sealed partial class BillingView : UserControl
         mapDocument.IsEnabled = false;
         try
         {
-            await _cfm.MapStandardDocumentAsync(entrance, map);
+            await MapStandardDocumentAsync(entrance, map);
         }
         catch (Exception ex)
         {
             await new ContentDialog
             {
-                XamlRoot = _cfm.XamlRoot,
-                Title = _cfm.T("Документот не е мапиран", "Document not mapped"),
+                XamlRoot = XamlRoot,
+                Title = T("Документот не е мапиран", "Document not mapped"),
                 Content = ex.Message,
-                CloseButtonText = _cfm.T("Затвори", "Close")
+                CloseButtonText = T("Затвори", "Close")
             }.ShowAsync();
         }
         finally

@@ -124,7 +124,7 @@ public sealed partial class BillingView : UserControl
             // when the readers run on save.
             itemReaders.Add(() => line["kol_vo"] = Convert.ToDecimal(n.Value));
         }
-        var itemsEditorPanel = isPersonalExpense ? null : (Microsoft.UI.Xaml.Controls.Panel)new StackPanel { Name = "ItemsEditorPanel" };
+        var itemsEditorPanel = isPersonalExpense ? null : new StackPanel { Name = "ItemsEditorPanel" };
         if (!isPersonalExpense && !detailedSource && itemsEditorPanel is not null)
         {
             dialogContent.Children.Add(itemsEditorPanel);

@@ -106,7 +106,7 @@ public sealed partial class BillingView:UserControl{
         var denominator=units.Sum(unit=>useArea?D(unit,"area_m2"):D(unit,"ownership_share"));
         var result=new List<DraftInvoiceLine>();
         // Each expense is split by the entrance's method: by share (or area) or one part per unit.
-        var split=new ed{cgx=this,entrance=entrance,units=units,result=result,byShare=byShare,denominator=byShare?denominator:units.Count,cha=unit=>byShare?(useArea?D(unit,"area_m2"):D(unit,"ownership_share")):1m};
+        var split=new ExpenseSplit{view=this,entrance=entrance,units=units,result=result,byShare=byShare,denominator=byShare?denominator:units.Count,weightOf=unit=>byShare?(useArea?D(unit,"area_m2"):D(unit,"ownership_share")):1m};
         void Add(string name,decimal amount,JObject? sourceDocument,bool perUnit)=>split.AddExpense(name,amount,sourceDocument,perUnit);
         foreach(var map in _standardItemMaps.Where(map=>I(map,"object_id")==I(entrance,"object_id")&&StandardEnabled(entrance,map)))
         {

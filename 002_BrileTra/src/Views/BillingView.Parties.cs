@@ -13,9 +13,6 @@ namespace BrileTra.Views;
 /// </summary>
 public sealed partial class BillingView
 {
-    /// <summary>The view itself, as the expense actions name it.</summary>
-    BillingView _cfm => this;
-
     // The action controls of the entrance panel on screen (set by RenderDetails).
     Button addStandard = null!, addExpense = null!, deleteExpense = null!;
     ListView oneOffList = null!;

@@ -86,7 +86,7 @@ public sealed partial class BillingView : UserControl
 
                 supplier.Items.Clear();
                 foreach (Newtonsoft.Json.Linq.JObject row in rows)
-                    supplier.Items.Add(new ap<int, string>(BillingView.I(row, "id"), BillingView.S(row, "name")));
+                    supplier.Items.Add(new SupplierChoice(BillingView.I(row, "id"), BillingView.S(row, "name")));
                 supplier.SelectedValue = BillingView.I(matches[0], "id");
                 // Cleared before hiding the flyout so that a closing handler checking the flag
                 // sees the save as finished.
@@ -124,10 +124,10 @@ public sealed partial class BillingView : UserControl
         /// </summary>
         internal bool IsValidOn(Newtonsoft.Json.Linq.JObject row)
         {
-            if (!((Newtonsoft.Json.Linq.JToken)row).Value<DateTime?>((object)"valid_from").HasValue || ((Newtonsoft.Json.Linq.JToken)row).Value<DateTime>((object)"valid_from").Date <= date)
+            if (!row.Value<DateTime?>("valid_from").HasValue || row.Value<DateTime>("valid_from").Date <= date)
             {
-                if (((Newtonsoft.Json.Linq.JToken)row).Value<DateTime?>((object)"valid_to").HasValue)
-                    return ((Newtonsoft.Json.Linq.JToken)row).Value<DateTime>((object)"valid_to").Date >= date;
+                if (row.Value<DateTime?>("valid_to").HasValue)
+                    return row.Value<DateTime>("valid_to").Date >= date;
                 return true;
             }
             return false;
@@ -204,7 +204,7 @@ public sealed partial class BillingView : UserControl
 
         internal bool IsSelectedEntrance(Newtonsoft.Json.Linq.JObject row)
         {
-            return object.Equals((object)BillingView.I(row, "id"), (object)(owner._entrances.SelectedItem as ListViewItem)?.Tag);
+            return object.Equals(BillingView.I(row, "id"), (owner._entrances.SelectedItem as ListViewItem)?.Tag);
         }
 
         internal bool IsEntranceUnit(Newtonsoft.Json.Linq.JObject unit)
@@ -242,8 +242,8 @@ public sealed partial class BillingView : UserControl
 
         internal void RenderResidentInvoice()
         {
-            ((Microsoft.UI.Xaml.Controls.Panel)residentInvoicePanel).Children.Clear();
-            ((Microsoft.UI.Xaml.Controls.Panel)residentInvoicePanel).Children.Add((Microsoft.UI.Xaml.UIElement)owner.CreateBillingLowerPanels(this.entrance, owner._selectedInvoiceUnitKey));
+            residentInvoicePanel.Children.Clear();
+            residentInvoicePanel.Children.Add(owner.CreateBillingLowerPanels(this.entrance, owner._selectedInvoiceUnitKey));
         }
 
         internal void RenderResidents()
@@ -253,7 +253,7 @@ public sealed partial class BillingView : UserControl
             // Suppresses ResidentsSelectionChanged while the list is cleared and refilled.
             // Otherwise the clear would wipe _selectedInvoiceUnitKey before it can be restored.
             this.renderingResidents = true;
-            ((ItemsControl)this.residents).Items.Clear();
+            this.residents.Items.Clear();
             string query = this.search.Text.Trim();
             foreach (IGrouping<string, Newtonsoft.Json.Linq.JObject> person in this.people)
             {
@@ -325,15 +325,15 @@ public sealed partial class BillingView : UserControl
                 row.Children.Add(rightCol);
 
                 ListViewItem item = new ListViewItem { Tag = person.Key, Content = row };
-                ((ItemsControl)this.residents).Items.Add((object)item);
-                if (object.Equals((object)item.Tag, (object)selectedKey))
-                    this.residents.SelectedItem = (object)item;
+                this.residents.Items.Add(item);
+                if (object.Equals(item.Tag, selectedKey))
+                    this.residents.SelectedItem = item;
             }
             this.renderingResidents = false;
             // If the previous resident was filtered out, the stored key becomes null and the
             // invoice panel renders with no resident.
             owner._selectedInvoiceUnitKey = (this.residents.SelectedItem as ListViewItem)?.Tag as string;
-            this.empty.Visibility = ((ItemsControl)this.residents).Items.Count == 0 ? Visibility.Visible : Visibility.Collapsed;
+            this.empty.Visibility = this.residents.Items.Count == 0 ? Visibility.Visible : Visibility.Collapsed;
             RenderResidentInvoice();
             Action<bool> entranceSelectionChanged = owner.EntranceSelectionChanged;
             // The argument true is passed on every resident refresh and selection change.
