@@ -501,7 +501,7 @@ Namespace Printings
                     g.DrawLine(gridPen, column.X, ItemsTop, column.X, ItemsTop + h)
                     g.DrawString(column.Title, font, Brushes.Black, New RectangleF(column.X + 3, 362, column.Width - 6, h - 4), StringNear())
                 Next
-                g.DrawLine(gridPen, 799, ItemsTop, 799, ItemsTop + h)
+                g.DrawLine(gridPen, LeftMargin + ContentWidth, ItemsTop, LeftMargin + ContentWidth, ItemsTop + h)
             End Using
         End Sub
 
@@ -525,7 +525,7 @@ Namespace Printings
                 For Each column In columns
                     g.DrawLine(pen, column.X, y, column.X, y + h)
                 Next
-                g.DrawLine(pen, 799, y, 799, y + h)
+                g.DrawLine(pen, LeftMargin + ContentWidth, y, LeftMargin + ContentWidth, y + h)
 
                 ' Price_Out is treated as the unit price including VAT, and the net price is
                 ' derived from it. For example, 118 at 18% gives a net of 100 and a tax of 18 per
@@ -628,7 +628,7 @@ Namespace Printings
                     Dim documentNote As String = InvoiceNote()
                     If SelectedKind = SalesPrintDocumentKind.Bill Then
                         Dim totalTableWidth As Integer = 350
-                        Dim totalTableX As Integer = 799 - totalTableWidth
+                        Dim totalTableX As Integer = LeftMargin + ContentWidth - totalTableWidth
                         Dim totaldocument = SelectedDocument.Amount_Out
                         g.DrawRectangle(pen, totalTableX, y, totalTableWidth, 46)
                         g.DrawString("Вкупно", font10, Brushes.Black, CInt(totalTableX + 8), CInt(y + 7))
@@ -661,7 +661,7 @@ Namespace Printings
                     Sum(Function(item) item.Amount_Out)
                 Dim tableX As Integer = LeftMargin
                 Dim recapTableWidth As Integer = 410
-                Dim recapTableX As Integer = 799 - recapTableWidth
+                Dim recapTableX As Integer = LeftMargin + ContentWidth - recapTableWidth
                 If ShowTaxRecap Then
                     g.DrawString(Tr("Основица", "Tax base"), font9, Brushes.Black, CInt(tableX + 22), CInt(y))
                     g.DrawString(Tr("ДДВ износ", "VAT amount"), font9, Brushes.Black, CInt(tableX + 112), CInt(y))

@@ -55,7 +55,7 @@ public static class VelriMexPrintService
 
         // Paper size is given in hundredths of an inch, about 210 × 297 mm; margins are zero so
         // the renderer controls the whole page.
-        document.DefaultPageSettings.PaperSize = new PaperSize("A4", 827, 1169);
+        document.DefaultPageSettings.PaperSize = new PaperSize("A4", InvoicePrintDocumentX.PageWidth, InvoicePrintDocumentX.PageHeight);
         document.DefaultPageSettings.Margins = new Margins(0, 0, 0, 0);
         if (!document.PrinterSettings.IsValid)
         {

@@ -6,18 +6,17 @@ using Newtonsoft.Json.Linq;
 namespace BrileTra.Views;
 
 /// <summary>
-/// The state of the building window's expense-map dialog (ra) and invoice-draft dialog (rp), and
-/// the short members their code calls, each calling one of the named members of the same class.
+/// The state of the building window's expense-map dialog.
 /// </summary>
 public sealed partial class BuildingWindow
 {
-    private sealed partial class ra
+    private sealed partial class ExpenseMapDialogState
     {
-        public BuildingWindow fdl = null!;
+        public BuildingWindow window = null!;
         /// <summary>Builds the map from the dialog's current values (CreateMap).</summary>
-        public Func<HousingExpenseMap> fdw = null!;
+        public Func<HousingExpenseMap> createMap = null!;
         /// <summary>Refreshes the supplier button's text (UpdateSupplierButton).</summary>
-        public Action fdr = null!;
+        public Action updateSupplierButton = null!;
         public JObject map = null!;
         public IReadOnlyList<ExpenseAllocationUnit> units = [];
         public List<JObject> entrances = [];
@@ -36,22 +35,5 @@ public sealed partial class BuildingWindow
         public ComboBox fundKindBox = null!;
         public TextBox decisionBox = null!;
         public CheckBox specialBox = null!;
-    }
-
-    private sealed partial class rp
-    {
-        internal string ffo(HousingExpenseMap map) => ScopeLabel(map);
-        internal void ffp(InvoiceDraftItem item) => ApplySelectedDocument(item);
-        internal void ffq(InvoiceDraftItem item) => RefreshDocumentChoices(item);
-        internal void ffr() => RefreshTotal();
-        internal static decimal ffs(InvoiceDraftItem item) => item.Total;
-        internal bool ffu(RootGateway.InvoiceAllocationPreview row) => MatchesTargetResident(row);
-    }
-
-    /// <summary>A preview row's reserve-fund amount, which RefreshTotal adds up.</summary>
-    private sealed class ql
-    {
-        public static readonly ql ewh = new();
-        internal decimal ezx(RootGateway.InvoiceAllocationPreview row) => row.ReserveAmount;
     }
 }

@@ -12,11 +12,11 @@ namespace BrileTra.Views;
 
 public sealed partial class BuildingWindow
 {
-   private sealed partial class ra
+   private sealed partial class ExpenseMapDialogState
    {
       internal void UpdatePreview()
       {
-         HousingExpenseMap current = fdw();
+         HousingExpenseMap current = createMap();
          // Entrance_ID of zero or less means the whole building, so every unit counts. Otherwise
          // only units of that entrance count.
          int count = units.Count(unit => !(current.Entrance_ID > 0) || unit.EntranceId == current.Entrance_ID);
@@ -25,8 +25,8 @@ public sealed partial class BuildingWindow
          // leaving 0.01 to rounding.
          string perUnit = requiresDocument || current.Allocation_Method != "per_unit" || count <= 0
             ? string.Empty
-            : $"{current.Price:N2} ÷ {count} = {current.Price / count:N2} {fdl.T("по дел (разлика до 0,01 за заокружување).", "per unit (up to 0.01 rounding difference).")}";
-         previewText.Text = string.Concat($"{fdl.T("Активни посебни делови", "Active special units")}: {count}. ", perUnit);
+            : $"{current.Price:N2} ÷ {count} = {current.Price / count:N2} {window.T("по дел (разлика до 0,01 за заокружување).", "per unit (up to 0.01 rounding difference).")}";
+         previewText.Text = string.Concat($"{window.T("Активни посебни делови", "Active special units")}: {count}. ", perUnit);
       }
 
       internal void OnScopeSelectionChanged(object sender, SelectionChangedEventArgs args) => UpdatePreview();
@@ -53,7 +53,7 @@ public sealed partial class BuildingWindow
          errorText.Text = message;
          // Focus and scrolling are queued on the dispatcher so they run after the current handler
          // ends. Inside a dialog button click the dialog may still be handling input.
-         fdl.DispatcherQueue.TryEnqueue(() =>
+         window.DispatcherQueue.TryEnqueue(() =>
          {
             field.Focus(FocusState.Programmatic);
             field.StartBringIntoView(new BringIntoViewOptions { AnimationDesired = true, VerticalAlignmentRatio = 0.5 });
@@ -83,15 +83,15 @@ public sealed partial class BuildingWindow
       {
          // The picker is modal by convention: the owner is hidden and this method waits for the
          // picker's Closed event.
-         Window owner = fdl.PresentationParent ?? fdl;
+         Window owner = window.PresentationParent ?? window;
          dialog.IsEnabled = false;
          try
          {
             try
             {
                LocalizationService localization = new();
-               localization.SetLanguage(fdl._localization.CurrentLanguage);
-               BuildingSupplierPickerWindow picker = new(localization, fdl._gateway, fdl._connection, fdl._building, selectedSupplierId);
+               localization.SetLanguage(window._localization.CurrentLanguage);
+               BuildingSupplierPickerWindow picker = new(localization, window._gateway, window._connection, window._building, selectedSupplierId);
                TaskCompletionSource<bool> closed = new();
                picker.Closed += (_, _) => closed.TrySetResult(true);
                owner.AppWindow.Hide();
@@ -101,10 +101,10 @@ public sealed partial class BuildingWindow
                {
                   // Suppliers are reloaded only after a committed pick, so a supplier created in
                   // the picker becomes selectable and passes the active check on submit.
-                  IReadOnlyList<JObject> rows = await fdl._gateway.ReadRowsAsync(fdl._connection, "managed_object_suppliers", $"object_id={fdl._building.ID} and status='active'", "name,id", "");
+                  IReadOnlyList<JObject> rows = await window._gateway.ReadRowsAsync(window._connection, "managed_object_suppliers", $"object_id={window._building.ID} and status='active'", "name,id", "");
                   suppliers = rows.ToList();
                   selectedSupplierId = picker.SelectedSupplierId;
-                  fdr();
+                  updateSupplierButton();
                }
             }
             catch (Exception exception)
@@ -116,7 +116,7 @@ public sealed partial class BuildingWindow
          {
             dialog.IsEnabled = true;
             // The owner is restored only if the building window has not closed in the meantime.
-            if (!fdl._isClosed)
+            if (!window._isClosed)
             {
                owner.AppWindow.Show();
                owner.Activate();
@@ -132,25 +132,25 @@ public sealed partial class BuildingWindow
          Control field = priceBox;
          try
          {
-            HousingExpenseMap current = fdw();
+            HousingExpenseMap current = createMap();
             if (!double.IsFinite(priceBox.Value) || priceBox.Value < 0d)
-               throw new InvalidOperationException(fdl.T("Внесете валиден трошок.", "Enter a valid expense."));
+               throw new InvalidOperationException(window.T("Внесете валиден трошок.", "Enter a valid expense."));
             field = scopeBox;
             if (current.Entrance_ID > 0 && !entrances.Any(row => Integer(row, "id") == current.Entrance_ID))
-               throw new InvalidOperationException(fdl.T("Изберете активен влез.", "Select an active entrance."));
+               throw new InvalidOperationException(window.T("Изберете активен влез.", "Select an active entrance."));
             // This blocks a second map for the same item over an overlapping scope. A
             // whole-building map on either side overlaps every entrance. The map's own id is
             // excluded so that editing itself passes.
-            if (fdl._itemMaps.Any(row => Integer(row, "id") != Integer(map, "id")
+            if (window._itemMaps.Any(row => Integer(row, "id") != Integer(map, "id")
                   && Integer(row, "item_id") == current.Item_ID
                   && (Integer(row, "entrance_id") == 0 || !(current.Entrance_ID > 0) || Integer(row, "entrance_id") == current.Entrance_ID)))
-               throw new InvalidOperationException(fdl.T("Ставката веќе постои за овој опфат. Изменете ја постојната ставка.", "This item already covers this scope. Edit the existing item."));
+               throw new InvalidOperationException(window.T("Ставката веќе постои за овој опфат. Изменете ја постојната ставка.", "This item already covers this scope. Edit the existing item."));
             // Called only for the exceptions it throws; an ExpenseAllocationException picks its
             // field below.
-            HousingExpenseAllocation.Calculate(current, units, fdl.T);
+            HousingExpenseAllocation.Calculate(current, units, window.T);
             field = supplierButton;
             if (selectedSupplierId > 0 && !suppliers.Any(row => Integer(row, "id") == selectedSupplierId))
-               throw new InvalidOperationException(fdl.T("Изберете активен клиент.", "Select an active client."));
+               throw new InvalidOperationException(window.T("Изберете активен клиент.", "Select an active client."));
             errorText.Text = string.Empty;
          }
          catch (InvalidOperationException exception)
@@ -256,7 +256,7 @@ public sealed partial class BuildingWindow
       }
    }
 
-   private sealed partial class rp
+   private sealed partial class InvoiceDraftDialogState
    {
       public int? targetResidentId;
       public IReadOnlyList<JObject> entranceRows = null!;
@@ -275,8 +275,7 @@ public sealed partial class BuildingWindow
       public StackPanel rowsPanel = null!;
       public bool temporaryRequested;
       public ContentDialog dialog = null!;
-      public BuildingWindow ffl = null!;
-      public Func<KeyValuePair<int, ExpenseAllocationAmount>, bool>? ffm;
+      public BuildingWindow window = null!;
 
       /// <summary>
       /// With no target resident, every preview row matches.
@@ -287,8 +286,8 @@ public sealed partial class BuildingWindow
       internal string ScopeLabel(HousingExpenseMap map)
       {
          if (!(map.Entrance_ID > 0))
-            return ffl.T("Цела зграда", "Whole building");
-         return string.Concat(ffl.T("Влез ", "Entrance "),
+            return window.T("Цела зграда", "Whole building");
+         return string.Concat(window.T("Влез ", "Entrance "),
             Text(entranceRows.FirstOrDefault(row => Integer(row, "id") == map.Entrance_ID), "code"));
       }
 
@@ -305,17 +304,17 @@ public sealed partial class BuildingWindow
          // from its default total.
          item.Total = item.IsDocumented ? decimal.Zero : item.DefaultTotal;
          editor.Status.Text = item.IsDocumented
-            ? ffl.T("Изберете расходен документ за месецот. Внесувањето е во „Расходни документи“.", "Select the month's expense document. Enter documents in Expense documents.")
-            : ffl.T("Без документ: износот може да се внесе за оваа пресметка.", "Without a document: enter the amount for this statement.");
+            ? window.T("Изберете расходен документ за месецот. Внесувањето е во „Расходни документи“.", "Select the month's expense document. Enter documents in Expense documents.")
+            : window.T("Без документ: износот може да се внесе за оваа пресметка.", "Without a document: enter the amount for this statement.");
          JObject? document = (editor.Documents.SelectedItem as ComboBoxItem)?.Tag as JObject;
          if (document is not null)
          {
             try
             {
-               HousingExpenseDocuments.Apply(item.Map, document, (int)year.Value, (int)month.Value, ffl.T);
+               HousingExpenseDocuments.Apply(item.Map, document, (int)year.Value, (int)month.Value, window.T);
                item.Total = item.Map.Price.GetValueOrDefault();
                documentSuppliers.TryGetValue(Integer(document, "supplier_id"), out JObject? supplier);
-               editor.Status.Text = $"{ffl.T("Добавувач", "Supplier")}: {Text(supplier, "name")} · {ffl.T("Износ од документот", "Document amount")}: {item.Total:N2} MKD";
+               editor.Status.Text = $"{window.T("Добавувач", "Supplier")}: {Text(supplier, "name")} · {window.T("Износ од документот", "Document amount")}: {item.Total:N2} MKD";
             }
             catch (InvalidOperationException exception)
             {
@@ -344,7 +343,7 @@ public sealed partial class BuildingWindow
          {
             editor.Documents.Items.Clear();
             if (!item.IsDocumented)
-               editor.Documents.Items.Add(new ComboBoxItem { Content = ffl.T("Без документ", "No document") });
+               editor.Documents.Items.Add(new ComboBoxItem { Content = window.T("Без документ", "No document") });
             // Candidates are looked up only for a finite year from 2020 to 2100 and a month from 1
             // to 12. Otherwise the list holds at most the "No document" entry, and the selection
             // falls back as above.
@@ -388,9 +387,9 @@ public sealed partial class BuildingWindow
             // maps agree.
             foreach (InvoiceDraftItem item in draftItems)
                item.Map.Price = item.Total;
-            decimal itemsTotal = draftItems.Sum(ffs);
-            decimal previewTotal = allocationPreview.Where(ffu).Sum(ql.ewh.ezx);
-            totalText.Text = string.Concat(ffl.T("Вкупно за креирање", "Total to create"), ": ",
+            decimal itemsTotal = draftItems.Sum(item => item.Total);
+            decimal previewTotal = allocationPreview.Where(MatchesTargetResident).Sum(row => row.ReserveAmount);
+            totalText.Text = string.Concat(window.T("Вкупно за креирање", "Total to create"), ": ",
                (itemsTotal + previewTotal).ToString("N2", CultureInfo.CurrentCulture));
          }
          catch (InvalidOperationException exception)

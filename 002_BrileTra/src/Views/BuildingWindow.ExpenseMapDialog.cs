@@ -71,11 +71,11 @@ namespace BrileTra.Views
                 Value = (double)Decimal(map, "price"),
                 Minimum = 0,
                 SpinButtonPlacementMode = NumberBoxSpinButtonPlacementMode.Compact,
-                MinWidth = 320,
+                MinWidth = SingleLineEditorMinWidth,
                 Visibility = requiresDocument ? Visibility.Collapsed : Visibility.Visible
             };
             ComboBox allocationBox = new()
-                { Header = T("Начин на распределба", "Allocation method"), MinWidth = 320 };
+                { Header = T("Начин на распределба", "Allocation method"), MinWidth = SingleLineEditorMinWidth };
             allocationBox.Items.Add(new ComboBoxItem
             {
                 Content = T("Сопственички удел", "Ownership share"), Tag = "ownership_share"
@@ -89,7 +89,7 @@ namespace BrileTra.Views
             allocationBox.SelectedIndex = Math.Max(0, allocationBox.Items.Cast<ComboBoxItem>()
                 .ToList().FindIndex(i => i.Tag.ToString() == Text(map, "allocation_method")));
             ComboBox fundKindBox = new()
-                { Header = T("Категорија на плаќање", "Payment category"), MinWidth = 320 };
+                { Header = T("Категорија на плаќање", "Payment category"), MinWidth = SingleLineEditorMinWidth };
             fundKindBox.Items.Add(new ComboBoxItem { Content = T("Редовен фонд", "Regular fund"), Tag = "regular" });
             fundKindBox.Items.Add(new ComboBoxItem { Content = T("Резервен фонд", "Reserve fund"), Tag = "reserve" });
             fundKindBox.Items.Add(new ComboBoxItem

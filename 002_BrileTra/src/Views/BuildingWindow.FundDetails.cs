@@ -270,8 +270,8 @@ public sealed partial class BuildingWindow
 
     private void UpdateInvoiceTitles()
     {
-        var resident = _invoiceScope == 1 ? SelectedResident() : null;
-        InvoicesTitleText.Text = _invoiceScope == 0
+        var resident = _invoiceScope == InvoiceScopeResident ? SelectedResident() : null;
+        InvoicesTitleText.Text = _invoiceScope == InvoiceScopeBuilding
             ? $"{T("Излезни фактури", "Outgoing invoices")} - {T("сите", "all")}"
             : $"{T("Излезни фактури", "Outgoing invoices")} - {resident?.Display_Name ?? T("станар", "resident")}";
         if (_selectedInvoice is null)

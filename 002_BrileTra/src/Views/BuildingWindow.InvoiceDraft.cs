@@ -26,13 +26,13 @@ namespace BrileTra.Views
 {
     public sealed partial class BuildingWindow : Window
     {
-        private sealed partial class rp
+        private sealed partial class InvoiceDraftDialogState
         {
             internal decimal SelectedAllocationTotal(InvoiceDraftItem item)
             {
                 // Only rows for units in selectedUnitIds count toward the sum, so it can be less
                 // than the full allocation when some units are deselected.
-                return HousingExpenseAllocation.Calculate(item.Map, allocationUnits, ffl.T)
+                return HousingExpenseAllocation.Calculate(item.Map, allocationUnits, window.T)
                     .Where(IsSelectedAllocation)
                     .Sum(row => row.Value.Amount);
             }
@@ -53,20 +53,20 @@ namespace BrileTra.Views
                 grid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
                 grid.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
                 grid.Padding = new Thickness(12, 10, 12, 10);
-                ffl.AddCell(grid, item.Name, 0, false, null, TextAlignment.Left);
+                window.AddCell(grid, item.Name, 0, false, null, TextAlignment.Left);
 
                 // Any allocation method other than area_m2 or per_unit is shown as a share-based
                 // split.
                 string method = item.Map.Allocation_Method switch
                 {
-                    "area_m2" => ffl.T("по м²", "by m²"),
-                    "per_unit" => ffl.T("еднакво по дел", "equal per unit"),
-                    _ => ffl.T("по удел", "by share")
+                    "area_m2" => window.T("по м²", "by m²"),
+                    "per_unit" => window.T("еднакво по дел", "equal per unit"),
+                    _ => window.T("по удел", "by share")
                 };
 
                 TextBlock methodText = new TextBlock
                 {
-                    Text = method + "\n" + ffo(item.Map),
+                    Text = method + "\n" + ScopeLabel(item.Map),
                     TextWrapping = TextWrapping.Wrap,
                     VerticalAlignment = VerticalAlignment.Center
                 };
@@ -79,12 +79,12 @@ namespace BrileTra.Views
                 grid.Children.Add(methodText);
                 grid.Children.Add(totalBox);
                 grid.Children.Add(taxBox);
-                ffl.AddCell(grid, item.IsDocumented ? ffl.T("Потребен", "Required") : ffl.T("Не", "No"), 4, false, null, TextAlignment.Left);
+                window.AddCell(grid, item.IsDocumented ? window.T("Потребен", "Required") : window.T("Не", "No"), 4, false, null, TextAlignment.Left);
 
                 ComboBox documentBox = new ComboBox
                 {
-                    Header = ffl.T("Расходен документ за месецот", "Monthly expense document"),
-                    PlaceholderText = ffl.T("Избери документ…", "Select document…"),
+                    Header = window.T("Расходен документ за месецот", "Monthly expense document"),
+                    PlaceholderText = window.T("Избери документ…", "Select document…"),
                     HorizontalAlignment = HorizontalAlignment.Stretch
                 };
                 TextBlock documentInfo = new TextBlock
@@ -111,17 +111,18 @@ namespace BrileTra.Views
                 documentBox.SelectionChanged += (_, _) =>
                 {
                     // updatingDocuments suppresses the handler while the ComboBox is being filled
-                    // in code, so only a user's choice reaches ffp.
+                    // in code, so only a user's choice reaches ApplySelectedDocument.
                     if (!updatingDocuments)
-                        ffp(item);
+                        ApplySelectedDocument(item);
                 };
                 totalBox.ValueChanged += (_, args) =>
                 {
                     // A cleared NumberBox reports NaN; it is stored as zero so the decimal cast
                     // never receives NaN.
                     item.Total = double.IsNaN(args.NewValue) ? 0m : (decimal)args.NewValue;
-                    // Only a change to the total calls ffr; a tax change just updates the item.
-                    ffr();
+                    // Only a change to the total calls RefreshTotal; a tax change just updates the
+                    // item.
+                    RefreshTotal();
                 };
                 taxBox.ValueChanged += (_, args) =>
                 {
@@ -131,25 +132,25 @@ namespace BrileTra.Views
 
                 rowsPanel.Children.Add(new Border
                 {
-                    Background = ThemePalette.Brush(ffl.WindowRoot, "VelriMexSurfaceRaisedBrush"),
-                    BorderBrush = ThemePalette.Brush(ffl.WindowRoot, "VelriMexBorderBrush"),
+                    Background = ThemePalette.Brush(window.WindowRoot, "VelriMexSurfaceRaisedBrush"),
+                    BorderBrush = ThemePalette.Brush(window.WindowRoot, "VelriMexBorderBrush"),
                     BorderThickness = new Thickness(1),
                     CornerRadius = new CornerRadius(8),
                     Child = grid
                 });
-                // ffq runs after the row is in the panel, so the document editors registered above
-                // are already in place.
-                ffq(item);
+                // RefreshDocumentChoices runs after the row is in the panel, so the document
+                // editors registered above are already in place.
+                RefreshDocumentChoices(item);
             }
 
             internal void ResetDocumentSelections()
             {
                 // A changed month or year makes every chosen monthly document invalid, so every
-                // selection is cleared and each row is refreshed through ffq.
+                // selection is cleared and each row is refreshed through RefreshDocumentChoices.
                 foreach (InvoiceDraftItem draft in draftItems)
                 {
                     draft.Map.ExpenseDocumentId = null;
-                    ffq(draft);
+                    RefreshDocumentChoices(draft);
                 }
             }
 
@@ -178,12 +179,12 @@ namespace BrileTra.Views
                 if (!double.IsFinite(month.Value) || month.Value < 1 || month.Value > 12 || month.Value != Math.Truncate(month.Value))
                 {
                     problemField = month;
-                    error = ffl.T("Внесете месец од 1 до 12.", "Enter a month from 1 to 12.");
+                    error = window.T("Внесете месец од 1 до 12.", "Enter a month from 1 to 12.");
                 }
                 else if (!double.IsFinite(year.Value) || year.Value < 2020 || year.Value > 2100 || year.Value != Math.Truncate(year.Value))
                 {
                     problemField = year;
-                    error = ffl.T("Внесете валидна година.", "Enter a valid year.");
+                    error = window.T("Внесете валидна година.", "Enter a valid year.");
                 }
                 else
                 {
@@ -193,12 +194,12 @@ namespace BrileTra.Views
                     HashSet<int> usedDocuments = new HashSet<int>();
                     foreach (InvoiceDraftItem draft in draftItems)
                     {
-                        // Item2 is the total NumberBox for this draft; a NaN, infinite or negative
+                        // Amount is the total NumberBox for this draft; a NaN, infinite or negative
                         // total is reported before any document rule for that line.
-                        if (!double.IsFinite(documentEditors[draft].Item2.Value) || documentEditors[draft].Item2.Value < 0)
+                        if (!double.IsFinite(documentEditors[draft].Amount.Value) || documentEditors[draft].Amount.Value < 0)
                         {
-                            problemField = documentEditors[draft].Item2;
-                            error = ffl.T("Внесете валиден износ.", "Enter a valid amount.");
+                            problemField = documentEditors[draft].Amount;
+                            error = window.T("Внесете валиден износ.", "Enter a valid amount.");
                             break;
                         }
 
@@ -206,16 +207,16 @@ namespace BrileTra.Views
                         // missing-document and duplicate-document checks.
                         error = draft.DocumentError;
                         if (error == null && draft.IsDocumented && !draft.Map.ExpenseDocumentId.HasValue)
-                            error = ffl.T("Изберете месечен расходен документ за: ", "Select the monthly expense document for: ") + draft.Name;
+                            error = window.T("Изберете месечен расходен документ за: ", "Select the monthly expense document for: ") + draft.Name;
 
                         if (error == null && draft.Map.ExpenseDocumentId is int documentId && !usedDocuments.Add(documentId))
-                            error = ffl.T("Истиот документ е избран на повеќе ставки. Неговиот цел износ може да се распредели само еднаш во пресметката.", "The same document is selected for multiple items. Its full amount can only be allocated once in the statement.");
+                            error = window.T("Истиот документ е избран на повеќе ставки. Неговиот цел износ може да се распредели само еднаш во пресметката.", "The same document is selected for multiple items. Its full amount can only be allocated once in the statement.");
 
                         // The first failing line stops the loop, so only one error is shown and
                         // focus goes to that line's document ComboBox.
                         if (error != null)
                         {
-                            problemField = documentEditors[draft].Item1;
+                            problemField = documentEditors[draft].Documents;
                             break;
                         }
                     }
@@ -229,7 +230,7 @@ namespace BrileTra.Views
                     draftErrorText.Text = error;
                     // Focus and scrolling are queued on the dispatcher so they run after the
                     // button click has finished being handled.
-                    ffl.DispatcherQueue.TryEnqueue(() =>
+                    window.DispatcherQueue.TryEnqueue(() =>
                     {
                         problemField.Focus(FocusState.Programmatic);
                         problemField.StartBringIntoView(new BringIntoViewOptions

@@ -24,7 +24,7 @@ public sealed partial class BuildingWindow : Window
     /// </summary>
     private static Grid NewFundChargeRow()
     {
-        Grid row = new()
+        return new Grid
         {
             Height = 38,
             Padding = new Thickness(8, 0, 8, 0),
@@ -36,7 +36,6 @@ public sealed partial class BuildingWindow : Window
                 new ColumnDefinition { Width = new GridLength(90) }
             }
         };
-        return row;
     }
 
     /// <summary>
@@ -45,7 +44,7 @@ public sealed partial class BuildingWindow : Window
     /// </summary>
     private static Grid NewFundMovementRow()
     {
-        Grid row = new()
+        return new Grid
         {
             Height = 38,
             Padding = new Thickness(8, 0, 8, 0),
@@ -58,7 +57,6 @@ public sealed partial class BuildingWindow : Window
                 new ColumnDefinition { Width = new GridLength(90) }
             }
         };
-        return row;
     }
 
     /// <summary>

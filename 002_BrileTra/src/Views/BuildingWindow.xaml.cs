@@ -119,7 +119,7 @@ public sealed partial class BuildingWindow : Window
         {
             // Resident selection changes the invoice list only when the invoice scope is 1; in any
             // other scope the selection is ignored here.
-            if (_invoiceScope != 1)
+            if (_invoiceScope != InvoiceScopeResident)
             {
                 return;
             }

@@ -15,6 +15,7 @@ using Microsoft.UI.Xaml;
 using Microsoft.UI.Xaml.Controls;
 using Microsoft.UI.Xaml.Media.Imaging;
 using Newtonsoft.Json;
+using root.Printings;
 using Windows.Foundation;
 using Windows.Graphics;
 using Windows.Storage;
@@ -192,7 +193,7 @@ public sealed partial class InvoicePrintWindow : Window
         {
             // Fixed 827 x 1169 pixel canvas; the image control scales it uniformly, so the preview
             // size does not depend on the window.
-            using var bitmap = new System.Drawing.Bitmap(827, 1169);
+            using var bitmap = new System.Drawing.Bitmap(InvoicePrintDocumentX.PageWidth, InvoicePrintDocumentX.PageHeight);
             using var graphics = System.Drawing.Graphics.FromImage(bitmap);
 
             // One render of the session at a time: selection changes start overlapping renders,
