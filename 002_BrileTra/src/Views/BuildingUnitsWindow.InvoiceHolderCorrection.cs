@@ -4,9 +4,9 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
 {
     private async System.Threading.Tasks.Task CorrectInvoiceHolderAsync(int unitId)
     {
-        BrileTra.Views.BuildingUnitsWindow.mx session = new BrileTra.Views.BuildingUnitsWindow.mx();
+        BrileTra.Views.BuildingUnitsWindow.HolderCorrectionSession session = new BrileTra.Views.BuildingUnitsWindow.HolderCorrectionSession();
         session.unitId = unitId;
-        session.eis = this;
+        session.window = this;
         // The flag makes a second request while the dialog loop runs, or after the window closed,
         // return without opening anything; it is set only after this check so the finally below
         // clears only a flag this call set.
@@ -25,11 +25,11 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
             // missing unit or when the window closes.
             while (!_isClosed)
             {
-                BrileTra.Views.BuildingUnitsWindow.my round = new BrileTra.Views.BuildingUnitsWindow.my();
-                round.eiv = session;
+                BrileTra.Views.BuildingUnitsWindow.HolderCorrectionRound round = new BrileTra.Views.BuildingUnitsWindow.HolderCorrectionRound();
+                round.session = session;
                 // The unit is looked up again each round because a reload may replace the
                 // registry; if it is gone the loop stops.
-                round.unit = System.Linq.Enumerable.SingleOrDefault(_registry.Units, new System.Func<BrileTra.Models.BuildingUnitRecord, bool>(session.eiu));
+                round.unit = System.Linq.Enumerable.SingleOrDefault(_registry.Units, new System.Func<BrileTra.Models.BuildingUnitRecord, bool>(session.IsCorrectedUnit));
                 if (round.unit == null)
                     return;
                 SelectUnitById(session.unitId);
@@ -66,12 +66,12 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                     });
                 }
 
-                round.existingHolder = System.Linq.Enumerable.FirstOrDefault(round.unit.InvoiceHolders, new System.Func<BrileTra.Models.BuildingUnitInvoiceHolderRecord, bool>(round.eiw));
+                round.existingHolder = System.Linq.Enumerable.FirstOrDefault(round.unit.InvoiceHolders, new System.Func<BrileTra.Models.BuildingUnitInvoiceHolderRecord, bool>(round.IsHolderOnCheckDate));
                 // Preselects the existing holder's party if it is listed, otherwise the first
                 // entry; with no eligible parties the selection stays null.
-                round.people.SelectedItem = System.Linq.Enumerable.FirstOrDefault(System.Linq.Enumerable.OfType<Microsoft.UI.Xaml.Controls.ComboBoxItem>(round.people.Items), new System.Func<Microsoft.UI.Xaml.Controls.ComboBoxItem, bool>(round.eix)) ?? System.Linq.Enumerable.FirstOrDefault(round.people.Items);
-                round.personAtOpen = round.eiy();
-                BrileTra.Models.BuildingUnitInvoiceHolderRecord currentHolder = System.Linq.Enumerable.FirstOrDefault(round.unit.InvoiceHolders, new System.Func<BrileTra.Models.BuildingUnitInvoiceHolderRecord, bool>(round.eiz));
+                round.people.SelectedItem = System.Linq.Enumerable.FirstOrDefault(System.Linq.Enumerable.OfType<Microsoft.UI.Xaml.Controls.ComboBoxItem>(round.people.Items), new System.Func<Microsoft.UI.Xaml.Controls.ComboBoxItem, bool>(round.IsPreselectedPerson)) ?? System.Linq.Enumerable.FirstOrDefault(round.people.Items);
+                round.personAtOpen = round.SelectedPerson();
+                BrileTra.Models.BuildingUnitInvoiceHolderRecord currentHolder = System.Linq.Enumerable.FirstOrDefault(round.unit.InvoiceHolders, new System.Func<BrileTra.Models.BuildingUnitInvoiceHolderRecord, bool>(round.IsHolderOfPersonAtOpen));
 
                 // Date priority: the date from the previous round, then the current holder's
                 // start, then the selected party's start, then today.
@@ -141,19 +141,19 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                 // handlers set them while the dialog is open.
                 round.action = null;
                 round.saved = false;
-                round.people.SelectionChanged += new Microsoft.UI.Xaml.Controls.SelectionChangedEventHandler(round.ejd);
-                round.from.DateChanged += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.CalendarDatePicker, Microsoft.UI.Xaml.Controls.CalendarDatePickerDateChangedEventArgs>(round.eje);
+                round.people.SelectionChanged += new Microsoft.UI.Xaml.Controls.SelectionChangedEventHandler(round.OnPersonChanged);
+                round.from.DateChanged += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.CalendarDatePicker, Microsoft.UI.Xaml.Controls.CalendarDatePickerDateChangedEventArgs>(round.OnDateChanged);
                 // Runs once before the dialog opens so the instructions and action buttons match
                 // the initial selection.
-                round.ejb();
-                round.dialog.Opened += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.ContentDialog, Microsoft.UI.Xaml.Controls.ContentDialogOpenedEventArgs>(round.ejf);
-                round.dialog.PrimaryButtonClick += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.ContentDialog, Microsoft.UI.Xaml.Controls.ContentDialogButtonClickEventArgs>(round.ejg);
+                round.RefreshMissing();
+                round.dialog.Opened += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.ContentDialog, Microsoft.UI.Xaml.Controls.ContentDialogOpenedEventArgs>(round.OnOpened);
+                round.dialog.PrimaryButtonClick += new Windows.Foundation.TypedEventHandler<Microsoft.UI.Xaml.Controls.ContentDialog, Microsoft.UI.Xaml.Controls.ContentDialogButtonClickEventArgs>(round.OnSaveClick);
 
                 await round.dialog.ShowAsync();
 
                 // Read after the dialog closes so the next round keeps what the user last chose,
                 // even when nothing was saved.
-                session.selectedPartyId = round.eiy()?.ID;
+                session.selectedPartyId = round.SelectedPerson()?.ID;
                 chosenFrom = round.from.Date?.Date;
 
                 if (round.saved)
@@ -162,7 +162,7 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                     await LoadRegistryAsync(session.unitId);
                     SetStatus(T(
                     "Носителот на фактури е зачуван: ",
-                    "Invoice holder saved: ") + round.eiy()?.DisplayName);
+                    "Invoice holder saved: ") + round.SelectedPerson()?.DisplayName);
                     return;
                 }
 
@@ -177,7 +177,7 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                     // start date.
                     _editorCorrectionField = round.action == "owner" ? "name" : "valid_from";
                     // For "owner" no party is passed, so the editor gets null.
-                    BrileTra.Models.BuildingUnitPartyRecord u = round.action == "person" ? round.eiy() : round.action == "owner_period" ? System.Linq.Enumerable.FirstOrDefault(round.unit.Parties, (BrileTra.Models.BuildingUnitPartyRecord candidate) =>
+                    BrileTra.Models.BuildingUnitPartyRecord u = round.action == "person" ? round.SelectedPerson() : round.action == "owner_period" ? System.Linq.Enumerable.FirstOrDefault(round.unit.Parties, (BrileTra.Models.BuildingUnitPartyRecord candidate) =>
                     {
                         return !candidate.IsArchived && candidate.Role == "owner";
                     }
@@ -196,19 +196,19 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                 }
                 else if (round.action == "lease")
                 {
-                    BrileTra.Views.BuildingUnitsWindow.nb leaseScope = new BrileTra.Views.BuildingUnitsWindow.nb();
-                    leaseScope.ejl = round;
-                    leaseScope.tenant = round.eiy();
+                    BrileTra.Views.BuildingUnitsWindow.LeaseCorrection leaseScope = new BrileTra.Views.BuildingUnitsWindow.LeaseCorrection();
+                    leaseScope.round = round;
+                    leaseScope.tenant = round.SelectedPerson();
                     // Without a selected party the lease action does nothing and the dialog simply
                     // reopens.
                     if (leaseScope.tenant != null)
                     {
-                        BrileTra.Views.BuildingUnitsWindow.nc mutation = new BrileTra.Views.BuildingUnitsWindow.nc();
-                        mutation.ejn = leaseScope;
+                        BrileTra.Views.BuildingUnitsWindow.LeaseCorrectionSave mutation = new BrileTra.Views.BuildingUnitsWindow.LeaseCorrectionSave();
+                        mutation.correction = leaseScope;
 
                         // Picks the latest-starting lease that matches the tenant; null when there
                         // is none.
-                        BrileTra.Models.BuildingUnitLeaseRecord x = System.Linq.Enumerable.FirstOrDefault(System.Linq.Enumerable.OrderByDescending(System.Linq.Enumerable.Where(round.unit.Leases, new System.Func<BrileTra.Models.BuildingUnitLeaseRecord, bool>(leaseScope.ejm)), (BrileTra.Models.BuildingUnitLeaseRecord lease) =>
+                        BrileTra.Models.BuildingUnitLeaseRecord x = System.Linq.Enumerable.FirstOrDefault(System.Linq.Enumerable.OrderByDescending(System.Linq.Enumerable.Where(round.unit.Leases, new System.Func<BrileTra.Models.BuildingUnitLeaseRecord, bool>(leaseScope.IsTenantLease)), (BrileTra.Models.BuildingUnitLeaseRecord lease) =>
                         {
                             return lease.StartDate;
                         }
@@ -217,7 +217,7 @@ public sealed partial class BuildingUnitsWindow : Microsoft.UI.Xaml.Window
                         mutation.lease = await ShowLeaseEditorAsync(leaseScope.tenant, x);
                         // A null result means the lease editor was cancelled, so nothing is saved.
                         if (mutation.lease != null)
-                            await ExecuteMutationAsync(new System.Func<System.Threading.Tasks.Task>(mutation.ejo));
+                            await ExecuteMutationAsync(new System.Func<System.Threading.Tasks.Task>(mutation.SaveAsync));
                     }
                 }
             }

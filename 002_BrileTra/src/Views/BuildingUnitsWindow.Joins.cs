@@ -123,50 +123,49 @@ public sealed partial class BuildingUnitsWindow
     // ---- party removal, unit editor checks, holder correction ------------------------------
 
     /// <summary>The party removal's state (RemovePartyAsync): the window, the party and its unit.</summary>
-    private sealed partial class mg
+    private sealed partial class PartyRemoval
     {
-        public BuildingUnitsWindow efz = null!;
+        public BuildingUnitsWindow window = null!;
         public BuildingUnitPartyListItem item = null!;
         public int unitId;
     }
 
-    /// <summary>The unit editor's checks: egn is the window, ego ranks a unit by floor and number for the numbering check.</summary>
-    private sealed partial class ml
+    /// <summary>The unit editor's checks: toNumberedUnit ranks a unit by floor and number for the numbering check.</summary>
+    private sealed partial class UnitEditorChecks
     {
-        public BuildingUnitsWindow egn => window;
-        public Func<BuildingUnitRecord, aq<BuildingUnitRecord, int, int>>? ego;
+        public Func<BuildingUnitRecord, NumberedUnit>? toNumberedUnit;
     }
 
     /// <summary>The unit editor's checks that need no state: a ticked box, a floor from the ground up, a unit's floor and position.</summary>
-    private sealed class lw
+    private sealed class StatelessUnitChecks
     {
-        public static readonly lw dxj = new();
-        public static Func<CheckBox, bool>? eaj;
-        public static Func<aq<BuildingUnitRecord, int, int>, bool>? eak;
-        public static Func<aq<BuildingUnitRecord, int, int>, int>? eal;
-        public static Func<aq<BuildingUnitRecord, int, int>, int?>? eam;
+        public static readonly StatelessUnitChecks Instance = new();
+        public static Func<CheckBox, bool>? isTickedFilter;
+        public static Func<NumberedUnit, bool>? fromGroundUpFilter;
+        public static Func<NumberedUnit, int>? floorKey;
+        public static Func<NumberedUnit, int?>? positionKey;
 
-        internal bool edy(CheckBox check) => check.IsChecked == true;
+        internal bool IsTicked(CheckBox check) => check.IsChecked == true;
         /// <summary>Only floors from the ground up take part in the numbering order, as in the deficiency audit.</summary>
-        internal bool edz(aq<BuildingUnitRecord, int, int> item) => item.Floor >= 0;
-        internal int eea(aq<BuildingUnitRecord, int, int> item) => item.Floor;
-        internal int? eeb(aq<BuildingUnitRecord, int, int> item) => item.Unit.PositionFromLeft;
+        internal bool IsFromGroundUp(NumberedUnit item) => item.Floor >= 0;
+        internal int FloorOf(NumberedUnit item) => item.Floor;
+        internal int? PositionOf(NumberedUnit item) => item.Unit.PositionFromLeft;
     }
 
     /// <summary>The holder correction's session: the unit and the person chosen in the previous round.</summary>
-    private sealed class mx
+    private sealed class HolderCorrectionSession
     {
         public int unitId;
-        public BuildingUnitsWindow eis = null!;
+        public BuildingUnitsWindow window = null!;
         public int? selectedPartyId;
 
-        internal bool eiu(BuildingUnitRecord unit) => unit.ID == unitId;
+        internal bool IsCorrectedUnit(BuildingUnitRecord unit) => unit.ID == unitId;
     }
 
     /// <summary>One round of the holder correction dialog: its controls, what it checks and its save.</summary>
-    private sealed class my
+    private sealed class HolderCorrectionRound
     {
-        public mx eiv = null!;
+        public HolderCorrectionSession session = null!;
         public BuildingUnitRecord? unit;
         public DateTime? periodEnd;
         public DateTime checkDate;
@@ -181,18 +180,18 @@ public sealed partial class BuildingUnitsWindow
         public string? action;
         public bool saved;
 
-        private BuildingUnitsWindow Window => eiv.eis;
+        private BuildingUnitsWindow Window => session.window;
 
         /// <summary>The holder valid on the checked date.</summary>
-        internal bool eiw(BuildingUnitInvoiceHolderRecord holder) => !holder.IsArchived && CoversDate(holder.ValidFrom, holder.ValidTo, checkDate);
+        internal bool IsHolderOnCheckDate(BuildingUnitInvoiceHolderRecord holder) => !holder.IsArchived && CoversDate(holder.ValidFrom, holder.ValidTo, checkDate);
 
         /// <summary>The person to preselect: the previous round's choice, else the holder.</summary>
-        internal bool eix(ComboBoxItem item) => item.Tag is BuildingUnitPartyRecord party && party.ID == (eiv.selectedPartyId ?? existingHolder?.PartyID);
+        internal bool IsPreselectedPerson(ComboBoxItem item) => item.Tag is BuildingUnitPartyRecord party && party.ID == (session.selectedPartyId ?? existingHolder?.PartyID);
 
-        internal BuildingUnitPartyRecord? eiy() => (people.SelectedItem as ComboBoxItem)?.Tag as BuildingUnitPartyRecord;
+        internal BuildingUnitPartyRecord? SelectedPerson() => (people.SelectedItem as ComboBoxItem)?.Tag as BuildingUnitPartyRecord;
 
         /// <summary>The holder period of the person selected when the round opened.</summary>
-        internal bool eiz(BuildingUnitInvoiceHolderRecord holder)
+        internal bool IsHolderOfPersonAtOpen(BuildingUnitInvoiceHolderRecord holder)
             => !holder.IsArchived && holder.PartyID == personAtOpen?.ID && CoversDate(holder.ValidFrom, holder.ValidTo, checkDate);
 
         private void AddAction(string text, string code)
@@ -205,11 +204,11 @@ public sealed partial class BuildingUnitsWindow
         }
 
         /// <summary>Lists what still stands in the way of the change and offers the editor that fixes it.</summary>
-        internal void ejb()
+        internal void RefreshMissing()
         {
             actions.Children.Clear();
             var unit = this.unit!;
-            var person = eiy();
+            var person = SelectedPerson();
             DateTime? start = from.Date?.Date;
             var missing = new List<string>();
             if (person == null)
@@ -249,17 +248,17 @@ public sealed partial class BuildingUnitsWindow
             dialog.IsPrimaryButtonEnabled = missing.Count == 0;
         }
 
-        internal void ejd(object sender, SelectionChangedEventArgs e) { errors.Text = ""; ejb(); }
+        internal void OnPersonChanged(object sender, SelectionChangedEventArgs e) { errors.Text = ""; RefreshMissing(); }
 
-        internal void eje(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) { errors.Text = ""; ejb(); }
+        internal void OnDateChanged(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) { errors.Text = ""; RefreshMissing(); }
 
-        internal void ejf(ContentDialog sender, ContentDialogOpenedEventArgs e) => HousingCorrectionFocus.Focus(people.Items.Count == 1 ? from : people);
+        internal void OnOpened(ContentDialog sender, ContentDialogOpenedEventArgs e) => HousingCorrectionFocus.Focus(people.Items.Count == 1 ? from : people);
 
         /// <summary>Validates the change with the registry service and stores it; the dialog stays open on failure.</summary>
-        internal async void ejg(ContentDialog sender, ContentDialogButtonClickEventArgs args)
+        internal async void OnSaveClick(ContentDialog sender, ContentDialogButtonClickEventArgs args)
         {
             args.Cancel = true;
-            var person = eiy();
+            var person = SelectedPerson();
             if (person == null || from.Date == null || unit == null) return;
             var deferral = args.GetDeferral();
             Window.SetBusy(true);
@@ -281,33 +280,33 @@ public sealed partial class BuildingUnitsWindow
             {
                 Window.SetBusy(false);
                 people.IsEnabled = from.IsEnabled = true;
-                if (!saved) ejb();
+                if (!saved) RefreshMissing();
                 deferral.Complete();
             }
         }
     }
 
     /// <summary>The lease step of the holder correction: the tenant whose lease is edited.</summary>
-    private sealed class nb
+    private sealed class LeaseCorrection
     {
-        public my ejl = null!;
+        public HolderCorrectionRound round = null!;
         public BuildingUnitPartyRecord? tenant;
 
-        internal bool ejm(BuildingUnitLeaseRecord lease) => !lease.IsArchived && lease.TenantPartyID == tenant?.ID;
+        internal bool IsTenantLease(BuildingUnitLeaseRecord lease) => !lease.IsArchived && lease.TenantPartyID == tenant?.ID;
     }
 
     /// <summary>The lease save of the holder correction; a lease makes the unit rented.</summary>
-    private sealed class nc
+    private sealed class LeaseCorrectionSave
     {
-        public nb ejn = null!;
+        public LeaseCorrection correction = null!;
         public BuildingUnitLeaseRecord? lease;
 
-        internal async Task ejo()
+        internal async Task SaveAsync()
         {
-            var window = ejn.ejl.eiv.eis;
-            var unit = ejn.ejl.unit!;
+            var window = correction.round.session.window;
+            var unit = correction.round.unit!;
             lease!.UnitID = unit.ID;
-            lease.TenantPartyID = ejn.tenant!.ID;
+            lease.TenantPartyID = correction.tenant!.ID;
             await window._service.SaveLeaseAsync(window._building.ID, lease);
             if (unit.UsageStatus != "rented")
             {

@@ -6,13 +6,12 @@ namespace BrileTra.Views;
 public sealed partial class BuildingUnitsWindow
 {
     /// <summary>
-    /// The lease editor's state (ShowLeaseEditorAsync): its fields, the required-field header (eex),
-    /// and the checks and handlers its code calls, each calling one of the named members in
-    /// BuildingUnitsWindow.LeaseEditorChecks.cs.
+    /// The lease editor's state (ShowLeaseEditorAsync): its fields and the required-field header
+    /// (AddRequiredHeader); its checks and handlers are in BuildingUnitsWindow.LeaseEditorChecks.cs.
     /// </summary>
     private sealed partial class LeaseEditorContext
     {
-        public BuildingUnitsWindow eet = null!;
+        public BuildingUnitsWindow window = null!;
         public BuildingUnitPartyRecord tenant = null!;
         public BuildingUnitLeaseRecord lease = null!;
         public TextBox contractNumberBox = null!;
@@ -26,11 +25,11 @@ public sealed partial class BuildingUnitsWindow
         public Border validationPanel = null!;
         public TextBlock referenceStatus = null!;
         public List<Action> indicators = new();
-        public Func<BuildingUnitLeaseRecord, string>? eev;
-        public Func<BuildingUnitLeaseRecord, bool>? eew;
+        public Func<BuildingUnitLeaseRecord, string>? describeLease;
+        public Func<BuildingUnitLeaseRecord, bool>? activeTodayFilter;
 
         /// <summary>Gives the field a header with a star that shows while it is required and turns green once valid.</summary>
-        internal void eex(Control field, string label, Func<bool> required, Func<bool> valid)
+        internal void AddRequiredHeader(Control field, string label, Func<bool> required, Func<bool> valid)
         {
             var indicator = new RequiredFieldIndicator { context = this, field = field, required = required, valid = valid, star = new Run(), header = new TextBlock() };
             indicator.header.Inlines.Add(new Run { Text = label });
@@ -43,19 +42,5 @@ public sealed partial class BuildingUnitsWindow
             }
             indicators.Add(indicator.Refresh);
         }
-
-        internal bool eey() => IsSubmitted();
-        internal bool eez() => HasContractNumber();
-        internal bool efa() => HasLeaseStart();
-        internal bool efb() => HasMunicipalDate();
-        internal bool efc() => HasMunicipalReference();
-        internal void efd() => RefreshIndicators();
-        internal void efe(object sender, TextChangedEventArgs e) => OnTextChanged(sender, e);
-        internal void eff(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) => OnLeaseDateChanged(sender, e);
-        internal void efg(CalendarDatePicker sender, CalendarDatePickerDateChangedEventArgs e) => OnMunicipalDateChanged(sender, e);
-        internal void efh(object sender, SelectionChangedEventArgs e) => OnStatusChanged(sender, e);
-        internal void efi() => UpdateReferenceStatus();
-        internal void efj(object sender, TextChangedEventArgs e) => OnDocumentReferenceChanged(sender, e);
-        internal void efl(ContentDialog sender, ContentDialogButtonClickEventArgs args) => OnPrimaryButtonClick(sender, args);
     }
 }

@@ -88,9 +88,9 @@ namespace BrileTra.Views
             internal void UpdateReferenceStatus()
             {
                 // A missing document reference is only flagged; it never blocks saving.
-                bool flag = string.IsNullOrWhiteSpace(this.documentReferenceBox.Text);
-                this.referenceStatus.Text = (flag ? this.eet.T("Недостига поврзан документ/архивски број. Ќе остане во недостатоците; закупот може да се зачува и да се користи за фактурирање.", "The linked document/archive reference is missing. It remains a deficiency; the lease can be saved and used for billing.") : this.eet.T("Поврзаниот документ/архивски број е внесен.", "The linked document/archive reference is entered."));
-                this.referenceStatus.Foreground = ThemePalette.Brush(this.eet.WindowRoot, flag ? "VelriMexErrorBrush" : "VelriMexSuccessBrush");
+                bool referenceMissing = string.IsNullOrWhiteSpace(this.documentReferenceBox.Text);
+                this.referenceStatus.Text = (referenceMissing ? this.window.T("Недостига поврзан документ/архивски број. Ќе остане во недостатоците; закупот може да се зачува и да се користи за фактурирање.", "The linked document/archive reference is missing. It remains a deficiency; the lease can be saved and used for billing.") : this.window.T("Поврзаниот документ/архивски број е внесен.", "The linked document/archive reference is entered."));
+                this.referenceStatus.Foreground = ThemePalette.Brush(this.window.WindowRoot, referenceMissing ? "VelriMexErrorBrush" : "VelriMexSuccessBrush");
             }
 
             internal void OnDocumentReferenceChanged(object sender, TextChangedEventArgs e)
@@ -124,33 +124,33 @@ namespace BrileTra.Views
                 List<ValueTuple<Control, string>> list = new List<ValueTuple<Control, string>>();
                 if (string.IsNullOrWhiteSpace(this.contractNumberBox.Text))
                 {
-                    list.Add(new ValueTuple<Control, string>(this.contractNumberBox, this.eet.T("Број на договор за закуп", "Lease agreement number")));
+                    list.Add(new ValueTuple<Control, string>(this.contractNumberBox, this.window.T("Број на договор за закуп", "Lease agreement number")));
                 }
                 DateTimeOffset? date = this.leaseStartBox.Date;
                 if (date == null)
                 {
-                    list.Add(new ValueTuple<Control, string>(this.leaseStartBox, this.eet.T("Почеток на закуп", "Lease start")));
+                    list.Add(new ValueTuple<Control, string>(this.leaseStartBox, this.window.T("Почеток на закуп", "Lease start")));
                 }
-                bool flag = this.IsSubmitted();
+                bool submitted = this.IsSubmitted();
                 // The submission date and municipal reference are required only when the municipal
                 // status is "submitted".
-                if (flag)
+                if (submitted)
                 {
                     date = this.municipalDateBox.Date;
                     if (date == null)
                     {
-                        list.Add(new ValueTuple<Control, string>(this.municipalDateBox, this.eet.T("Датум на доставување", "Submission date")));
+                        list.Add(new ValueTuple<Control, string>(this.municipalDateBox, this.window.T("Датум на доставување", "Submission date")));
                     }
                     if (string.IsNullOrWhiteSpace(this.municipalReferenceBox.Text))
                     {
-                        list.Add(new ValueTuple<Control, string>(this.municipalReferenceBox, this.eet.T("Општинска/архивска референца", "Municipal/archive reference")));
+                        list.Add(new ValueTuple<Control, string>(this.municipalReferenceBox, this.window.T("Општинска/архивска референца", "Municipal/archive reference")));
                     }
                 }
                 // All missing required fields are reported together, and focus goes to the first
                 // one, in the order they were checked.
                 if (list.Count > 0)
                 {
-                    this.ShowValidationError(args, list[0].Item1, this.eet.T("Пополнете ги задолжителните полиња:", "Complete the required fields:") + "\n• " + string.Join("\n• ", from item in list
+                    this.ShowValidationError(args, list[0].Item1, this.window.T("Пополнете ги задолжителните полиња:", "Complete the required fields:") + "\n• " + string.Join("\n• ", from item in list
                     select item.Item2));
                 }
                 else
@@ -162,10 +162,10 @@ namespace BrileTra.Views
                     {
                         date = this.leaseEndBox.Date;
                         DateTimeOffset? date2 = this.leaseStartBox.Date;
-                        bool flag2 = date.HasValue & date2.HasValue;
-                        if (flag2 && date.GetValueOrDefault() < date2.GetValueOrDefault())
+                        bool bothDates = date.HasValue & date2.HasValue;
+                        if (bothDates && date.GetValueOrDefault() < date2.GetValueOrDefault())
                         {
-                            this.ShowValidationError(args, this.leaseEndBox, this.eet.T("Крајот на закупот не може да биде пред почетокот.", "The lease end cannot precede its start."));
+                            this.ShowValidationError(args, this.leaseEndBox, this.window.T("Крајот на закупот не може да биде пред почетокот.", "The lease end cannot precede its start."));
                             return;
                         }
                     }
@@ -177,7 +177,7 @@ namespace BrileTra.Views
                     // An empty end date means an open-ended lease, compared as the latest
                     // representable date.
                     overlap.proposedEnd = ((date != null) ? date.GetValueOrDefault().Date : DateTime.MaxValue.Date);
-                    BrileTra.Models.BuildingUnitRecord? selectedUnit = this.eet._selectedUnit;
+                    BrileTra.Models.BuildingUnitRecord? selectedUnit = this.window._selectedUnit;
                     IEnumerable<BrileTra.Models.BuildingUnitLeaseRecord>? source = selectedUnit != null ? selectedUnit.Leases.AsEnumerable<BrileTra.Models.BuildingUnitLeaseRecord>() : null;
                     if (source == null)
                     {
@@ -185,32 +185,32 @@ namespace BrileTra.Views
                         source = enumerable;
                     }
                     IEnumerable<BrileTra.Models.BuildingUnitLeaseRecord> leases = source;
-                    List<BrileTra.Models.BuildingUnitLeaseRecord> list2 = (from existing in leases
+                    List<BrileTra.Models.BuildingUnitLeaseRecord> overlapping = (from existing in leases
                     where overlap.Overlaps(existing)
                     orderby existing.StartDate ?? DateTime.MinValue
                     select existing).ToList<BrileTra.Models.BuildingUnitLeaseRecord>();
-                    if (list2.Count > 0)
+                    if (overlapping.Count > 0)
                     {
                         // Only the first three overlapping leases, in order of start date, are
                         // listed so the message stays short; the delegate is cached in a field and
                         // built once.
-                        IEnumerable<string> values = list2.Take(3).Select(this.eev ?? (this.eev = this.DescribeLease));
-                        this.ShowValidationError(args, this.leaseStartBox, this.eet.T("Периодот се преклопува со постоечки договор:", "The period overlaps an existing lease:") + Environment.NewLine + string.Join(Environment.NewLine, values));
+                        IEnumerable<string> values = overlapping.Take(3).Select(this.describeLease ?? (this.describeLease = this.DescribeLease));
+                        this.ShowValidationError(args, this.leaseStartBox, this.window.T("Периодот се преклопува со постоечки договор:", "The period overlaps an existing lease:") + Environment.NewLine + string.Join(Environment.NewLine, values));
                     }
                     else
                     {
                         // True when today falls inside the proposed period, both ends inclusive.
-                        bool flag3 = overlap.proposedStart <= DateTime.Today && overlap.proposedEnd >= DateTime.Today;
+                        bool coversToday = overlap.proposedStart <= DateTime.Today && overlap.proposedEnd >= DateTime.Today;
                         // Looks for another non-archived lease of the same tenant, excluding the
                         // one being edited, that covers today.
-                        bool flag4 = leases.Any(this.eew ?? (this.eew = this.IsActiveTodayForTenant));
+                        bool otherLeaseActiveToday = leases.Any(this.activeTodayFilter ?? (this.activeTodayFilter = this.IsActiveTodayForTenant));
                         // An invoice holder must keep at least one lease active today: either this
                         // one, or another one. The focused field points at the date that pushes
                         // this lease out of today: the start if it lies in the future, otherwise
                         // the end.
-                        if (this.tenant.IsInvoiceHolder && !flag3 && !flag4)
+                        if (this.tenant.IsInvoiceHolder && !coversToday && !otherLeaseActiveToday)
                         {
-                            this.ShowValidationError(args, (overlap.proposedStart > DateTime.Today) ? this.leaseStartBox : this.leaseEndBox, this.eet.T("Овој закупец е носител на фактури и мора да има барем еден договор активен на денешен датум.", "This tenant is the invoice holder and must have at least one lease active today."));
+                            this.ShowValidationError(args, (overlap.proposedStart > DateTime.Today) ? this.leaseStartBox : this.leaseEndBox, this.window.T("Овој закупец е носител на фактури и мора да има барем еден договор активен на денешен датум.", "This tenant is the invoice holder and must have at least one lease active today."));
                         }
                     }
                 }
@@ -220,21 +220,21 @@ namespace BrileTra.Views
             {
                 TenantLookup lookup = new TenantLookup();
                 lookup.existing = existing;
-                BrileTra.Models.BuildingUnitRecord? selectedUnit = this.eet._selectedUnit;
+                BrileTra.Models.BuildingUnitRecord? selectedUnit = this.window._selectedUnit;
                 // Matches the lease to a party of the selected unit by tenant ID; a missing match
                 // or a blank name shows as an unknown tenant.
                 BrileTra.Models.BuildingUnitPartyRecord? buildingUnitPartyRecord = (selectedUnit != null) ? selectedUnit.Parties.FirstOrDefault(lookup.IsTenant) : null;
-                string arg = string.IsNullOrWhiteSpace((buildingUnitPartyRecord != null) ? buildingUnitPartyRecord.DisplayName : null) ? this.eet.T("Непознат закупец", "Unknown tenant") : buildingUnitPartyRecord!.DisplayName;
+                string arg = string.IsNullOrWhiteSpace((buildingUnitPartyRecord != null) ? buildingUnitPartyRecord.DisplayName : null) ? this.window.T("Непознат закупец", "Unknown tenant") : buildingUnitPartyRecord!.DisplayName;
                 DateTime? startDate = existing.StartDate;
-                string text = ((startDate != null) ? startDate.GetValueOrDefault().ToString("dd.MM.yyyy") : null) ?? this.eet.T("без почеток", "no start date");
+                string startText = ((startDate != null) ? startDate.GetValueOrDefault().ToString("dd.MM.yyyy") : null) ?? this.window.T("без почеток", "no start date");
                 startDate = existing.EndDate;
-                string text2 = ((startDate != null) ? startDate.GetValueOrDefault().ToString("dd.MM.yyyy") : null) ?? this.eet.T("без крај", "no end date");
+                string endText = ((startDate != null) ? startDate.GetValueOrDefault().ToString("dd.MM.yyyy") : null) ?? this.window.T("без крај", "no end date");
                 return string.Format("• {0} — {1} ({2} – {3})", new object[]
                 {
                     existing.ContractNumber,
                     arg,
-                    text,
-                    text2
+                    startText,
+                    endText
                 });
             }
 
@@ -283,10 +283,10 @@ namespace BrileTra.Views
             {
                 // The star appears only for required fields, but its colour follows validity, so
                 // an optional field that is filled shows green without a star.
-                bool flag = this.required();
-                this.star.Text = (flag ? " *" : "");
-                this.star.Foreground = ThemePalette.Brush(this.context.eet.WindowRoot, this.valid() ? "VelriMexSuccessBrush" : "VelriMexErrorBrush");
-                string text = flag ? this.context.eet.T("Задолжително поле", "Required field") : this.context.eet.T("Незадолжително за избраниот статус", "Optional for the selected status");
+                bool isRequired = this.required();
+                this.star.Text = (isRequired ? " *" : "");
+                this.star.Foreground = ThemePalette.Brush(this.context.window.WindowRoot, this.valid() ? "VelriMexSuccessBrush" : "VelriMexErrorBrush");
+                string text = isRequired ? this.context.window.T("Задолжително поле", "Required field") : this.context.window.T("Незадолжително за избраниот статус", "Optional for the selected status");
                 ToolTipService.SetToolTip(this.header, text);
                 AutomationProperties.SetHelpText(this.field, text);
             }

@@ -3,68 +3,68 @@ namespace BrileTra.Views;
 public sealed partial class BuildingUnitsWindow : 
     global::Microsoft.UI.Xaml.Window
 {
-    private partial struct pl : global::System.Runtime.CompilerServices.IAsyncStateMachine
+    private partial struct LeaseEditorStateMachine : global::System.Runtime.CompilerServices.IAsyncStateMachine
     {
         void global::System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext()
         {
-            // erl is the resume state: 0 means the dialog await has completed and execution
+            // state is the resume state: 0 means the dialog await has completed and execution
             // resumes after it; any other value means a first run that builds the dialog.
-            int num = this.erl;
-            global::BrileTra.Views.BuildingUnitsWindow buildingUnitsWindow = this.ern;
+            int num = this.state;
+            global::BrileTra.Views.BuildingUnitsWindow buildingUnitsWindow = this.window;
             global::BrileTra.Models.BuildingUnitLeaseRecord? result;
             try
             {
                 global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> awaiter;
                 if (num != 0)
                 {
-                    this.ero = new global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext();
-                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma = this.ero;
-                    ma.eet = this.ern;
+                    this.context = new global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext();
+                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma = this.context;
+                    ma.window = this.window;
                     ma.tenant = this.tenant;
                     // A new lease starts with UnitID and TenantPartyID taken from the tenant and
                     // today as the start date. An existing lease goes through CloneLease, and the
-                    // box values are written only into ero.lease, never into source.
-                    this.ero.lease = this.source == null
+                    // box values are written only into context.lease, never into source.
+                    this.context.lease = this.source == null
                         ? new global::BrileTra.Models.BuildingUnitLeaseRecord
                         {
-                            UnitID = this.ero.tenant.UnitID,
-                            TenantPartyID = this.ero.tenant.ID,
+                            UnitID = this.context.tenant.UnitID,
+                            TenantPartyID = this.context.tenant.ID,
                             StartDate = global::System.DateTime.Today,
                         }
                         : global::BrileTra.Views.BuildingUnitsWindow.CloneLease(this.source);
-                    this.ero.contractNumberBox = new global::Microsoft.UI.Xaml.Controls.TextBox
+                    this.context.contractNumberBox = new global::Microsoft.UI.Xaml.Controls.TextBox
                     {
                         Header = buildingUnitsWindow.T("Број на договор за закуп", "Lease agreement number"),
-                        Text = this.ero.lease.ContractNumber,
+                        Text = this.context.lease.ContractNumber,
                     };
-                    this.ero.documentReferenceBox = new global::Microsoft.UI.Xaml.Controls.TextBox
+                    this.context.documentReferenceBox = new global::Microsoft.UI.Xaml.Controls.TextBox
                     {
                         Header = buildingUnitsWindow.T("Поврзан документ/архивски број (за дополнување)", "Linked document/archive reference (to complete)"),
-                        Text = this.ero.lease.DocumentReference,
+                        Text = this.context.lease.DocumentReference,
                         PlaceholderText = buildingUnitsWindow.T("Број или архивска референца на документот", "Document number or archive reference"),
                     };
-                    this.ero.leaseStartBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Почеток на закуп", "Lease start"), this.ero.lease.StartDate);
-                    this.ero.leaseEndBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Крај на закуп (незадолжително)", "Lease end (optional)"), this.ero.lease.EndDate);
-                    this.ero.municipalStatusBox = global::BrileTra.Views.BuildingUnitsWindow.OptionBox(buildingUnitsWindow.T("Доставување до општина", "Municipal submission"), buildingUnitsWindow.MunicipalSubmissionStatusOptions(), this.ero.lease.MunicipalSubmissionStatus);
-                    this.ero.municipalDateBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Датум на доставување", "Submission date"), this.ero.lease.MunicipalSubmissionDate);
-                    this.ero.municipalReferenceBox = new global::Microsoft.UI.Xaml.Controls.TextBox
+                    this.context.leaseStartBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Почеток на закуп", "Lease start"), this.context.lease.StartDate);
+                    this.context.leaseEndBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Крај на закуп (незадолжително)", "Lease end (optional)"), this.context.lease.EndDate);
+                    this.context.municipalStatusBox = global::BrileTra.Views.BuildingUnitsWindow.OptionBox(buildingUnitsWindow.T("Доставување до општина", "Municipal submission"), buildingUnitsWindow.MunicipalSubmissionStatusOptions(), this.context.lease.MunicipalSubmissionStatus);
+                    this.context.municipalDateBox = global::BrileTra.Views.BuildingUnitsWindow.DateBox(buildingUnitsWindow.T("Датум на доставување", "Submission date"), this.context.lease.MunicipalSubmissionDate);
+                    this.context.municipalReferenceBox = new global::Microsoft.UI.Xaml.Controls.TextBox
                     {
                         Header = buildingUnitsWindow.T("Општинска/архивска референца", "Municipal/archive reference"),
-                        Text = this.ero.lease.MunicipalSubmissionReference,
+                        Text = this.context.lease.MunicipalSubmissionReference,
                     };
-                    // The note box is held in erp rather than inside ero, and it is cleared
-                    // together with ero when the method finishes.
+                    // The note box is held in noteBox rather than inside context, and it is
+                    // cleared together with context when the method finishes.
                     global::Microsoft.UI.Xaml.Controls.TextBox textBox = new global::Microsoft.UI.Xaml.Controls.TextBox();
                     textBox.Header = buildingUnitsWindow.T("Забелешка за закуп", "Lease note");
-                    textBox.Text = this.ero.lease.Note;
+                    textBox.Text = this.context.lease.Note;
                     textBox.AcceptsReturn = true;
                     textBox.TextWrapping = global::Microsoft.UI.Xaml.TextWrapping.Wrap;
                     textBox.MinHeight = 78.0;
-                    this.erp = textBox;
+                    this.noteBox = textBox;
                     // The validation panel starts Collapsed. Nothing in this method makes it
                     // visible.
-                    this.ero.validationText = buildingUnitsWindow.ValidationText();
-                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma2 = this.ero;
+                    this.context.validationText = buildingUnitsWindow.ValidationText();
+                    global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext ma2 = this.context;
                     global::Microsoft.UI.Xaml.Controls.Border border = new global::Microsoft.UI.Xaml.Controls.Border();
                     border.Visibility = global::Microsoft.UI.Xaml.Visibility.Collapsed;
                     border.Padding = new global::Microsoft.UI.Xaml.Thickness(12.0);
@@ -79,30 +79,30 @@ public sealed partial class BuildingUnitsWindow :
                         Text = buildingUnitsWindow.T("Договорот не е зачуван", "The lease was not saved"),
                         FontWeight = global::Microsoft.UI.Text.FontWeights.SemiBold,
                     });
-                    stackPanel.Children.Add(this.ero.validationText);
-                    this.ero.validationPanel.Child = stackPanel;
-                    this.ero.indicators = new global::System.Collections.Generic.List<global::System.Action>();
-                    this.ero.eex(this.ero.contractNumberBox, buildingUnitsWindow.T("Број на договор за закуп", "Lease agreement number"), () => true, this.ero.eez);
-                    this.ero.eex(this.ero.leaseStartBox, buildingUnitsWindow.T("Почеток на закуп", "Lease start"), () => true, this.ero.efa);
-                    this.ero.eex(this.ero.municipalDateBox, buildingUnitsWindow.T("Датум на доставување", "Submission date"), this.ero.eey, this.ero.efb);
-                    this.ero.eex(this.ero.municipalReferenceBox, buildingUnitsWindow.T("Општинска/архивска референца", "Municipal/archive reference"), this.ero.eey, this.ero.efc);
+                    stackPanel.Children.Add(this.context.validationText);
+                    this.context.validationPanel.Child = stackPanel;
+                    this.context.indicators = new global::System.Collections.Generic.List<global::System.Action>();
+                    this.context.AddRequiredHeader(this.context.contractNumberBox, buildingUnitsWindow.T("Број на договор за закуп", "Lease agreement number"), () => true, this.context.HasContractNumber);
+                    this.context.AddRequiredHeader(this.context.leaseStartBox, buildingUnitsWindow.T("Почеток на закуп", "Lease start"), () => true, this.context.HasLeaseStart);
+                    this.context.AddRequiredHeader(this.context.municipalDateBox, buildingUnitsWindow.T("Датум на доставување", "Submission date"), this.context.IsSubmitted, this.context.HasMunicipalDate);
+                    this.context.AddRequiredHeader(this.context.municipalReferenceBox, buildingUnitsWindow.T("Општинска/архивска референца", "Municipal/archive reference"), this.context.IsSubmitted, this.context.HasMunicipalReference);
                     // These three boxes share one TextChanged handler. leaseEndBox gets no change
-                    // handler here. documentReferenceBox also gets a second handler, efj, further
-                    // down.
+                    // handler here. documentReferenceBox also gets a second handler,
+                    // OnDocumentReferenceChanged, further down.
                     global::Microsoft.UI.Xaml.Controls.TextBox[] array = new global::Microsoft.UI.Xaml.Controls.TextBox[3]
                     {
-                        this.ero.contractNumberBox,
-                        this.ero.documentReferenceBox,
-                        this.ero.municipalReferenceBox,
+                        this.context.contractNumberBox,
+                        this.context.documentReferenceBox,
+                        this.context.municipalReferenceBox,
                     };
                     foreach (global::Microsoft.UI.Xaml.Controls.TextBox textBox2 in array)
                     {
-                        textBox2.TextChanged += this.ero.efe;
+                        textBox2.TextChanged += this.context.OnTextChanged;
                     }
-                    this.ero.leaseStartBox.DateChanged += this.ero.eff;
-                    this.ero.municipalDateBox.DateChanged += this.ero.efg;
-                    this.ero.municipalStatusBox.SelectionChanged += this.ero.efh;
-                    this.ero.efd();
+                    this.context.leaseStartBox.DateChanged += this.context.OnLeaseDateChanged;
+                    this.context.municipalDateBox.DateChanged += this.context.OnMunicipalDateChanged;
+                    this.context.municipalStatusBox.SelectionChanged += this.context.OnStatusChanged;
+                    this.context.RefreshIndicators();
                     global::Microsoft.UI.Xaml.Controls.StackPanel stackPanel2 = new global::Microsoft.UI.Xaml.Controls.StackPanel();
                     stackPanel2.Spacing = 11.0;
                     stackPanel2.Children.Add(buildingUnitsWindow.LegalBasisPanel(
@@ -120,7 +120,7 @@ public sealed partial class BuildingUnitsWindow :
                     {
                         // An empty or whitespace-only DisplayName shows the "Unnamed person" text
                         // instead of a blank heading.
-                        Text = string.IsNullOrWhiteSpace(this.ero.tenant.DisplayName) ? buildingUnitsWindow.T("Лице без име", "Unnamed person") : this.ero.tenant.DisplayName,
+                        Text = string.IsNullOrWhiteSpace(this.context.tenant.DisplayName) ? buildingUnitsWindow.T("Лице без име", "Unnamed person") : this.context.tenant.DisplayName,
                         FontSize = 16.0,
                         FontWeight = global::Microsoft.UI.Text.FontWeights.SemiBold,
                     });
@@ -137,25 +137,25 @@ public sealed partial class BuildingUnitsWindow :
                         TextWrapping = global::Microsoft.UI.Xaml.TextWrapping.Wrap,
                     });
                     stackPanel2.Children.Add(global::BrileTra.Views.BuildingUnitsWindow.TwoColumnGrid(
-                        this.ero.contractNumberBox,
-                        this.ero.documentReferenceBox,
-                        this.ero.leaseStartBox,
-                        this.ero.leaseEndBox));
-                    this.ero.referenceStatus = new global::Microsoft.UI.Xaml.Controls.TextBlock
+                        this.context.contractNumberBox,
+                        this.context.documentReferenceBox,
+                        this.context.leaseStartBox,
+                        this.context.leaseEndBox));
+                    this.context.referenceStatus = new global::Microsoft.UI.Xaml.Controls.TextBlock
                     {
                         TextWrapping = global::Microsoft.UI.Xaml.TextWrapping.Wrap,
                     };
-                    this.ero.documentReferenceBox.TextChanged += this.ero.efj;
-                    this.ero.efi();
-                    stackPanel2.Children.Add(this.ero.referenceStatus);
-                    stackPanel2.Children.Add(this.erp);
+                    this.context.documentReferenceBox.TextChanged += this.context.OnDocumentReferenceChanged;
+                    this.context.UpdateReferenceStatus();
+                    stackPanel2.Children.Add(this.context.referenceStatus);
+                    stackPanel2.Children.Add(this.noteBox);
                     stackPanel2.Children.Add(global::BrileTra.Views.BuildingUnitsWindow.SectionText(buildingUnitsWindow.T("Доставување до општина", "Municipal submission")));
                     // TwoColumnGrid is given four elements, so an empty Grid fills the fourth cell
                     // next to the municipal reference box.
                     stackPanel2.Children.Add(global::BrileTra.Views.BuildingUnitsWindow.TwoColumnGrid(
-                        this.ero.municipalStatusBox,
-                        this.ero.municipalDateBox,
-                        this.ero.municipalReferenceBox,
+                        this.context.municipalStatusBox,
+                        this.context.municipalDateBox,
+                        this.context.municipalReferenceBox,
                         new global::Microsoft.UI.Xaml.Controls.Grid()));
                     global::Microsoft.UI.Xaml.Controls.Grid grid = new global::Microsoft.UI.Xaml.Controls.Grid();
                     grid.Width = 720.0;
@@ -175,7 +175,7 @@ public sealed partial class BuildingUnitsWindow :
                     });
                     // The validation panel sits in the Auto row 0, and the scrolling fields go in
                     // the star row 1, so the panel stays in view above the scrolled content.
-                    grid2.Children.Add(this.ero.validationPanel);
+                    grid2.Children.Add(this.context.validationPanel);
                     global::Microsoft.UI.Xaml.Controls.ScrollViewer scrollViewer = new global::Microsoft.UI.Xaml.Controls.ScrollViewer();
                     scrollViewer.Content = stackPanel2;
                     scrollViewer.VerticalScrollBarVisibility = global::Microsoft.UI.Xaml.Controls.ScrollBarVisibility.Auto;
@@ -199,7 +199,7 @@ public sealed partial class BuildingUnitsWindow :
                     // Raising ContentDialogMaxWidth to 800 lets the 720-wide grid fit without the
                     // dialog's default maximum width narrowing it.
                     contentDialog2.Resources["ContentDialogMaxWidth"] = 800.0;
-                    contentDialog2.PrimaryButtonClick += this.ero.efl;
+                    contentDialog2.PrimaryButtonClick += this.context.OnPrimaryButtonClick;
                     buildingUnitsWindow.WireCorrectionFocus(contentDialog2, new global::System.Collections.Generic.Dictionary<string, global::Microsoft.UI.Xaml.Controls.Control>
                     {
                         // Each focus target is chosen from the lease values at open time, not from
@@ -209,15 +209,15 @@ public sealed partial class BuildingUnitsWindow :
                         // box. A "submitted" status with a date on or before today goes to the
                         // reference box, and with a missing or future date it goes to the date
                         // box.
-                        ["lease"] = string.IsNullOrWhiteSpace(this.ero.lease.ContractNumber) ? this.ero.contractNumberBox : ((this.ero.lease.StartDate == null) ? this.ero.leaseStartBox : this.ero.documentReferenceBox),
-                        ["reference"] = this.ero.documentReferenceBox,
-                        ["municipality"] = ((this.ero.lease.MunicipalSubmissionStatus != "submitted") ? this.ero.municipalStatusBox : ((this.ero.lease.MunicipalSubmissionDate != null && this.ero.lease.MunicipalSubmissionDate.Value.Date <= global::System.DateTime.Today) ? this.ero.municipalReferenceBox : this.ero.municipalDateBox)),
+                        ["lease"] = string.IsNullOrWhiteSpace(this.context.lease.ContractNumber) ? this.context.contractNumberBox : ((this.context.lease.StartDate == null) ? this.context.leaseStartBox : this.context.documentReferenceBox),
+                        ["reference"] = this.context.documentReferenceBox,
+                        ["municipality"] = ((this.context.lease.MunicipalSubmissionStatus != "submitted") ? this.context.municipalStatusBox : ((this.context.lease.MunicipalSubmissionDate != null && this.context.lease.MunicipalSubmissionDate.Value.Date <= global::System.DateTime.Today) ? this.context.municipalReferenceBox : this.context.municipalDateBox)),
                     });
                     // InvalidateMunicipalSubmissionOnChange is wired only when an existing lease
                     // is being edited. A new lease skips it.
                     if (this.source != null)
                     {
-                        global::BrileTra.Views.BuildingUnitsWindow.InvalidateMunicipalSubmissionOnChange(this.ero.municipalStatusBox, this.ero.municipalDateBox, this.ero.municipalReferenceBox, this.ero.contractNumberBox, this.ero.leaseStartBox, this.ero.leaseEndBox, this.ero.documentReferenceBox, this.erp);
+                        global::BrileTra.Views.BuildingUnitsWindow.InvalidateMunicipalSubmissionOnChange(this.context.municipalStatusBox, this.context.municipalDateBox, this.context.municipalReferenceBox, this.context.contractNumberBox, this.context.leaseStartBox, this.context.leaseEndBox, this.context.documentReferenceBox, this.noteBox);
                     }
                     // If ShowAsync has not finished, state 0 and the awaiter are saved and the
                     // method returns. It re-enters through MoveNext with num 0 once the dialog
@@ -225,10 +225,10 @@ public sealed partial class BuildingUnitsWindow :
                     awaiter = global::System.WindowsRuntimeSystemExtensions.GetAwaiter(contentDialog2.ShowAsync());
                     if (!awaiter.IsCompleted)
                     {
-                        int num2 = (this.erl = 0);
+                        int num2 = (this.state = 0);
                         num = num2;
-                        this.erq = awaiter;
-                        this.erm.AwaitUnsafeOnCompleted<global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult>, global::BrileTra.Views.BuildingUnitsWindow.pl>(ref awaiter, ref this);
+                        this.dialogAwaiter = awaiter;
+                        this.builder.AwaitUnsafeOnCompleted<global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult>, global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorStateMachine>(ref awaiter, ref this);
                         return;
                     }
                 }
@@ -236,9 +236,9 @@ public sealed partial class BuildingUnitsWindow :
                 {
                     // On resumption the saved awaiter is taken back and its field reset, and the
                     // state goes to -1 while the rest runs.
-                    awaiter = this.erq;
-                    this.erq = default(global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult>);
-                    int num3 = (this.erl = -1);
+                    awaiter = this.dialogAwaiter;
+                    this.dialogAwaiter = default(global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult>);
+                    int num3 = (this.state = -1);
                     num = num3;
                 }
                 // Any result other than Primary, such as Cancel or closing the dialog, returns
@@ -251,38 +251,38 @@ public sealed partial class BuildingUnitsWindow :
                 {
                     // The text fields are trimmed before they are stored, so whitespace-only input
                     // is saved as an empty string.
-                    this.ero.lease.ContractNumber = this.ero.contractNumberBox.Text.Trim();
+                    this.context.lease.ContractNumber = this.context.contractNumberBox.Text.Trim();
                     // Date pickers with no date give null, and set dates keep only the calendar
                     // day with the time dropped. The same applies to the end and submission dates
                     // below.
-                    this.ero.lease.StartDate = this.ero.leaseStartBox.Date?.DateTime.Date;
-                    this.ero.lease.EndDate = this.ero.leaseEndBox.Date?.DateTime.Date;
-                    this.ero.lease.DocumentReference = this.ero.documentReferenceBox.Text.Trim();
-                    this.ero.lease.Note = this.erp.Text.Trim();
+                    this.context.lease.StartDate = this.context.leaseStartBox.Date?.DateTime.Date;
+                    this.context.lease.EndDate = this.context.leaseEndBox.Date?.DateTime.Date;
+                    this.context.lease.DocumentReference = this.context.documentReferenceBox.Text.Trim();
+                    this.context.lease.Note = this.noteBox.Text.Trim();
                     // The status is read back through SelectedCode, with "pending" as its second
                     // argument.
-                    this.ero.lease.MunicipalSubmissionStatus = global::BrileTra.Views.BuildingUnitsWindow.SelectedCode(this.ero.municipalStatusBox, "pending");
-                    this.ero.lease.MunicipalSubmissionDate = this.ero.municipalDateBox.Date?.DateTime.Date;
-                    this.ero.lease.MunicipalSubmissionReference = this.ero.municipalReferenceBox.Text.Trim();
-                    result = this.ero.lease;
+                    this.context.lease.MunicipalSubmissionStatus = global::BrileTra.Views.BuildingUnitsWindow.SelectedCode(this.context.municipalStatusBox, "pending");
+                    this.context.lease.MunicipalSubmissionDate = this.context.municipalDateBox.Date?.DateTime.Date;
+                    this.context.lease.MunicipalSubmissionReference = this.context.municipalReferenceBox.Text.Trim();
+                    result = this.context.lease;
                 }
             }
             catch (global::System.Exception ex)
             {
-                // State -2 marks the method as finished. ero and erp are dropped on the failure
-                // path as well, so the dialog's controls are not kept alive by this struct.
-                this.erl = -2;
-                this.ero = null;
-                this.erp = null;
-                this.erm.SetException(ex);
+                // State -2 marks the method as finished. context and noteBox are dropped on the
+                // failure path as well, so the dialog's controls are not kept alive by this struct.
+                this.state = -2;
+                this.context = null;
+                this.noteBox = null;
+                this.builder.SetException(ex);
                 return;
             }
-            this.erl = -2;
-            this.ero = null;
-            this.erp = null;
+            this.state = -2;
+            this.context = null;
+            this.noteBox = null;
             // The result is set only after the references are cleared, in the same order as the
             // failure path.
-            this.erm.SetResult((global::BrileTra.Models.BuildingUnitLeaseRecord?)result);
+            this.builder.SetResult((global::BrileTra.Models.BuildingUnitLeaseRecord?)result);
         }
 
         [global::System.Diagnostics.DebuggerHidden]
@@ -290,27 +290,27 @@ public sealed partial class BuildingUnitsWindow :
         {
             // The builder is handed the boxed copy of this struct so that later resumptions run on
             // that copy.
-            this.erm.SetStateMachine(stateMachine);
+            this.builder.SetStateMachine(stateMachine);
         }
     }
 
     [global::System.Runtime.InteropServices.StructLayout(global::System.Runtime.InteropServices.LayoutKind.Auto)]
-    private partial struct pm : global::System.Runtime.CompilerServices.IAsyncStateMachine
+    private partial struct PartyEditorStateMachine : global::System.Runtime.CompilerServices.IAsyncStateMachine
     {
-        public int err;
+        public int state;
 
         /// <summary>
         /// The result type is nullable, so a null result is a valid outcome of this method.
         /// </summary>
-        public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitPartyEditorResult?> ers;
+        public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitPartyEditorResult?> builder;
 
         public global::BrileTra.Models.BuildingUnitPartyRecord? source;
 
         public global::BrileTra.Models.BuildingUnitRecord unit;
 
-        public global::BrileTra.Views.BuildingUnitsWindow ert;
+        public global::BrileTra.Views.BuildingUnitsWindow window;
 
-        private global::BrileTra.Views.BuildingUnitsWindow.ms eru;
+        private global::BrileTra.Views.BuildingUnitsWindow.PartyEditorState eru;
 
         private global::Microsoft.UI.Xaml.Controls.CalendarDatePicker erv;
 
@@ -319,77 +319,77 @@ public sealed partial class BuildingUnitsWindow :
         private global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> erx;
 
         /// <summary>The party editor's own dialog (EditParty), awaited by MoveNext below.</summary>
-        private global::System.Runtime.CompilerServices.TaskAwaiter<global::BrileTra.Models.BuildingUnitPartyEditorResult?> ery;
+        private global::System.Runtime.CompilerServices.TaskAwaiter<global::BrileTra.Models.BuildingUnitPartyEditorResult?> editorAwaiter;
 
         void global::System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext()
         {
-            // err is the resume state: 0 resumes after the editor, anything else opens it.
+            // state is the resume state: 0 resumes after the editor, anything else opens it.
             global::BrileTra.Models.BuildingUnitPartyEditorResult? result;
             try
             {
                 global::System.Runtime.CompilerServices.TaskAwaiter<global::BrileTra.Models.BuildingUnitPartyEditorResult?> awaiter;
-                if (this.err != 0)
+                if (this.state != 0)
                 {
-                    awaiter = this.ert.EditParty(this.source, this.unit).GetAwaiter();
+                    awaiter = this.window.EditParty(this.source, this.unit).GetAwaiter();
                     if (!awaiter.IsCompleted)
                     {
-                        this.err = 0;
-                        this.ery = awaiter;
-                        this.ers.AwaitUnsafeOnCompleted(ref awaiter, ref this);
+                        this.state = 0;
+                        this.editorAwaiter = awaiter;
+                        this.builder.AwaitUnsafeOnCompleted(ref awaiter, ref this);
                         return;
                     }
                 }
                 else
                 {
-                    awaiter = this.ery;
-                    this.ery = default;
-                    this.err = -1;
+                    awaiter = this.editorAwaiter;
+                    this.editorAwaiter = default;
+                    this.state = -1;
                 }
                 result = awaiter.GetResult();
             }
             catch (global::System.Exception ex)
             {
-                this.err = -2;
-                this.ers.SetException(ex);
+                this.state = -2;
+                this.builder.SetException(ex);
                 return;
             }
-            this.err = -2;
-            this.ers.SetResult(result);
+            this.state = -2;
+            this.builder.SetResult(result);
         }
 
         [global::System.Diagnostics.DebuggerHidden]
         void global::System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(global::System.Runtime.CompilerServices.IAsyncStateMachine stateMachine)
         {
-            this.ers.SetStateMachine(stateMachine);
+            this.builder.SetStateMachine(stateMachine);
         }
     }
 
     /// <summary>What ShowLeaseEditorAsync keeps while the lease editor is open: its task builder, the window, the tenant and the lease.</summary>
-    private partial struct pl
+    private partial struct LeaseEditorStateMachine
     {
-        public int erl;
-        public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?> erm;
-        public global::BrileTra.Views.BuildingUnitsWindow ern;
+        public int state;
+        public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?> builder;
+        public global::BrileTra.Views.BuildingUnitsWindow window;
         public global::BrileTra.Models.BuildingUnitPartyRecord tenant;
         public global::BrileTra.Models.BuildingUnitLeaseRecord? source;
-        private global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext? ero;
-        private global::Microsoft.UI.Xaml.Controls.TextBox? erp;
-        private global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> erq;
+        private global::BrileTra.Views.BuildingUnitsWindow.LeaseEditorContext? context;
+        private global::Microsoft.UI.Xaml.Controls.TextBox? noteBox;
+        private global::System.Runtime.CompilerServices.TaskAwaiter<global::Microsoft.UI.Xaml.Controls.ContentDialogResult> dialogAwaiter;
     }
 
     /// <summary>Opens the lease editor for the tenant; null when it is cancelled.</summary>
     private global::System.Threading.Tasks.Task<global::BrileTra.Models.BuildingUnitLeaseRecord?> ShowLeaseEditorAsync(global::BrileTra.Models.BuildingUnitPartyRecord tenant, global::BrileTra.Models.BuildingUnitLeaseRecord? source)
     {
-        var stateMachine = new pl { erm = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?>.Create(), ern = this, tenant = tenant, source = source, erl = -1 };
-        stateMachine.erm.Start(ref stateMachine);
-        return stateMachine.erm.Task;
+        var stateMachine = new LeaseEditorStateMachine { builder = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitLeaseRecord?>.Create(), window = this, tenant = tenant, source = source, state = -1 };
+        stateMachine.builder.Start(ref stateMachine);
+        return stateMachine.builder.Task;
     }
 
     /// <summary>Opens the party editor for a new (null) or stored party; null when it is cancelled.</summary>
     private global::System.Threading.Tasks.Task<global::BrileTra.Models.BuildingUnitPartyEditorResult?> ShowPartyEditorAsync(global::BrileTra.Models.BuildingUnitRecord unit, global::BrileTra.Models.BuildingUnitPartyRecord? source)
     {
-        var stateMachine = new pm { ers = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitPartyEditorResult?>.Create(), ert = this, unit = unit, source = source, err = -1 };
-        stateMachine.ers.Start(ref stateMachine);
-        return stateMachine.ers.Task;
+        var stateMachine = new PartyEditorStateMachine { builder = global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder<global::BrileTra.Models.BuildingUnitPartyEditorResult?>.Create(), window = this, unit = unit, source = source, state = -1 };
+        stateMachine.builder.Start(ref stateMachine);
+        return stateMachine.builder.Task;
     }
 }

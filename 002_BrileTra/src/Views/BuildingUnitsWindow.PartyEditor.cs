@@ -150,7 +150,7 @@ public sealed partial class BuildingUnitsWindow
             representedOwnerBox.Visibility = SelectedCode(roleBox, "owner") == "authorized_representative" ? Visibility.Visible : Visibility.Collapsed;
         // Shows the panel of the party type, the share for owners, and the invoice option for
         // owners and for tenants with a lease on the chosen start.
-        void UpdatePartyVisibility() => new ms
+        void UpdatePartyVisibility() => new PartyEditorState
         {
             partyTypeBox = partyTypeBox, roleBox = roleBox, individualPanel = individualPanel, companyPanel = companyPanel,
             shareBox = shareBox, representedOwnerBox = representedOwnerBox, invoiceHolderBox = invoiceHolderBox,

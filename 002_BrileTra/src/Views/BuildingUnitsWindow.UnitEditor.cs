@@ -208,7 +208,7 @@ namespace BrileTra.Views
             // The checks keep the subtype list, the legal kind, the parent and beneficiary fields
             // and the accessory label in step with the choices, and explain a refused save; they
             // work on the same controls.
-            var checks = new ml
+            var checks = new UnitEditorChecks
             {
                 unit = unit, window = this, floorBox = floorBox, entranceBox = entranceBox, parentBox = parentBox, numberBox = numberBox,
                 typeBox = typeBox, subtypeBox = subtypeBox, guidedCommon = guidedCommon, legalKindBox = legalKindBox,

@@ -14,25 +14,25 @@ namespace BrileTra.Views;
 
 public sealed partial class BuildingUnitsWindow : Window
 {
-    private sealed partial class mg
+    private sealed partial class PartyRemoval
     {
         internal async Task RemovePartyAsync()
         {
             // The invoice holder is cleared before the party is archived, so the unit never points
             // at an archived party as its holder.
             if (item.Record.IsInvoiceHolder)
-                await efz._service.SetInvoiceHolderAsync(efz._building.ID, efz._selectedUnit, null);
+                await window._service.SetInvoiceHolderAsync(window._building.ID, window._selectedUnit, null);
             // A tenant's active leases are archived before the party itself, so no open lease is
             // left naming an archived tenant.
             if (item.Record.Role == "tenant")
             {
-                foreach (var lease in efz._selectedUnit.Leases.Where(candidate => !candidate.IsArchived && candidate.TenantPartyID == item.Record.ID))
-                    await efz._service.ArchiveLeaseAsync(efz._building.ID, lease);
+                foreach (var lease in window._selectedUnit.Leases.Where(candidate => !candidate.IsArchived && candidate.TenantPartyID == item.Record.ID))
+                    await window._service.ArchiveLeaseAsync(window._building.ID, lease);
             }
-            await efz._service.ArchivePartyAsync(efz._building.ID, item.Record);
+            await window._service.ArchivePartyAsync(window._building.ID, item.Record);
             // Reloads the registry for the same unit so the list shows what is now stored after
             // the archive calls.
-            await efz.LoadRegistryAsync(unitId);
+            await window.LoadRegistryAsync(unitId);
         }
     }
 
@@ -58,7 +58,7 @@ public sealed partial class BuildingUnitsWindow : Window
         }
     }
 
-    private sealed partial class ml
+    private sealed partial class UnitEditorChecks
     {
         public BuildingUnitRecord unit;
         public BuildingUnitsWindow window;

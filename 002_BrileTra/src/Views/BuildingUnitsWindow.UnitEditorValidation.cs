@@ -12,108 +12,106 @@ namespace BrileTra.Views;
 
 public sealed partial class BuildingUnitsWindow : Window
 {
-    private sealed partial class ml
+    private sealed partial class UnitEditorChecks
     {
         internal void ValidateUnitDialog(ContentDialog a, ContentDialogButtonClickEventArgs args)
         {
-            UnitValidationScope b = new UnitValidationScope();
-            b.dialog = this;
+            UnitValidationScope scope = new UnitValidationScope();
+            scope.dialog = this;
             // Each check sets the message and cancels the dialog button, which keeps the dialog
             // open. The checks run in order, and the first one that fails stops the rest.
-            if (guidedCommon && (object)((Selector)subtypeBox).SelectedItem == null)
+            if (guidedCommon && subtypeBox.SelectedItem == null)
             {
-                validationText.Text = egn.T("Изберете подвид на заедничкиот дел.", "Select the common-part subtype.");
+                validationText.Text = window.T("Изберете подвид на заедничкиот дел.", "Select the common-part subtype.");
                 args.Cancel = true;
                 BrileTra.Services.HousingCorrectionFocus.Focus(subtypeBox);
             }
             else if (string.IsNullOrWhiteSpace(numberBox.Text))
             {
-                validationText.Text = egn.T("Внесете број или ознака на посебниот дел.", "Enter the unit number or label.");
+                validationText.Text = window.T("Внесете број или ознака на посебниот дел.", "Enter the unit number or label.");
                 args.Cancel = true;
             }
             else
             {
                 string c = BuildingUnitsWindow.SelectedCode(typeBox, "apartment");
-                b.selectedLegalKind = BuildingUnitsWindow.SelectedCode(legalKindBox, "unclassified");
-                b.normalizedNumber = BuildingUnitsWindow.NormalizeUnitKey(numberBox.Text);
-                UnitValidationScope x = b;
+                scope.selectedLegalKind = BuildingUnitsWindow.SelectedCode(legalKindBox, "unclassified");
+                scope.normalizedNumber = BuildingUnitsWindow.NormalizeUnitKey(numberBox.Text);
                 RegistryOption d;
                 int e;
                 // An entrance or floor is used only when its option code parses as an int.
                 // Otherwise it is treated as none, which the matching helpers compare like any
                 // other entrance or floor.
-                x.selectedEntranceId = ((d = ((Selector)entranceBox).SelectedItem as RegistryOption) == null || !int.TryParse(d.Code, out e)) ? null : ((int?)e);
-                UnitValidationScope asd = b;
+                scope.selectedEntranceId = ((d = entranceBox.SelectedItem as RegistryOption) == null || !int.TryParse(d.Code, out e)) ? null : ((int?)e);
                 RegistryOption f;
                 int g;
-                asd.selectedFloorId = ((f = ((Selector)floorBox).SelectedItem as RegistryOption) == null || !int.TryParse(f.Code, out g)) ? null : ((int?)g);
+                scope.selectedFloorId = ((f = floorBox.SelectedItem as RegistryOption) == null || !int.TryParse(f.Code, out g)) ? null : ((int?)g);
                 // A duplicate is an active unit, other than the one being edited, with the same
                 // legal kind, the same normalized number and the same entrance. Two units both
                 // with no entrance count as the same entrance.
-                if (egn._registry.Units.Any(b.IsDuplicateNumber))
+                if (window._registry.Units.Any(scope.IsDuplicateNumber))
                 {
-                    validationText.Text = egn.T("Веќе постои активен посебен дел со истиот вид, влез и број.", "An active unit with the same type, entrance and number already exists.");
+                    validationText.Text = window.T("Веќе постои активен посебен дел со истиот вид, влез и број.", "An active unit with the same type, entrance and number already exists.");
                     args.Cancel = true;
                     return;
                 }
-                if (b.selectedLegalKind == "accessory" && !(((Selector)parentBox).SelectedItem is RegistryOption))
+                if (scope.selectedLegalKind == "accessory" && !(parentBox.SelectedItem is RegistryOption))
                 {
-                    validationText.Text = egn.T("Споредниот дел мора да биде поврзан со посебен дел.", "An accessory part must be linked to a special unit.");
+                    validationText.Text = window.T("Споредниот дел мора да биде поврзан со посебен дел.", "An accessory part must be linked to a special unit.");
                     args.Cancel = true;
                     return;
                 }
-                if (b.selectedLegalKind == "accessory")
+                if (scope.selectedLegalKind == "accessory")
                 {
                     RegistryOption h;
                     // The label rule is checked only when the parent code parses and the parent
                     // exists among the units. Otherwise the accessory passes this step with no
                     // label check.
-                    if ((h = ((Selector)parentBox).SelectedItem as RegistryOption) != null && int.TryParse(h.Code, out b.selectedParentId))
+                    if ((h = parentBox.SelectedItem as RegistryOption) != null && int.TryParse(h.Code, out scope.selectedParentId))
                     {
                         BuildingUnitRecord i;
                         // An accessory's label must be built from its parent's unit number, as the
                         // message below states.
-                        if ((i = egn._registry.Units.FirstOrDefault(b.IsSelectedParent)) != null && !BuildingUnitsWindow.IsAccessoryNumber(i.UnitNumber, numberBox.Text))
+                        if ((i = window._registry.Units.FirstOrDefault(scope.IsSelectedParent)) != null && !BuildingUnitsWindow.IsAccessoryNumber(i.UnitNumber, numberBox.Text))
                         {
-                            validationText.Text = egn._localization.Format("Ознаката на споредниот дел мора да биде бројот {0} и една мала кирилична буква.", "The accessory-part label must be number {0} followed by one lowercase Cyrillic letter.", new object[]{i.UnitNumber});
+                            validationText.Text = window._localization.Format("Ознаката на споредниот дел мора да биде бројот {0} и една мала кирилична буква.", "The accessory-part label must be number {0} followed by one lowercase Cyrillic letter.", new object[]{i.UnitNumber});
                             args.Cancel = true;
                             return;
                         }
                     }
                 }
-                if (b.selectedLegalKind == "special_common" && !beneficiaryChecks.Any(BuildingUnitsWindow.lw.eaj ?? (BuildingUnitsWindow.lw.eaj = new Func<CheckBox, bool>(BuildingUnitsWindow.lw.dxj.edy))))
+                if (scope.selectedLegalKind == "special_common" && !beneficiaryChecks.Any(BuildingUnitsWindow.StatelessUnitChecks.isTickedFilter ?? (BuildingUnitsWindow.StatelessUnitChecks.isTickedFilter = new Func<CheckBox, bool>(BuildingUnitsWindow.StatelessUnitChecks.Instance.IsTicked))))
                 {
-                    validationText.Text = egn.T("Изберете најмалку еден посебен дел што го користи ограничениот заеднички дел.", "Select at least one special unit using the limited common part.");
+                    validationText.Text = window.T("Изберете најмалку еден посебен дел што го користи ограничениот заеднички дел.", "Select at least one special unit using the limited common part.");
                     args.Cancel = true;
                     return;
                 }
                 // A locked share is allowed only on a special part. The next check then requires a
                 // positive percentage and a source.
-                if (((ToggleButton)ownershipShareLockedBox).IsChecked.GetValueOrDefault() && b.selectedLegalKind != "special")
+                if (ownershipShareLockedBox.IsChecked.GetValueOrDefault() && scope.selectedLegalKind != "special")
                 {
-                    validationText.Text = egn.T("Потврден удел може да има само посебен дел.", "Only a special part can have a verified share.");
+                    validationText.Text = window.T("Потврден удел може да има само посебен дел.", "Only a special part can have a verified share.");
                     args.Cancel = true;
                     return;
                 }
                 decimal? m;
-                if (((ToggleButton)ownershipShareLockedBox).IsChecked.GetValueOrDefault() && ((m = BuildingUnitsWindow.DecimalValue(ownershipShareBox)) == null || !(m.GetValueOrDefault() > 0m) || string.IsNullOrWhiteSpace(ownershipShareSourceBox.Text)))
+                if (ownershipShareLockedBox.IsChecked.GetValueOrDefault() && ((m = BuildingUnitsWindow.DecimalValue(ownershipShareBox)) == null || !(m.GetValueOrDefault() > 0m) || string.IsNullOrWhiteSpace(ownershipShareSourceBox.Text)))
                 {
-                    validationText.Text = egn.T("За потврден удел внесете процент и документ/извор.", "Enter the percentage and document/source for a verified share.");
+                    validationText.Text = window.T("За потврден удел внесете процент и документ/извор.", "Enter the percentage and document/source for a verified share.");
                     args.Cancel = true;
                     return;
                 }
                 // The deed and classification document are required only when a garage is a
                 // special part.
-                if (c == "garage" && b.selectedLegalKind == "special" && (string.IsNullOrWhiteSpace(titleDeedBox.Text) || string.IsNullOrWhiteSpace(verificationSourceBox.Text)))
+                if (c == "garage" && scope.selectedLegalKind == "special" && (string.IsNullOrWhiteSpace(titleDeedBox.Text) || string.IsNullOrWhiteSpace(verificationSourceBox.Text)))
                 {
-                    validationText.Text = egn.T("Самостојна гаража како посебен дел бара имотен лист и документ за правната класификација.", "A standalone garage classified as a special part requires a title deed and legal-classification document.");
+                    validationText.Text = window.T("Самостојна гаража како посебен дел бара имотен лист и документ за правната класификација.", "A standalone garage classified as a special part requires a title deed and legal-classification document.");
                     args.Cancel = true;
                     return;
                 }
                 if (c is "apartment" or "business")
                 {
                     PositionValidationScope l = new PositionValidationScope();
-                    l.scope = b;
+                    l.scope = scope;
                     l.position = BuildingUnitsWindow.DecimalValue(positionBox);
                     m = l.position;
                     decimal n = 0m;
@@ -121,13 +119,13 @@ public sealed partial class BuildingUnitsWindow : Window
                     // because truncating it changes it.
                     if (!l.position.HasValue || ((m.GetValueOrDefault() <= n) & m.HasValue) || decimal.Truncate(l.position.Value) != l.position.Value)
                     {
-                        validationText.Text = egn.T("Внесете целоброен редослед од лево на катот.", "Enter a whole-number position from the left on the floor.");
+                        validationText.Text = window.T("Внесете целоброен редослед од лево на катот.", "Enter a whole-number position from the left on the floor.");
                         args.Cancel = true;
                         return;
                     }
-                    if (egn._registry.Units.Any(l.OccupiesSamePosition))
+                    if (window._registry.Units.Any(l.OccupiesSamePosition))
                     {
-                        validationText.Text = egn.T("На овој кат веќе постои елемент на истата позиција од лево.", "Another element already uses this position from the left on this floor.");
+                        validationText.Text = window.T("На овој кат веќе постои елемент на истата позиција од лево.", "Another element already uses this position from the left on this floor.");
                         args.Cancel = true;
                         return;
                     }
@@ -136,22 +134,22 @@ public sealed partial class BuildingUnitsWindow : Window
                     // trimming.
                     if (!int.TryParse(numberBox.Text.Trim(), NumberStyles.None, CultureInfo.InvariantCulture, out var p))
                     {
-                        validationText.Text = egn.T("Становите и деловните простори мора да имаат цел број за законскиот редослед.", "Apartments and business units must use a whole number for the statutory sequence.");
+                        validationText.Text = window.T("Становите и деловните простори мора да имаат цел број за законскиот редослед.", "Apartments and business units must use a whole number for the statutory sequence.");
                         args.Cancel = true;
                         return;
                     }
-                    l.selectedFloorNumber = egn._floors.FirstOrDefault(l.scope.IsSelectedFloor)?.FloorNumber;
+                    l.selectedFloorNumber = window._floors.FirstOrDefault(l.scope.IsSelectedFloor)?.FloorNumber;
                     // The gap and ordering rules run only when the selected floor resolves to a
                     // number of zero or more. Floors below zero, or no floor at all, skip both
                     // checks.
                     if (l.selectedFloorNumber.HasValue && l.selectedFloorNumber >= 0)
                     {
-                        int o = egn._registry.Units.Count(l.scope.IsNumberedUnitOnSameFloor);
+                        int o = window._registry.Units.Count(l.scope.IsNumberedUnitOnSameFloor);
                         // Positions must be filled without gaps. With 3 other numbered units on
                         // the floor, the highest position allowed is 4.
                         if ((int)l.position.Value > o + 1)
                         {
-                            validationText.Text = egn.T("Редоследот од лево не смее да прескокнува позиција.", "The left-to-right position may not contain gaps.");
+                            validationText.Text = window.T("Редоследот од лево не смее да прескокнува позиција.", "The left-to-right position may not contain gaps.");
                             args.Cancel = true;
                             return;
                         }
@@ -159,16 +157,16 @@ public sealed partial class BuildingUnitsWindow : Window
                         // have a floor, a position and a plain digit number are ranked. They are
                         // ordered by floor number, then by position from the left, so the units
                         // before and after the new one can be found in that order.
-                        List<aq<BuildingUnitRecord, int, int>> q = egn._registry.Units.Where(l.scope.IsNumberedUnitInEntrance).Select(ego ?? (ego = new Func<BuildingUnitRecord, aq<BuildingUnitRecord, int, int>>(ToNumberedUnit))).Where(BuildingUnitsWindow.lw.eak ?? (BuildingUnitsWindow.lw.eak = new Func<aq<BuildingUnitRecord, int, int>, bool>(BuildingUnitsWindow.lw.dxj.edz))).OrderBy(BuildingUnitsWindow.lw.eal ?? (BuildingUnitsWindow.lw.eal = new Func<aq<BuildingUnitRecord, int, int>, int>(BuildingUnitsWindow.lw.dxj.eea))).ThenBy(BuildingUnitsWindow.lw.eam ?? (BuildingUnitsWindow.lw.eam = new Func<aq<BuildingUnitRecord, int, int>, int?>(BuildingUnitsWindow.lw.dxj.eeb))).ToList();
-                        aq<BuildingUnitRecord, int, int> r = q.LastOrDefault(l.PrecedesPosition);
-                        aq<BuildingUnitRecord, int, int> s = q.FirstOrDefault(l.FollowsPosition);
+                        List<NumberedUnit> q = window._registry.Units.Where(l.scope.IsNumberedUnitInEntrance).Select(toNumberedUnit ?? (toNumberedUnit = new Func<BuildingUnitRecord, NumberedUnit>(ToNumberedUnit))).Where(BuildingUnitsWindow.StatelessUnitChecks.fromGroundUpFilter ?? (BuildingUnitsWindow.StatelessUnitChecks.fromGroundUpFilter = new Func<NumberedUnit, bool>(BuildingUnitsWindow.StatelessUnitChecks.Instance.IsFromGroundUp))).OrderBy(BuildingUnitsWindow.StatelessUnitChecks.floorKey ?? (BuildingUnitsWindow.StatelessUnitChecks.floorKey = new Func<NumberedUnit, int>(BuildingUnitsWindow.StatelessUnitChecks.Instance.FloorOf))).ThenBy(BuildingUnitsWindow.StatelessUnitChecks.positionKey ?? (BuildingUnitsWindow.StatelessUnitChecks.positionKey = new Func<NumberedUnit, int?>(BuildingUnitsWindow.StatelessUnitChecks.Instance.PositionOf))).ToList();
+                        NumberedUnit r = q.LastOrDefault(l.PrecedesPosition);
+                        NumberedUnit s = q.FirstOrDefault(l.FollowsPosition);
                         // The number must fall strictly between the nearest earlier unit and the
                         // nearest later unit. Example: if position 2 on floor 1 sits between unit
                         // 4 (floor 1, position 1) and unit 7 (floor 1, position 3), only 5 or 6
                         // pass.
                         if ((r != null && p <= r.Number) || (s != null && p >= s.Number))
                         {
-                            validationText.Text = egn.T("Бројот мора да се зголемува според позицијата од лево и катовите.", "The number must increase with the left-to-right position and floor sequence.");
+                            validationText.Text = window.T("Бројот мора да се зголемува според позицијата од лево и катовите.", "The number must increase with the left-to-right position and floor sequence.");
                             args.Cancel = true;
                             return;
                         }
@@ -178,17 +176,17 @@ public sealed partial class BuildingUnitsWindow : Window
                 // selection falls back to unverified, which skips this check.
                 if (BuildingUnitsWindow.SelectedCode(complianceBox, "unverified") != "unverified" && (string.IsNullOrWhiteSpace(verificationSourceBox.Text) || string.IsNullOrWhiteSpace(verifiedByBox.Text) || !verifiedTimeBox.Date.HasValue))
                 {
-                    validationText.Text = egn.T("За потврдена проверка внесете документ, проверувач и датум.", "For a verified status, enter the document, verifier and date.");
+                    validationText.Text = window.T("За потврдена проверка внесете документ, проверувач и датум.", "For a verified status, enter the document, verifier and date.");
                     args.Cancel = true;
                 }
             }
         }
-        internal aq<BuildingUnitRecord, int, int> ToNumberedUnit(BuildingUnitRecord existing)
+        internal NumberedUnit ToNumberedUnit(BuildingUnitRecord existing)
         {
             // A unit whose floor is not found gets int.MinValue as its floor number, so it sorts
             // ahead of every real floor. int.Parse is safe here only because
             // IsNumberedUnitInEntrance has already required digits-only numbers.
-            return new aq<BuildingUnitRecord, int, int>(existing, egn._floors.FirstOrDefault(floor => floor.ID == existing.FloorID)?.FloorNumber ?? int.MinValue, int.Parse(existing.UnitNumber, CultureInfo.InvariantCulture));
+            return new NumberedUnit(existing, window._floors.FirstOrDefault(floor => floor.ID == existing.FloorID)?.FloorNumber ?? int.MinValue, int.Parse(existing.UnitNumber, CultureInfo.InvariantCulture));
         }
         internal void FocusNumberBox(ContentDialog a, ContentDialogOpenedEventArgs b)
         {
@@ -225,7 +223,7 @@ public sealed partial class BuildingUnitsWindow : Window
         public int? selectedEntranceId;
         public int selectedParentId;
         public int? selectedFloorId;
-        public ml dialog;
+        public UnitEditorChecks dialog;
         public UnitValidationScope()
         {
         }
@@ -334,7 +332,7 @@ public sealed partial class BuildingUnitsWindow : Window
         /// Returns true for units on a lower floor, or on the same floor further left. With no
         /// floor number selected, nothing precedes.
         /// </summary>
-        internal bool PrecedesPosition(aq<BuildingUnitRecord, int, int> item)
+        internal bool PrecedesPosition(NumberedUnit item)
         {
             int? d = item.Floor;
             int c = selectedFloorNumber.GetValueOrDefault();
@@ -355,7 +353,7 @@ public sealed partial class BuildingUnitsWindow : Window
         /// The mirror of PrecedesPosition: returns true for units on a higher floor, or on the same
         /// floor further right.
         /// </summary>
-        internal bool FollowsPosition(aq<BuildingUnitRecord, int, int> item)
+        internal bool FollowsPosition(NumberedUnit item)
         {
             int? c0 = item.Floor;
             int c1 = selectedFloorNumber.GetValueOrDefault();
@@ -373,7 +371,7 @@ public sealed partial class BuildingUnitsWindow : Window
             return true;
         }
     }
-    private sealed partial class ms
+    private sealed partial class PartyEditorState
     {
         public BuildingUnitPartyRecord party;
         public NumberBox shareBox;
@@ -404,7 +402,7 @@ public sealed partial class BuildingUnitsWindow : Window
         public CalendarDatePicker municipalDateBox;
         public TextBox municipalReferenceBox;
         public Func<BuildingUnitPartyRecord, bool> otherOwnerFilter;
-        public ms()
+        public PartyEditorState()
         {
         }
         internal bool IsOtherActiveOwner(BuildingUnitPartyRecord candidate)
