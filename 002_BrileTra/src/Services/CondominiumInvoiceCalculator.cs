@@ -8,5 +8,5 @@ public static class CondominiumInvoiceCalculator
     /// charge reaches this amount (MKD); nothing in the project sets another value, so every
     /// non-negative charge counts.
     /// </summary>
-    public const decimal MateLateFeeThreshold = 0m;
+    public const decimal LateFeeThreshold = 0m;
 }

@@ -30,7 +30,7 @@ public sealed partial class BillingView : UserControl {
   var status=ResidentStatus(data);
   // For a "late" resident status, building-wide documents count only if their actual_charge
   // reaches the late-fee threshold.
-  return _expenseDocuments.Where(d=>d.Value<string>("document_kind")=="expense"&&IsEntranceOneOff(entrance,d)&&I(d,"entrance_id")==0&&(status!="late"||D(d,"actual_charge")>=CondominiumInvoiceCalculator.MateLateFeeThreshold));
+  return _expenseDocuments.Where(d=>d.Value<string>("document_kind")=="expense"&&IsEntranceOneOff(entrance,d)&&I(d,"entrance_id")==0&&(status!="late"||D(d,"actual_charge")>=CondominiumInvoiceCalculator.LateFeeThreshold));
  }
  /// <summary>
  /// The read is filtered on object, kind and active status, so a row that was edited or deleted

@@ -410,7 +410,7 @@ public sealed partial class BuildingWorkspaceWindow : Window
                         "\uE74D",
                         string.Empty,
                         T("Избриши го празниот краен кат", "Delete this empty outermost floor"));
-                    deleteButton.Click += async (_, _) => await RunFloorActionAsync(() => DeleteSelectedFloorAsync(floor));
+                    deleteButton.Click += async (_, _) => await RunFloorActionAsync(() => ConfirmDeleteFloorElementsAsync(floor));
                     floorActions.Children.Add(deleteButton);
                 }
 

@@ -4,13 +4,11 @@ namespace BrileTra.Views;
 
 /// <summary>
 /// Names the workspace's parts call under another name than their definitions carry
-/// (DeleteSelectedFloorAsync → ConfirmDeleteFloorElementsAsync, AddElementAsync → the embedded
-/// registry's BeginAddForFloorAsync) and its small editor-dialog helpers.
+/// (AddElementAsync → the embedded registry's BeginAddForFloorAsync) and its small editor-dialog
+/// helpers.
 /// </summary>
 public sealed partial class BuildingWorkspaceWindow
 {
-    private Task DeleteSelectedFloorAsync(BuildingFloorRecord floor) => ConfirmDeleteFloorElementsAsync(floor);
-
     /// <summary>A new element on the floor is entered through the embedded unit registry's editor.</summary>
     private async Task AddElementAsync(BuildingFloorRecord floor)
     {

@@ -20,16 +20,6 @@ using Windows.Foundation;
 using Windows.Storage;
 using Windows.Storage.Pickers;
 using WinRT.Interop;
-using Application = Microsoft.UI.Xaml.Application;
-using Button = Microsoft.UI.Xaml.Controls.Button;
-using CheckBox = Microsoft.UI.Xaml.Controls.CheckBox;
-using FontFamily = Microsoft.UI.Xaml.Media.FontFamily;
-using FontWeights = Microsoft.UI.Text.FontWeights;
-using Orientation = Microsoft.UI.Xaml.Controls.Orientation;
-using Point = Windows.Foundation.Point;
-using TabAlignment = Microsoft.UI.Xaml.TextAlignment;
-using TextBox = Microsoft.UI.Xaml.Controls.TextBox;
-using UIElement = Microsoft.UI.Xaml.UIElement;
 using Window = Microsoft.UI.Xaml.Window;
 
 namespace BrileTra.Views;

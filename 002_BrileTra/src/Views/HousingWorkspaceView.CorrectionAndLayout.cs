@@ -126,7 +126,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                     _section="ledger";BuildSection();
                     // Payouts are listed for selection only. The status text states that nothing
                     // is reversed automatically.
-                    var ledger=await _g.HousingAsync(_c,"ledger",_b.ID);
+                    var ledger=await _gateway.HousingAsync(_connection,"ledger",_building.ID);
                     if(_correctionLedgerAction is not null)_correctionLedgerAction.SelectedItem=_correctionLedgerAction.Items.OfType<ComboBoxItem>().FirstOrDefault(i=>i.Tag as string=="reverse_payout");
                     if(_correctionLedgerChoice is not null)
                     {

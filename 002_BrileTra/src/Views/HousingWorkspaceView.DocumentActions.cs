@@ -16,7 +16,7 @@ bool _wasInactive;
 /// busy. The workspace is reloaded only when a management-contract correction was opened from
 /// readiness.
 /// </summary>
-async void OnWindowActivated(object? sender,WindowActivatedEventArgs args){if(args.WindowActivationState==WindowActivationState.Deactivated){_wasInactive=true;return;}if(!_wasInactive||!IsLoaded||_busy)return;_wasInactive=false;await Run(async()=>{if(_refreshSettingsAfterCorrection){Read();RememberBilling();_workspace=await _g.HousingAsync(_c,"workspace",_b.ID);_refreshSettingsAfterCorrection=false;BuildSection();if(_section=="settings")RequestCorrectionFocus("settings");}});}
+async void OnWindowActivated(object? sender,WindowActivatedEventArgs args){if(args.WindowActivationState==WindowActivationState.Deactivated){_wasInactive=true;return;}if(!_wasInactive||!IsLoaded||_busy)return;_wasInactive=false;await Run(async()=>{if(_refreshSettingsAfterCorrection){Read();RememberBilling();_workspace=await _gateway.HousingAsync(_connection,"workspace",_building.ID);_refreshSettingsAfterCorrection=false;BuildSection();if(_section=="settings")RequestCorrectionFocus("settings");}});}
 RoutedEventHandler SectionClick(string selected)=>async(s,e)=>
 	{
 		if(_section==selected){UpdateSectionNavigation();return;}
@@ -29,7 +29,7 @@ RoutedEventHandler SectionClick(string selected)=>async(s,e)=>
 /// </summary>
 RoutedEventHandler ReadinessItemClick(string code)=>async(sender,e)=>await Run(async()=>{if(code=="settings"||code=="license"||code=="privacy"||code=="maintenance_plan"||code=="municipality"){NavigateToSection(code=="maintenance_plan"||code=="municipality"?"records":"settings");if(code=="maintenance_plan"||code=="municipality"){Read();string kind=code=="municipality"?"municipal_submission":"maintenance_plan";var row=Rows("housing_records").FirstOrDefault(x=>S(x,"kind")==kind&&S(x,"status")!="final");if(row!=null)_record=JObject.Parse(S(row,"body_json"));else NewRecord(kind);RenderRecord();}RequestCorrectionFocus(code);return;}
 		if(code=="management_contract")_refreshSettingsAfterCorrection=true;
-		await BrileTra.Services.HousingReadinessNavigation.OpenAsync(_l,_g,_c,_b.ID,code,_window);
+		await BrileTra.Services.HousingReadinessNavigation.OpenAsync(_localization,_gateway,_connection,_building.ID,code,_window);
 	});
 static bool IsSelectedContract(ComboBoxItem x,JObject settings)=>x.IsEnabled&&Convert.ToInt32(x.Tag)==I(settings,"management_contract_id");
 /// <summary>
@@ -57,7 +57,7 @@ void RemoveItemAllocation(JObject item,JObject allocation){Read();A(item,"alloca
 /// The returned document replaces the local one, and the workspace is reloaded so the section lists
 /// show the new status.
 /// </summary>
-async Task SaveDocumentStatus(string status){Read();_document["status"]=status;_document=await _g.HousingAsync(_c,"save_document",_b.ID,new JObject{["document"]=_document});DataSaved?.Invoke();_workspace=await _g.HousingAsync(_c,"workspace",_b.ID);BuildSection();_status.Text=T("Документот и распределбите се зачувани заедно.","Document and allocations saved together.");}
+async Task SaveDocumentStatus(string status){Read();_document["status"]=status;_document=await _gateway.HousingAsync(_connection,"save_document",_building.ID,new JObject{["document"]=_document});DataSaved?.Invoke();_workspace=await _gateway.HousingAsync(_connection,"workspace",_building.ID);BuildSection();_status.Text=T("Документот и распределбите се зачувани заедно.","Document and allocations saved together.");}
 /// <summary>
 /// A positive width is a fixed pixel column, and a negative width is a star weight, so -2 gives a
 /// 2* column. A width of zero falls into the star branch as 0*.

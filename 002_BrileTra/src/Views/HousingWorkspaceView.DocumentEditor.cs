@@ -49,7 +49,7 @@ public sealed partial class HousingWorkspaceView
         {
             decimal items = 0, alloc = 0;
             foreach (var item in A(_document, "items").OfType<JObject>())
-            { decimal gross = Dec(item, "quantity") * Dec(item, "unit_price"); decimal vat = Dec(item, "tax_percent") / 100M; items += S(item, "price_basis") == "net" ? gross * (1 + vat) : gross; foreach (var line in A(item, "allocations").OfType<JObject>()) alloc += Dec(line, "amount"); }
+            { decimal gross = D(item, "quantity") * D(item, "unit_price"); decimal vat = D(item, "tax_percent") / 100M; items += S(item, "price_basis") == "net" ? gross * (1 + vat) : gross; foreach (var line in A(item, "allocations").OfType<JObject>()) alloc += D(line, "amount"); }
             decimal remainder = items - alloc;
             // The remainder is shown in the default colour only when it is within half a denar of
             // zero (under 0.005). Any other difference, negative included, is shown in red.
@@ -74,20 +74,20 @@ public sealed partial class HousingWorkspaceView
             Number(stack, item, "unit_price", "Единечна цена", "Unit price", 0); Number(stack, item, "tax_percent", "ДДВ %", "VAT %", 0);
             Codes(stack, item, "price_basis", "Цената е", "Price includes", ("gross", "Со ДДВ", "VAT included"), ("net", "Без ДДВ", "VAT excluded"));
             Detail(stack, T("Распределбите може да опфатат повеќе месеци. Нераспределениот остаток останува во документот; материјал што не е потрошен не се наплатува автоматски.", "Allocations may span several months. The unallocated remainder stays on the document; unused materials are not charged automatically."));
-            // Each callback calls Read() before mutating and Render() after, so edits made in
+            // Each callback calls Read() before mutating and RenderDocument() after, so edits made in
             // other fields survive the rebuild.
             foreach (var line in A(item, "allocations").OfType<JObject>().ToList()) RenderAllocation(stack, line, () => (item["allocations"] as JArray).Remove(line));
             var lineActions = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
             // A new allocation is tied to the document id, or to 1 while the document is still
             // unsaved (id 0).
-            Button(lineActions, "Додај месечна распределба", "Add monthly allocation", () => { Read(); (item["allocations"] as JArray)?.Add(NewAllocation("regular", "ownership_share", I(_document, "id") > 0 ? I(_document, "id") : 1)); Render(); return Task.CompletedTask; });
+            Button(lineActions, "Додај месечна распределба", "Add monthly allocation", () => { Read(); (item["allocations"] as JArray)?.Add(NewAllocation("regular", "ownership_share", I(_document, "id") > 0 ? I(_document, "id") : 1)); RenderDocument(); return Task.CompletedTask; });
             // Removing the last item immediately adds a fresh "regular" one, so a document never
             // has an empty item list. Both branches of the kind check yield "regular".
-            Button(lineActions, "Отстрани ставка", "Remove item", () => { Read(); (_document["items"] as JArray).Remove(item); if ((_document["items"] as JArray).Count == 0) (_document["items"] as JArray).Add(NewItem(S(_document, "document_kind") == "housing_contributions" ? "regular" : "regular")); Render(); return Task.CompletedTask; });
+            Button(lineActions, "Отстрани ставка", "Remove item", () => { Read(); (_document["items"] as JArray).Remove(item); if ((_document["items"] as JArray).Count == 0) (_document["items"] as JArray).Add(NewItem(S(_document, "document_kind") == "housing_contributions" ? "regular" : "regular")); RenderDocument(); return Task.CompletedTask; });
             stack.Children.Add(lineActions);
         }
         var add = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
-        Button(add, "Додај ставка", "Add item", () => { Read(); (_document["items"] as JArray).Add(NewItem("regular")); Render(); return Task.CompletedTask; });
+        Button(add, "Додај ставка", "Add item", () => { Read(); (_document["items"] as JArray).Add(NewItem("regular")); RenderDocument(); return Task.CompletedTask; });
         form.Children.Add(add);
         var actions = new StackPanel { Orientation = Orientation.Horizontal, Spacing = 8 };
         foreach (var (status, mk, en) in new[] { ("draft", "Зачувај нацрт", "Save draft"), ("active", "Потврди документ", "Finalize document"), ("archived", "Архивирај", "Archive") })
@@ -96,7 +96,7 @@ public sealed partial class HousingWorkspaceView
             // 1st of its month and "to" the last day. For example, 2024-02-10..2024-02-10 becomes
             // 2024-02-01..2024-02-29. If "to" precedes "from", "from" is pulled back to "to"
             // first. An unparsable date is stored as an empty string.
-            var button = Button(actions, mk, en, async () => { Read(); foreach (var item in A(_document, "items").OfType<JObject>()) foreach (var line in A(item, "allocations").OfType<JObject>()) { DateTime? from = DateTime.TryParse(S(line, "period_from"), out var f) ? f : null; DateTime? to = DateTime.TryParse(S(line, "period_to"), out var t) ? t : null; if (to.HasValue && to.Value < from) from = to; line["period_from"] = from.HasValue ? new DateTime(from.Value.Year, from.Value.Month, 1).ToString("yyyy-MM-dd") : ""; line["period_to"] = to.HasValue ? new DateTime(to.Value.Year, to.Value.Month, DateTime.DaysInMonth(to.Value.Year, to.Value.Month)).ToString("yyyy-MM-dd") : ""; if (S(line, "fund_kind") == "reserve_spend") { line["amount"] = "0"; line["standard_item_id"] = null; line["entrance_id"] = null; line["common_part_id"] = null; line["agreement_id"] = null; line["agreement_basis"] = ""; line["allocation_method"] = "ownership_share"; } if (I(line, "entrance_id") == 0) line["entrance_id"] = null; if (I(line, "common_part_id") == 0) line["common_part_id"] = null; } _document["status"] = status; LineItemsDocuments.PrepareDocumentForPersistence(_document, _section, Session.UserId, Session.DisplayName); int id = await SaveFinanceAsync("managed_object_incoming_documents", _document); MessageShown(id > 0 ? T("Документот е зачуван. Остатокот може да се дорасподели во нов месец или да се преземе како нов документ доколку оваа распределба е погрешна.", "The document was saved. The remainder can be allocated to another month, or the whole document can be replaced if this allocation is wrong.") : id.ToString(System.Globalization.CultureInfo.InvariantCulture)); if (!_inline) GO(); });
+            var button = Button(actions, mk, en, async () => { Read(); foreach (var item in A(_document, "items").OfType<JObject>()) foreach (var line in A(item, "allocations").OfType<JObject>()) { DateTime? from = DateTime.TryParse(S(line, "period_from"), out var f) ? f : null; DateTime? to = DateTime.TryParse(S(line, "period_to"), out var t) ? t : null; if (to.HasValue && to.Value < from) from = to; line["period_from"] = from.HasValue ? new DateTime(from.Value.Year, from.Value.Month, 1).ToString("yyyy-MM-dd") : ""; line["period_to"] = to.HasValue ? new DateTime(to.Value.Year, to.Value.Month, DateTime.DaysInMonth(to.Value.Year, to.Value.Month)).ToString("yyyy-MM-dd") : ""; if (S(line, "fund_kind") == "reserve_spend") { line["amount"] = "0"; line["standard_item_id"] = null; line["entrance_id"] = null; line["common_part_id"] = null; line["agreement_id"] = null; line["agreement_basis"] = ""; line["allocation_method"] = "ownership_share"; } if (I(line, "entrance_id") == 0) line["entrance_id"] = null; if (I(line, "common_part_id") == 0) line["common_part_id"] = null; } _document["status"] = status; LineItemsDocuments.PrepareDocumentForPersistence(_document, _section, Session.UserId, Session.DisplayName); int id = await SaveFinanceAsync("managed_object_incoming_documents", _document); Message(id > 0 ? T("Документот е зачуван. Остатокот може да се дорасподели во нов месец или да се преземе како нов документ доколку оваа распределба е погрешна.", "The document was saved. The remainder can be allocated to another month, or the whole document can be replaced if this allocation is wrong.") : id.ToString(System.Globalization.CultureInfo.InvariantCulture)); if (!_inline) BuildSection(); });
             // The finalize button is registered under "confirm_document" so correction focusing
             // can locate it.
             if (status == "active") _correctionFields["confirm_document"] = button;
@@ -119,7 +119,7 @@ public sealed partial class HousingWorkspaceView
         Lookup(b, line, "agreement_id", "Потврден договор за метод/опфат", "Final agreement for method/scope", "managed_object_governance", x => S(x, "status") == "final", "id");
         Text(b, line, "agreement_clause", "Конкретна договорна клаузула", "Specific agreement clause");
         // remove is supplied by the caller; with removable false, no removal button is offered.
-        if (removable) Button(b, "Отстрани распределба", "Remove allocation", () => { Read(); remove(); Render(); return Task.CompletedTask; });
+        if (removable) Button(b, "Отстрани распределба", "Remove allocation", () => { Read(); remove(); RenderDocument(); return Task.CompletedTask; });
     }
 
     private async Task Attach(JObject target)

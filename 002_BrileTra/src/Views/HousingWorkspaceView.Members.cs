@@ -10,10 +10,9 @@ namespace BrileTra.Views;
 public sealed partial class HousingWorkspaceView
 {
     static int? IntOrNull(JToken? n, string k) => n?[k] is { Type: not JTokenType.Null } value && int.TryParse(value.ToString(), out var number) ? number : null;
-    static decimal Dec(JToken? n, string k) => D(n, k);
 
     /// <summary>The signed-in user, as recorded on saved documents.</summary>
-    (int UserId, string DisplayName) Session => (_c.User.ID, _c.User.Display_Name ?? string.Empty);
+    (int UserId, string DisplayName) Session => (_connection.User.ID, _connection.User.Display_Name ?? string.Empty);
 
     /// <summary>
     /// A new monthly allocation of a document line for the previous month, with the given fund and
@@ -32,8 +31,6 @@ public sealed partial class HousingWorkspaceView
         ["allocations"] = new JArray(NewAllocation(fundKind, "ownership_share", I(_document, "id") > 0 ? I(_document, "id") : 1))
     };
 
-    void Render() => RenderDocument();
-
     /// <summary>
     /// Saves the open document (save_document): the saved copy replaces it and the workspace is
     /// read again. Returns the document's id.
@@ -41,17 +38,13 @@ public sealed partial class HousingWorkspaceView
     async Task<int> SaveFinanceAsync(string table, JObject document)
     {
         if (table != "managed_object_incoming_documents") throw new InvalidOperationException("Unknown finance table " + table + ".");
-        _document = await _g.HousingAsync(_c, "save_document", _b.ID, new JObject { ["document"] = document });
+        _document = await _gateway.HousingAsync(_connection, "save_document", _building.ID, new JObject { ["document"] = document });
         DataSaved?.Invoke();
-        _workspace = await _g.HousingAsync(_c, "workspace", _b.ID);
+        _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID);
         return I(_document, "id");
     }
 
     void Message(string text) => _status.Text = text;
-    void MessageShown(string text) => Message(text);
-
-    /// <summary>Rebuilds the current section from the workspace just read.</summary>
-    void GO() => BuildSection();
 
     Task<ContentDialogResult> ShowAsync(ContentDialog dialog)
     {
@@ -59,16 +52,9 @@ public sealed partial class HousingWorkspaceView
         return dialog.ShowAsync().AsTask();
     }
 
-    /// <summary>Waits for a shown dialog to close.</summary>
-    static Task<ContentDialogResult> WithCursor(Windows.Foundation.IAsyncOperation<ContentDialogResult> dialog) => dialog.AsTask();
-
     /// <summary>One statement per card, coloured by its severity.</summary>
     static void Card(StackPanel panel, InfoBarSeverity severity, string text)
         => panel.Children.Add(new InfoBar { IsOpen = true, IsClosable = false, Severity = severity, Message = text });
-
-    Task ChoosePrint(List<JObject> invoices) => PrintInvoicesAsync(invoices);
-
-    Task<string?> SavePath(string extension, string name) => ChooseSaveFileAsync(name, extension);
 
     void Table(StringBuilder html, JObject report, string title, string key, params (string Key, string Mk, string En)[] columns)
         => AppendReportTable(title, key, columns, html, report);
@@ -84,20 +70,20 @@ public sealed partial class HousingWorkspaceView
     }
 
     /// <summary>The row of a new material article of the building.</summary>
-    Dictionary<string, object?> CatalogSeed(string name) => new() { ["object_id"] = _b.ID, ["name"] = name, ["unit"] = "ком.", ["status"] = "active" };
+    Dictionary<string, object?> CatalogSeed(string name) => new() { ["object_id"] = _building.ID, ["name"] = name, ["unit"] = "ком.", ["status"] = "active" };
 
     /// <summary>An observation that records where a catalogue article was made.</summary>
     Dictionary<string, object?> MaterialArticleObservationDraft(JObject catalog, string source) => new()
     {
-        ["object_id"] = _b.ID, ["entity_type"] = "material_catalog", ["entity_id"] = I(catalog, "id"),
-        ["body_json"] = new JObject { ["source"] = source, ["name"] = S(catalog, "name"), ["user_id"] = _c.User.ID }.ToString(Newtonsoft.Json.Formatting.None),
+        ["object_id"] = _building.ID, ["entity_type"] = "material_catalog", ["entity_id"] = I(catalog, "id"),
+        ["body_json"] = new JObject { ["source"] = source, ["name"] = S(catalog, "name"), ["user_id"] = _connection.User.ID }.ToString(Newtonsoft.Json.Formatting.None),
         ["created_time"] = DateTime.Now
     };
 
     /// <summary>Reads the workspace again and shows the current section.</summary>
     async Task ApplySearch()
     {
-        _workspace = await _g.HousingAsync(_c, "workspace", _b.ID);
+        _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID);
         BuildSection();
     }
 }

@@ -123,7 +123,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         {
             // The server's reply replaces _record, so id and version come back from the save. The
             // workspace is then reloaded and the editor re-rendered from the saved copy.
-            var status=s;Button(a,h,e,async()=>{Read();_record["status"]=status;_record=await _g.HousingAsync(_c,"save_record",_b.ID,new JObject{["record"]=_record});DataSaved?.Invoke();_workspace=await _g.HousingAsync(_c,"workspace",_b.ID);RenderRecord();_status.Text=T("Записот и историјата се зачувани.","Record and history saved.");});
+            var status=s;Button(a,h,e,async()=>{Read();_record["status"]=status;_record=await _gateway.HousingAsync(_connection,"save_record",_building.ID,new JObject{["record"]=_record});DataSaved?.Invoke();_workspace=await _gateway.HousingAsync(_connection,"workspace",_building.ID);RenderRecord();_status.Text=T("Записот и историјата се зачувани.","Record and history saved.");});
         }
         // An amendment is a deep copy linked to the current record through supersedes_id. Setting
         // id and version to 0 makes the next save create a new record instead of overwriting the
@@ -139,7 +139,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         // With allow_incomplete set, incomplete settings are accepted and returned with
         // configuration_status "draft" instead of being rejected. A clone is sent so the payload
         // does not share tokens with the caller's object.
-        try{Read();saved=await _g.HousingAsync(_c,"save_settings",_b.ID,new JObject{["settings"]=settings.DeepClone(),["allow_incomplete"]=true});}
+        try{Read();saved=await _gateway.HousingAsync(_connection,"save_settings",_building.ID,new JObject{["settings"]=settings.DeepClone(),["allow_incomplete"]=true});}
         catch(Exception ex){await SettingsSaveMessage(T("Зачувувањето не е потврдено","Save not confirmed"),ex.Message);return;}
         // The returned settings become the local draft before the read-back check. Entries
         // therefore survive even when verification below fails.
@@ -159,7 +159,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         _status.Text=draft?T("Зачуван нацрт — потребно е дополнување.","Draft saved — completion required."):T("Подесувањата се зачувани.","Settings saved.");
         await SettingsSaveMessage(draft?T("Нацртот е зачуван","Draft saved"):T("Подесувањата се зачувани","Settings saved"),message);
     }
-    private async Task SettingsSaveMessage(string title,string message){var d=new ContentDialog{XamlRoot=XamlRoot,Title=title,Content=new ScrollViewer{MaxWidth=680,Content=new TextBlock{Text=message,TextWrapping=TextWrapping.Wrap,IsTextSelectionEnabled=true}},CloseButtonText=T("Во ред","OK")};await WithCursor(d.ShowAsync());}
+    private async Task SettingsSaveMessage(string title,string message){var d=new ContentDialog{XamlRoot=XamlRoot,Title=title,Content=new ScrollViewer{MaxWidth=680,Content=new TextBlock{Text=message,TextWrapping=TextWrapping.Wrap,IsTextSelectionEnabled=true}},CloseButtonText=T("Во ред","OK")};await d.ShowAsync().AsTask();}
     /// <summary>
     /// The licence date counts as missing when it is absent or earlier than today. The listed
     /// numeric keys count as missing at zero or below, and every other key counts as missing when
@@ -192,7 +192,7 @@ public sealed partial class HousingWorkspaceView : UserControl
     private void OnBillingSelectionChanged(object sender, SelectionChangedEventArgs e) => ResetPreview();
     private async Task PreviewAsync()
     {
-        _preview = await _g.HousingAsync(_c, "preview", _b.ID, BillingData());
+        _preview = await _gateway.HousingAsync(_connection, "preview", _building.ID, BillingData());
         // Each preview gets its own request id, which is sent with the matching issue call.
         _requestId = Guid.NewGuid().ToString();
         RenderPreview();
@@ -209,22 +209,22 @@ public sealed partial class HousingWorkspaceView : UserControl
         // Reusing the same request id for a repeated issue lets the server report already issued
         // invoices as skipped instead of issuing them again.
         d["request_id"] = _requestId;
-        _lastSeries = await _g.HousingAsync(_c, "issue", _b.ID, d);
+        _lastSeries = await _gateway.HousingAsync(_connection, "issue", _building.ID, d);
         _status.Text = $"{T("Издадени", "Issued")}: {I(_lastSeries, "issued_count")} · {T("Веќе издадени", "Previously issued")}: {I(_lastSeries, "skipped_count")}";
         // Issue stays disabled after an issue until a new PreviewAsync finds new invoices.
         _issue.IsEnabled = false;
-        _workspace = await _g.HousingAsync(_c, "workspace", _b.ID);
+        _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID);
         // The preview is refreshed after issuing so it reflects the invoices that now exist.
-        _preview = await _g.HousingAsync(_c, "preview", _b.ID, BillingData());
+        _preview = await _gateway.HousingAsync(_connection, "preview", _building.ID, BillingData());
         RenderPreview();
     }
-    private async Task PrintStatementsAsync() => await ChoosePrint(A(await _g.HousingAsync(_c, "statements", _b.ID, BillingData()), "invoices").OfType<JObject>().ToList());
-    private async Task ExportStatementsAsync() => await ExportPdf(A(await _g.HousingAsync(_c, "statements", _b.ID, BillingData()), "invoices").OfType<JObject>().ToList());
+    private async Task PrintStatementsAsync() => await PrintInvoicesAsync(A(await _gateway.HousingAsync(_connection, "statements", _building.ID, BillingData()), "invoices").OfType<JObject>().ToList());
+    private async Task ExportStatementsAsync() => await ExportPdf(A(await _gateway.HousingAsync(_connection, "statements", _building.ID, BillingData()), "invoices").OfType<JObject>().ToList());
     /// <summary>
     /// Preflight jobs start only when readiness reports complete, and a missing is_complete flag
     /// counts as false. The selected preview is re-rendered in either case.
     /// </summary>
-    private async Task RefreshChecksAsync() => await Run(async () => { _workspace = await _g.HousingAsync(_c, "workspace", _b.ID); if ((_workspace["readiness"]["is_complete"] ?? false).Value<bool>()) { var jobs = await _g.HousingAsync(_c, "run_preflight", _b.ID); var failed = A(jobs, "started").OfType<JObject>().Any(j => S(j, "preflight_status") == "failed"); _status.Text = failed ? T("Има нови неуспешни провери.", "New failed checks were found.") : T("Системски проверки се подготвени.", "System checks are queued."); } RenderSelectedPreview(); });
+    private async Task RefreshChecksAsync() => await Run(async () => { _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID); if ((_workspace["readiness"]["is_complete"] ?? false).Value<bool>()) { var jobs = await _gateway.HousingAsync(_connection, "run_preflight", _building.ID); var failed = A(jobs, "started").OfType<JObject>().Any(j => S(j, "preflight_status") == "failed"); _status.Text = failed ? T("Има нови неуспешни провери.", "New failed checks were found.") : T("Системски проверки се подготвени.", "System checks are queued."); } RenderSelectedPreview(); });
     private void OnPreviewSelectionChanged(object sender, SelectionChangedEventArgs e) => RenderSelectedPreview();
     internal static string Html(string s) => System.Net.WebUtility.HtmlEncode(s);
 }

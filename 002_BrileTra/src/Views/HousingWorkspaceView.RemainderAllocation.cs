@@ -16,7 +16,6 @@ using Windows.Foundation;
 using Windows.Storage;
 using Windows.Storage.Pickers;
 using Windows.UI;
-using Brush = Microsoft.UI.Xaml.Media.Brush;
 
 namespace BrileTra.Views;
 
@@ -97,7 +96,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         };
         if (await confirmation.ShowAsync() != ContentDialogResult.Primary) return;
         HousingStatementPrintService.Print(invoices, Convert.ToString(printer.SelectedItem) ?? "",
-            (int)copies.Value, _c, _l);
+            (int)copies.Value, _connection, _localization);
     }
     /// <summary>Append-only allocation against the saved remainder.
     /// The original source rows, prior allocations and issued invoices stay as
@@ -170,7 +169,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         // The stored document version and the 1-based line number of the chosen source row go with
         // the request; the line is looked up by the combo box index, which matches the order of
         // sources.
-        _document = await _g.HousingAsync(_c, "append_allocation", _b.ID, new JObject
+        _document = await _gateway.HousingAsync(_connection, "append_allocation", _building.ID, new JObject
         {
             ["document_id"] = I(_document, "id"),
             ["version"] = I(_document, "version"),
@@ -179,7 +178,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         });
         // The workspace is reloaded after the append so the rebuilt section reflects the server
         // state.
-        _workspace = await _g.HousingAsync(_c, "workspace", _b.ID);
+        _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID);
         BuildSection();
         _status.Text = T("Дораспределбата е заведена со историја.", "Allocation appended with history.");
     }

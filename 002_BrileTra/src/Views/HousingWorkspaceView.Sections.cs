@@ -156,9 +156,9 @@ public sealed partial class HousingWorkspaceView
         Button(list, "Нов документ", "New document", () => { NewDocument(); RenderDocument(); return Task.CompletedTask; });
         if (_section == "material") Button(list, "Нов материјален артикл", "New material article", async () =>
         {
-            var catalog = await _g.CreateAsync(_c, "managed_object_material_catalog", CatalogSeed("House"));
-            await _g.UpsertAsync(
-                _c,
+            var catalog = await _gateway.CreateAsync(_connection, "managed_object_material_catalog", CatalogSeed("House"));
+            await _gateway.UpsertAsync(
+                _connection,
                 "managed_object_entity_observations",
                 MaterialArticleObservationDraft(catalog, "House workspace"));
             await ApplySearch();
@@ -199,7 +199,7 @@ public sealed partial class HousingWorkspaceView
         // untouched.
         var doc = (JObject)row.DeepClone(); doc["items"] = new JArray(); doc["attachments"] = new JArray();
         if (S(row, "document_kind") == "material")
-            foreach (var item in await _g.ReadRowsAsync(_c, "managed_object_incoming_document_items", $"document_id={I(row, "id")} and coalesce(archived,0)=0", "id"))
+            foreach (var item in await _gateway.ReadRowsAsync(_connection, "managed_object_incoming_document_items", $"document_id={I(row, "id")} and coalesce(archived,0)=0", "id"))
             {
                 var material = (JObject)item.DeepClone();
                 // Item prices read from the item table are treated as gross, with allocations

@@ -15,12 +15,12 @@ public sealed partial class HousingWorkspaceView:UserControl{
 /// An unsaved draft wins over the stored row, and the stored row wins over the defaults. Keeping
 /// the result in _settingsDraft lets section rebuilds preserve edits.
 /// </summary>
-void BuildSettings(){var e=ScrollEditor();var raw=Rows("housing_settings").FirstOrDefault();JObject s=_settingsDraft??(raw==null?new JObject{["construction_year"]=_b.Construction_Year.GetValueOrDefault(),
+void BuildSettings(){var e=ScrollEditor();var raw=Rows("housing_settings").FirstOrDefault();JObject s=_settingsDraft??(raw==null?new JObject{["construction_year"]=_building.Construction_Year.GetValueOrDefault(),
 ["construction_kind"]="reinforced",["reconstruction_kind"]="none",["reserve_rate"]=0,["retention_years"]=10,["data_basis"]="Закон за домување, член 19; сметководствена евиденција",["recurring"]=new JArray()}:JObject.Parse(S(raw,"body_json")));_settingsDraft=s;
 Heading(e,"Законска пресметка и договорна основа","Statutory calculation and agreement grounds");
 // Issuer fields are filled only when absent, from the company record with the short name and
 // address as fallback. Saved values are never overwritten.
-if(s["issuer_name"]==null){s["issuer_name"]=_c.Company?.Whole_Name??_c.Short_Name;s["issuer_address"]=_c.Company?.Address??_c.Address;s["issuer_tax_number"]=_c.Company?.Tax_Number??"";}
+if(s["issuer_name"]==null){s["issuer_name"]=_connection.Company?.Whole_Name??_connection.Short_Name;s["issuer_address"]=_connection.Company?.Address??_connection.Address;s["issuer_tax_number"]=_connection.Company?.Tax_Number??"";}
 Text(e,s,"issuer_name","Назив на издавач","Issuer name");Text(e,s,"issuer_address","Адреса на издавач","Issuer address");Text(e,s,"issuer_tax_number","Даночен број на издавач","Issuer tax number");
 Number(e,s,"payment_due_days","Договорен рок за плаќање (денови)","Contractual payment term (days)",0);Text(e,s,"payment_due_clause","Точна договорна клаузула за рокот","Exact agreement clause for payment term");
 Number(e,s,"construction_year","Година на изградба/употреба","Construction/occupancy year",0);
@@ -68,25 +68,25 @@ void BuildBilling(){
  _year.ValueChanged+=(_,_)=>RememberBilling();_month.ValueChanged+=(_,_)=>RememberBilling();_entrance.SelectionChanged+=(_,_)=>RememberBilling();
  // Each preview gets a fresh request ID. Issuing is enabled only when the preview reports at least
  // one invoice not yet issued.
- Button(panel,"Пресметај и прегледај","Calculate and review",async()=>{_preview=await _g.HousingAsync(_c,"preview",_b.ID,BillingData());_requestId=Guid.NewGuid().ToString();RenderPreview();_issue.IsEnabled=I(_preview,"new_count")>0;});
+ Button(panel,"Пресметај и прегледај","Calculate and review",async()=>{_preview=await _gateway.HousingAsync(_connection,"preview",_building.ID,BillingData());_requestId=Guid.NewGuid().ToString();RenderPreview();_issue.IsEnabled=I(_preview,"new_count")>0;});
  // The preview hash and the request ID both come from the last preview, so retrying after an
  // uncertain network result sends the same ID. Pressing preview again makes a new ID and a new
  // hash.
- _issue=Button(panel,"Издај ги преостанатите фактури","Issue remaining invoices",async()=>{if(_preview==null)return;var data=BillingData();data["preview_hash"]=S(_preview,"preview_hash");data["request_id"]=_requestId;_lastSeries=await _g.HousingAsync(_c,"issue",_b.ID,data);
+ _issue=Button(panel,"Издај ги преостанатите фактури","Issue remaining invoices",async()=>{if(_preview==null)return;var data=BillingData();data["preview_hash"]=S(_preview,"preview_hash");data["request_id"]=_requestId;_lastSeries=await _gateway.HousingAsync(_connection,"issue",_building.ID,data);
    _status.Text=$"{T("Издадени","Issued")}: {I(_lastSeries,"issued_count")} · {T("Веќе издадени","Previously issued")}: {I(_lastSeries,"skipped_count")}";_issue.IsEnabled=false;
    // After issuing, the workspace and preview are reloaded so the list marks the new invoices as
    // issued.
-   _workspace=await _g.HousingAsync(_c,"workspace",_b.ID);_preview=await _g.HousingAsync(_c,"preview",_b.ID,BillingData());RenderPreview();});
+   _workspace=await _gateway.HousingAsync(_connection,"workspace",_building.ID);_preview=await _gateway.HousingAsync(_connection,"preview",_building.ID,BillingData());RenderPreview();});
  _issue.IsEnabled=false;
  // Printing and PDF export fetch the statements again for the current period and entrance, not
  // from the preview.
- Button(panel,"Печати серија","Print series",async()=>{var x=await _g.HousingAsync(_c,"statements",_b.ID,BillingData());await ChoosePrint(A(x,"invoices").OfType<JObject>().ToList());});
- Button(panel,"Извези серија PDF","Export series PDF",async()=>{var x=await _g.HousingAsync(_c,"statements",_b.ID,BillingData());await ExportPdf(A(x,"invoices").OfType<JObject>().ToList());});
+ Button(panel,"Печати серија","Print series",async()=>{var x=await _gateway.HousingAsync(_connection,"statements",_building.ID,BillingData());await PrintInvoicesAsync(A(x,"invoices").OfType<JObject>().ToList());});
+ Button(panel,"Извези серија PDF","Export series PDF",async()=>{var x=await _gateway.HousingAsync(_connection,"statements",_building.ID,BillingData());await ExportPdf(A(x,"invoices").OfType<JObject>().ToList());});
  // The list index maps directly into the preview's "invoices" array because RenderPreview adds
  // rows in the same order. An existing_uid of zero or less means that unit has no issued invoice
  // to cancel.
  Button(panel,"Сторнирај избрана фактура","Cancel selected invoice",async()=>{if(_list.SelectedIndex<0||_preview==null)return;var selected=A(_preview,"invoices")[_list.SelectedIndex];if(I(selected,"existing_uid")<=0){_status.Text=T("Избраната фактура уште не е издадена.","The selected invoice has not been issued yet.");return;}
-   var reason=new TextBox{MinWidth=360,Header=T("Причина за сторно","Cancellation reason")};ContentDialog dialog=new(){Title=T("Сторно на фактура","Cancel invoice"),CloseButtonText=T("Одкажи","Cancel"),PrimaryButtonText=T("Сторнирај","Cancel invoice"),DefaultButton=ContentDialogButton.Close,DataContext=_l,Content=reason};
+   var reason=new TextBox{MinWidth=360,Header=T("Причина за сторно","Cancellation reason")};ContentDialog dialog=new(){Title=T("Сторно на фактура","Cancel invoice"),CloseButtonText=T("Одкажи","Cancel"),PrimaryButtonText=T("Сторнирај","Cancel invoice"),DefaultButton=ContentDialogButton.Close,DataContext=_localization,Content=reason};
    // The primary button stays disabled until the reason has non-whitespace text. It is
    // re-evaluated on every keystroke and once at start.
    void Refresh()=>dialog.IsPrimaryButtonEnabled=!string.IsNullOrWhiteSpace(reason.Text);reason.TextChanged+=(_,_)=>Refresh();Refresh();
@@ -97,7 +97,7 @@ void BuildBilling(){
    var data=BillingData();data["uid"]=I(selected,"existing_uid");data["reason"]=reason.Text.Trim();data["request_id"]=Guid.NewGuid().ToString();
    // After cancelling, the workspace and preview are reloaded so the list shows the invoice's new
    // state.
-   data["preview_hash"]=S(_preview,"preview_hash");_lastSeries=await _g.HousingAsync(_c,"cancel",_b.ID,data);_status.Text=$"{T("Сторно","Cancellation")}: {I(_lastSeries,"number")} · {T("Оригинал","Original")}: {I(_lastSeries,"original_uid")}";_workspace=await _g.HousingAsync(_c,"workspace",_b.ID);_preview=await _g.HousingAsync(_c,"preview",_b.ID,BillingData());RenderPreview();});
+   data["preview_hash"]=S(_preview,"preview_hash");_lastSeries=await _gateway.HousingAsync(_connection,"cancel",_building.ID,data);_status.Text=$"{T("Сторно","Cancellation")}: {I(_lastSeries,"number")} · {T("Оригинал","Original")}: {I(_lastSeries,"original_uid")}";_workspace=await _gateway.HousingAsync(_connection,"workspace",_building.ID);_preview=await _gateway.HousingAsync(_connection,"preview",_building.ID,BillingData());RenderPreview();});
  Detail(panel,T("Прегледот покажува една фактура по посебен дел. Веќе издадените се прескокнуваат. По неизвесен мрежен исход повторете со истиот преглед и идентификатор; не создавајте нова серија пред освежување.","The review shows one invoice per special unit. Existing invoices are skipped. After an ambiguous network result retry the same reviewed request ID; refresh before creating another series."));
  _list=new ListView{MaxHeight=340};panel.Children.Add(_list);_list.SelectionChanged+=(_,_)=>RenderSelectedPreview();ScrollEditor();
  if(_preview!=null){RenderPreview();_issue.IsEnabled=I(_preview,"new_count")>0;}
@@ -131,10 +131,10 @@ Heading(_editor,"Преглед на месечна пресметка","Monthly
 async Task ExportPdf(IReadOnlyList<JObject> invoices)
 {if(invoices.Count==0)throw new InvalidOperationException(T("Нема издадени фактури.","No issued invoices."));
 // A null path means the user cancelled the save dialog, so nothing is printed.
-string path=await SavePath("pdf",$"VelriMex-{_b.ID}-{DateTime.Today:yyyyMMdd}");if(path==null)return;
+string path=await ChooseSaveFileAsync($"VelriMex-{_building.ID}-{DateTime.Today:yyyyMMdd}","pdf");if(path==null)return;
 // The PDF is produced by sending one copy to the system PDF printer with the chosen path as
 // output.
-HousingStatementPrintService.Print(invoices,PdfOutput.PrinterName,1,_c,_l,path);_status.Text=T("PDF е испратен до системскиот PDF печатач: ","PDF sent to the system PDF printer: ")+path;}
+HousingStatementPrintService.Print(invoices,PdfOutput.PrinterName,1,_connection,_localization,path);_status.Text=T("PDF е испратен до системскиот PDF печатач: ","PDF sent to the system PDF printer: ")+path;}
 
 /// <summary>
 /// The report range defaults to January 1 of the current year through today.
@@ -143,8 +143,8 @@ void BuildReports(){var e=ScrollEditor();Heading(e,"Финансиски изв�
  DateBox(e,data,"from","Од","From");DateBox(e,data,"to","До / пресечен датум","To / cutoff date");
  Detail(e,T("Извозот ги содржи задолжувањата, уплатите, исплатите, влезните документи, структурата, договорите, плановите и ревизорската трага. Изберете месец, година или целиот договорен период за месечен, годишен или завршен извештај. Доставувањето и приемот се заведуваат одделно со реален доказ.","The export includes charges, receipts, payouts, incoming documents, structure, contracts, plans and audit history. Select a month, year or complete management term for a monthly, annual or final report. Actual delivery and receipt evidence is recorded separately."));
  // Read() copies the edited dates into data before the report request.
- Button(e,"Извези проверлив HTML извештај","Export inspectable HTML report",async()=>{Read();var report=await _g.HousingAsync(_c,"report",_b.ID,data);var path=await SavePath("html",$"VelriMex-report-{_b.ID}-{DateTime.Today:yyyyMMdd}");if(path==null)return;
+ Button(e,"Извези проверлив HTML извештај","Export inspectable HTML report",async()=>{Read();var report=await _gateway.HousingAsync(_connection,"report",_building.ID,data);var path=await ChooseSaveFileAsync($"VelriMex-report-{_building.ID}-{DateTime.Today:yyyyMMdd}","html");if(path==null)return;
    await File.WriteAllTextAsync(path,ReportHtml(report),System.Text.Encoding.UTF8,default);_status.Text=path;});
- Button(e,"Извези податоци за евиденција","Export record data",async()=>{Read();var report=await _g.HousingAsync(_c,"report",_b.ID,data);var path=await SavePath("json",$"VelriMex-register-{_b.ID}-{DateTime.Today:yyyyMMdd}");if(path==null)return;
+ Button(e,"Извези податоци за евиденција","Export record data",async()=>{Read();var report=await _gateway.HousingAsync(_connection,"report",_building.ID,data);var path=await ChooseSaveFileAsync($"VelriMex-register-{_building.ID}-{DateTime.Today:yyyyMMdd}","json");if(path==null)return;
    await File.WriteAllTextAsync(path,report.ToString(),System.Text.Encoding.UTF8,default);_status.Text=path;});}
 }

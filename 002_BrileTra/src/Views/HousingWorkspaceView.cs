@@ -8,7 +8,7 @@ public sealed partial class HousingWorkspaceView : UserControl
     bool _refreshSettingsAfterCorrection;
     string? _correctionCode;
     bool _workspaceLoaded;
-    readonly LocalizationService _l; readonly RootGateway _g; readonly User_Connection _c; readonly Managed_Object _b; readonly Window _window; readonly int? _resident; readonly bool _inline;
+    readonly LocalizationService _localization; readonly RootGateway _gateway; readonly User_Connection _connection; readonly Managed_Object _building; readonly Window _window; readonly int? _resident; readonly bool _inline;
     JObject _workspace = new(); JObject _document = new(); JObject? _settingsDraft; JObject? _billingDraft; bool _relocalizePending;
     JObject? _preview; JObject? _lastSeries; string _section; string _requestId = Guid.NewGuid().ToString();
     readonly Grid _root = new(); readonly StackPanel _toolbar = new() { Orientation = Orientation.Horizontal, Spacing = 8 };
@@ -49,7 +49,7 @@ public sealed partial class HousingWorkspaceView : UserControl
             // changes made in another window are visible. Any failure is swallowed so the blocker
             // list still refreshes. The continuation posts back through DispatcherQueue because
             // the UI elements can only be touched on their own thread.
-            if (wasInactive && !inactive && Visibility == Visibility.Visible) _ = Task.Run(async () => { try { await _g.EnsureGovernanceAsync(_c); } catch { } }).ContinueWith(_ => DispatcherQueue.TryEnqueue(async () => { await RefreshBlockersAsync(); QueueCorrectionFocus(); }));
+            if (wasInactive && !inactive && Visibility == Visibility.Visible) _ = Task.Run(async () => { try { await _gateway.EnsureGovernanceAsync(_connection); } catch { } }).ContinueWith(_ => DispatcherQueue.TryEnqueue(async () => { await RefreshBlockersAsync(); QueueCorrectionFocus(); }));
             wasInactive = inactive;
         };
         Grid.SetColumn(border, 1); Grid.SetRowSpan(border, 4); _root.Children.Add(border);
@@ -61,7 +61,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         Heading(_blockers, "Пречки за фактурирање", "Billing blockers");
         try
         {
-            var x = await _g.HousingAsync(_c, "readiness", _b.ID);
+            var x = await _gateway.HousingAsync(_connection, "readiness", _building.ID);
             // Only checks marked as billing requirements and not explicitly ready count as
             // blockers; a missing "ready" value counts as not ready.
             var rows = A(x, "checks").OfType<JObject>().Where(row => row.Value<bool?>("billing_requirement") == true && row.Value<bool?>("ready") != true).ToList();
@@ -69,13 +69,13 @@ public sealed partial class HousingWorkspaceView : UserControl
             foreach (var row in rows)
             {
                 string? code = S(row, "code");
-                var button = new Button { HorizontalAlignment = HorizontalAlignment.Stretch, HorizontalContentAlignment = HorizontalAlignment.Left, Padding = new(12), Content = new TextBlock { Text = "• " + HousingReadinessNavigation.Label(row, _l), TextWrapping = TextWrapping.Wrap } };
+                var button = new Button { HorizontalAlignment = HorizontalAlignment.Stretch, HorizontalContentAlignment = HorizontalAlignment.Left, Padding = new(12), Content = new TextBlock { Text = "• " + HousingReadinessNavigation.Label(row, _localization), TextWrapping = TextWrapping.Wrap } };
                 button.Click += async (_, _) =>
                 {
                     // When navigation yields a detailed target, the section is switched and the
                     // workspace reloaded before focusing; the unit registry and fund-account codes
                     // open their own windows; otherwise focus falls back to the code.
-                    if (await HousingReadinessNavigation.OpenAsync(code, _c, _g, _l) is { } target)
+                    if (await HousingReadinessNavigation.OpenAsync(code, _connection, _gateway, _localization) is { } target)
                     {
                         _detailedCorrection = target;
                         _section = target.Section;
@@ -83,7 +83,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                         QueueDetailedCorrection();
                     }
                     else if (code is "units" or "shares" or "owners" or "invoice_holders" or "holders" or "bank_accounts")
-                        await Run(() => HousingReadinessNavigation.OpenAsync(_l, _g, _c, _b.ID, code, _window));
+                        await Run(() => HousingReadinessNavigation.OpenAsync(_localization, _gateway, _connection, _building.ID, code, _window));
                     else RequestCorrectionFocus(code);
                 };
                 _blockers.Children.Add(button);
@@ -159,9 +159,9 @@ public sealed partial class HousingWorkspaceView : UserControl
     }
 
     internal event Action? DataSaved;
-    public HousingWorkspaceView(LocalizationService l, RootGateway g, User_Connection c, Managed_Object b, Window window, string section = "billing", int? residentId = null, bool inline = false)
+    public HousingWorkspaceView(LocalizationService localization, RootGateway gateway, User_Connection connection, Managed_Object building, Window window, string section = "billing", int? residentId = null, bool inline = false)
     {
-        _l = l; _g = g; _c = c; _b = b; _window = window; _section = section; _resident = residentId; _inline = inline;
+        _localization = localization; _gateway = gateway; _connection = connection; _building = building; _window = window; _section = section; _resident = residentId; _inline = inline;
         // The second column and the blocker panel exist only in the non-inline layout.
         _root.Padding = new(18); _root.RowSpacing = 12; _root.ColumnSpacing = 16; _root.ColumnDefinitions.Add(new ColumnDefinition()); if (!_inline) { _root.ColumnDefinitions.Add(new ColumnDefinition { Width = new(310) }); InitializeBlockers(); }
         for (int i = 0; i < 3; i++) _root.RowDefinitions.Add(new RowDefinition { Height = GridLength.Auto });
@@ -176,7 +176,7 @@ public sealed partial class HousingWorkspaceView : UserControl
         Loaded += async (_, _) => await Run(Load);
         Relocalize();
     }
-    string T(string mk, string en) => _l.Translate(mk, en);
+    string T(string mk, string en) => _localization.Translate(mk, en);
     static int I(JToken? n, string k) => n?.Value<int?>(k) ?? 0; static decimal D(JToken? n, string k) => n?.Value<decimal?>(k) ?? 0M;
     static string S(JToken? n, string k) => n?.Value<string>(k) ?? ""; static JArray A(JToken? n, string k) => n?[k] as JArray ?? new();
     static DateTime? Dt(JToken? n, string k) => n?[k] is JValue { Value: "" } ? null : n?.Value<DateTime?>(k);
@@ -218,7 +218,7 @@ public sealed partial class HousingWorkspaceView : UserControl
     {
         // The settings draft is discarded so the next section build reads fresh settings from the
         // reloaded workspace.
-        await _g.EnsureGovernanceAsync(_c); _workspace = await _g.HousingAsync(_c, "workspace", _b.ID); _settingsDraft = null;
+        await _gateway.EnsureGovernanceAsync(_connection); _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID); _settingsDraft = null;
         // The open document and record are re-read by id from the new workspace. If one has
         // disappeared, the previous in-memory copy is kept.
         if (I(_document, "id") > 0)

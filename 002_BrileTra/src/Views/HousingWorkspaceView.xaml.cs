@@ -63,20 +63,20 @@ namespace BrileTra.Views
             // agreement becomes selectable without rebuilding the panel.
             async System.Threading.Tasks.Task refreshAgreements()
             {
-                var data = await _g.HousingAsync(_c, "building_update", _b.ID);
+                var data = await _gateway.HousingAsync(_connection, "building_update", _building.ID);
                 SetCodeOptions((Microsoft.UI.Xaml.Controls.ComboBox)fields["management_contract_id"], A(data, "agreement_choices"), true);
             }
             // Appends an agreement-entry form to the same panel, prefilled as a new management
             // contract, version 1.
             async System.Threading.Tasks.Task addAgreement()
             {
-                var data = await _g.HousingAsync(_c, "building_update", _b.ID);
+                var data = await _gateway.HousingAsync(_connection, "building_update", _building.ID);
                 // valid_from defaults to the first day of the current month. For example, on the
                 // 17th of a month it is the 1st of that month.
                 var today = DateTime.Today;
                 var edit = new Newtonsoft.Json.Linq.JObject
                 {
-                    ["managed_object_id"] = _b.ID, ["id"] = 0, ["contract_kind"] = "management",
+                    ["managed_object_id"] = _building.ID, ["id"] = 0, ["contract_kind"] = "management",
                     ["version"] = 1, ["valid_from"] = new DateTime(today.Year, today.Month, 1)
                 };
                 Codes(panel, edit, "contract_kind", "Врста", "Kind", new[] { ("management", "Договор за управување", "Management agreement") });
@@ -97,7 +97,7 @@ namespace BrileTra.Views
                     // default for valid_from.
                     if (edit.Value<string>("management_start") != null)
                         edit["valid_from"] = Dt(edit, "management_start");
-                    await _g.HousingAsync(_c, "contract_save", _b.ID, edit);
+                    await _gateway.HousingAsync(_connection, "contract_save", _building.ID, edit);
                     // The choices are refreshed before the full reload so the combo box already
                     // lists the saved contract.
                     await refreshAgreements();
@@ -187,7 +187,7 @@ namespace BrileTra.Views
             Button(panel, "Превчитај уплати и исплати", "Load receipts and payouts", async () =>
             {
                 // The list is cleared first so repeated loads do not duplicate entries.
-                var ledger = await _g.HousingAsync(_c, "ledger", _b.ID); ledgerChoice.Items.Clear();
+                var ledger = await _gateway.HousingAsync(_connection, "ledger", _building.ID); ledgerChoice.Items.Clear();
                 // Payments are listed before payouts, and archived records are excluded. Each tag
                 // pairs the list name with the record id, so a reversal can check its kind.
                 foreach (var kind in new[] { "payments", "payouts" })
@@ -212,7 +212,7 @@ namespace BrileTra.Views
                     // other fields.
                     data["id"] = target.Item2;
                 }
-                await _g.HousingAsync(_c, command, _b.ID, data);
+                await _gateway.HousingAsync(_connection, command, _building.ID, data);
                 DataSaved?.Invoke();
                 // A new id is issued only after the save has gone through, so the next transaction
                 // is not taken for a repeat of this one.

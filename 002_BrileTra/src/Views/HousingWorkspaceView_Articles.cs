@@ -25,6 +25,6 @@ public sealed partial class HousingWorkspaceView
         if (string.IsNullOrWhiteSpace(name.Text) || string.IsNullOrWhiteSpace(unit.Text)) throw new InvalidOperationException(T("Внесете назив и единица мерка.", "Enter name and unit."));
         // Read runs before the insert, and the workspace is reloaded afterwards so the rendered
         // document includes the new article.
-        Read(); await _g.InsertAsync(_c, "managed_object_articles", new Dictionary<string, object?> { ["object_id"] = _b.ID, ["name"] = name.Text.Trim(), ["code"] = code.Text.Trim(), ["unit"] = unit.Text.Trim(), ["status"] = "active", ["created_user_id"] = _c.User.ID, ["created_time"] = DateTime.Now }); _workspace = await _g.HousingAsync(_c, "workspace", _b.ID); RenderDocument();
+        Read(); await _gateway.InsertAsync(_connection, "managed_object_articles", new Dictionary<string, object?> { ["object_id"] = _building.ID, ["name"] = name.Text.Trim(), ["code"] = code.Text.Trim(), ["unit"] = unit.Text.Trim(), ["status"] = "active", ["created_user_id"] = _connection.User.ID, ["created_time"] = DateTime.Now }); _workspace = await _gateway.HousingAsync(_connection, "workspace", _building.ID); RenderDocument();
     }
 }

@@ -16,12 +16,12 @@ public sealed partial class HousingWorkspaceView
     /// </summary>
     private async Task LoadReadinessAsync(StackPanel results)
     {
-        var r = await _g.HousingAsync(_c, "readiness", _b.ID);
+        var r = await _gateway.HousingAsync(_connection, "readiness", _building.ID);
         results.Children.Clear();
         Detail(results, T("За дополнување со реални податоци/докази: ", "Missing actual data/evidence: ") + I(r, "missing_count"));
         foreach (var x in A(r, "checks").OfType<JObject>())
         {
-            var label = HousingReadinessNavigation.Label(x, _l);
+            var label = HousingReadinessNavigation.Label(x, _localization);
             // Ready checks are plain text; only missing ones become links that open the place
             // where that gap can be filled.
             if (x.Value<bool>("ready"))
@@ -36,7 +36,7 @@ public sealed partial class HousingWorkspaceView
                     HorizontalAlignment = HorizontalAlignment.Stretch,
                     HorizontalContentAlignment = HorizontalAlignment.Left
                 };
-                l.Click += async (_, __) => await Run(() => HousingReadinessNavigation.OpenAsync(_l, _g, _c, _b.ID, code, _window));
+                l.Click += async (_, __) => await Run(() => HousingReadinessNavigation.OpenAsync(_localization, _gateway, _connection, _building.ID, code, _window));
                 results.Children.Add(l);
                 Detail(results, S(x, "legal_basis"));
             }

@@ -9,7 +9,7 @@ using Microsoft.UI.Xaml.Media;
 using Windows.Foundation;
 using Windows.UI;
 using BrileTra.Services;
-using MathObject = root.Managed_Object;
+using root;
 
 namespace BrileTra.Views;
 
@@ -119,7 +119,7 @@ public sealed partial class VelriMexModuleView : UserControl
         // The status line shows how many metric cards were built.
         SetStatus(F("Записи: {0}", "Records: {0}", metrics.Length));
     }
-    private void ShowBuildingCards(IReadOnlyList<MathObject> buildings)
+    private void ShowBuildingCards(IReadOnlyList<Managed_Object> buildings)
     {
         // _records is switched to the building list so it matches the cards now displayed.
         _records = buildings.Cast<object>().ToList();

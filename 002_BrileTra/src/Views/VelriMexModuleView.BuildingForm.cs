@@ -32,7 +32,7 @@ public sealed partial class VelriMexModuleView : UserControl
         try { catalog = await gateway.LoadCountryCatalogAsync(connection.User, localization.ServerLanguageCode); }
         catch (Exception catalogException)
         {
-            await reportStatus(Tf("Државите и градовите не се вчитаа: {0}", "Countries and cities could not be loaded: {0}", catalogException.Message), true);
+            await reportStatus(F("Државите и градовите не се вчитаа: {0}", "Countries and cities could not be loaded: {0}", catalogException.Message), true);
             return null;
         }
         // A null country or city list is treated as empty. Countries are sorted by Sort_Order,

@@ -219,7 +219,7 @@ namespace BrileTra.Views
             };
             dialog = new ContentDialog
             {
-                XamlRoot = ((UIElement)this).XamlRoot,
+                XamlRoot = XamlRoot,
                 Title = T("Додај нов објект", "Add new object"),
                 Content = addObjectContent,
                 PrimaryButtonText = T("Зачувај", "Save"),
@@ -317,7 +317,7 @@ namespace BrileTra.Views
             }
             dialog = new ContentDialog
             {
-                XamlRoot = ((UIElement)this).XamlRoot,
+                XamlRoot = XamlRoot,
                 Title = title,
                 Content = content,
                 PrimaryButtonText = T("Зачувај", "Save"),
@@ -494,7 +494,7 @@ namespace BrileTra.Views
             paymentAmount.ValueChanged += (_, _) => UpdateButton();
             dialog = new ContentDialog
             {
-                XamlRoot = ((UIElement)this).XamlRoot,
+                XamlRoot = XamlRoot,
                 Title = T("Статус за преноси во двоен запис", "Double-entry posting status"),
                 FullSizeDesired = false,
                 PrimaryButtonText = T("Додај извод", "Add statement"),
@@ -672,7 +672,7 @@ namespace BrileTra.Views
             bankAccounts.Click += (_, _) => OpenBuildingBankAccountsWindow(building);
             ContentDialog dialog = new()
             {
-                XamlRoot = ((UIElement)this).XamlRoot,
+                XamlRoot = XamlRoot,
                 Title = name,
                 CloseButtonText = T("Затвори", "Close"),
                 Content = new StackPanel

@@ -18,15 +18,8 @@ using Windows.Storage;
 using Windows.Storage.Pickers;
 using WinRT.Interop;
 using BrileTra.Infrastructure;
-using Button = Microsoft.UI.Xaml.Controls.Button;
 using Grid = Microsoft.UI.Xaml.Controls.Grid;
-using IOPath = System.IO.Path;
-using Orientation = Microsoft.UI.Xaml.Controls.Orientation;
-using ProgressBar = Microsoft.UI.Xaml.Controls.ProgressBar;
-using ResultTextBox = Microsoft.UI.Xaml.Controls.TextBox;
-using SearchTextBox = Microsoft.UI.Xaml.Controls.TextBox;
 
-using PrintPgOrient = root.PrintPage_Orientation;
 namespace BrileTra.Views;
 
 public sealed partial class VelriMexModuleView : UserControl

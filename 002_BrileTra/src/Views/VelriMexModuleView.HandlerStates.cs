@@ -347,7 +347,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             if (selectedCountry is null) return;
             foreach (var candidate in cities
                 .Where(item => item.ID_Country == selectedCountry.ID)
-                .OrderBy(InputHandlers.gub.gzv)
+                .OrderBy(item => item.Sort_Order)
                 .ThenBy(context.cityNameSelector ??= context.CityName))
             {
                 city.Items.Add(new Microsoft.UI.Xaml.Controls.ComboBoxItem
@@ -368,7 +368,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
         /// </summary>
         internal void OnCountryChanged(object _, Microsoft.UI.Xaml.Controls.SelectionChangedEventArgs __) => FillCities((country.SelectedItem as Microsoft.UI.Xaml.Controls.ComboBoxItem)?.Tag as Root_Country);
         /// <summary>
-        /// Checks fields in order and stops at the first failure, reporting it through hen with the
+        /// Checks fields in order and stops at the first failure, reporting it through ShowValidationError with the
         /// offending control. validatedValues stays null unless every check passes.
         /// </summary>
         internal bool Validate()
@@ -380,7 +380,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             {
                 if (string.IsNullOrWhiteSpace(field.Text))
                 {
-                    hen(context.Format("Внесете: {0}.", "Enter: {0}.", field.Header), field);
+                    ShowValidationError(context.Format("Внесете: {0}.", "Enter: {0}.", field.Header), field);
                     return false;
                 }
             }
@@ -391,7 +391,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             {
                 // Points the message at the country box when it is missing, otherwise at the city
                 // box.
-                hen(context.Translate("Изберете држава и град.", "Select a country and city."),
+                ShowValidationError(context.Translate("Изберете држава и град.", "Select a country and city."),
                     selectedCountry is null ? country : city);
                 return false;
             }
@@ -401,7 +401,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             if (!int.TryParse(floors.Text, NumberStyles.None, CultureInfo.InvariantCulture, out var floorValue) ||
                 floorValue <= 0 || floorValue > 200)
             {
-                hen(context.Translate("Катови мора да биде цел број од 1 до 200.", "Floors must be a whole number from 1 to 200."), floors);
+                ShowValidationError(context.Translate("Катови мора да биде цел број од 1 до 200.", "Floors must be a whole number from 1 to 200."), floors);
                 return false;
             }
 
@@ -410,7 +410,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             if (!int.TryParse(constructionYear.Text, NumberStyles.None, CultureInfo.InvariantCulture, out var yearValue) ||
                 yearValue < 1000 || yearValue > DateTime.Now.Year)
             {
-                hen(context.Format("Година на градба мора да биде цел број од 1000 до {0}.", "Construction year must be a whole number from 1000 to {0}.", DateTime.Now.Year), constructionYear);
+                ShowValidationError(context.Format("Година на градба мора да биде цел број од 1000 до {0}.", "Construction year must be a whole number from 1000 to {0}.", DateTime.Now.Year), constructionYear);
                 return false;
             }
 
@@ -419,7 +419,7 @@ public sealed partial class VelriMexModuleView : Microsoft.UI.Xaml.Controls.User
             // gets stored.
             if (!string.IsNullOrWhiteSpace(normalizedEmail) && !Main_Modul.IsValidEmail(normalizedEmail))
             {
-                hen(context.localization.Text("InvalidEmail"), email);
+                ShowValidationError(context.localization.Text("InvalidEmail"), email);
                 return false;
             }
 

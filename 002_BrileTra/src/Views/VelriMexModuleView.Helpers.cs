@@ -27,9 +27,6 @@ public sealed partial class VelriMexModuleView
         => new VelriMexModuleView(localization, connection, string.Empty)
             .ShowBuildingDialogAsync(gateway, xamlRoot!, connection, localization, reportStatus, building);
 
-    /// <summary>Tf(mk, en, value): the translated format with one value.</summary>
-    private string Tf(string mk, string en, object value) => F(mk, en, value);
-
     /// <summary>Takes away an error mark left on a form field.</summary>
     private static void ClearError(Control field) => field.ClearValue(Control.BorderBrushProperty);
 
@@ -151,19 +148,10 @@ public sealed partial class VelriMexModuleView
 
 public sealed partial class VelriMexModuleView
 {
-    private sealed partial class InputHandlers
-    {
-        /// <summary>The cached key selectors of the building form (cities by catalogue order).</summary>
-        internal static class gub
-        {
-            internal static readonly Func<Root_City, int> gzv = city => city.Sort_Order;
-        }
-    }
-
     private sealed partial class BuildingDialogState
     {
         /// <summary>Shows a validation message under the building form and focuses the field at fault.</summary>
-        internal void hen(string message, Control target)
+        internal void ShowValidationError(string message, Control target)
         {
             validationMessage.Text = message;
             validationMessage.Visibility = Visibility.Visible;
