@@ -33,16 +33,9 @@ namespace BrileTra.Views
 				return;
 			}
 
-			// The invoice total is the sum of quantity × price_out over the cached building
-			// invoice items with a matching uid. For example, 2 × 150.00 + 1 × 75.50 gives
-			// 375.50.
-			decimal invoiceAmount = Integer(invoice, "uid") is var invoiceUid
-				? _buildingInvoiceItems.Where(item => Integer(item, "uid") == invoiceUid).Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"))
-				: 0;
-			IReadOnlyList<JObject> uidPayments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"uid={Integer(invoice, "uid")} and (archived is null or archived = 0)");
-			// Paid amounts come only from payments that are not archived. Overpayment is clamped
-			// to zero, so a fully paid invoice stops at the check below.
-			decimal remainingAmount = Math.Max(0, invoiceAmount - uidPayments.Sum(payment => Decimal(payment, "amount")));
+			// Overpayment is clamped to zero, so a fully paid invoice stops at the check below.
+			(decimal invoiceAmount, decimal paid) = await TotalAndPaidAsync(invoice);
+			decimal remainingAmount = Math.Max(0, invoiceAmount - paid);
 			if (remainingAmount <= 0)
 			{
 				await ShowMessageAsync(T("Износот на фактурата не е валиден.", "The invoice amount is not valid."));
@@ -91,7 +84,7 @@ namespace BrileTra.Views
 					$"{T("Фактура", "Invoice")}: {Integer(invoice, "number")}\n" +
 					$"{T("Станар", "Resident")}: {resident?.Display_Name ?? string.Empty}\n" +
 					$"{T("Вкупно", "Total")}: {invoiceAmount:N2}\n" +
-					$"{T("Платено", "Paid")}: {uidPayments.Sum(payment => Decimal(payment, "amount")):N2}\n" +
+					$"{T("Платено", "Paid")}: {paid:N2}\n" +
 					$"{T("Преостанува", "Remaining")}: {remainingAmount:N2}",
 				TextWrapping = TextWrapping.Wrap
 			};
@@ -132,7 +125,7 @@ namespace BrileTra.Views
 				decimal plannedAmount = paymentAmount.Value > 0
 					? Math.Round((decimal)paymentAmount.Value, 2)
 					: 0;
-				decimal paidAmount = uidPayments.Sum(payment => Decimal(payment, "amount")) + plannedAmount;
+				decimal paidAmount = paid + plannedAmount;
 				decimal remaining = Math.Max(0, invoiceAmount - paidAmount);
 				summaryText.Text =
 					$"{T("Фактура", "Invoice")}: {Integer(invoice, "number")}\n" +
@@ -182,6 +175,19 @@ namespace BrileTra.Views
 			await LoadInvoicesAsync();
 		}
 
+		/// <summary>
+		/// The invoice total, the sum of quantity × price_out over the cached building invoice items
+		/// with its uid (2 × 150.00 + 1 × 75.50 gives 375.50), and the sum of its payments that are
+		/// not archived.
+		/// </summary>
+		private async Task<(decimal Total, decimal Paid)> TotalAndPaidAsync(JObject invoice)
+		{
+			int uid = Integer(invoice, "uid");
+			decimal total = _buildingInvoiceItems.Where(item => Integer(item, "uid") == uid).Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
+			IReadOnlyList<JObject> payments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"uid={uid} and (archived is null or archived = 0)");
+			return (total, payments.Sum(payment => Decimal(payment, "amount")));
+		}
+
 		private async Task PrintCertificateAsync()
 		{
 			// A selected invoice takes priority over the selected resident. An ID of 0 or less
@@ -203,28 +209,17 @@ namespace BrileTra.Views
 				"date,number",
 				"");
 
-			Dictionary<int, decimal> paidByUid = new();
-			foreach (JObject row in invoices)
+			// Invoices with nothing left to pay are left out of the certificate and out of its total.
+			List<(JObject Invoice, decimal Remaining)> unpaid = new();
+			foreach (JObject invoice in invoices)
 			{
-				int rowUid = Integer(row, "uid");
-				IReadOnlyList<JObject> rowPayments = await _gateway.ReadRowsAsync(_connection, "managed_object_payments", $"uid={rowUid} and (archived is null or archived = 0)");
-				paidByUid[rowUid] = rowPayments.Sum(payment => Decimal(payment, "amount"));
-			}
-
-			// Each amount is that invoice's item total less its non-archived payments. Invoices
-			// whose remaining amount is zero or less are left out of the certificate and out of its total.
-			List<(JObject Invoice, decimal Remaining)> unpaid = invoices
-				.ToList()
-				.Select(invoice =>
+				(decimal total, decimal paid) = await TotalAndPaidAsync(invoice);
+				decimal remaining = Math.Max(0, total - paid);
+				if (remaining > 0)
 				{
-					int uid = Integer(invoice, "uid");
-					decimal invoiceAmount = _buildingInvoiceItems
-						.Where(item => Integer(item, "uid") == uid)
-						.Sum(item => Decimal(item, "quantity") * Decimal(item, "price_out"));
-					return (Invoice: invoice, Remaining: Math.Max(0, invoiceAmount - paidByUid[uid]));
-				})
-				.Where(item => item.Remaining > 0)
-				.ToList();
+					unpaid.Add((invoice, remaining));
+				}
+			}
 
 			List<string> lines = new()
 			{
