@@ -96,8 +96,9 @@ Public Class Common_Invoice_Items_Map
             End If
             Parent_Connection.Common_Invoice_Items.Read(False)
             Try
-                ' Gives Nothing when no shared item has Item_ID.
-                Return Parent_Connection.Common_Invoice_Items.List.Find(Function(x) x.ID = Item_ID)
+                ' Gives a placeholder item when no shared item has Item_ID.
+                Return If(Parent_Connection.Common_Invoice_Items.List.Find(Function(x) x.ID = Item_ID),
+                          New Common_Invoice_Item(Parent_Connection) With {.Name = "deleted common item"})
             Catch ex As Exception
                 Return New Common_Invoice_Item(Parent_Connection) With {.Name = "deleted common item"}
             End Try
