@@ -38,7 +38,8 @@ Public Class Managed_Object_Payment
     End Property
     ReadOnly Property Object_Name As String
         Get
-            ' Assumes a building with Object_ID exists.
+            ' If the building is not found, the ID is shown instead.
+            If Managed_Object Is Nothing Then Return Object_ID.ToString()
             Return Managed_Object.Name
         End Get
     End Property
