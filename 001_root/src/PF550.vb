@@ -867,7 +867,7 @@ Public NotInheritable Class Fiscals
                     Dim identity = Await ReadIdentityAsync(token).ConfigureAwait(False)
                     ' An identity read that fails throws here, so no receipt request goes out
                     ' without a serial to check against.
-                    If Not identity.Successful Then Throw New InvalidOperationException("Fiscal identity is unavailable.")
+                    If Not identity.Successful OrElse identity.IdentityData Is Nothing Then Throw New InvalidOperationException("Fiscal identity is unavailable.")
                     serial = identity.IdentityData.SerialNumber
                 End If
                 ' ExpectedTaxNumber is sent only with receipt requests; reads, reports and
