@@ -261,8 +261,13 @@ Namespace Printings
         Private Sub BuildPages()
             Pages.Clear()
 
-            ' Delivery notes are split with the legacy row and note heights that their own layout
-            ' draws.
+            ' Bills and delivery notes are split with the legacy row and note heights that their
+            ' own layouts draw.
+            If SelectedKind = SalesPrintDocumentKind.Bill Then
+                BuildLegacyBillPages()
+                Return
+            End If
+
             If SelectedKind = SalesPrintDocumentKind.DeliveryNote Then
                 BuildLegacyDeliveryPages()
                 Return
@@ -301,6 +306,39 @@ Namespace Printings
             ' RenderPage relies on.
             current.HasRecap = True
             Pages.Add(current)
+        End Sub
+
+        Private Sub BuildLegacyBillPages()
+            Using bmp As New Bitmap(1, 1)
+                Using g = Graphics.FromImage(bmp)
+                    Dim current As New InvoicePrintPage()
+                    ' Legacy bill rows start at 181, one below the 30-high table header at 150.
+                    Dim y = 150 + 31
+
+                    For Each item As DocumentXItem In SelectedDocument.Items
+                        Dim h = LegacyBillItemHeight(g, item)
+
+                        If current.Items.Count > 0 AndAlso y + h > 1050 Then
+                            Pages.Add(current)
+                            current = New InvoicePrintPage()
+                            y = 150 + 31
+                        End If
+
+                        current.Items.Add(item)
+                        y += h
+                    Next
+
+                    ' The total and signatures start 68 below the rows, and the signature block
+                    ' needs the same 139 that the delivery split allows after its 30 gap.
+                    If current.Items.Count > 0 AndAlso y + 68 + 139 > 1050 Then
+                        Pages.Add(current)
+                        current = New InvoicePrintPage()
+                    End If
+
+                    current.HasRecap = True
+                    Pages.Add(current)
+                End Using
+            End Using
         End Sub
 
         Private Sub BuildLegacyDeliveryPages()
@@ -349,6 +387,8 @@ Namespace Printings
                 font8 As New Font("Arial", 8),
                 fontTitle As New Font("Calibri", 13),
                 fontValue As New Font("Calibri", 14, FontStyle.Bold),
+                fontDate As New Font("Consolas", 10),
+                fontClientAddress As New Font("Calibri", 12),
                 pen As New Pen(Color.Black, 1),
                 headerBrush As New SolidBrush(Color.Gainsboro)
 
@@ -405,8 +445,8 @@ Namespace Printings
                 ' The number is followed by the two-digit year. For example, number 42 dated 2025
                 ' prints "42/25".
                 g.DrawString($"{SelectedDocument.Number.GetValueOrDefault()}/{DocumentDate().Year - 2000}", fontValue, Brushes.Black, 30, 218)
-                g.DrawString($"{Tr("Датум", "Date")}: {FormatDate(DocumentDate())}", New Font("Consolas", 10), Brushes.Black, 30, 240)
-                g.DrawString($"{Tr("Рок", "Due date")}: {FormatDate(If(SelectedDocument.Expire_Date, DocumentDate()))}", New Font("Consolas", 10), Brushes.Black, 30, 255)
+                g.DrawString($"{Tr("Датум", "Date")}: {FormatDate(DocumentDate())}", fontDate, Brushes.Black, 30, 240)
+                g.DrawString($"{Tr("Рок", "Due date")}: {FormatDate(If(SelectedDocument.Expire_Date, DocumentDate()))}", fontDate, Brushes.Black, 30, 255)
                 If ShowTurnoverDate Then g.DrawString($"{Tr("Промет", "Turnover")}: {FormatDate(If(SelectedDocument.EInvoice_Turnover_Date, DocumentDate()))}", font8, Brushes.Black, 30, 285)
                 ' The place line moves up into the turnover slot when the turnover date is hidden.
                 If ShowPlaceOfIssue Then g.DrawString($"{Tr("Место", "Place")}: {If(SelectedDocument.Place_Of_Issue, "")}", font8, Brushes.Black, 30, If(ShowTurnoverDate, 300, 285))
@@ -430,10 +470,10 @@ Namespace Printings
                     Dim clientAddress As String = FirstText($"{selectedClient?.Address} {selectedClient?.Number}".Trim(), "")
                     Dim clientCity As String = FirstText($"{selectedClient?.Postal_Code} {selectedClient?.City}".Trim(), "")
                     If String.IsNullOrWhiteSpace(clientName) Then
-                        g.DrawString(Tr("без клиент", "No client"), New Font("Calibri", 14, FontStyle.Bold), Brushes.Gray, New RectangleF(450, 210, 340, 110), StringCenter())
+                        g.DrawString(Tr("без клиент", "No client"), fontValue, Brushes.Gray, New RectangleF(450, 210, 340, 110), StringCenter())
                     Else
-                        g.DrawString(clientName, New Font("Calibri", 14, FontStyle.Bold), Brushes.Black, New RectangleF(455, 210, 330, 45), StringNear())
-                        g.DrawString($"{clientAddress}{Environment.NewLine}{clientCity}", New Font("Calibri", 12), Brushes.Black, New RectangleF(455, 255, 330, 60))
+                        g.DrawString(clientName, fontValue, Brushes.Black, New RectangleF(455, 210, 330, 45), StringNear())
+                        g.DrawString($"{clientAddress}{Environment.NewLine}{clientCity}", fontClientAddress, Brushes.Black, New RectangleF(455, 255, 330, 60))
                     End If
                 End If
 
@@ -461,9 +501,12 @@ Namespace Printings
                 DrawBoxMarker(g, 250, 205)
                 DrawBoxMarker(g, 395, 205)
                 g.DrawRectangle(borderPen, 230, 210, 190, 70)
-                g.DrawString($"{Tr("Број", "No.")}: {SelectedContract.Number}", New Font("Calibri", 11, FontStyle.Bold), Brushes.Black, New RectangleF(235, 218, 180, 20))
-                g.DrawString($"{Tr("Датум", "Date")}: {FormatDate(SelectedContract.From_Date.Value)}", New Font("Consolas", 10), Brushes.Black, 235, 240)
-                g.DrawString($"{Tr("Истекува", "Expires")}: {FormatDate(SelectedContract.To_Date.Value)}", New Font("Consolas", 10), Brushes.Black, 235, 258)
+                Using fontNumber As New Font("Calibri", 11, FontStyle.Bold),
+                    fontDate As New Font("Consolas", 10)
+                    g.DrawString($"{Tr("Број", "No.")}: {SelectedContract.Number}", fontNumber, Brushes.Black, New RectangleF(235, 218, 180, 20))
+                    g.DrawString($"{Tr("Датум", "Date")}: {If(SelectedContract.From_Date.HasValue, FormatDate(SelectedContract.From_Date.Value), "")}", fontDate, Brushes.Black, 235, 240)
+                    g.DrawString($"{Tr("Истекува", "Expires")}: {If(SelectedContract.To_Date.HasValue, FormatDate(SelectedContract.To_Date.Value), "")}", fontDate, Brushes.Black, 235, 258)
+                End Using
             End If
         End Sub
 
@@ -778,6 +821,7 @@ Namespace Printings
                 font9 As New Font("Arial", 9, FontStyle.Regular),
                 font10 As New Font("Arial", 10),
                 fontNumberBold As New Font("Bahnschrift", 23, FontStyle.Bold),
+                fontClientBold As New Font("Arial", 10, FontStyle.Bold),
                 pen As New Pen(Color.Gray, 0.5F),
                 lightBlueBrush As New SolidBrush(Color.LightSteelBlue),
                 headerBrush As New SolidBrush(Color.Gainsboro)
@@ -814,12 +858,12 @@ Namespace Printings
                     g.DrawRectangle(pen, clientBox)
 
                     If Not hasClientName Then
-                        g.DrawString("без клиент", New Font("Arial", 10, FontStyle.Bold), Brushes.Gray, clientBox, StringCenter())
+                        g.DrawString("без клиент", fontClientBold, Brushes.Gray, clientBox, StringCenter())
                     Else
                         Dim clientId = If(selectedClient IsNot Nothing, selectedClient.ID.ToString(System.Globalization.CultureInfo.InvariantCulture), "")
                         g.DrawString($"Client ID: {clientId}", font10, Brushes.White, clientX + 1, 55)
                         g.DrawString($"Client ID: {clientId}", font10, Brushes.Black, clientX, 54)
-                        g.DrawString(clientDisplayName, New Font("Arial", 10, FontStyle.Bold), Brushes.Black, clientX, 75)
+                        g.DrawString(clientDisplayName, fontClientBold, Brushes.Black, clientX, 75)
                         g.DrawString(FirstText(selectedClient?.Phone1, selectedClient?.Phone), font9, Brushes.Black, clientX, 90)
                         g.DrawString(FirstText(selectedClient?.Address, SelectedDocument.Client_Address), font9, Brushes.Black, clientX, 105)
 
@@ -1196,7 +1240,7 @@ Namespace Printings
                 note = Tr("ПРОФАКТУРА — НЕ Е ДАНОЧНА ФАКТУРА", "PROFORMA — NOT A TAX INVOICE") & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
             End If
             If SelectedDocument.Invoice_Type = InvoiceType.CreditNote OrElse SelectedDocument.Invoice_Type = InvoiceType.DebitNote Then
-                note = $"{Tr("Поврзан документ", "Referenced document")}: {SelectedDocument.EInvoice_Reference_Number} {FormatDate(SelectedDocument.EInvoice_Reference_Date.Value)}; {Tr("Причина", "Reason")}: {SelectedDocument.EInvoice_Correction_Reason}" & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
+                note = $"{Tr("Поврзан документ", "Referenced document")}: {SelectedDocument.EInvoice_Reference_Number} {If(SelectedDocument.EInvoice_Reference_Date.HasValue, FormatDate(SelectedDocument.EInvoice_Reference_Date.Value), "")}; {Tr("Причина", "Reason")}: {SelectedDocument.EInvoice_Correction_Reason}" & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
             End If
             If SelectedDocument.EInvoice_Advance_Amount.GetValueOrDefault() > 0 Then
                 note &= Environment.NewLine & $"{Tr("Искористен аванс", "Advance used")}: {FormatNumber(SelectedDocument.EInvoice_Advance_Amount.Value, 2)}"
@@ -1400,18 +1444,26 @@ Namespace Printings
         End Function
 
         ''' <summary>
-        ''' Each call returns a new StringFormat instance.
+        ''' Each thread reuses one StringFormat instance per alignment, so callers must not dispose
+        ''' or change it.
         ''' </summary>
+        <ThreadStatic> Private Shared _stringNear As StringFormat
+        <ThreadStatic> Private Shared _stringFar As StringFormat
+        <ThreadStatic> Private Shared _stringCenter As StringFormat
+
         Private Shared Function StringNear() As StringFormat
-            Return New StringFormat With {.Alignment = StringAlignment.Near, .LineAlignment = StringAlignment.Center}
+            If _stringNear Is Nothing Then _stringNear = New StringFormat With {.Alignment = StringAlignment.Near, .LineAlignment = StringAlignment.Center}
+            Return _stringNear
         End Function
 
         Private Shared Function StringFar() As StringFormat
-            Return New StringFormat With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Center}
+            If _stringFar Is Nothing Then _stringFar = New StringFormat With {.Alignment = StringAlignment.Far, .LineAlignment = StringAlignment.Center}
+            Return _stringFar
         End Function
 
         Private Shared Function StringCenter() As StringFormat
-            Return New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+            If _stringCenter Is Nothing Then _stringCenter = New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+            Return _stringCenter
         End Function
 
     End Class
