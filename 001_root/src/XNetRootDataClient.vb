@@ -134,7 +134,7 @@ Friend NotInheritable Class XNetRootDataClient
 
         Try
             Dim language = 1
-            Integer.TryParse(model.Language_ID, language)
+            If Not Integer.TryParse(model.Language_ID, language) Then language = 1
 
             Dim data As New JObject From {
                 {"name", model.Name},
@@ -158,7 +158,7 @@ Friend NotInheritable Class XNetRootDataClient
                         Return Failed(If(responseJson("error")("message")?.ToString(), "XNet Listener registration failed."))
                     End If
 
-                    Dim userId = responseJson("data")?.Value(Of Integer?)("userId")
+                    Dim userId = If(responseJson("data")?.Value(Of Integer?)("userId"), 0)
                     Dim notificationContext = XNetNotificationContext.Current
                     ' A zero or negative userId is reported as a failed registration.
                     If notificationContext IsNot Nothing Then notificationContext.ObserveResult(userId > 0, If(userId > 0, "", "XNet Listener не врати кориснички ID."))
@@ -168,7 +168,7 @@ Friend NotInheritable Class XNetRootDataClient
                 .Message = If(userId > 0, "", "XNet Listener не врати кориснички ID."),
                 .New_User_Result = New New_User_Data_Out With {
                     .Success = userId > 0,
-                    .User_ID = userId.Value
+                    .User_ID = userId
                 }}
                 End Using
             End Using
@@ -208,6 +208,7 @@ Friend NotInheritable Class XNetRootDataClient
                     ' The profile is always read from data.finmath, whatever app id was sent.
                     Dim userToken = responseJson("data")?("finmath")
                     If userToken Is Nothing OrElse userToken.Type <> JTokenType.Object Then
+                        If XNetNotificationContext.Current IsNot Nothing Then XNetNotificationContext.Current.ObserveResult(False, "XNet Listener не врати Finmath профил.")
                         Return New Data_Out_Login() With {
                         .Success = False,
                         .Message = "XNet Listener не врати Finmath профил."
