@@ -48,6 +48,22 @@ Public Class InvoicePrintTests
     Public Sub Long_documents_split_into_pages()
         Assert.True(New InvoicePrintDocumentX(NewCompany(), NewDocument(60)).PageCount > 1)
     End Sub
+
+    <Fact>
+    Public Sub A_credit_note_without_its_source_date_and_a_contract_without_dates_still_render()
+        Dim document = NewDocument(1)
+        document.Invoice_Type = InvoiceType.CreditNote
+        Dim print As New InvoicePrintDocumentX(NewCompany(), document, New Contract With {.Number = "12/2026"})
+
+        Using page As New Bitmap(InvoicePrintDocumentX.PageWidth, InvoicePrintDocumentX.PageHeight), g = Graphics.FromImage(page)
+            print.RenderPage(g, 0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_bill_is_split_by_the_rows_its_own_layout_draws()
+        Assert.Equal(1, New InvoicePrintDocumentX(NewCompany(), NewDocument(25), kind:=SalesPrintDocumentKind.Bill).PageCount)
+    End Sub
 End Class
 
 Public Class EInvoiceDraftTests
