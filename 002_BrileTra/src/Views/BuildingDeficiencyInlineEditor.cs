@@ -15,10 +15,10 @@ namespace BrileTra.Views;
 /// <summary>Inside-card correction editor: the first form marks the broken field and saves it without opening the normal full registry form.</summary>
 internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Controls.UserControl
 {
-	private readonly LocalizationService _l;
-	private readonly RootGateway _g;
-	private readonly User_Connection _c;
-	private readonly Managed_Object _b;
+	private readonly LocalizationService _localization;
+	private readonly RootGateway _gateway;
+	private readonly User_Connection _connection;
+	private readonly Managed_Object _building;
 	private readonly User _user;
 	private readonly Window _owner;
 	private readonly BuildingDeficiency _issue;
@@ -26,13 +26,13 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 	private readonly Action _saved;
 	private readonly StackPanel _body = new() { Spacing = 8 };
 	private bool _initialized;
-	private string T(string mk, string en) => _l.Translate(mk, en);
-	private BuildingUnitRegistryService Registry => new(_g, _c, _user);
+	private string T(string mk, string en) => _localization.Translate(mk, en);
+	private BuildingUnitRegistryService Registry => new(_gateway, _connection, _user);
 
-	internal BuildingDeficiencyInlineEditor(LocalizationService l, RootGateway g, User_Connection c, Managed_Object b,
+	internal BuildingDeficiencyInlineEditor(LocalizationService localization, RootGateway gateway, User_Connection connection, Managed_Object building,
 		User user, Window owner, BuildingDeficiency issue, Func<Task<BuildingAuditSnapshot>> snapshot, Action saved)
 	{
-		_l = l; _g = g; _c = c; _b = b; _user = user; _owner = owner; _issue = issue; _snapshot = snapshot; _saved = saved;
+		_localization = localization; _gateway = gateway; _connection = connection; _building = building; _user = user; _owner = owner; _issue = issue; _snapshot = snapshot; _saved = saved;
 		Content = _body;
 		Loaded += async (_, _) => await InitializeAsync();
 	}
@@ -63,12 +63,12 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				expander.Expanding += (_, _) =>
 				{
 					if (created) return; created = true;
-					if (target.Section == "governance") { var governance = new BuildingGovernanceView(_l, _g, _c, _user, _b, _owner, true); governance.DataSaved += _saved; governance.RequestDeficiencyCorrection(target); expander.Content = governance; return; }
+					if (target.Section == "governance") { var governance = new BuildingGovernanceView(_localization, _gateway, _connection, _user, _building, _owner, true); governance.DataSaved += _saved; governance.RequestDeficiencyCorrection(target); expander.Content = governance; return; }
 					// This maps correction sections to workspace page names. For example, payout
 					// opens "ledger", and cost or document opens "expense".
 					var page = target.Section == "settings" ? "settings" : target.Section == "payout" ? "ledger"
 						: target.Section is "cost" or "document" ? "expense" : "records";
-					var view = new HousingWorkspaceView(_l, _g, _c, _b, _owner, page, null, true);
+					var view = new HousingWorkspaceView(_localization, _gateway, _connection, _building, _owner, page, null, true);
 					view.DataSaved += _saved; view.RequestDeficiencyCorrection(target); expander.Content = view;
 				};
 				_body.Children.Add(expander);
@@ -77,7 +77,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			var snapshot = await _snapshot();
 			if (target.Section == "building") { BuildBuilding(snapshot, target); return; }
 			if (target.Section == "accounts") { BuildAccounts(snapshot, target); return; }
-			var units = snapshot.Registry(_b.ID);
+			var units = snapshot.Registry(_building.ID);
 			// A share deficiency with no specific unit concerns the whole building. One
 			// collapsible share editor is offered per special unit, each bound to that unit's id.
 			if (target.Field == "share" && target.UnitId == 0)
@@ -93,7 +93,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			}
 			// An id of zero or less means a new part is being entered. A positive id that is
 			// missing from the snapshot means the part was removed since the audit.
-			var unit = target.UnitId <= 0 ? new BuildingUnitRecord { ObjectID = _b.ID }
+			var unit = target.UnitId <= 0 ? new BuildingUnitRecord { ObjectID = _building.ID }
 				: units.SingleOrDefault(u => u.ID == target.UnitId);
 			if (unit is null) throw new InvalidOperationException(T("Делот повеќе не постои. Освежете.", "The part no longer exists. Refresh."));
 			if (target.Section == "technical") { BuildTechnical(unit, target); return; }
@@ -121,7 +121,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 	/// with a refresh hint instead of writing onto an archived part.
 	/// </summary>
 	private async Task<BuildingUnitRecord> CurrentUnit(int id) =>
-		(await Registry.LoadAsync(_b.ID)).Units.SingleOrDefault(u => u.ID == id && !u.IsArchived)
+		(await Registry.LoadAsync(_building.ID)).Units.SingleOrDefault(u => u.ID == id && !u.IsArchived)
 			?? throw new InvalidOperationException(T("Делот повеќе не е активен. Освежете.", "The part is no longer active. Refresh."));
 
 	/// <summary>
@@ -130,12 +130,12 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 	/// on "id" because it has no object_id column.
 	/// </summary>
 	private async Task<JObject> CurrentRow(string table, int id) =>
-		(await _g.ReadRowsAsync(_c, table, $"id = {id} and {(table == "managed_objects" ? "id" : "object_id")} = {_b.ID}")).SingleOrDefault()
+		(await _gateway.ReadRowsAsync(_connection, table, $"id = {id} and {(table == "managed_objects" ? "id" : "object_id")} = {_building.ID}")).SingleOrDefault()
 			?? throw new InvalidOperationException(T("Записот повеќе не постои. Освежете.", "The record no longer exists. Refresh."));
 
 	private void BuildBuilding(BuildingAuditSnapshot data, BuildingCorrectionTarget target)
 	{
-		var row = data.Buildings.Single(r => BuildingAuditSnapshot.Int(r, "id") == _b.ID);
+		var row = data.Buildings.Single(r => BuildingAuditSnapshot.Int(r, "id") == _building.ID);
 		var p = Fields<JObject>();
 		_body.Children.Add(p);
 		var keys = new List<string>();
@@ -160,7 +160,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				Text("manager_register_reference", "Регистарски доказ", "Registration evidence"); break;
 			default: Text("manager_register_reference", "Референца за управителот", "Manager register reference"); break;
 		}
-		p.Save(() => CurrentRow("managed_objects", _b.ID),
+		p.Save(() => CurrentRow("managed_objects", _building.ID),
 			async fresh =>
 			{
 				// Because every recorded key must be non-empty, the address, number and city are
@@ -177,12 +177,12 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				// The building's display name is kept equal to its street address whenever the
 				// address is corrected.
 				if (target.Field == "address") values["name"] = BuildingAuditSnapshot.Text(fresh, "address");
-				await _g.UpdateAsync(_c, "managed_objects", _b.ID, values);
+				await _gateway.UpdateAsync(_connection, "managed_objects", _building.ID, values);
 				if (target.Field == "municipality")
 				{
 					// Verify the exact server state before accepting the correction. Never display the entered date/status/reference
 					// as though the write were definitely successful when read-back did not confirm that accepted state.
-					var updated = await CurrentRow("managed_objects", _b.ID);
+					var updated = await CurrentRow("managed_objects", _building.ID);
 					if (BuildingAuditSnapshot.Text(updated, "municipal_register_status") != BuildingAuditSnapshot.Text(fresh, "municipal_register_status")
 						|| BuildingAuditSnapshot.Date(updated, "municipal_submission_date") != BuildingAuditSnapshot.Date(fresh, "municipal_submission_date")
 						|| BuildingAuditSnapshot.Text(updated, "municipal_register_reference") != BuildingAuditSnapshot.Text(fresh, "municipal_register_reference"))
@@ -193,12 +193,12 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				}
 				// The shared building object is updated so other open views show the corrected
 				// values without reloading.
-				_b.Address = BuildingAuditSnapshot.Text(fresh, "address"); _b.Number = BuildingAuditSnapshot.Text(fresh, "number"); _b.City = BuildingAuditSnapshot.Text(fresh, "city");
-				_b.Name = BuildingAuditSnapshot.Text(fresh, "name");
-				_b.Construction_Year = BuildingAuditSnapshot.Int(fresh, "construction_year");
-				_b.Manager_Register_Reference = BuildingAuditSnapshot.Text(fresh, "manager_register_reference"); _b.Management_Mode = BuildingAuditSnapshot.Text(fresh, "management_mode");
-				_b.Municipal_Register_Status = BuildingAuditSnapshot.Text(fresh, "municipal_register_status"); _b.Municipal_Submission_Date = BuildingAuditSnapshot.Date(fresh, "municipal_submission_date");
-				_b.Municipal_Register_Reference = BuildingAuditSnapshot.Text(fresh, "municipal_register_reference");
+				_building.Address = BuildingAuditSnapshot.Text(fresh, "address"); _building.Number = BuildingAuditSnapshot.Text(fresh, "number"); _building.City = BuildingAuditSnapshot.Text(fresh, "city");
+				_building.Name = BuildingAuditSnapshot.Text(fresh, "name");
+				_building.Construction_Year = BuildingAuditSnapshot.Int(fresh, "construction_year");
+				_building.Manager_Register_Reference = BuildingAuditSnapshot.Text(fresh, "manager_register_reference"); _building.Management_Mode = BuildingAuditSnapshot.Text(fresh, "management_mode");
+				_building.Municipal_Register_Status = BuildingAuditSnapshot.Text(fresh, "municipal_register_status"); _building.Municipal_Submission_Date = BuildingAuditSnapshot.Date(fresh, "municipal_submission_date");
+				_building.Municipal_Register_Reference = BuildingAuditSnapshot.Text(fresh, "municipal_register_reference");
 			});
 		// A year conflict exists in two places, so the settings value is offered next to the
 		// registry field for alignment.
@@ -209,7 +209,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			settings.Expanding += (_, _) =>
 			{
 				if (settings.Content is not null) return;
-				var view = new HousingWorkspaceView(_l, _g, _c, _b, _owner, "settings", null, true);
+				var view = new HousingWorkspaceView(_localization, _gateway, _connection, _building, _owner, "settings", null, true);
 				view.DataSaved += _saved; view.RequestDeficiencyCorrection(new BuildingCorrectionTarget("settings", "construction_year", 0, 0, ""));
 				settings.Content = view;
 			};
@@ -232,15 +232,15 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			p.Choice(T("Вид на дел", "Part type"), unit.UnitType, new[] { ("apartment", "Стан", "Apartment"), ("business", "Деловен простор", "Business premises"), ("garage", "Гаража", "Garage"),
 				("independent_room", "Самостојна соба", "Independent room"), ("accessory_space", "Спореден простор", "Accessory space"), ("common_space", "Заедничка просторија", "Common space"),
 				("structural_element", "Конструктивен елемент", "Structural element"), ("common_installation", "Заедничка инсталација", "Common installation"), ("common_land", "Заедничко земјиште", "Common land"), ("other", "Друго", "Other") }, (u, v) => u.UnitType = v);
-			p.Select(T("Влез", "Entrance"), unit.EntranceID, data.Rows("managed_object_entrances", _b.ID).Where(BuildingAuditSnapshot.Active).Select(r => (BuildingAuditSnapshot.Int(r, "id"), BuildingAuditSnapshot.Text(r, "name"))), (u, v) => u.EntranceID = v);
-			p.Select(T("Кат", "Floor"), unit.FloorID, data.Rows("managed_object_floors", _b.ID).Where(BuildingAuditSnapshot.Active).Select(r => (BuildingAuditSnapshot.Int(r, "id"), BuildingAuditSnapshot.Text(r, "floor_number"))), (u, v) => u.FloorID = v);
+			p.Select(T("Влез", "Entrance"), unit.EntranceID, data.Rows("managed_object_entrances", _building.ID).Where(BuildingAuditSnapshot.Active).Select(r => (BuildingAuditSnapshot.Int(r, "id"), BuildingAuditSnapshot.Text(r, "name"))), (u, v) => u.EntranceID = v);
+			p.Select(T("Кат", "Floor"), unit.FloorID, data.Rows("managed_object_floors", _building.ID).Where(BuildingAuditSnapshot.Active).Select(r => (BuildingAuditSnapshot.Int(r, "id"), BuildingAuditSnapshot.Text(r, "floor_number"))), (u, v) => u.FloorID = v);
 			p.AddRead(u =>
 			{
-				var floor = data.Rows("managed_object_floors", _b.ID).SingleOrDefault(r => BuildingAuditSnapshot.Int(r, "id") == u.FloorID);
+				var floor = data.Rows("managed_object_floors", _building.ID).SingleOrDefault(r => BuildingAuditSnapshot.Int(r, "id") == u.FloorID);
 				// A floor belongs to a single entrance, so the combination is checked before the
 				// record is written. Choosing no floor skips this check.
 				if (floor is not null && floor.Value<int?>("entrance_id") != u.EntranceID) throw new InvalidOperationException(T("Катот мора да е од избраниот влез.", "The floor must belong to the selected entrance."));
-				u.Entrance = BuildingAuditSnapshot.Text(data.Rows("managed_object_entrances", _b.ID).FirstOrDefault(r => BuildingAuditSnapshot.Int(r, "id") == u.EntranceID), "name");
+				u.Entrance = BuildingAuditSnapshot.Text(data.Rows("managed_object_entrances", _building.ID).FirstOrDefault(r => BuildingAuditSnapshot.Int(r, "id") == u.EntranceID), "name");
 				u.Floor = floor is null ? "" : BuildingAuditSnapshot.Text(floor, "floor_number");
 			});
 			p.Number(T("Редослед од лево на катот", "Position from the left on the floor"), unit.PositionFromLeft, 1, 1000, (u, v) => u.PositionFromLeft = (int?)v, required: false);
@@ -314,7 +314,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 						throw new InvalidOperationException(T("Внесете позитивен удел на сопственикот.", "Enter a positive owner share."));
 					if ((isNew || target.Field == "evidence") && fresh.Role is "owner" or "authorized_representative" && !BuildingRecordValidity.Evidence(fresh, DateTime.Today))
 						throw new InvalidOperationException(T("Внесете документарен доказ со датум најдоцна денес.", "Enter documentary evidence dated no later than today."));
-					await Registry.SavePartyAsync(_b.ID, fresh);
+					await Registry.SavePartyAsync(_building.ID, fresh);
 				}, isNew);
 		}
 	}
@@ -342,7 +342,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			Submission(p, lease.MunicipalSubmissionStatus, lease.MunicipalSubmissionDate, lease.MunicipalSubmissionReference,
 				(r, v) => r.MunicipalSubmissionStatus = v, (r, v) => r.MunicipalSubmissionDate = v, (r, v) => r.MunicipalSubmissionReference = v);
 		p.Save(async () => isNew ? lease : (await CurrentUnit(unit.ID)).Leases.Single(r => r.ID == lease.ID && !r.IsArchived),
-			async fresh => await Registry.SaveLeaseAsync(_b.ID, fresh), isNew);
+			async fresh => await Registry.SaveLeaseAsync(_building.ID, fresh), isNew);
 		// A lease needs a tenant party. When the unit has none, a one-shot tenant form is shown,
 		// and after it saves, the lease editor is rebuilt from the reloaded unit.
 		if (!unit.Parties.Any(r => !r.IsArchived && r.Role == "tenant"))
@@ -355,7 +355,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			initialTenant.Date(T("Важи од", "Valid from"), null, (r, v) => r.ValidFrom = v);
 			initialTenant.Save(() => Task.FromResult(person), async r =>
 			{
-				await Registry.SavePartyAsync(_b.ID, r);
+				await Registry.SavePartyAsync(_building.ID, r);
 				_body.Children.Clear();
 				BuildLease(await CurrentUnit(unit.ID), target);
 			}, oneShot: true);
@@ -395,8 +395,8 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				// The selected person must still be an active party of the freshly loaded unit.
 				var person = fresh.Parties.SingleOrDefault(r => r.ID == selected && !r.IsArchived) ?? throw new InvalidOperationException(T("Изберете лице и почетен датум.", "Select a person and start date."));
 				if (start is null) throw new InvalidOperationException(T("Изберете лице и почетен датум.", "Select a person and start date."));
-				await Registry.ValidateInvoiceHolderChangeAsync(_b.ID, fresh, person, start.Value);
-				await Registry.SetInvoiceHolderAsync(_b.ID, fresh, person, effectiveFrom: start.Value);
+				await Registry.ValidateInvoiceHolderChangeAsync(_building.ID, fresh, person, start.Value);
+				await Registry.SetInvoiceHolderAsync(_building.ID, fresh, person, effectiveFrom: start.Value);
 			}, false);
 	}
 
@@ -444,13 +444,13 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 		{
 			// Edits are merged into the stored JSON, so keys not shown in this form are kept.
 			// Unreadable stored JSON starts from empty.
-			var stored = await Registry.LoadDetailAsync(_b.ID, unit.ID);
+			var stored = await Registry.LoadDetailAsync(_building.ID, unit.ID);
 			if (stored is null) return new JObject();
 			try { return JObject.Parse(stored.DetailsJson); }
 			catch (Newtonsoft.Json.JsonException) { return new JObject(); }
 		}, async fresh =>
 		{
-			var detail = await Registry.LoadDetailAsync(_b.ID, unit.ID) ?? new BuildingUnitDetailRecord { ObjectID = _b.ID, UnitID = unit.ID, UnitType = unit.UnitType };
+			var detail = await Registry.LoadDetailAsync(_building.ID, unit.ID) ?? new BuildingUnitDetailRecord { ObjectID = _building.ID, UnitID = unit.ID, UnitType = unit.UnitType };
 			detail.DetailsJson = fresh.ToString(Newtonsoft.Json.Formatting.None);
 			await Registry.SaveDetailAsync(detail);
 		}, false);
@@ -460,7 +460,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 	{
 		// Accounts are matched on the purpose named by the deficiency. With several active
 		// matches, nothing is bound until the user picks one.
-		var matches = data.Rows("managed_object_bank_accounts", _b.ID).Where(r => BuildingAuditSnapshot.Active(r) && BuildingAuditSnapshot.Text(r, "purpose") == target.Kind).ToList();
+		var matches = data.Rows("managed_object_bank_accounts", _building.ID).Where(r => BuildingAuditSnapshot.Active(r) && BuildingAuditSnapshot.Text(r, "purpose") == target.Kind).ToList();
 		var p = Fields<JObject>();
 		_body.Children.Add(p);
 		var existing = matches.Count == 1 ? matches[0] : new JObject();
@@ -499,22 +499,22 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				if (from is not null && to is not null && from > to) throw new InvalidOperationException(T("Крајот не може да е пред почетокот.", "End cannot precede start."));
 				var record = new Dictionary<string, object?>
 				{
-					["object_id"] = _b.ID, ["bank"] = BuildingAuditSnapshot.Text(fresh, "bank"), ["account"] = BuildingAuditSnapshot.Text(fresh, "account"),
+					["object_id"] = _building.ID, ["bank"] = BuildingAuditSnapshot.Text(fresh, "bank"), ["account"] = BuildingAuditSnapshot.Text(fresh, "account"),
 					["purpose"] = target.Kind, ["status"] = BuildingAuditSnapshot.Text(fresh, "status"), ["valid_from"] = BuildingAuditSnapshot.Date(fresh, "valid_from"),
 					["valid_to"] = BuildingAuditSnapshot.Date(fresh, "valid_to"), ["updated_user_id"] = _user.ID, ["updated_time"] = DateTime.Now
 				};
-				if (id > 0) await _g.UpdateAsync(_c, "managed_object_bank_accounts", id, record);
-				else { record["is_foreign"] = 0; await _g.InsertAsync(_c, "managed_object_bank_accounts", record); }
+				if (id > 0) await _gateway.UpdateAsync(_connection, "managed_object_bank_accounts", id, record);
+				else { record["is_foreign"] = 0; await _gateway.InsertAsync(_connection, "managed_object_bank_accounts", record); }
 			}, id == 0);
 		}
 	}
 
 	private sealed class InlineFields<TRecord> : StackPanel where TRecord : class
 	{
-		private readonly Func<string, string, string> _t;
+		private readonly Func<string, string, string> _translate;
 		private readonly Action _saved;
 		private readonly List<Action<TRecord>> _read = new();
-		internal InlineFields(Func<string, string, string> t, Action saved) { _t = t; _saved = saved; Spacing = 8; HorizontalAlignment = HorizontalAlignment.Stretch; }
+		internal InlineFields(Func<string, string, string> translate, Action saved) { _translate = translate; _saved = saved; Spacing = 8; HorizontalAlignment = HorizontalAlignment.Stretch; }
 		internal void AddRead(Action<TRecord> read) => _read.Add(read);
 		internal void Info(string text) => Children.Add(new TextBlock { Text = text, TextWrapping = TextWrapping.Wrap });
 		internal void Text(string label, string value, Action<TRecord, string> set)
@@ -531,26 +531,26 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 			{
 				// A NumberBox reports an empty entry as NaN. Required fields reject NaN and
 				// infinity here, and optional ones turn NaN into null just below.
-				if (required && (double.IsNaN(box.Value) || double.IsInfinity(box.Value))) throw new InvalidOperationException(_t("Внесете вредност: ", "Enter a value: ") + label);
+				if (required && (double.IsNaN(box.Value) || double.IsInfinity(box.Value))) throw new InvalidOperationException(_translate("Внесете вредност: ", "Enter a value: ") + label);
 				set(r, double.IsNaN(box.Value) ? null : (decimal)box.Value);
 			});
 		}
 		internal void Date(string label, DateTime? value, Action<TRecord, DateTime?> set)
 		{
-			var box = new CalendarDatePicker { Header = label, Date = value.HasValue ? new DateTimeOffset(value.Value) : null, PlaceholderText = _t("Избери датум", "Select date"), HorizontalAlignment = HorizontalAlignment.Stretch };
+			var box = new CalendarDatePicker { Header = label, Date = value.HasValue ? new DateTimeOffset(value.Value) : null, PlaceholderText = _translate("Избери датум", "Select date"), HorizontalAlignment = HorizontalAlignment.Stretch };
 			// Only the calendar date part is kept. The time and offset of the DateTimeOffset are
 			// discarded.
 			Children.Add(box); _read.Add(r => set(r, box.Date?.Date));
 		}
 		internal void Choice(string label, string? value, (string Key, string Mk, string En)[] options, Action<TRecord, string> set)
 		{
-			var box = new ComboBox { Header = label, HorizontalAlignment = HorizontalAlignment.Stretch, PlaceholderText = _t("Избери", "Select") };
-			foreach (var option in options) box.Items.Add(new ComboBoxItem { Content = _t(option.Mk, option.En), Tag = option.Key });
+			var box = new ComboBox { Header = label, HorizontalAlignment = HorizontalAlignment.Stretch, PlaceholderText = _translate("Избери", "Select") };
+			foreach (var option in options) box.Items.Add(new ComboBoxItem { Content = _translate(option.Mk, option.En), Tag = option.Key });
 			// If the stored value matches no option, nothing is selected and the reader below
 			// throws. A Choice field therefore always forces the user to make an explicit pick.
 			box.SelectedItem = box.Items.OfType<ComboBoxItem>().FirstOrDefault(o => o.Tag as string == value);
 			Children.Add(box);
-			_read.Add(r => { if (box.SelectedItem is not ComboBoxItem item) throw new InvalidOperationException(_t("Изберете вредност: ", "Select a value: ") + label); set(r, (string)item.Tag); });
+			_read.Add(r => { if (box.SelectedItem is not ComboBoxItem item) throw new InvalidOperationException(_translate("Изберете вредност: ", "Select a value: ") + label); set(r, (string)item.Tag); });
 		}
 		internal ComboBox Select(string label, int? value, IEnumerable<(int ID, string Name)> options, Action<TRecord, int?> set)
 		{
@@ -578,7 +578,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 		internal void Save(Func<Task<TRecord>> current, Func<TRecord, Task> save, bool oneShot = false)
 		{
 			var status = new TextBlock { TextWrapping = TextWrapping.Wrap };
-			var button = new Button { Content = _t("Зачувај", "Save") };
+			var button = new Button { Content = _translate("Зачувај", "Save") };
 			Children.Add(button); Children.Add(status);
 			var busy = false; var committed = false;
 			button.Click += async (_, _) =>
@@ -586,7 +586,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 				// This guard drops clicks that arrive while an await is pending. Without it, a
 				// double click could start two concurrent writes from the same form.
 				if (busy || (committed && oneShot)) return;
-				busy = true; foreach (var control in Children.OfType<Control>()) control.IsEnabled = false; status.Text = _t("Зачувување…", "Saving…");
+				busy = true; foreach (var control in Children.OfType<Control>()) control.IsEnabled = false; status.Text = _translate("Зачувување…", "Saving…");
 				try
 				{
 					// Readers are applied to a freshly loaded record rather than to the snapshot
@@ -594,7 +594,7 @@ internal sealed class BuildingDeficiencyInlineEditor : Microsoft.UI.Xaml.Control
 					// their current server values instead of stale ones.
 					var record = await current();
 					foreach (var read in _read) read(record);
-					await save(record); committed = true; status.Text = _t("Зачувано. Освежете го списокот.", "Saved. Refresh the list."); _saved();
+					await save(record); committed = true; status.Text = _translate("Зачувано. Освежете го списокот.", "Saved. Refresh the list."); _saved();
 				}
 				catch (Exception ex) { status.Text = ex.GetBaseException().Message; }
 				finally { busy = false; foreach (var control in Children.OfType<Control>()) control.IsEnabled = !(committed && oneShot); }

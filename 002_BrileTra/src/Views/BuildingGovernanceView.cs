@@ -22,9 +22,9 @@ public sealed class BuildingGovernanceView : UserControl
     private static readonly string[] Kinds = { "mutual_contract", "management_contract", "lease_contract", "meeting", "decision" };
     private static readonly string[] Statuses = { "draft", "final", "archived" };
 
-    private readonly LocalizationService _l;
-    private readonly RootGateway _g;
-    private readonly User_Connection _c;
+    private readonly LocalizationService _localization;
+    private readonly RootGateway _gateway;
+    private readonly User_Connection _connection;
     private readonly User _user;
     private readonly Managed_Object _building;
     private readonly Window _owner;
@@ -55,7 +55,7 @@ public sealed class BuildingGovernanceView : UserControl
     public BuildingGovernanceView(LocalizationService localization, RootGateway gateway, User_Connection connection, User user,
         Managed_Object building, Window owner, bool embedded = false)
     {
-        _l = localization; _g = gateway; _c = connection; _user = user; _building = building; _owner = owner; _embedded = embedded;
+        _localization = localization; _gateway = gateway; _connection = connection; _user = user; _building = building; _owner = owner; _embedded = embedded;
         _service = new BuildingGovernanceService(gateway, connection);
 
         _list.ItemsSource = _records;
@@ -156,7 +156,7 @@ public sealed class BuildingGovernanceView : UserControl
         try
         {
             var records = await _service.LoadAsync(_building.ID);
-            _units = (await new BuildingUnitRegistryService(_g, _c, _user).LoadAsync(_building.ID)).Units.Where(u => !u.IsArchived).ToList();
+            _units = (await new BuildingUnitRegistryService(_gateway, _connection, _user).LoadAsync(_building.ID)).Units.Where(u => !u.IsArchived).ToList();
             _all = records;
             foreach (var record in records) record.StatusDisplay = StatusText(record.Status);
             ApplyFilter();
@@ -474,5 +474,5 @@ public sealed class BuildingGovernanceView : UserControl
         _ => key
     };
 
-    private string T(string mk, string en) => _l.Translate(mk, en);
+    private string T(string mk, string en) => _localization.Translate(mk, en);
 }
