@@ -143,7 +143,7 @@ public sealed class Device
     static readonly JsonSerializerOptions Json = new() { WriteIndented = false };
 
     readonly string _stateFolder;
-    readonly DeviceState _s;
+    readonly DeviceState _state;
 
     public string Serial { get; }
     public string TaxNumber { get; }
@@ -158,7 +158,7 @@ public sealed class Device
         TaxNumber = taxNumber;
         Header = header;
         Directory.CreateDirectory(Path.Combine(stateFolder, "captures"));
-        _s = File.Exists(StatePath) ? JsonSerializer.Deserialize<DeviceState>(File.ReadAllText(StatePath), Json) : new DeviceState();
+        _state = File.Exists(StatePath) ? JsonSerializer.Deserialize<DeviceState>(File.ReadAllText(StatePath), Json) : new DeviceState();
     }
 
     string IdentityText => $"FP-550,1.02MK,5A3C,00110000,MK,{Serial}";
@@ -177,8 +177,8 @@ public sealed class Device
         if (invalid) b[0] |= 1 << 1;
         if (syntax) b[0] |= 1;
         if (notAllowed) b[1] |= 1 << 1;
-        if (_s.Open is { Storno: true }) b[1] |= 1 << 3;
-        if (_s.Open is { Storno: false }) b[2] |= 1 << 3;
+        if (_state.Open is { Storno: true }) b[1] |= 1 << 3;
+        if (_state.Open is { Storno: false }) b[2] |= 1 << 3;
         b[5] |= 1 << 3;
         return b;
     }
@@ -204,7 +204,7 @@ public sealed class Device
 
     void Save(Capture c, bool keepCapture)
     {
-        File.WriteAllText(StatePath, JsonSerializer.Serialize(_s, Json));
+        File.WriteAllText(StatePath, JsonSerializer.Serialize(_state, Json));
         if (!keepCapture) return;
         var path = Path.Combine(_stateFolder, "captures", $"{DateTime.UtcNow:yyyyMMddHHmmssfff}-{Guid.NewGuid():N}.json");
         c.CapturePath = path;
@@ -213,13 +213,13 @@ public sealed class Device
 
     JournalDocument Print(string type, IEnumerable<string> lines)
     {
-        _s.LastDocument++;
-        _s.DayOpened ??= DateTime.Now;
-        var doc = new JournalDocument { Number = _s.LastDocument, Type = type, Closure = _s.Closures + 1, Printed = DateTime.Now };
+        _state.LastDocument++;
+        _state.DayOpened ??= DateTime.Now;
+        var doc = new JournalDocument { Number = _state.LastDocument, Type = type, Closure = _state.Closures + 1, Printed = DateTime.Now };
         doc.Lines.AddRange(Header);
         doc.Lines.AddRange(lines);
         doc.Lines.Add($"{doc.Printed:dd-MM-yyyy HH:mm:ss}  БР.{doc.Number:D6}");
-        _s.Journal.Add(doc);
+        _state.Journal.Add(doc);
         return doc;
     }
 
@@ -237,14 +237,14 @@ public sealed class Device
             return c;
         }
         if (!IdentityGuard(c, r)) return c;
-        var open = _s.Open;
-        var day = _s.DayGroups;
+        var open = _state.Open;
+        var day = _state.DayGroups;
         switch (r.Query)
         {
             case "firmware": c.Add("firmware", 90, "1", IdentityText, Status(), true); break;
             case "status": c.Add("status", 74, "", "", Status(), true); break;
             case "extendedStatus":
-                var zDue = _s.DayOpened is { } opened && DateTime.Now - opened > TimeSpan.FromHours(24);
+                var zDue = _state.DayOpened is { } opened && DateTime.Now - opened > TimeSpan.FromHours(24);
                 c.Add("extended_status", 32, "", "0100000100" + (zDue ? "0" : "1"), Status(), true);
                 break;
             case "dateTime": c.Add("date_time", 62, "", DateTime.Now.ToString("dd-MM-yy HH:mm:ss", Inv), Status(), true); break;
@@ -252,7 +252,7 @@ public sealed class Device
             case "taxIdentity": c.Add("tax_identity", 99, "", $"{TaxNumber},MK{TaxNumber}", Status(), true); break;
             case "lastFiscalEntry":
                 PrecisionGuard(c);
-                var last = _s.ClosureList.LastOrDefault() ?? new Closure { Number = 0, Date = DateTime.Today, Groups = new decimal[4] };
+                var last = _state.ClosureList.LastOrDefault() ?? new Closure { Number = 0, Date = DateTime.Today, Groups = new decimal[4] };
                 c.Add("last_fiscal_entry", 64, "", $"P{last.Number}," + string.Join(",", last.Groups.Select(Money)) + "," + last.Date.ToString("ddMMyy", Inv), Status(), true);
                 break;
             case "dailyNetTotals":
@@ -262,9 +262,9 @@ public sealed class Device
                 break;
             case "dailyTotals":
                 PrecisionGuard(c);
-                c.Add("daily_totals", 67, "", $"{Money(day.Sum())},0,{_s.DayReceipts},{_s.DayStorno}", Status(), true);
+                c.Add("daily_totals", 67, "", $"{Money(day.Sum())},0,{_state.DayReceipts},{_state.DayStorno}", Status(), true);
                 break;
-            case "freeFiscalEntries": c.Add("free_fiscal_entries", 68, "", $"{FiscalMemoryEntries - _s.Closures},{FiscalMemoryEntries}", Status(), true); break;
+            case "freeFiscalEntries": c.Add("free_fiscal_entries", 68, "", $"{FiscalMemoryEntries - _state.Closures},{FiscalMemoryEntries}", Status(), true); break;
             case "transactionState":
                 PrecisionGuard(c);
                 c.Add("transaction_state", 76, "", open == null ? "0,0,0" : $"1,{open.Lines.Count},{Money(open.Groups.Sum())}", Status(), true);
@@ -276,17 +276,17 @@ public sealed class Device
                 break;
             case "additionalDailyInfo":
                 PrecisionGuard(c);
-                decimal Paid(string code) => _s.DayPayments.GetValueOrDefault(code);
-                c.Add("additional_daily_info", 110, "", $"{Money(Paid("P"))},{Money(Paid("N"))},{Money(Paid("D"))},{Money(Paid("C"))},{_s.Closures},{_s.FiscalReceipts + 1}", Status(), true);
+                decimal Paid(string code) => _state.DayPayments.GetValueOrDefault(code);
+                c.Add("additional_daily_info", 110, "", $"{Money(Paid("P"))},{Money(Paid("N"))},{Money(Paid("D"))},{Money(Paid("C"))},{_state.Closures},{_state.FiscalReceipts + 1}", Status(), true);
                 break;
-            case "lastDocumentNumber": c.Add("last_document_number", 113, "", _s.LastDocument.ToString(Inv), Status(), true); break;
+            case "lastDocumentNumber": c.Add("last_document_number", 113, "", _state.LastDocument.ToString(Inv), Status(), true); break;
             case "journalInfo":
             case "journalExtendedInfo":
                 var numberBase = r.Query == "journalExtendedInfo" ? "X" : "D";
-                var used = _s.Journal.Sum(d => d.Lines.Sum(l => (long)l.Length + 2));
+                var used = _state.Journal.Sum(d => d.Lines.Sum(l => (long)l.Length + 2));
                 string N(long v) => numberBase == "X" ? v.ToString("X", Inv) : v.ToString(Inv);
-                var firstDoc = _s.Journal.FirstOrDefault();
-                c.Add("journal_info", 125, "I", $"P,{N(JournalBytes)},{N(used)},{firstDoc?.Closure ?? _s.Closures + 1},{_s.Closures + 1},{firstDoc?.Number ?? 0},{_s.LastDocument}", Status(), true);
+                var firstDoc = _state.Journal.FirstOrDefault();
+                c.Add("journal_info", 125, "I", $"P,{N(JournalBytes)},{N(used)},{firstDoc?.Closure ?? _state.Closures + 1},{_state.Closures + 1},{firstDoc?.Number ?? 0},{_state.LastDocument}", Status(), true);
                 break;
             case "header":
                 if (r.Number >= 1 && r.Number <= Header.Length) c.Add("header", 43, "I" + r.Number, Header[r.Number - 1], Status(), true);
@@ -297,18 +297,18 @@ public sealed class Device
             case "serviceContract": c.Add("service_contract", 119, "", "01-01-2026 00:00:00,31-12-2027 23:59:59,SRV-" + Serial[^4..], Status(), true); break;
             case "plu":
             case "pluFirst":
-                var plu = r.Query == "plu" ? _s.Plus.GetValueOrDefault(r.Number) : _s.Plus.Values.Where(p => p.Number >= r.Number).MinBy(p => p.Number);
+                var plu = r.Query == "plu" ? _state.Plus.GetValueOrDefault(r.Number) : _state.Plus.Values.Where(p => p.Number >= r.Number).MinBy(p => p.Number);
                 c.Add("plu", 107, (r.Query == "plu" ? "R" : "F") + r.Number, plu == null ? "F" :
                     $"P{plu.Number},{GroupLetters[plu.Group]},{plu.ProgrammedAt.ToString("dd-MM-yyyy HH:mm:ss", Inv)},{Amount(plu.Price)},{plu.Quantity.ToString("0.000", Inv)},{Amount(plu.Total)},{plu.Name}", Status(), true);
                 break;
-            case "journalDocument": Journal(c, r, _s.Journal.Where(d => d.Number == r.Number)); break;
-            case "journalRange": Journal(c, r, _s.Journal.Where(d => d.Number >= r.Number && d.Number <= r.EndNumber)); break;
-            case "journalClosure": Journal(c, r, _s.Journal.Where(d => d.Closure == r.Number)); break;
+            case "journalDocument": Journal(c, r, _state.Journal.Where(d => d.Number == r.Number)); break;
+            case "journalRange": Journal(c, r, _state.Journal.Where(d => d.Number >= r.Number && d.Number <= r.EndNumber)); break;
+            case "journalClosure": Journal(c, r, _state.Journal.Where(d => d.Closure == r.Number)); break;
             case "journalPeriod":
                 var from = DateTime.ParseExact(r.FromDate ?? "", "ddMMyyHHmmss", Inv);
                 var to = DateTime.ParseExact(r.ToDate ?? "", "ddMMyyHHmmss", Inv);
                 var types = string.IsNullOrWhiteSpace(r.DocumentTypes) || r.DocumentTypes.Contains('A') ? "FSN" : r.DocumentTypes;
-                Journal(c, r, _s.Journal.Where(d => d.Printed >= from && d.Printed <= to && types.Contains(d.Type)));
+                Journal(c, r, _state.Journal.Where(d => d.Printed >= from && d.Printed <= to && types.Contains(d.Type)));
                 break;
             case "printerMainSettings":
             case "serverParameters":
@@ -343,7 +343,7 @@ public sealed class Device
         if (r.OperationId == Guid.Empty) throw new HostFailure("OperationId is required.");
         var c = new Capture { Query = "receipt:" + r.Kind };
         var id = r.OperationId;
-        var known = _s.Ledger.GetValueOrDefault(id);
+        var known = _state.Ledger.GetValueOrDefault(id);
         FiscalReceipt Answer(string state, string kind = null) =>
             c.Fiscal = new FiscalReceipt { DeviceModel = Model, OperationId = id, Kind = kind ?? r.Kind, State = state, LedgerPath = LedgerPath };
 
@@ -372,11 +372,11 @@ public sealed class Device
                 if (known?.Receipt.State == "ISSUED") { c.Outcome = "already_issued"; c.Fiscal = Copy(known.Receipt); c.Fiscal.Replayed = true; break; }
                 if (known?.Receipt.State == "OPEN") Cancel(c, known);
                 else Record(Answer("CANCELLED", returning ? "return" : "sale"), lines, r.PaymentMethod);
-                c.Fiscal = Copy(_s.Ledger[id].Receipt);
+                c.Fiscal = Copy(_state.Ledger[id].Receipt);
                 break;
             case "void":
                 if (known?.Receipt.State == "ISSUED") return Replay(c, known, null);
-                var original = r.OriginalOperationId is { } o ? _s.Ledger.GetValueOrDefault(o) : null;
+                var original = r.OriginalOperationId is { } o ? _state.Ledger.GetValueOrDefault(o) : null;
                 var refusal = original == null || original.Receipt.State != "ISSUED" ? "original_not_found"
                     : original.Receipt.Kind != "sale" ? "original_not_a_sale"
                     : original.Receipt.DocumentNumber != r.OriginalDocumentNumber ? "original_number_mismatch"
@@ -431,15 +431,15 @@ public sealed class Device
     void Record(FiscalReceipt receipt, List<SaleLine> lines, string payment)
     {
         receipt.LedgerPath = LedgerPath;
-        _s.Ledger[receipt.OperationId] = new LedgerEntry { Receipt = receipt, Lines = lines, PaymentMethod = payment };
+        _state.Ledger[receipt.OperationId] = new LedgerEntry { Receipt = receipt, Lines = lines, PaymentMethod = payment };
         File.AppendAllText(LedgerPath, JsonSerializer.Serialize(receipt, Json) + "\n");
     }
 
     /// <summary>The receipt left open on the device is cancelled (nothing of it counts).</summary>
     void Cancel(Capture c, LedgerEntry known)
     {
-        c.Add("cancel_receipt", 60, "", $"{_s.FiscalReceipts},{_s.LastDocument}", Status(), true);
-        _s.Open = null;
+        c.Add("cancel_receipt", 60, "", $"{_state.FiscalReceipts},{_state.LastDocument}", Status(), true);
+        _state.Open = null;
         known.Receipt.State = "CANCELLED";
         File.AppendAllText(LedgerPath, JsonSerializer.Serialize(known.Receipt, Json) + "\n");
     }
@@ -467,7 +467,7 @@ public sealed class Device
         }
         PrecisionGuard(c);
         var opening = $"{r.OperatorNumber},{r.TillNumber}";
-        if (_s.Open != null)
+        if (_state.Open != null)
         {
             c.Add(storno ? "open_storno" : "open_receipt", storno ? 85 : 48, opening, "", Refused(notAllowed: true), false, redact: true);
             c.Outcome = "device_receipt_open";
@@ -479,8 +479,8 @@ public sealed class Device
             c.Outcome = "operator_refused";
             return;
         }
-        _s.Open = new OpenReceipt { OperationId = r.OperationId, Storno = storno };
-        c.Add(storno ? "open_storno" : "open_receipt", storno ? 85 : 48, opening, $"{_s.FiscalReceipts},{_s.LastDocument}", Status(), true, redact: true);
+        _state.Open = new OpenReceipt { OperationId = r.OperationId, Storno = storno };
+        c.Add(storno ? "open_storno" : "open_receipt", storno ? 85 : 48, opening, $"{_state.FiscalReceipts},{_state.LastDocument}", Status(), true, redact: true);
         receipt.State = "OPEN";
         Record(receipt, lines, payment);
 
@@ -495,11 +495,11 @@ public sealed class Device
                 c.Outcome = "item_refused";
                 return;
             }
-            _s.Open.Lines.Add(line);
-            _s.Open.Groups[group] += gross;
+            _state.Open.Lines.Add(line);
+            _state.Open.Groups[group] += gross;
             c.Add("sale_item", 49, payload, "P", Status(), true);
         }
-        var total = _s.Open.Groups.Sum();
+        var total = _state.Open.Groups.Sum();
         if (payment == null || !PaymentCodes.TryGetValue(payment, out var code))
         {
             c.Add("payment", 53, "\t?" + Amount(total), "F", Refused(syntax: true), false);
@@ -509,13 +509,13 @@ public sealed class Device
         c.Add("payment", 53, $"\t{code}{Amount(total)}", "R0", Status(), true);
 
         var sign = storno ? -1 : 1;
-        for (var g = 0; g < 4; g++) _s.DayGroups[g] += sign * _s.Open.Groups[g];
-        _s.DayPayments[code] = _s.DayPayments.GetValueOrDefault(code) + sign * total;
-        if (code == "P") _s.Drawer += sign * total;
-        if (storno) { _s.StornoReceipts++; _s.DayStorno++; } else { _s.FiscalReceipts++; _s.DayReceipts++; }
+        for (var g = 0; g < 4; g++) _state.DayGroups[g] += sign * _state.Open.Groups[g];
+        _state.DayPayments[code] = _state.DayPayments.GetValueOrDefault(code) + sign * total;
+        if (code == "P") _state.Drawer += sign * total;
+        if (storno) { _state.StornoReceipts++; _state.DayStorno++; } else { _state.FiscalReceipts++; _state.DayReceipts++; }
         foreach (var line in lines.Where(l => l.ArticleId > 0))
         {
-            var plu = _s.Plus.GetValueOrDefault(line.ArticleId) ?? (_s.Plus[line.ArticleId] = new Plu { Number = line.ArticleId, ProgrammedAt = DateTime.Now });
+            var plu = _state.Plus.GetValueOrDefault(line.ArticleId) ?? (_state.Plus[line.ArticleId] = new Plu { Number = line.ArticleId, ProgrammedAt = DateTime.Now });
             plu.Name = Printed(line); plu.Group = GroupOf(line.TaxRate); plu.Price = line.UnitPrice;
             plu.Quantity += sign * line.Quantity;
             plu.Total += sign * decimal.Round(line.UnitPrice * line.Quantity, 2, MidpointRounding.AwayFromZero);
@@ -528,20 +528,20 @@ public sealed class Device
             printed.Add($"  {line.Quantity.ToString("0.###", Inv)} x {Amount(line.UnitPrice)} = {Amount(decimal.Round(line.UnitPrice * line.Quantity, 2, MidpointRounding.AwayFromZero))} {GroupLetters[GroupOf(line.TaxRate)]}");
         }
         for (var g = 0; g < 4; g++)
-            if (_s.Open.Groups[g] != 0) printed.Add($"ДДВ {GroupLetters[g]} {Rates[g].ToString("0.00", Inv)}% {Amount(_s.Open.Groups[g] - _s.Open.Groups[g] / (1 + Rates[g] / 100m))}");
+            if (_state.Open.Groups[g] != 0) printed.Add($"ДДВ {GroupLetters[g]} {Rates[g].ToString("0.00", Inv)}% {Amount(_state.Open.Groups[g] - _state.Open.Groups[g] / (1 + Rates[g] / 100m))}");
         printed.Add($"ВКУПНО {Amount(total)}");
         printed.Add($"{PaymentNames[code]} {Amount(total)}");
         printed.Add($"ОП {r.OperationId:N}");
         printed.Add("");
         var doc = Print(storno ? "S" : "F", printed);
-        c.Add("close_receipt", 56, "", $"{_s.FiscalReceipts + _s.StornoReceipts},{(storno ? _s.StornoReceipts : _s.FiscalReceipts)}", Status(), true);
+        c.Add("close_receipt", 56, "", $"{_state.FiscalReceipts + _state.StornoReceipts},{(storno ? _state.StornoReceipts : _state.FiscalReceipts)}", Status(), true);
 
         receipt.State = "ISSUED";
         receipt.DocumentNumber = doc.Number;
         receipt.Gross = total;
         receipt.TaxRate = lines.GroupBy(l => l.TaxRate).MaxBy(g => g.Sum(l => l.UnitPrice * l.Quantity)).Key;
         if (original != null) original.VoidedBy = r.OperationId;
-        _s.Open = null;
+        _state.Open = null;
         File.AppendAllText(LedgerPath, JsonSerializer.Serialize(receipt, Json) + "\n");
         c.Fiscal = Copy(receipt);
     }
@@ -555,7 +555,7 @@ public sealed class Device
     {
         if (known == null) { answer("UNKNOWN", null); return; }
         PrecisionGuard(c);
-        var open = _s.Open;
+        var open = _state.Open;
         c.Add("transaction_state", 76, "", open == null ? "0,0,0" : $"1,{open.Lines.Count},{Money(open.Groups.Sum())}", Status(), true);
         var receipt = known.Receipt;
         if (receipt.State == "OPEN" && open?.OperationId != receipt.OperationId)
@@ -565,7 +565,7 @@ public sealed class Device
         }
         if (receipt.State == "ISSUED")
         {
-            var doc = _s.Journal.FirstOrDefault(d => d.Number == receipt.DocumentNumber);
+            var doc = _state.Journal.FirstOrDefault(d => d.Number == receipt.DocumentNumber);
             foreach (var line in doc?.Lines ?? new List<string>())
                 c.Add("journal_line", 125, "R", line.Length == 0 ? "*," : "P," + line, Status(), true);
             c.Add("journal_end", 125, "R", "F", Status(), true);
@@ -582,49 +582,49 @@ public sealed class Device
         var c = new Capture { Query = "report:" + r.Kind };
         if (!IdentityGuard(c, r)) return c;
         PrecisionGuard(c);
-        var day = _s.DayGroups;
-        var totals = $"{_s.Closures + 1},{Money(day.Sum())}," + string.Join(",", day.Select(Money));
-        var blocked = _s.Open != null;
+        var day = _state.DayGroups;
+        var totals = $"{_state.Closures + 1},{Money(day.Sum())}," + string.Join(",", day.Select(Money));
+        var blocked = _state.Open != null;
         switch (r.Kind)
         {
             case "x":
             case "z":
                 if (blocked) { c.Add("print_" + r.Kind, 69, r.Kind == "x" ? "2" : "0", "", Refused(notAllowed: true), false); break; }
-                var lines = new List<string> { r.Kind == "x" ? "X ИЗВЕШТАЈ" : "Z ИЗВЕШТАЈ", $"БР. {_s.Closures + 1}" };
+                var lines = new List<string> { r.Kind == "x" ? "X ИЗВЕШТАЈ" : "Z ИЗВЕШТАЈ", $"БР. {_state.Closures + 1}" };
                 for (var g = 0; g < 4; g++) lines.Add($"{GroupLetters[g]} {Rates[g].ToString("0.00", Inv)}% {Amount(day[g])}");
                 lines.Add($"ВКУПНО {Amount(day.Sum())}");
-                lines.Add($"СМЕТКИ {_s.DayReceipts} СТОРНО {_s.DayStorno}");
-                lines.Add($"ГОТОВИНА {Amount(_s.Drawer)}");
+                lines.Add($"СМЕТКИ {_state.DayReceipts} СТОРНО {_state.DayStorno}");
+                lines.Add($"ГОТОВИНА {Amount(_state.Drawer)}");
                 Print("N", lines);
                 c.Add("print_" + r.Kind, 69, r.Kind == "x" ? "2" : "0", totals, Status(), true);
                 if (r.Kind == "z")
                 {
-                    _s.Closures++;
-                    _s.ClosureList.Add(new Closure { Number = _s.Closures, Date = DateTime.Today, Groups = day.ToArray() });
-                    _s.DayGroups = new decimal[4];
-                    _s.DayReceipts = _s.DayStorno = 0;
-                    _s.DayPayments.Clear();
-                    _s.DayCashIn = _s.DayCashOut = 0;
-                    _s.DayOpened = null;
+                    _state.Closures++;
+                    _state.ClosureList.Add(new Closure { Number = _state.Closures, Date = DateTime.Today, Groups = day.ToArray() });
+                    _state.DayGroups = new decimal[4];
+                    _state.DayReceipts = _state.DayStorno = 0;
+                    _state.DayPayments.Clear();
+                    _state.DayCashIn = _state.DayCashOut = 0;
+                    _state.DayOpened = null;
                 }
                 break;
             case "diagnostic":
-                Print("N", new[] { "ДИЈАГНОСТИКА", IdentityText, $"СЛОБОДНИ ЗАПИСИ {FiscalMemoryEntries - _s.Closures}" });
+                Print("N", new[] { "ДИЈАГНОСТИКА", IdentityText, $"СЛОБОДНИ ЗАПИСИ {FiscalMemoryEntries - _state.Closures}" });
                 c.Add("print_diagnostic", 71, "", "", Status(), true);
                 break;
             case "cashIn":
             case "cashOut":
                 var signed = r.Kind == "cashIn" ? r.Amount : -r.Amount;
                 var payload = (signed >= 0 ? "+" : "") + Amount(signed);
-                if (r.Amount <= 0 || blocked || _s.Drawer + signed < 0)
+                if (r.Amount <= 0 || blocked || _state.Drawer + signed < 0)
                 {
                     c.Add("print_" + r.Kind, 70, payload, "F", Refused(notAllowed: true), false);
                     break;
                 }
-                _s.Drawer += signed;
-                if (signed > 0) _s.DayCashIn += signed; else _s.DayCashOut -= signed;
-                Print("N", new[] { signed > 0 ? "СЛУЖБЕНО ВНЕСЕНИ" : "СЛУЖБЕНО ИЗНЕСЕНИ", Amount(r.Amount), $"ГОТОВИНА {Amount(_s.Drawer)}" });
-                c.Add("print_" + r.Kind, 70, payload, $"P,{Money(_s.Drawer)},{Money(_s.DayCashIn)},{Money(_s.DayCashOut)}", Status(), true);
+                _state.Drawer += signed;
+                if (signed > 0) _state.DayCashIn += signed; else _state.DayCashOut -= signed;
+                Print("N", new[] { signed > 0 ? "СЛУЖБЕНО ВНЕСЕНИ" : "СЛУЖБЕНО ИЗНЕСЕНИ", Amount(r.Amount), $"ГОТОВИНА {Amount(_state.Drawer)}" });
+                c.Add("print_" + r.Kind, 70, payload, $"P,{Money(_state.Drawer)},{Money(_state.DayCashIn)},{Money(_state.DayCashOut)}", Status(), true);
                 break;
             default:
                 throw new HostFailure($"Unknown report kind '{r.Kind}'.");
@@ -643,16 +643,16 @@ public sealed class Device
         static string Fit(string text) => (text ?? "").Length > DisplayWidth ? text[..DisplayWidth] : text ?? "";
         switch (r.Action)
         {
-            case "clearDisplay": _s.UpperLine = _s.LowerLine = ""; c.Add("clear_display", 33, "", "", Status(), true); break;
-            case "showUpperLine": _s.UpperLine = Fit(r.Text); c.Add("show_upper_line", 47, _s.UpperLine, "", Status(), true); break;
-            case "showLowerLine": _s.LowerLine = Fit(r.Text); c.Add("show_lower_line", 35, _s.LowerLine, "", Status(), true); break;
+            case "clearDisplay": _state.UpperLine = _state.LowerLine = ""; c.Add("clear_display", 33, "", "", Status(), true); break;
+            case "showUpperLine": _state.UpperLine = Fit(r.Text); c.Add("show_upper_line", 47, _state.UpperLine, "", Status(), true); break;
+            case "showLowerLine": _state.LowerLine = Fit(r.Text); c.Add("show_lower_line", 35, _state.LowerLine, "", Status(), true); break;
             case "showDisplayText":
                 var text = r.Text ?? "";
-                _s.UpperLine = Fit(text);
-                _s.LowerLine = Fit(text.Length > DisplayWidth ? text[DisplayWidth..] : "");
+                _state.UpperLine = Fit(text);
+                _state.LowerLine = Fit(text.Length > DisplayWidth ? text[DisplayWidth..] : "");
                 c.Add("show_display_text", 100, text, "", Status(), true);
                 break;
-            case "showDateTime": _s.LowerLine = DateTime.Now.ToString("dd-MM-yy HH:mm", Inv); c.Add("show_date_time", 63, "", "", Status(), true); break;
+            case "showDateTime": _state.LowerLine = DateTime.Now.ToString("dd-MM-yy HH:mm", Inv); c.Add("show_date_time", 63, "", "", Status(), true); break;
             case "feedPaper": c.Add("feed_paper", 44, r.Lines.ToString(Inv), "", Status(), true); break;
             case "cutPaper":
                 c.Add("feed_paper", 44, r.Lines.ToString(Inv), "", Status(), true);
