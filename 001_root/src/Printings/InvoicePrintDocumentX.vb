@@ -262,14 +262,20 @@ Namespace Printings
             Pages.Clear()
 
             ' Bills and delivery notes are split with the legacy row and note heights that their
-            ' own layouts draw.
+            ' own layouts draw. Legacy rows start below the 30-high table header at 150: bill rows
+            ' at 181, delivery rows at 180. A bill's total and signatures start 68 below the rows,
+            ' and its signature block needs the same 139 that the delivery split allows after its
+            ' 30 gap. A delivery note's signature block and spacing need 169 plus the document
+            ' note's measured height, and each of its rows includes its note row.
             If SelectedKind = SalesPrintDocumentKind.Bill Then
-                BuildLegacyBillPages()
+                BuildLegacyPages(150 + 31, AddressOf LegacyBillItemHeight, Function(g) 68 + 139)
                 Return
             End If
 
             If SelectedKind = SalesPrintDocumentKind.DeliveryNote Then
-                BuildLegacyDeliveryPages()
+                BuildLegacyPages(150 + 30,
+                                 Function(g, item) LegacyDeliveryItemHeight(g, item) + LegacyDeliveryItemNoteHeight(g, item),
+                                 Function(g) 169 + LegacyDeliveryDocumentNoteHeight(g))
                 Return
             End If
 
@@ -308,64 +314,34 @@ Namespace Printings
             Pages.Add(current)
         End Sub
 
-        Private Sub BuildLegacyBillPages()
+        ''' <summary>
+        ''' Splits items greedily between firstRowY and the bottom limit of 1050, then moves the
+        ''' recap to a page of its own when summaryHeight does not fit below the last row.
+        ''' </summary>
+        Private Sub BuildLegacyPages(
+            ByVal firstRowY As Integer,
+            ByVal rowHeight As Func(Of Graphics, DocumentXItem, Integer),
+            ByVal summaryHeight As Func(Of Graphics, Integer))
+
             Using bmp As New Bitmap(1, 1)
                 Using g = Graphics.FromImage(bmp)
                     Dim current As New InvoicePrintPage()
-                    ' Legacy bill rows start at 181, one below the 30-high table header at 150.
-                    Dim y = 150 + 31
+                    Dim y = firstRowY
 
                     For Each item As DocumentXItem In SelectedDocument.Items
-                        Dim h = LegacyBillItemHeight(g, item)
+                        Dim h = rowHeight(g, item)
 
                         If current.Items.Count > 0 AndAlso y + h > 1050 Then
                             Pages.Add(current)
                             current = New InvoicePrintPage()
-                            y = 150 + 31
+                            y = firstRowY
                         End If
 
                         current.Items.Add(item)
                         y += h
                     Next
 
-                    ' The total and signatures start 68 below the rows, and the signature block
-                    ' needs the same 139 that the delivery split allows after its 30 gap.
-                    If current.Items.Count > 0 AndAlso y + 68 + 139 > 1050 Then
-                        Pages.Add(current)
-                        current = New InvoicePrintPage()
-                    End If
-
-                    current.HasRecap = True
-                    Pages.Add(current)
-                End Using
-            End Using
-        End Sub
-
-        Private Sub BuildLegacyDeliveryPages()
-            Using bmp As New Bitmap(1, 1)
-                Using g = Graphics.FromImage(bmp)
-                    Dim current As New InvoicePrintPage()
-                    ' Legacy rows start below the 30-high table header at 150. Each item's height
-                    ' includes its note row, and 1050 is the bottom limit.
-                    Dim y = 150 + 30
-
-                    For Each item As DocumentXItem In SelectedDocument.Items
-                        Dim h = LegacyDeliveryItemHeight(g, item) + LegacyDeliveryItemNoteHeight(g, item)
-
-                        If current.Items.Count > 0 AndAlso y + h > 1050 Then
-                            Pages.Add(current)
-                            current = New InvoicePrintPage()
-                            y = 150 + 30
-                        End If
-
-                        current.Items.Add(item)
-                        y += h
-                    Next
-
-                    ' The signature block and spacing need 169 plus the document note's measured
-                    ' height.
-                    Dim summaryHeight = 169 + LegacyDeliveryDocumentNoteHeight(g)
-                    If current.Items.Count > 0 AndAlso y + summaryHeight > 1050 Then
+                    If current.Items.Count > 0 AndAlso y + summaryHeight(g) > 1050 Then
                         Pages.Add(current)
                         current = New InvoicePrintPage()
                     End If
@@ -504,8 +480,8 @@ Namespace Printings
                 Using fontNumber As New Font("Calibri", 11, FontStyle.Bold),
                     fontDate As New Font("Consolas", 10)
                     g.DrawString($"{Tr("Број", "No.")}: {SelectedContract.Number}", fontNumber, Brushes.Black, New RectangleF(235, 218, 180, 20))
-                    g.DrawString($"{Tr("Датум", "Date")}: {If(SelectedContract.From_Date.HasValue, FormatDate(SelectedContract.From_Date.Value), "")}", fontDate, Brushes.Black, 235, 240)
-                    g.DrawString($"{Tr("Истекува", "Expires")}: {If(SelectedContract.To_Date.HasValue, FormatDate(SelectedContract.To_Date.Value), "")}", fontDate, Brushes.Black, 235, 258)
+                    g.DrawString($"{Tr("Датум", "Date")}: {FormatDate(SelectedContract.From_Date)}", fontDate, Brushes.Black, 235, 240)
+                    g.DrawString($"{Tr("Истекува", "Expires")}: {FormatDate(SelectedContract.To_Date)}", fontDate, Brushes.Black, 235, 258)
                 End Using
             End If
         End Sub
@@ -978,7 +954,7 @@ Namespace Printings
                     g.DrawString(FormatDeliveryQuantity(item.Quantity), fontNumberArial, Brushes.Black, New RectangleF(columns(3).X + 3, headerY + 2, columns(3).Width - 6, rowHeight - 4), StringFar())
                     headerY += rowHeight
 
-                    ' This must use the same note height as BuildLegacyDeliveryPages, or rows
+                    ' This must use the same note height as the delivery split in BuildPages, or rows
                     ' shift away from the planned split.
                     Dim noteHeight As Integer = LegacyDeliveryItemNoteHeight(g, item)
                     If noteHeight > 0 Then
@@ -1240,7 +1216,7 @@ Namespace Printings
                 note = Tr("ПРОФАКТУРА — НЕ Е ДАНОЧНА ФАКТУРА", "PROFORMA — NOT A TAX INVOICE") & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
             End If
             If SelectedDocument.Invoice_Type = InvoiceType.CreditNote OrElse SelectedDocument.Invoice_Type = InvoiceType.DebitNote Then
-                note = $"{Tr("Поврзан документ", "Referenced document")}: {SelectedDocument.EInvoice_Reference_Number} {If(SelectedDocument.EInvoice_Reference_Date.HasValue, FormatDate(SelectedDocument.EInvoice_Reference_Date.Value), "")}; {Tr("Причина", "Reason")}: {SelectedDocument.EInvoice_Correction_Reason}" & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
+                note = $"{Tr("Поврзан документ", "Referenced document")}: {SelectedDocument.EInvoice_Reference_Number} {FormatDate(SelectedDocument.EInvoice_Reference_Date)}; {Tr("Причина", "Reason")}: {SelectedDocument.EInvoice_Correction_Reason}" & If(String.IsNullOrWhiteSpace(note), "", Environment.NewLine & note)
             End If
             If SelectedDocument.EInvoice_Advance_Amount.GetValueOrDefault() > 0 Then
                 note &= Environment.NewLine & $"{Tr("Искористен аванс", "Advance used")}: {FormatNumber(SelectedDocument.EInvoice_Advance_Amount.Value, 2)}"
@@ -1369,8 +1345,9 @@ Namespace Printings
             Return total / (1D + taxRate / 100D)
         End Function
 
-        Private Shared Function FormatDate(ByVal value As Date) As String
-            Return value.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture)
+        ''' <summary>A missing date prints as an empty string.</summary>
+        Private Shared Function FormatDate(ByVal value As Date?) As String
+            Return If(value?.ToString("dd.MM.yyyy", CultureInfo.InvariantCulture), "")
         End Function
 
         ''' <summary>
