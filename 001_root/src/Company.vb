@@ -220,8 +220,8 @@ Retry_Get_Records:
         Return Nothing
     End Function
     ''' <summary>
-    ''' Failures are swallowed, except for a single retry after a missing table is created, so
-    ''' callers get no error signal. The local write route is told the target database before
+    ''' A missing table is created and the statement retried once; any other failure, or a second
+    ''' one, is thrown to the caller. The local write route is told the target database before
     ''' any connection is opened.
     ''' </summary>
     Public Sub RunQuery(SQL As String, Optional FixServer As String = "", Optional FixDatabase As String = "")
@@ -253,6 +253,7 @@ Retry_Run_Query:
                 retry = True
                 GoTo Retry_Run_Query
             End If
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -707,10 +708,10 @@ Retry_Run_Query:
                 Case "postal_code" & If(ID > 0, " / " & CStr(ID), ""), "postal code" & If(ID > 0, " / " & CStr(ID), "") : Postal_Code = setting.Value
                 Case "email" & If(ID > 0, " / " & CStr(ID), "") : EMail = setting.Value
                 Case "auto show last 5" & If(ID > 0, " / " & CStr(ID), "") : Auto_Show_Last_5 = (setting.Value = "1")
-                Case "act_of_incorporation" & If(ID > 0, " / " & CStr(ID), ""), "act Of incorporation" & If(ID > 0, " / " & CStr(ID), "") : Act_of_Incorporation = setting.Value
-                Case "act_of_incorporation_date" & If(ID > 0, " / " & CStr(ID), ""), "act Of incorporation Date" & If(ID > 0, " / " & CStr(ID), "") : Act_of_Incorporation_Date = setting.Value
+                Case "act_of_incorporation" & If(ID > 0, " / " & CStr(ID), ""), "act of incorporation" & If(ID > 0, " / " & CStr(ID), "") : Act_of_Incorporation = setting.Value
+                Case "act_of_incorporation_date" & If(ID > 0, " / " & CStr(ID), ""), "act of incorporation date" & If(ID > 0, " / " & CStr(ID), "") : Act_of_Incorporation_Date = setting.Value
                 Case "business_number" & If(ID > 0, " / " & CStr(ID), ""), "business number" & If(ID > 0, " / " & CStr(ID), "") : Business_Number = setting.Value
-                Case "date_of_establishment" & If(ID > 0, " / " & CStr(ID), ""), "Date Of establishment" & If(ID > 0, " / " & CStr(ID), "") : Date_Of_Establishment = setting.Value
+                Case "date_of_establishment" & If(ID > 0, " / " & CStr(ID), ""), "date of establishment" & If(ID > 0, " / " & CStr(ID), "") : Date_Of_Establishment = setting.Value
                 Case "organizational_form" & If(ID > 0, " / " & CStr(ID), ""), "organizational form" & If(ID > 0, " / " & CStr(ID), "") : Organizational_Form = setting.Value
                 Case "basic_capital" & If(ID > 0, " / " & CStr(ID), ""), "basic capital" & If(ID > 0, " / " & CStr(ID), "") : Basic_Capital = CInt(setting.Value)
                 Case "tax_number" & If(ID > 0, " / " & CStr(ID), ""), "tax number" & If(ID > 0, " / " & CStr(ID), "") : Tax_Number = setting.Value
@@ -754,11 +755,11 @@ Retry_Run_Query:
                 Case "country_code" & If(ID > 0, " / " & CStr(ID), "") : Country_Code = CInt(setting.Value)
                 Case "ticket type" & If(ID > 0, " / " & CStr(ID), "") : Ticket_Type = CInt(setting.Value)
                 Case "warrant locked ignore" & If(ID > 0, " / " & CStr(ID), "") : Warrant_Locked_Ignore = CBool(setting.Value)
-                Case "articles Public server" & If(ID > 0, " / " & CStr(ID), "") : Articles_Public_Server = setting.Value
+                Case "articles public server" & If(ID > 0, " / " & CStr(ID), "") : Articles_Public_Server = setting.Value
                 Case "disable_fiscal" & If(ID > 0, " / " & CStr(ID), ""), "disable fiscal" & If(ID > 0, " / " & CStr(ID), "") : Disable_Fiscal = CBool(setting.Value)
                 Case "disable_invoice" & If(ID > 0, " / " & CStr(ID), ""), "disable invoice" & If(ID > 0, " / " & CStr(ID), "") : Disable_Invoice = CBool(setting.Value)
 
-                Case "max days In advance" & If(ID > 0, " / " & CStr(ID), "") : Max_Days_In_Advance = CShort(setting.Value)
+                Case "max days in advance" & If(ID > 0, " / " & CStr(ID), "") : Max_Days_In_Advance = CShort(setting.Value)
             End Select
         Next
 
@@ -971,8 +972,7 @@ Retry_Run_Query:
 
     ''' <summary>
     ''' Keys in SystemSettingsList are rejected. The upsert relies on the unique key on key0. It
-    ''' runs through RunQuery, so any error other than a missing table is swallowed and the
-    ''' caller sees no failure.
+    ''' runs through RunQuery, so any error other than a missing table is thrown.
     ''' </summary>
     Public Sub Save_System_Settings(Key As String, Value As String)
         If Main_module.SystemSettingsList.Contains(Key) Then Throw New Exception("System keys Not allowed. Key: " & Key)
@@ -1026,7 +1026,8 @@ Retry_Run_Query:
     End Sub
     ''' <summary>
     ''' Returns the first row for the key, from any section. A NULL value gives "", not Default.
-    ''' Any read or parse error returns Default, converted with ToString.
+    ''' A missing table is created and gives Default, converted with ToString; any other read or
+    ''' parse error is thrown, so a failed read is not taken for an unset key.
     ''' </summary>
     Public Function GetSettings(Key As String, Optional [Default] As Object = "") As String
         Try
@@ -1036,7 +1037,7 @@ Retry_Run_Query:
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 Return If(dt.Rows(0)("value") Is DBNull.Value, "", dt.Rows(0)("value").ToString())
             End If
-        Catch
+        Catch ex As Exception When Solved_Exception(ex)
         End Try
         Return If([Default] Is Nothing, "", [Default].ToString())
     End Function
@@ -1338,7 +1339,7 @@ Retry_Run_Query:
 
     ''' <summary>
     ''' Enabling upserts on the existing role row, and disabling deletes it. Both go through
-    ''' RunQuery, so failures other than a missing table are not reported.
+    ''' RunQuery, so failures other than a missing table are thrown.
     ''' </summary>
     Public Sub SaveLotUserRole(userConnectionId As Integer, userId As Integer, role As Lot_User_Role, enabled As Boolean, assignedByConnectionId As Integer)
         If userConnectionId <= 0 Then Throw New InvalidOperationException("Недостасува корисничка конекција за LOT улогата.")
@@ -1822,6 +1823,7 @@ Retrying:
             If Me.Articles.List Is Nothing Then Me.Articles.Reload(False)
             For Each item In New_Invoice.Items
                 Dim Artikal = Me.Articles.List.Find(Function(x) x.ID = item.Article_ID)
+                If Artikal IsNot Nothing Then Artikal.On_Stock = If(Artikal.On_Stock, 0) + item.Quantity
             Next
             Return True
         Else

@@ -154,6 +154,7 @@ Public Class CommandServerTests
         Dim id = Article(False)
         Dim returning = Document(Item_Direction.In, id, 4, False)
         Dim opened As New Company(Connection)
+        opened.Articles = New Articles(opened) With {.List = New List(Of Article) From {New Article With {.ID = id, .On_Stock = 1D}}}
         Do
             Try
                 Assert.True(opened.Register_Returning(returning))
@@ -162,6 +163,7 @@ Public Class CommandServerTests
             End Try
         Loop
         Assert.Equal(4D, New Warehouse(Connection).Get_Uncensused(Nothing).Single(Function(s) s.Article_ID = id).Returned_Gray)
+        Assert.Equal(5D, opened.Articles.List.Single().On_Stock)
     End Sub
 
     <Fact>
@@ -191,5 +193,17 @@ Public Class CommandServerTests
     Public Sub SignedInConnectionRunsDirectSql()
         Company.Save_System_Settings("test.direct", "да")
         Assert.Equal("да", Company.GetSettings("test.direct"))
+        Company.Save_System_Settings("max days in advance", "5")
+        Company.Save_System_Settings("articles public server", "articles.local")
+        Dim reopened As New Company(Connection)
+        Assert.Equal(5S, reopened.Max_Days_In_Advance)
+        Assert.Equal("articles.local", reopened.Articles_Public_Server)
+    End Sub
+
+    <Fact>
+    Public Sub FailedSettingWritesAndReadsAreReported()
+        Assert.ThrowsAny(Of Exception)(Sub() Company.RunQuery("INSERT INTO my_settings (no_such_column) VALUES (1);"))
+        Company.Parent_Connection = New User_Connection With {.User = Connection.User, .Server_Address = Connection.Server_Address, .Database = "no_such_database"}
+        Assert.ThrowsAny(Of Exception)(Function() Company.GetSettings("barcode13"))
     End Sub
 End Class

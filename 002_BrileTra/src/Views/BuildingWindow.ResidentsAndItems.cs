@@ -317,7 +317,7 @@ public sealed partial class BuildingWindow : Window
             ["allocation_method"] = allocation.SelectedIndex switch
             {
                 1 => BuildingModel.AllocationEqualPerUnit,
-                3 => BuildingModel.AllocationBuildingAreaMethod1,
+                2 or 3 => BuildingModel.AllocationBuildingAreaMethod1,
                 4 => BuildingModel.AllocationBuildingAreaMethod2,
                 5 => BuildingModel.AllocationNone,
                 _ => "ownership_share"

@@ -167,7 +167,7 @@ public sealed partial class HousingWorkspaceView : UserControl
                 }
                 void EmitGroup()
                 {
-                    if(fields.Count<2)return;
+                    if(fields.Count<2){fields.Clear();return;}
                     // An element has one parent, so the fields leave the panel before joining the grid.
                     var at=panel.Children.IndexOf(fields[0]);
                     foreach(var field in fields)panel.Children.Remove(field);

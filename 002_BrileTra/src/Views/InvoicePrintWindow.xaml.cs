@@ -37,6 +37,7 @@ public sealed partial class InvoicePrintWindow : Window
 
     private bool _isBusy;
     private bool _isClosed;
+    private int _previewRequest;
 
     public InvoicePrintWindow(
         LocalizationService localization,
@@ -185,6 +186,7 @@ public sealed partial class InvoicePrintWindow : Window
             return;
 
         var cancellationToken = _lifetimeCancellation.Token;
+        var request = ++_previewRequest;
         // The page index is read on the UI thread before the background render, because controls
         // cannot be touched from the worker.
         var pageIndex = Math.Max(0, PageComboBox.SelectedIndex);
@@ -235,8 +237,11 @@ public sealed partial class InvoicePrintWindow : Window
         if (_isClosed || cancellationToken.IsCancellationRequested)
             return;
 
-        // Overlapping renders from quick page changes can finish out of order, so the last one to
-        // finish wins.
+        // Overlapping renders from quick page changes can finish out of order, so only the latest
+        // request shows its page.
+        if (request != _previewRequest)
+            return;
+
         PreviewImage.Source = image;
     }
 

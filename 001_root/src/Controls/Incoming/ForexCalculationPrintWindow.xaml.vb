@@ -230,7 +230,9 @@ Namespace Controls.Incoming
                 graphics.DrawRectangle(borderPen, x, y, width, height)
                 graphics.DrawLine(borderPen, x, y + RowsPerPage, x + width, y + RowsPerPage)
                 graphics.DrawString(title, labelFont, Brushes.Black, New Rectangle(x + 7, y, width - 14, RowsPerPage), AlignLeft)
-                Dim lineHeight As Integer = RowsPerPage
+                ' Rows close up when more are given than fit at full height, e.g. six rows in the
+                ' 132-high box.
+                Dim lineHeight As Integer = Math.Min(RowsPerPage, (height - 32) \ Math.Max(1, rows.Count))
                 Dim labelWidth As Integer = CInt(width * 0.5)
                 Dim startY As Integer = y + 28
                 For index As Integer = 0 To rows.Count - 1
@@ -281,7 +283,7 @@ Namespace Controls.Incoming
                 PrintDoc.Print()
             Finally
                 PrintAllPages = False
-                CurrentPage = 1
+                CurrentPage = PageDropdown.ComboBox.SelectedIndex + 1
             End Try
         End Sub
 
@@ -294,7 +296,7 @@ Namespace Controls.Incoming
                 PrintDoc.Print()
             Finally
                 PrintAllPages = False
-                CurrentPage = 1
+                CurrentPage = PageDropdown.ComboBox.SelectedIndex + 1
             End Try
         End Sub
 
@@ -452,7 +454,9 @@ Namespace Controls.Incoming
         Private Shared Function DecimalValue(value As Object) As Decimal
             If value Is Nothing Then Return 0D
             Dim number As Decimal
-            Dim text As String = value.ToString()
+            ' A JSON number is written out invariantly; its plain ToString follows the current
+            ' culture, and "1,5" would read back below as 15.
+            Dim text As String = If(TypeOf value Is IFormattable, DirectCast(value, IFormattable).ToString(Nothing, CultureInfo.InvariantCulture), value.ToString())
             If Decimal.TryParse(text, NumberStyles.Any, CultureInfo.InvariantCulture, number) Then Return number
             If Decimal.TryParse(text, NumberStyles.Any, CultureInfo.CurrentCulture, number) Then Return number
             Return 0D
